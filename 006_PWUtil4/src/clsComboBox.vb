@@ -1,0 +1,44 @@
+Public Class clsComboBox
+
+    Public Shared Sub AddComboItem(ByVal cmb As System.Windows.Forms.ComboBox, ByVal data As String, ByVal item As Long)
+
+        ' Entries must be clsDataItem: SetComboItemData throws on any other type, and
+        ' GetComboItemData returns -1.
+        cmb.Items.Add(New clsDataItem(data, item, Nothing))
+
+    End Sub
+
+    Public Shared Function SetComboItemData(ByVal cmb As System.Windows.Forms.ComboBox, ByVal value As Long, Optional ByVal defindex As Long = 0, Optional ByVal setflag As Boolean = True) As Long
+        Dim chk As clsDataItem
+
+        ' Returned and selected when no Id matches; -1 clears the selection.
+        SetComboItemData = defindex
+        For c As Long = 0 To cmb.Items.Count - 1
+            chk = CType(cmb.Items(c), clsDataItem)
+            If chk.Id = value Then
+                SetComboItemData = c
+                Exit For
+            End If
+        Next
+
+        If setflag Then
+            ' Skipped on an empty list, where index 0 would be out of range.
+            If cmb.Items.Count > 0 Then cmb.SelectedIndex = SetComboItemData
+        End If
+
+    End Function
+
+    Public Shared Function GetComboItemData(ByVal cmb As System.Windows.Forms.ComboBox) As Integer
+        Dim chk As clsDataItem
+
+
+        Try
+            chk = CType(cmb.SelectedItem, clsDataItem)
+            GetComboItemData = chk.Id
+        Catch ex As Exception
+            GetComboItemData = -1
+        End Try
+
+    End Function
+
+End Class

@@ -1,0 +1,10 @@
+Public Enum PACTwareEnumProjectNodeDiagnosisState
+    'Acc. to FDT 1.2
+    DIAGNOSIS_ACTIVE = 0
+    MAINTENANCE_REQUIRED = 1
+    FAILURE = 3
+    OUT_OF_SPECIFICATION = 4
+    CHECK_FUNCTION = 7
+    DIAGNOSIS_PASSIVE = 254
+    NOT_SUPPORTED = 255
+End Enum

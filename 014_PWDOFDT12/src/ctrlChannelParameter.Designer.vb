@@ -1,0 +1,73 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class ctrlChannelParameter
+    Inherits PWUtil4.ctrlPWBase
+
+    'Das Formular überschreibt den Löschvorgang, um die Komponentenliste zu bereinigen.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        m_CreateFDTControlDelegate = Nothing
+        m_UpdateSizeableStateDelegate = Nothing
+        m_Thread = Nothing
+        m_Language = Nothing
+        m_Xml = Nothing
+        m_FdtCh = Nothing
+
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Wird vom Windows Form-Designer benötigt.
+    Private components As System.ComponentModel.IContainer
+
+    'Hinweis: Die folgende Prozedur ist für den Windows Form-Designer erforderlich.
+    'Das Bearbeiten ist mit dem Windows Form-Designer möglich.  
+    'Das Bearbeiten mit dem Code-Editor ist nicht möglich.
+    Public ToolTip1 As System.Windows.Forms.ToolTip
+    Public WithEvents lblModuleDesc As System.Windows.Forms.Label
+    Public WithEvents lblModule As System.Windows.Forms.Label
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
+        Me.lblModuleDesc = New System.Windows.Forms.Label
+        Me.lblModule = New System.Windows.Forms.Label
+        Me.SuspendLayout()
+        '
+        'lblModuleDesc
+        '
+        Me.lblModuleDesc.BackColor = System.Drawing.SystemColors.Control
+        Me.lblModuleDesc.Cursor = System.Windows.Forms.Cursors.Default
+        Me.lblModuleDesc.ForeColor = System.Drawing.SystemColors.ControlText
+        Me.lblModuleDesc.Location = New System.Drawing.Point(12, 21)
+        Me.lblModuleDesc.Name = "lblModuleDesc"
+        Me.lblModuleDesc.RightToLeft = System.Windows.Forms.RightToLeft.No
+        Me.lblModuleDesc.Size = New System.Drawing.Size(85, 17)
+        Me.lblModuleDesc.TabIndex = 49
+        '
+        'lblModule
+        '
+        Me.lblModule.BackColor = System.Drawing.SystemColors.Control
+        Me.lblModule.Cursor = System.Windows.Forms.Cursors.Default
+        Me.lblModule.ForeColor = System.Drawing.SystemColors.ControlText
+        Me.lblModule.Location = New System.Drawing.Point(12, 5)
+        Me.lblModule.Name = "lblModule"
+        Me.lblModule.RightToLeft = System.Windows.Forms.RightToLeft.No
+        Me.lblModule.Size = New System.Drawing.Size(49, 17)
+        Me.lblModule.TabIndex = 48
+        '
+        'ctrlChannelParameter
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.BackColor = System.Drawing.SystemColors.Control
+        Me.Cursor = System.Windows.Forms.Cursors.Default
+        Me.Location = New System.Drawing.Point(0, 52)
+        Me.Name = "ctrlChannelParameter"
+        Me.RightToLeft = System.Windows.Forms.RightToLeft.No
+        Me.Size = New System.Drawing.Size(482, 284)
+        Me.ResumeLayout(False)
+
+    End Sub
+End Class
