@@ -13,7 +13,7 @@ Public Class OnDiagnosisUpdateEventArgs
     ''' These defaults never show, because the constructor sets every field.
     ''' </summary>
     Private mSuccess As Boolean = True
-    Private mState As PWID.PACTwareEnumProjectNodeDiagnosisState = PWID.PACTwareEnumProjectNodeDiagnosisState.DiagnosisUnavailable
+    Private mState As PWID.PACTwareEnumProjectNodeDiagnosisState = PWID.PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED
     ''' <summary>
     ''' Supplied by the caller. Nothing reads the clock here, so the value is whatever the event
     ''' source passed.

@@ -196,11 +196,9 @@ Public Class clsCollection
         SyncLock m_IntLockObject
             newcol = New Collection
             newkeycol = New Collection
-            For Each tobj In m_Col
-                newcol.Add(tobj)
-            Next
-            For Each tobj In m_KeyCol
-                newkeycol.Add(tobj)
+            For Each ckey As clsCollectionItem In m_KeyCol
+                newcol.Add(ckey.Data, ckey.Key)
+                newkeycol.Add(ckey, ckey.Key)
             Next
             Clone = New clsCollection(newcol, newkeycol)
         End SyncLock

@@ -307,7 +307,7 @@ Public Class clsLanguage : Inherits clsBase
     ''' Unlike SetLanguage, this returns True only when the selection changed, so selecting the
     ''' current LCID returns False. With duplicate LCIDs, the first entry wins.
     ''' </summary>
-    Public Function SetLanguageLcid(ByVal lcid As Integer, ByVal updateflag As Boolean) As Boolean
+    Public Function SetLanguageLcid(ByVal lcid As Integer, Optional ByVal updateflag As Boolean = True) As Boolean
 
         Dim Result As Boolean = False
 

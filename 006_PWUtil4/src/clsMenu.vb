@@ -6,17 +6,17 @@ Public Class clsMenu : Inherits clsPWBaseNoDispose : Implements IPACTwareMenu
     ''' </summary>
     Private m_Col As New Collection
 
-    Public Sub Add(ByVal menuitem As IPACTwareMenuItem) Implements IPACTwareMenu.Add
+    Public Sub Add(ByVal menuitem As IPACTwareMenuItem)
         ' Items must also implement IPACTwareDescriptor. Adding a second item with the same id
         ' throws.
         m_Col.Add(menuitem, CType(menuitem, IPACTwareDescriptor).id)
     End Sub
 
-    Public Sub Remove(ByVal index As Integer) Implements IPACTwareMenu.Remove
+    Public Sub Remove(ByVal index As Integer)
         m_Col.Remove(index)
     End Sub
 
-    Public Sub Remove(ByVal menuitem As IPACTwareMenuItem) Implements IPACTwareMenu.Remove
+    Public Sub Remove(ByVal menuitem As IPACTwareMenuItem)
         m_Col.Remove(CType(menuitem, IPACTwareDescriptor).id)
     End Sub
 

@@ -16,7 +16,7 @@ Public Class clsOnExchangeProjectNodeEventArgs
     ''' <summary>
     ''' These defaults never show, because the constructor sets every field.
     ''' </summary>
-    Private m_Success As PWID.PACTwareEnumSuccess = PWID.PACTwareEnumSuccess.DefaultBlank
+    Private m_Success As PWID.PACTwareEnumSuccess = PWID.PACTwareEnumSuccess.ID_OK
     Private m_RefId As String = ""
     ''' <summary>
     ''' Stored as given and may be Nothing.

@@ -7,6 +7,8 @@ Public Class clsPACTware
     Private Declare Function SHGetFolderPath Lib "shell32.dll" Alias "SHGetFolderPathA" (ByVal hwndOwner As Integer, ByVal nFolder As Integer, ByVal hToken As Integer, ByVal dwFlags As Integer, ByVal lpszPath As String) As Integer
 
     Private Const CSIDL_COMMON_APPDATA As Integer = &H23
+    Public Const CSETTINGSUSER As String = "Settings"
+    Public Const CSETTINGSITEMVIEW2 As String = "frmDiagnosisStateview"
     Private m_Path As String
     Private m_XMLTemplatePath As String
     Private m_XSLTemplatePath As String

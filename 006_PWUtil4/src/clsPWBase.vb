@@ -29,7 +29,7 @@ Public Class clsPWBase : Inherits clsBase
     ''' If no id was given, or an empty one, a GUID is generated on first read and kept. The id
     ''' therefore stays stable for the object's lifetime and can serve as a collection key.
     ''' </summary>
-    Public Overridable ReadOnly Property id() As String Implements IPACTwareDescriptor.id
+    Public Overridable ReadOnly Property IPACTwareDescriptor_id() As String Implements IPACTwareDescriptor.id
         Get
             If m_Id = "" Then
                 m_Id = clsGuid.GetGuid()
@@ -38,16 +38,16 @@ Public Class clsPWBase : Inherits clsBase
         End Get
     End Property
 
-    Public Overridable ReadOnly Property typ() As PWID.PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+    Public Overridable ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
         Get
-            Return PACTwareEnumObjectTyp.GENERAL_Objekt
+            Return PACTwareEnumObjectTyp.ID_OTHERS
         End Get
     End Property
 
 #End Region
 
 #Region "IPACTwareVersion"
-    Public Overridable ReadOnly Property version() As String Implements IPACTwareInfomation.version
+    Public Overridable ReadOnly Property IPACTwareDescriptor_version() As String Implements IPACTwareDescriptor.version
         Get
             ' GetCallingAssembly reports the assembly that calls this getter, which need not be
             ' the one declaring the derived class.
@@ -59,7 +59,7 @@ Public Class clsPWBase : Inherits clsBase
 #End Region
 
 #Region "IPACTwareCompany"
-    Public Overridable ReadOnly Property Company() As String Implements IPACTwareInfomation.Company
+    Public Overridable ReadOnly Property IPACTwareInfomation_Company() As String Implements IPACTwareInfomation.Company
         Get
             Return "PACTware Consrtium e.V."
         End Get
@@ -68,7 +68,7 @@ Public Class clsPWBase : Inherits clsBase
     ''' <summary>
     ''' Returns Nothing by default. Derived classes supply icons by overriding.
     ''' </summary>
-    Public Overridable ReadOnly Property CompanyIcon() As System.Drawing.Icon Implements IPACTwareInfomation.CompanyIcon
+    Public Overridable ReadOnly Property IPACTwareInfomation_CompanyIcon() As System.Drawing.Icon Implements IPACTwareInfomation.CompanyIcon
         Get
             Return Nothing
         End Get
@@ -77,20 +77,20 @@ Public Class clsPWBase : Inherits clsBase
 #End Region
 
 #Region "IPACTwareDataelement"
-    Public Overridable ReadOnly Property Description() As String Implements IPACTwareInfomation.Description
+    Public Overridable ReadOnly Property IPACTwareInfomation_Description() As String Implements IPACTwareInfomation.Description
         Get
             Return "PACtware 3.0 General object"
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Icon() As System.Drawing.Icon Implements IPACTwareInfomation.Icon
+    Public Overridable ReadOnly Property IPACTwareInfomation_Icon() As System.Drawing.Icon Implements IPACTwareInfomation.Icon
         Get
             Return Nothing
         End Get
     End Property
 
 
-    Public Overridable ReadOnly Property Name() As String Implements IPACTwareInfomation.Name
+    Public Overridable ReadOnly Property IPACTwareInfomation_Name() As String Implements IPACTwareInfomation.Name
         Get
             Return "PW Object"
         End Get

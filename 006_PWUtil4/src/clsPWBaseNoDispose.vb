@@ -21,7 +21,7 @@ Public Class clsPWBaseNoDispose : Implements IPACTwareDescriptor, IPACTwareInfom
     ''' <summary>
     ''' A GUID is generated lazily and kept once created, so the id is a stable collection key.
     ''' </summary>
-    Public Overridable ReadOnly Property id() As String Implements PWID.IPACTwareDescriptor.id
+    Public Overridable ReadOnly Property IPACTwareDescriptor_id() As String Implements PWID.IPACTwareDescriptor.id
         Get
             If m_Id = "" Then
                 m_Id = clsGuid.GetGuid()
@@ -30,13 +30,13 @@ Public Class clsPWBaseNoDispose : Implements IPACTwareDescriptor, IPACTwareInfom
         End Get
     End Property
 
-    Public Overridable ReadOnly Property typ() As PWID.PACTwareEnumObjectTyp Implements PWID.IPACTwareDescriptor.typ
+    Public Overridable ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp Implements PWID.IPACTwareDescriptor.typ
         Get
-            Return PACTwareEnumObjectTyp.GENERAL_Objekt
+            Return PACTwareEnumObjectTyp.ID_OTHERS
         End Get
     End Property
 
-    Public Overridable ReadOnly Property version() As String Implements PWID.IPACTwareInfomation.version
+    Public Overridable ReadOnly Property IPACTwareDescriptor_version() As String Implements PWID.IPACTwareDescriptor.version
         Get
             ' Reports the version of the assembly calling this getter, not necessarily the
             ' declaring one.
@@ -45,32 +45,32 @@ Public Class clsPWBaseNoDispose : Implements IPACTwareDescriptor, IPACTwareInfom
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Company() As String Implements PWID.IPACTwareInfomation.Company
+    Public Overridable ReadOnly Property IPACTwareInfomation_Company() As String Implements PWID.IPACTwareInfomation.Company
         Get
             Return "PACTware Consrtium e.V."
         End Get
     End Property
 
-    Public Overridable ReadOnly Property CompanyIcon() As System.Drawing.Icon Implements PWID.IPACTwareInfomation.CompanyIcon
+    Public Overridable ReadOnly Property IPACTwareInfomation_CompanyIcon() As System.Drawing.Icon Implements PWID.IPACTwareInfomation.CompanyIcon
         Get
             Return Nothing
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Description() As String Implements PWID.IPACTwareInfomation.Description
+    Public Overridable ReadOnly Property IPACTwareInfomation_Description() As String Implements PWID.IPACTwareInfomation.Description
         Get
             Return "PACtware 3.0 General object"
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Icon() As System.Drawing.Icon Implements PWID.IPACTwareInfomation.Icon
+    Public Overridable ReadOnly Property IPACTwareInfomation_Icon() As System.Drawing.Icon Implements PWID.IPACTwareInfomation.Icon
         Get
             Return Nothing
         End Get
     End Property
 
 
-    Public Overridable ReadOnly Property Name() As String Implements PWID.IPACTwareInfomation.Name
+    Public Overridable ReadOnly Property IPACTwareInfomation_Name() As String Implements PWID.IPACTwareInfomation.Name
         Get
             Return "PW Object"
         End Get

@@ -57,8 +57,7 @@ Public Class clsProjectNodeActionEventArgs
     ''' <remarks></remarks>
     ReadOnly Property Success() As PWID.PACTwareEnumSuccess Implements PWID.IProjectNodeActionEventArgs.Success
         Get
-            ' The conversion from Boolean happens on every read.
-            Return m_Success
+            Return If(m_Success, PWID.PACTwareEnumSuccess.ID_OK, PWID.PACTwareEnumSuccess.ID_FAILED)
         End Get
     End Property
 End Class

@@ -31,7 +31,7 @@ Public Class clsProtocol
     ''' Returns m_Id, as ProtocolId does. VB ignores case in names, so the interface Id needs the
     ''' other property name to avoid clashing with this override.
     ''' </summary>
-    Public Overrides ReadOnly Property id As String
+    Public Overrides ReadOnly Property IPACTwareDescriptor_id As String
         Get
             Return m_Id
         End Get

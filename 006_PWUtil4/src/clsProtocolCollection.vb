@@ -8,12 +8,12 @@ Public Class clsProtocolCollection : Inherits clsPWBaseNoDispose : Implements IP
 
     Private m_ProtocolCol As New clsCollection()
 
-    Public Sub Add(ByVal item As IPACTwareProtocol) Implements PWID.IPACTwareProtocolCollection.Add
+    Public Sub Add(ByVal item As IPACTwareProtocol)
         Dim Descriptor As IPACTwareDescriptor = item
         m_ProtocolCol.Add(item, Descriptor.id, Nothing, Nothing)
     End Sub
 
-    Public Sub Remove(ByVal item As IPACTwareProtocol) Implements IPACTwareProtocolCollection.Remove
+    Public Sub Remove(ByVal item As IPACTwareProtocol)
         Dim Descriptor As IPACTwareDescriptor = item
         m_ProtocolCol.Remove(Descriptor.id)
     End Sub

@@ -5,6 +5,7 @@ Public Class clsRegistry
     ''' </summary>
     Public Const REG_READ_ALLOWED As Short = 0
     Public Const REG_WRITE_ALLOWED As Short = 1
+    Public Const CREGPATHUSER As String = "Software\PACTware\PACTware 4.0\"
 
 #Region "Globale, nicht generische Routinen"
 

@@ -347,7 +347,7 @@ Public Class clsXml
         element = GetFirstElement(Path, rootnode)
         If Not element Is Nothing Then
             Try
-                rval = CStr(element.Value)
+                rval = CStr(element.InnerText)
             Catch
             End Try
         End If

@@ -155,6 +155,7 @@ Public Class ctrlListView
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
+        MyBase.OnResize(e)
         With Me
             If .Columns.Count > 0 Then
                 ' A width of -2 lets the last column fill the remaining client width.
@@ -168,6 +169,7 @@ Public Class ctrlListView
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Protected Overrides Sub OnColumnClick(ByVal e As System.Windows.Forms.ColumnClickEventArgs)
+        MyBase.OnColumnClick(e)
         Call Sorter(e.Column)
     End Sub
 

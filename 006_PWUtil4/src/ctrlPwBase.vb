@@ -45,7 +45,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property id() As String Implements IPACTwareDescriptor.id
+    Overridable ReadOnly Property IPACTwareDescriptor_id() As String Implements IPACTwareDescriptor.id
         Get
             Return m_PWBaseDesc.id
         End Get
@@ -57,10 +57,10 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property typ() As PWID.PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+    Overridable ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
         Get
             ' Always UserInterface, whatever clsPWBase reports.
-            Return PACTwareEnumObjectTyp.UserInterface
+            Return PACTwareEnumObjectTyp.ID_PWUSERINTERFACE
         End Get
     End Property
 
@@ -70,7 +70,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property version() As String Implements IPACTwareDescriptor.version
+    Overridable ReadOnly Property IPACTwareDescriptor_version() As String Implements IPACTwareDescriptor.version
         Get
             Return m_PWBaseDesc.version
         End Get
@@ -82,7 +82,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property Company() As String Implements IPACTwareInfomation.Company
+    Overridable ReadOnly Property IPACTwareInfomation_Company() As String Implements IPACTwareInfomation.Company
         Get
             Return m_PWBaseInfo.Company
         End Get
@@ -94,7 +94,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property CompanyIcon() As System.Drawing.Icon Implements IPACTwareInfomation.CompanyIcon
+    Overridable ReadOnly Property IPACTwareInfomation_CompanyIcon() As System.Drawing.Icon Implements IPACTwareInfomation.CompanyIcon
         Get
             Return m_PWBaseInfo.CompanyIcon
         End Get
@@ -106,7 +106,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property Description() As String Implements IPACTwareInfomation.Description
+    Overridable ReadOnly Property IPACTwareInfomation_Description() As String Implements IPACTwareInfomation.Description
         Get
             Return "PACtware 3.0 Window"
         End Get
@@ -118,7 +118,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property Icon() As System.Drawing.Icon Implements IPACTwareInfomation.Icon
+    Overridable ReadOnly Property IPACTwareInfomation_Icon() As System.Drawing.Icon Implements IPACTwareInfomation.Icon
         Get
             Return m_PWBaseInfo.Icon
         End Get
@@ -130,7 +130,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    ReadOnly Property Name() As String Implements IPACTwareInfomation.Name
+    Overridable ReadOnly Property IPACTwareInfomation_Name() As String Implements IPACTwareInfomation.Name
         Get
             Return m_PWBaseInfo.Name
         End Get
@@ -145,7 +145,7 @@ Public Class ctrlPWBase
     ''' <param name="typinfo"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function Initialise(ByVal eventsink As IPACTwareControlEvents, ByVal srcobj As IPACTwareDescriptor, ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean Implements IPACTwareControl.Initialise
+    Public Overridable Function IPACTwareControl_Initialise(ByVal eventsink As IPACTwareControlEvents, ByVal srcobj As IPACTwareDescriptor, ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean Implements IPACTwareControl.Initialise
         m_PWEvent = eventsink
         ' The event sink must also implement IPACTwareWindow. Otherwise the cast throws, and
         ' Initialise fails with an exception rather than returning False.
@@ -159,7 +159,7 @@ Public Class ctrlPWBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property Language() As Integer Implements IPACTwareControl.Language
+    Public Overridable Property IPACTwareControl_Language() As Integer Implements IPACTwareControl.Language
         Get
             Return m_Language
         End Get
@@ -174,7 +174,7 @@ Public Class ctrlPWBase
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function Unload() As Boolean Implements IPACTwareControl.Unload
+    Public Overridable Function IPACTwareControl_Unload() As Boolean Implements IPACTwareControl.Unload
 
         ' The host is notified before the references are dropped. A second Unload does not call
         ' OnUnload again, and the control has no sink until Initialise is called again.

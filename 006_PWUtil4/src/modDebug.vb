@@ -5,7 +5,7 @@ Imports PWID.PACTwareEnumError
 ''' Trace output goes to an external trace window when one is open, and to the host log when PWBOLog
 ''' is set.
 ''' </summary>
-Module modDebug
+Public Module modDebug
 
     Public Const PROT_INFO As Integer = 0
     Public Const PROT_ERROR As Integer = 1
@@ -23,6 +23,12 @@ Module modDebug
     Private m_Name As String
 
     Private m_DebugClass As clsDebug
+    Private m_DebugActive As Boolean = False
+
+    ''' <summary>Switches the trace output of ShowData on or off (on while the kernel's log has sinks).</summary>
+    Public Sub SetDebugState(ByVal active As Boolean)
+        m_DebugActive = active
+    End Sub
 
     Private Sub Initialize()
         If m_Initialized Then Exit Sub
@@ -32,12 +38,13 @@ Module modDebug
         m_Name = cDebugPlugin.FullName
         m_Name = clsStringUtil.NextString(m_Name, ",", "", False)
         m_DebugClass = New clsDebug
-        'prüfen, ob trace gestartet ist
-        If FindWindow(0, "SELBERO Debug Tracer") = 0 Then Exit Sub
+        m_Initialized = True
         Try
+            'prüfen, ob trace gestartet ist
+            If FindWindow(0, "SELBERO Debug Tracer") = 0 Then Exit Sub
             m_TracObj = CreateObject("FSDebugTrace.clsDebugTrace")
         Catch
-            ' A failed late-bound creation is swallowed, and tracing then skips the window.
+            ' A failed late-bound creation (or no user32 here) is swallowed, and tracing then skips the window.
             m_TracObj = Nothing
         End Try
     End Sub
@@ -77,6 +84,7 @@ Module modDebug
         Dim ltyp As PWID.PACTwareEnumLogTyp
 
         Initialize()
+        If Not m_DebugActive Then Exit Sub
 
         Try
             ' The window receives indented text, while the host log below receives the text
@@ -90,11 +98,11 @@ Module modDebug
         If Not (PWBOLog Is Nothing) Then
             Select Case typ
                 Case PROT_ERROR
-                    ltyp = CORETRACE
+                    ltyp = ID_LOG_ERROR
                 Case PROT_TRACE
-                    ltyp = CORESCOPE
+                    ltyp = ID_LOG_TRACE
                 Case Else
-                    ltyp = CODEERRORCAT50
+                    ltyp = ID_LOG_DEBUG
             End Select
             PWBOLog.Add(m_DebugClass, ltyp, datastr)
         End If

@@ -1,4 +1,4 @@
-Module modGlobalVariables
+Public Module modGlobalVariables
 
     Public PWBO As PWID.IPACTwareKernel
     ''' <summary>
