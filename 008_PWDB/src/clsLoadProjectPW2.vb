@@ -149,7 +149,7 @@ Partial Friend Class clsLoadProjectPW2
         OnProgress(hdl, prgmsg)
 
         ' rt starts as the NewProject result and is set True for every row turned into a node.
-        rt = CType(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.PACTwareSaveModeNormal)
+        rt = CType(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.ID_SAVE_NO)
         h = PWBO.Catalogue
         firstrow = True
         For Each row In dhead.Rows
@@ -162,7 +162,7 @@ Partial Friend Class clsLoadProjectPW2
                 Catch
                     'Fehler bei Devicenamen
                     logo = 701
-                    modMessage.ShowMessage(logo, PACTwareEnumMessageTypes.PACTwareMessageWarning, 0, "")
+                    modMessage.ShowMessage(logo, PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, "")
                     Exit For
                 End Try
             End If
@@ -422,7 +422,7 @@ Partial Friend Class clsLoadProjectPW2
                 If found = False Then
                     'Fehler in der Projekt-Datei
                     logo = 705
-                    modMessage.ShowMessage(logo, PACTwareEnumMessageTypes.PACTwareMessageWarning, 0, devicename)
+                    modMessage.ShowMessage(logo, PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, devicename)
                 End If
             End If
         Next

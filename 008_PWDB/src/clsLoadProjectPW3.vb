@@ -83,7 +83,7 @@ Friend Class clsLoadProjectPW3
       xml.Load(filename)
       result = True
     Catch ex As Exception
-      ShowMessage(702, PACTwareEnumMessageTypes.ERRORMESSAGE_, 0, filename & "|" & ex.Message)
+      ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, filename & "|" & ex.Message)
       result = False
     End Try
 
@@ -115,7 +115,7 @@ Friend Class clsLoadProjectPW3
                                   "")
       result = CBool(tmpstr = CPW3PROJECTVERSION)
       If Not result Then
-        ShowMessage(700, PACTwareEnumMessageTypes.ERRORMESSAGE_, 0, "")
+        ShowMessage(700, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
       End If
     End If
 
@@ -134,7 +134,7 @@ Friend Class clsLoadProjectPW3
       result = OnProgress(curstat, caption)
       If result Then
         ' Felületek lekérdezése
-        result = CType(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.LOADSAVEMODE_)
+        result = CType(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.ID_SAVE_NO)
         ' This is set even when NewProject returns False, so listeners are notified once
         ' NewProject has been called.
         newproj = True
@@ -240,7 +240,7 @@ Friend Class clsLoadProjectPW3
           ' Typ bestimmen
           nodetype = CLng(Val(xml.GetInformation(CPROJ_NODETYPE, element, "")))
           Select Case nodetype
-            Case PACTwareEnumNodeTypes.PLANTNODE_
+            Case PACTwareEnumObjectTyp.ID_PLANTVIEWNODE
               nodeid = True
               If info1 <> "" Then
                 cnode = PWBO3.Plant.GetPlantNode(info1)
@@ -250,7 +250,7 @@ Friend Class clsLoadProjectPW3
                                          CPROJ_DATAATTRIBUTE, element, "")
               CType(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(info1)
 
-            Case PACTwareEnumNodeTypes.DEVICENODE_
+            Case PACTwareEnumObjectTyp.ID_PWPROJECTNODE
               nodestr = xml.GetInformation(CPROJ_NODEBASETYPE, element, "")
               Try
                 ' With an unknown BaseNodeTypeId the node is skipped without a message and is
@@ -280,7 +280,7 @@ Friend Class clsLoadProjectPW3
                     End If
                     ' Uses the caption, or "<UNKNOWN>" when it is empty. The failcol entry makes
                     ' this node's children fail as well.
-                    ShowMessage(705, PACTwareEnumMessageTypes.ERRORMESSAGE_, _
+                    ShowMessage(705, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, _
                                 0, nodestr)
                     failcol.Add(CObj(True), nodename, Nothing, Nothing)
                   Else

@@ -4,13 +4,13 @@ Imports PWID
 
 Public Class clsPWDB
     Inherits clsPWBase
-    Implements IQuaneVelDatabase, IQuaneVelDatabaseInt, IQuaneVelAsyncActionProvider
+    Implements IPACTwareDatabase, IPACTwareDatabaseInt, IPACTwareAsyncActionProvider
 
 #Region " Declaration "
 
     ' Project Related
-    Private Const CPROJ_HEAD As String = "QuaneVelProject"
-    Private Const CPROJ_MAIN As String = "QuaneVel"
+    Private Const CPROJ_HEAD As String = "PACTwareProject"
+    Private Const CPROJ_MAIN As String = "PACTware"
     Private Const CPROJ_VERSION As String = "Version"
     Private Const CPROJ_CREATORVERSION As String = "CreatorVersion"
     Private Const CPROJ_CREATOR As String = "Creator"
@@ -60,23 +60,23 @@ Public Class clsPWDB
         End Get
     End Property
 
-    Public Overrides ReadOnly Property IQuaneVelDescriptor_id() As String
+    Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
             Return "{6F92D6C2-94CF-4fd9-A51C-2C99219CE706}"
         End Get
     End Property
-    Public Overrides ReadOnly Property IQuaneVelDescriptor_typ() As PWID.QuaneVelEnumObjectTyp
+    Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PWID.QuaneVelEnumObjectTyp.DatabaseTyp
+            Return PWID.PACTwareEnumObjectTyp.ID_PWDB
         End Get
     End Property
 
-    Public Function AddEventSink(ByVal sink As PWID.IQuaneVelDatabaseEvents) As Boolean Implements PWID.IQuaneVelDatabase.AddEventSink
+    Public Function AddEventSink(ByVal sink As PWID.IPACTwareDatabaseEvents) As Boolean Implements PWID.IPACTwareDatabase.AddEventSink
         AddEventSink = False
         Try
             TraceIn()
 
-            Dim descriptor As IQuaneVelDescriptor = CType(sink, IQuaneVelDescriptor)
+            Dim descriptor As IPACTwareDescriptor = CType(sink, IPACTwareDescriptor)
             Try
                 ' The sink's descriptor id is the key. A second Add with the same id fails
                 ' silently and keeps the first sink, and the call still reports success.
@@ -91,12 +91,12 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function RemoveEventSink(ByVal sink As PWID.IQuaneVelDatabaseEvents) As Boolean Implements PWID.IQuaneVelDatabase.RemoveEventSink
+    Public Function RemoveEventSink(ByVal sink As PWID.IPACTwareDatabaseEvents) As Boolean Implements PWID.IPACTwareDatabase.RemoveEventSink
         RemoveEventSink = False
         Try
             TraceIn()
 
-            Dim descriptor As IQuaneVelDescriptor = CType(sink, IQuaneVelDescriptor)
+            Dim descriptor As IPACTwareDescriptor = CType(sink, IPACTwareDescriptor)
 
             Try
                 ' Removing an unknown id fails silently. The function returns True either way.
@@ -112,7 +112,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function LockData(ByVal srcobj As PWID.IQuaneVelDescriptor, ByVal destobj As PWID.IQuaneVelDescriptor) As Boolean Implements PWID.IQuaneVelDatabaseInt.LockData
+    Public Function LockData(ByVal srcobj As PWID.IPACTwareDescriptor, ByVal destobj As PWID.IPACTwareDescriptor) As Boolean Implements PWID.IPACTwareDatabase.LockData
         LockData = False
         Try
             TraceIn()
@@ -124,7 +124,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function UnLockData(ByVal srcobj As PWID.IQuaneVelDescriptor, ByVal destobj As PWID.IQuaneVelDescriptor) As Boolean Implements PWID.IQuaneVelDatabaseInt.UnLockData
+    Public Function UnLockData(ByVal srcobj As PWID.IPACTwareDescriptor, ByVal destobj As PWID.IPACTwareDescriptor) As Boolean Implements PWID.IPACTwareDatabase.UnLockData
         UnLockData = False
         Try
             TraceIn()
@@ -136,7 +136,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function AddPersistentObject(ByVal data As PWID.IQuaneVelDescriptor) As Boolean Implements PWID.IQuaneVelDatabaseInt.AddPersistentObject
+    Public Function AddPersistentObject(ByVal data As PWID.IPACTwareDescriptor) As Boolean Implements PWID.IPACTwareDatabase.AddPersistentObject
         AddPersistentObject = False
         Try
             TraceIn()
@@ -156,7 +156,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function RemovePersistentObject(ByVal data As PWID.IQuaneVelDescriptor) As Boolean Implements PWID.IQuaneVelDatabaseInt.RemovePersistentObject
+    Public Function RemovePersistentObject(ByVal data As PWID.IPACTwareDescriptor) As Boolean Implements PWID.IPACTwareDatabase.RemovePersistentObject
         RemovePersistentObject = False
         Try
             TraceIn()
@@ -179,30 +179,30 @@ Public Class clsPWDB
 
     'Kernel interface
     '----------------
-    Public Function Initialise(ByVal kernel As PWID.IQuaneVelKernel) As Boolean Implements PWID.IQuaneVelDatabase.Initialise
+    Public Function Initialise(ByVal kernel As PWID.IPACTwareKernel) As Boolean Implements PWID.IPACTwareDatabaseInt.Initialise
         Initialise = False
         Try
             TraceIn()
 
-            QuaneVel = New clsQuaneVel
-            MainLanguage = New clsLanguage(QuaneVel, LANGDESFILE, "PWHLPGER.CHM", "GER", "Deutsch", 1031)
+            PACTware = New clsPACTware
+            MainLanguage = New clsLanguage(PACTware, LANGDESFILE, "PWHLPGER.CHM", "GER", "Deutsch", 1031)
             ' Follows the kernel's current language instead of the German default passed above.
             MainLanguage.SetLanguageLcid(kernel.Language, False)        'reset language to quanevel language
 
             PWBO = kernel
             ' These casts throw if the kernel lacks one of the interfaces. The exception is caught
             ' and Initialise returns False.
-            PWBO3 = CType(kernel, PWID.IQuaneVelKernel3)
-            PWBOError = CType(kernel, PWID.IQuaneVelErrorHandler)
-            PWBOLog = CType(kernel, PWID.IQuaneVelLog)
-            PWBOInt = CType(kernel, PWID.IQuaneVelKernelInt)
+            PWBO3 = CType(kernel, PWID.IPACTwareKernel3)
+            PWBOError = CType(kernel, PWID.IPACTwareErrorHandler)
+            PWBOLog = CType(kernel, PWID.IPACTwareLog)
+            PWBOInt = CType(kernel, PWID.IPACTwareKernelInt)
 
             ' This registers the object as an async action provider, so the kernel can call
             ' StartAction and CancelAction for loads.
-            CType(PWBO, PWID.IQuaneVelLoadAction).AddActionProvider(Me)
+            CType(PWBO, PWID.IPACTwareLoadAction).AddActionProvider(Me)
 
             PWPOUiKernel = PWBO.UserInterface
-            PWPOWindowCol = CType(PWBO.UserInterface, PWID.IQuaneVelWindowCollection)
+            PWPOWindowCol = CType(PWBO.UserInterface, PWID.IPACTwareWindowCollection)
 
 
             Initialise = True
@@ -213,13 +213,13 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Sub Terminate() Implements PWID.IQuaneVelDatabase.Terminate
+    Public Sub Terminate() Implements PWID.IPACTwareDatabaseInt.Terminate
         Try
             TraceIn()
 
             ' This must run before PWBO is cleared below, or the provider can no longer be
             ' deregistered.
-            CType(PWBO, PWID.IQuaneVelLoadAction).RemoveActionProvider(Me)
+            CType(PWBO, PWID.IPACTwareLoadAction).RemoveActionProvider(Me)
 
             PWBO = Nothing
             PWBO3 = Nothing
@@ -242,7 +242,7 @@ Public Class clsPWDB
 
     'Database interface
     '------------------
-    Public Property Language() As Integer Implements PWID.IQuaneVelDatabase.Language
+    Public Property Language() As Integer Implements PWID.IPACTwareDatabaseInt.Language
         Get
             Return MainLanguage.SelectedLCID
         End Get
@@ -251,7 +251,7 @@ Public Class clsPWDB
         End Set
     End Property
 
-    Public Function LoadData(ByVal name As String) As Boolean Implements PWID.IQuaneVelDatabase.LoadData
+    Public Function LoadData(ByVal name As String) As Boolean Implements PWID.IPACTwareDatabaseInt.LoadData
         LoadData = False
         Try
             TraceIn()
@@ -262,7 +262,7 @@ Public Class clsPWDB
                 Dim fDlg = New System.Windows.Forms.OpenFileDialog
                 With fDlg
                     .InitialDirectory = m_LastDirectory
-                    .Filter = "QuaneVel|*.PW4;*.PW3;*.PW|QuaneVel Template (*.TPW)|*.TPW|QuaneVel 4.x (*.PW4)|*.PW4|QuaneVel 3.x (*.PW3)|*.PW3|QuaneVel 2.x (*.PW)|*.PW"
+                    .Filter = "PACTware|*.PW4;*.PW3;*.PW|PACTware Template (*.TPW)|*.TPW|PACTware 4.x (*.PW4)|*.PW4|PACTware 3.x (*.PW3)|*.PW3|PACTware 2.x (*.PW)|*.PW"
 
                     If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                         m_Filename = .FileName
@@ -287,7 +287,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function SaveData(ByVal name As String) As Boolean Implements PWID.IQuaneVelDatabase.SaveData
+    Public Function SaveData(ByVal name As String) As Boolean Implements PWID.IPACTwareDatabaseInt.SaveData
         SaveData = False
         Try
             TraceIn()
@@ -303,7 +303,7 @@ Public Class clsPWDB
             If name = "" Or fileextend = "PW" Or fileextend = "PW3" Then
                 Dim fDlg = New System.Windows.Forms.SaveFileDialog
                 With fDlg
-                    .Filter = "QuaneVel 4.x (*.PW4)|*.PW4|QuaneVel Template (*.TPW)|*.TPW"
+                    .Filter = "PACTware 4.x (*.PW4)|*.PW4|PACTware Template (*.TPW)|*.TPW"
                     .FilterIndex = 0
                     .InitialDirectory = m_LastDirectory
                     Select Case fileextend
@@ -329,9 +329,9 @@ Public Class clsPWDB
                         ' Roles at or below Forwarder may not overwrite an existing file, and the
                         ' save is aborted. This rests on the enum order, where lower values mean
                         ' lower roles. It applies only to names chosen in the dialog.
-                        If PWBO.UserRole <= QuaneVelEnumUserRole.Forwarder Then
+                        If PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_OPERATOR Then
                             If clsFile.FileExist(filename) Then
-                                ShowMessage(704, QuaneVelEnumMessageTypes.UserDefined, 0, "")
+                                ShowMessage(704, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                                 SaveData = False
                             End If
                         End If
@@ -366,7 +366,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function SaveSingleProjectNode(ByVal node As PWID.IQuaneVelProjectNode) As Boolean Implements PWID.IQuaneVelDatabase.SaveSingleProjectNode
+    Public Function SaveSingleProjectNode(ByVal node As PWID.IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareDatabaseInt.SaveSingleProjectNode
         SaveSingleProjectNode = False
         Dim xmlH As XmlElement
         Dim xmlE As XmlElement
@@ -380,7 +380,7 @@ Public Class clsPWDB
             Dim pwDocXml As New clsXml
             Dim writer As XmlTextWriter = Nothing
             If node IsNot Nothing Then
-                nodeID = CType(node, PWID.IQuaneVelDescriptor).id
+                nodeID = CType(node, PWID.IPACTwareDescriptor).id
                 file = PWBO.Project().Name
                 ' A single node can only be written into a project that already has a name and an
                 ' existing file. The file is changed in place.
@@ -389,13 +389,13 @@ Public Class clsPWDB
                     SaveSingleProjectNode = clsFile.FileExist(file)
                 End If
                 If Not SaveSingleProjectNode Then
-                    ShowMessage(703, QuaneVelEnumMessageTypes.UserDefined, 0, "")
+                    ShowMessage(703, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                 Else
                     'load project file
                     Try
                         pwDocXml.Load(file)
                     Catch x As Exception
-                        ShowMessage(702, QuaneVelEnumMessageTypes.UserDefined, 0, file & "|" & x.Message)
+                        ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, file & "|" & x.Message)
                         SaveSingleProjectNode = False
                     End Try
                 End If
@@ -404,33 +404,33 @@ Public Class clsPWDB
                     If SaveSingleProjectNode Then
                         pwVersion = pwDocXml.GetInformation(CPROJ_HEAD & "/" & CPROJ_MAIN & "/" & CPROJ_VERSION, Nothing, "")
 
-                        ' Only files whose QuaneVel/Version header reads "3" take single-node
+                        ' Only files whose PACTware/Version header reads "3" take single-node
                         ' writes. A missing header gives "" and is rejected like any other value.
                         SaveSingleProjectNode = (pwVersion = "3")
                     End If
 
                     'valide quanevel version
                     If Not SaveSingleProjectNode Then
-                        ShowMessage(700, QuaneVelEnumMessageTypes.UserDefined, 0, "")
+                        ShowMessage(700, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                     End If
                 End If
 
                 If SaveSingleProjectNode Then
                     Try
                         Dim parentObj As Object
-                        Dim parentNode As PWID.IQuaneVelProjectNode
+                        Dim parentNode As PWID.IPACTwareProjectNode
                         Dim parentNodeID As String
                         xmlNode = pwDocXml.GetFirstElement(CPROJ_HEAD & "/" & CPROJ_NODES, Nothing)
-                        parentObj = CType(node, PWID.IQuaneVelPersistentData).ParentNode
+                        parentObj = CType(node, PWID.IPACTwarePersistentData).ParentNode
                         ' Only a parent that is a project node is checked and, if needed, saved.
                         ' Any other parent is skipped here.
-                        If TypeOf (parentObj) Is PWID.IQuaneVelProjectNode Then
-                            parentNode = CType(parentObj, PWID.IQuaneVelProjectNode)
+                        If TypeOf (parentObj) Is PWID.IPACTwareProjectNode Then
+                            parentNode = CType(parentObj, PWID.IPACTwareProjectNode)
                         Else
                             parentNode = Nothing
                         End If
                         If parentNode IsNot Nothing Then
-                            parentNodeID = CType(parentNode, PWID.IQuaneVelDescriptor).id
+                            parentNodeID = CType(parentNode, PWID.IPACTwareDescriptor).id
                             xmlE = Nothing
 
                             ' Same search as below, but for the parent's NodeId.
@@ -455,7 +455,7 @@ Public Class clsPWDB
                             End If
                         End If
                     Catch x As Exception
-                        ShowMessage(706, QuaneVelEnumMessageTypes.UserDefined, 0, x.Message)
+                        ShowMessage(706, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, x.Message)
                         SaveSingleProjectNode = False
                         Try
                             writer.Close()
@@ -496,15 +496,15 @@ Public Class clsPWDB
                         End If
 
                         pwDocXml.AddAttribute(xmlE, CPROJ_NODEID, nodeID)
-                        pwDocXml.AddAttribute(xmlE, CPROJ_NODETYPE, CType(node, PWID.IQuaneVelDescriptor).typ)
-                        pwDocXml.AddAttribute(xmlE, CPROJ_NODEBASETYPE, CType(node.CatalogueObject.DeviceObject, PWID.IQuaneVelDescriptor).id)
-                        pwDocXml.AddAttribute(xmlE, CPROJ_PARENTNODE, CType(node, PWID.IQuaneVelPersistentData).ParentNode.id)
+                        pwDocXml.AddAttribute(xmlE, CPROJ_NODETYPE, CType(node, PWID.IPACTwareDescriptor).typ)
+                        pwDocXml.AddAttribute(xmlE, CPROJ_NODEBASETYPE, CType(node.CatalogueObject.DeviceObject, PWID.IPACTwareDescriptor).id)
+                        pwDocXml.AddAttribute(xmlE, CPROJ_PARENTNODE, CType(node, PWID.IPACTwarePersistentData).ParentNode.id)
 
                         'process handling of data
                         xmlH = pwDocXml.AddElement(xmlE, CPROJ_DATAELEMENT)
                         ' The node's whole payload is stored as one attribute of its NodeData
                         ' child.
-                        pwDocXml.AddAttribute(xmlH, CPROJ_DATAATTRIBUTE, CType(node, PWID.IQuaneVelPersistentData).GetData())
+                        pwDocXml.AddAttribute(xmlH, CPROJ_DATAATTRIBUTE, CType(node, PWID.IPACTwarePersistentData).GetData())
 
                         ' The complete document is written back over the project file, indented by
                         ' 2 spaces.
@@ -514,7 +514,7 @@ Public Class clsPWDB
                         pwDocXml.Save(writer)
                         writer.Close()
                     Catch x As Exception
-                        ShowMessage(706, QuaneVelEnumMessageTypes.UserDefined, 0, x.Message)
+                        ShowMessage(706, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, x.Message)
                         SaveSingleProjectNode = False
                         Try
                             writer.Close()
@@ -530,7 +530,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function OpenTemplate() As Boolean Implements PWID.IQuaneVelDatabase.OpenTemplate
+    Public Function OpenTemplate() As Boolean Implements PWID.IPACTwareDatabaseInt.OpenTemplate
         OpenTemplate = False
         Try
             TraceIn()
@@ -538,8 +538,8 @@ Public Class clsPWDB
             Dim fDlg = New System.Windows.Forms.OpenFileDialog
             With fDlg
                 ' Templates have their own folder, separate from the last project folder.
-                .InitialDirectory = QuaneVel.TemplatePath()
-                .Filter = "QuaneVel Template (*.TPW)|*.TPW"
+                .InitialDirectory = PACTware.TemplatePath()
+                .Filter = "PACTware Template (*.TPW)|*.TPW"
 
                 If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                     m_Filename = .FileName()
@@ -553,7 +553,7 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Function SaveTemplate() As Boolean Implements PWID.IQuaneVelDatabase.SaveTemplate
+    Public Function SaveTemplate() As Boolean Implements PWID.IPACTwareDatabaseInt.SaveTemplate
         SaveTemplate = False
         Try
             TraceIn()
@@ -562,8 +562,8 @@ Public Class clsPWDB
             Dim fDlg = New System.Windows.Forms.SaveFileDialog
 
             With fDlg
-                .InitialDirectory = QuaneVel.TemplatePath()
-                .Filter = "QuaneVel Template (*.TPW)|*.TPW"
+                .InitialDirectory = PACTware.TemplatePath()
+                .Filter = "PACTware Template (*.TPW)|*.TPW"
                 .FilterIndex = 0
 
                 If .ShowDialog() = Windows.Forms.DialogResult.OK Then
@@ -577,9 +577,9 @@ Public Class clsPWDB
 
                     ' Same overwrite rule as for projects: low roles cannot replace an existing
                     ' template.
-                    If PWBO.UserRole <= QuaneVelEnumUserRole.Forwarder Then
+                    If PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_OPERATOR Then
                         If clsFile.FileExist(filename) Then
-                            ShowMessage(704, QuaneVelEnumMessageTypes.UserDefined, 0, "")
+                            ShowMessage(704, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                             SaveTemplate = False
                         End If
                     End If
@@ -602,13 +602,13 @@ Public Class clsPWDB
         End Try
     End Function
 
-    Public Sub CancelAction(ByVal refid As String) Implements PWID.IQuaneVelAsyncActionProvider.CancelAction
+    Public Sub CancelAction(ByVal refid As String) Implements PWID.IPACTwareAsyncActionProvider.CancelAction
         If Not m_LoadProject Is Nothing Then
             m_LoadProject.SetCancel()
         End If
     End Sub
 
-    Public ReadOnly Property Caption() As String Implements PWID.IQuaneVelAsyncActionProvider.Caption
+    Public ReadOnly Property Caption() As String Implements PWID.IPACTwareAsyncActionProvider.Caption
         Get
             ' The folder is cut to its first 12 characters so a long path does not widen the
             ' progress caption. The file name is always shown in full.
@@ -621,7 +621,7 @@ Public Class clsPWDB
     ''' The loader is picked from the extension of the file chosen earlier. PW and PW3 get their own
     ''' loaders, and everything else, including PW4 and TPW, uses the PW4 loader.
     ''' </summary>
-    Public Function StartAction(ByVal refid As String, ByVal events As PWID.IQuaneVelAsyncActionEvents) As Boolean Implements PWID.IQuaneVelAsyncActionProvider.StartAction
+    Public Function StartAction(ByVal refid As String, ByVal events As PWID.IPACTwareAsyncActionEvents) As Boolean Implements PWID.IPACTwareAsyncActionProvider.StartAction
         Dim result As Boolean = False
         Dim extend As String = UCase(clsFile.GetExtension(m_Filename))
         If extend = "PW" Then

@@ -144,7 +144,7 @@ Friend Class clsSaveProject
 							name = CType(projobject, IPACTwareProjectNode).Caption
 						End If
 						xml.AddAttribute(project, CPROJ_NODECAPTION, name)
-						If projobject.Typ = PACTwareEnumObjectTyp.PACTwareEnumObjectTypDevice Then
+						If projobject.Typ = PACTwareEnumObjectTyp.ID_PWPROJECTNODE Then
 							' Device objects must be IPACTwareProjectNode with a catalogue device
 							' object. All other types get an empty BaseNodeTypeId.
 							xml.AddAttribute(project, CPROJ_NODEBASETYPE, CType(CType(projobject, IPACTwareProjectNode).CatalogueObject.DeviceObject, IPACTwareDescriptor).ID)

@@ -106,13 +106,13 @@ Module modDebug
 		If Not (PWBOLog Is Nothing) Then
 			Select Case typ
 				Case PROT_ERROR
-					mytyp = PWID.PACTwareEnumLogTyp.PACTwareEnumLogTypError
+					mytyp = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
 
 				Case PROT_TRACE
-					mytyp = PWID.PACTwareEnumLogTyp.PACTwareEnumLogTypTrace
+					mytyp = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE
 
 				Case Else
-					mytyp = PWID.PACTwareEnumLogTyp.PACTwareEnumLogTypInfo
+					mytyp = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
 
 			End Select
 			PWBOLog.Add(m_DebugClass, mytyp, datastr)

@@ -103,7 +103,7 @@ Module modMessage
 	''' An id without any text shows the default text followed by the number, e.g. " 999" from
 	''' Str(999). fstr is passed to FillString for the %s placeholders.
 	''' </summary>
-	Public Function ShowMessage(ByRef id As Short, Optional ByRef buttons As PACTwareEnumMessageTypes = PACTwareEnumMessageTypes.PACTwareEnumMessageTypeBtnOK, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PACTwareEnumMessageReturn
+	Public Function ShowMessage(ByRef id As Short, Optional ByRef buttons As PACTwareEnumMessageTypes = PACTwareEnumMessageTypes.ID_MSG_OKONLY, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PACTwareEnumMessageReturn
 		Dim caption As String
 
 		Dim msg As String

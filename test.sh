@@ -1,0 +1,17 @@
+#!/bin/bash
+# Builds every part and both test projects, runs all tests under Mono (in Xvfb, for the forms),
+# and ends with one line "N passed, N failed".
+cd "$(dirname "$0")" || exit 1
+export MONO_IOMAP=all
+dotnet build Program.slnx -nologo -v q -clp:ErrorsOnly || exit 1
+runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+# The tests get a registry of their own (Mono keeps it in files).
+export MONO_REGISTRY_PATH="$(mktemp -d)"
+cd bin || exit 1
+rm -f test-results.xml
+xvfb-run -a mono "$runner" VBTests.dll CSTests.dll -noshadow -xml test-results.xml
+code=$?
+passed=$(grep -o '<assembly [^>]*' test-results.xml 2>/dev/null | grep -o ' passed="[0-9]*"' | grep -o '[0-9]*' | paste -sd+ | bc)
+failed=$(grep -o '<assembly [^>]*' test-results.xml 2>/dev/null | grep -o ' failed="[0-9]*"' | grep -o '[0-9]*' | paste -sd+ | bc)
+echo "${passed:-0} passed, ${failed:-0} failed"
+[ "$code" = 0 ] && [ -n "$passed" ]
