@@ -358,7 +358,7 @@ namespace PWDiagnosisScanManager
             catch (Exception ex)
             {
                 string message = string.Format("Unknown error in event BeforeStartDiagnosisUpdate for DTM '{0}'. But try to update diagnosis state anyway.", ((IPACTwareProjectNode)deviceNode).Caption);
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR, message + Environment.NewLine + ex.ToString());
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, message + Environment.NewLine + ex.ToString());
             }
 
             try
@@ -388,7 +388,7 @@ namespace PWDiagnosisScanManager
                     else
                     {
                         GlobalVariables.PWLog3.Add(this, null,
-                                               PACTwareEnumLogTyp.PWID_LOG_WARNING,
+                                               PACTwareEnumLogTyp.ID_LOG_WARNING,
                                                string.Format(
                                                    "The diagnosis scan component for '{0}' does not implement System.ICloneable. Implementing this interface is recomended to improve performance (no redundant registry access and avoid reflection overhead) and to ensure a safely working scan component.",
                                                    ((IPACTwareProjectNode)deviceNode).Caption));
@@ -446,12 +446,12 @@ namespace PWDiagnosisScanManager
                         // BackupInProgress is the state this class reports when a component
                         // refuses or times out. UserInformationQuestion is used when no component
                         // could be set up.
-                        DiagnosisUpdateOfCurrentNodeFailed(deviceNode, PACTwareEnumProjectNodeDiagnosisState.BackupInProgress);
+                        DiagnosisUpdateOfCurrentNodeFailed(deviceNode, PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE);
                     }
                 }
                 else
                 {
-                    DiagnosisUpdateOfCurrentNodeFailed(deviceNode, PACTwareEnumProjectNodeDiagnosisState.UserInformationQuestion);
+                    DiagnosisUpdateOfCurrentNodeFailed(deviceNode, PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED);
                 }
                 //There is no synchronous method for updating the device state: only events for asynchronous updates can be used. A (global) FDT error occurs for synchrounus calls:
                 //"Method is not yet "Running" status" by calling Connection.Services. We do not get the error when creating the connection or accessing the channels.
@@ -464,7 +464,7 @@ namespace PWDiagnosisScanManager
                 if (OnDiagnosisUpdate != null)
                 {
                     IPACTwareProjectNodeDiagnosis deviceNodeAsIPACTwareProjectNodeDiagnosis = deviceNode as IPACTwareProjectNodeDiagnosis;
-                    deviceNodeAsIPACTwareProjectNodeDiagnosis.State = PACTwareEnumProjectNodeDiagnosisState.UserInformationQuestion;
+                    deviceNodeAsIPACTwareProjectNodeDiagnosis.State = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
                     deviceNodeAsIPACTwareProjectNodeDiagnosis.TimeStamp = DateTime.MinValue;
                     // mSuccess stays false until ResetClassVariablesAndNotifyListeners reports it
                     // in the finished event, so one failed node marks the whole run as failed.
@@ -531,7 +531,7 @@ namespace PWDiagnosisScanManager
             catch (Exception ex)
             {
                 string message = "Error occurred while trying to finish diagnosis scan!";
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR, message + Environment.NewLine + ex.ToString());
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, message + Environment.NewLine + ex.ToString());
                 // On error, listeners are still notified and the state reset, so the manager does
                 // not stay active.
                 ResetClassVariablesAndNotifyListeners(isCancelled);
@@ -715,7 +715,7 @@ namespace PWDiagnosisScanManager
                 catch(Exception e)
                 {
                     string message = string.Format("Error occurred on calculating diagnostic scan cycle time. Cycle start time={0}, cycle finish time={1}.\n{2}", mCycleStartTime.ToString(), mCycleFinishTime.ToString(), e.ToString());
-                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_WARNING, message);
+                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_WARNING, message);
                 }
 
                 OnDiagnosisUpdateCycleFinished(this, new OnDiagnosisUpdateCycleFinishedEventArgs(mIPACTwareProjectNodeCollection, mMinCycleTime, timeForLastCycle, true));
@@ -788,7 +788,7 @@ namespace PWDiagnosisScanManager
                         deviceNodeToUpdateDiagnosisState as IPACTwareProjectNodeDiagnosis;
                     // The node may be null here if the exception came before a node was picked, so
                     // the event may carry a null node.
-                    PACTwareEnumProjectNodeDiagnosisState state = PACTwareEnumProjectNodeDiagnosisState.BackupInProgress;
+                    PACTwareEnumProjectNodeDiagnosisState state = PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE;
                     DateTime timeStamp = DateTime.MinValue;
                     if (node != null)
                     {
@@ -838,7 +838,7 @@ namespace PWDiagnosisScanManager
         {
             bool isDeviceNode = false;
 
-            if (((IPACTwareProjectNode)projectNode).Typ == PACTwareEnumProjectNodeTyp.GERAETTYP)
+            if (((IPACTwareProjectNode)projectNode).Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE)
             {
                 isDeviceNode = true;
             }
@@ -916,13 +916,11 @@ namespace PWDiagnosisScanManager
                 {
                     mCurrentConnectingNode = projectNode;
 
-                    ((IPACTwareProject3)mPWBO.Project()).AddEventSink3(this);
-                    string nodeID = projectNode.id;
+                    string nodeID = ((IPACTwareDescriptor)projectNode).id;
                     // The node is removed before ConnectNode, so the recursion below always moves
                     // to a new head of the list and ends when the list is empty.
                     mNodesToConnect.Remove(projectNode);
                     mPWBO.Project().ConnectNode(nodeID, false);
-                    ((IPACTwareProject3)mPWBO.Project()).RemoveEventSink3(this);
                     if (mNodesToConnect.Count > 0)
                     {
                         // This recursion is one level deep per node to connect.
@@ -987,8 +985,8 @@ namespace PWDiagnosisScanManager
             // Partial counts as connected, so such nodes are neither connected nor disconnected by
             // the scan.
             return projectNode != null &&
-                   (projectNode.OnlineState == PACTwareEnumNodeOnlineState.online ||
-                    projectNode.OnlineState == PACTwareEnumNodeOnlineState.partial);
+                   (projectNode.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE ||
+                    projectNode.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE);
         }
 
         private bool Disconnect()
@@ -1011,7 +1009,7 @@ namespace PWDiagnosisScanManager
             catch (Exception e)
             {
                 string message = string.Format("Error while trying to disconnect the DTMs!");
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR,
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR,
                                            message + Environment.NewLine + e.ToString());
                 success = false;
             }
@@ -1145,7 +1143,7 @@ namespace PWDiagnosisScanManager
 
         PACTwareEnumObjectTyp IPACTwareDescriptor.typ
         {
-            get { return PACTwareEnumObjectTyp.PWID_OBJ_CIPTARGET; }
+            get { return PACTwareEnumObjectTyp.ID_OTHERS; }
         }
 
         string IPACTwareDescriptor.version
@@ -1188,7 +1186,7 @@ namespace PWDiagnosisScanManager
                         IPACTwareProjectNode3 projectNode = GetProjectNode(mCurrentActiveScanComponent) as IPACTwareProjectNode3;
                         if (projectNode != null)
                         {
-                            DiagnosisUpdateOfCurrentNodeFailed(projectNode, PACTwareEnumProjectNodeDiagnosisState.BackupInProgress);
+                            DiagnosisUpdateOfCurrentNodeFailed(projectNode, PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE);
                         }
 
                         // After a timeout the scan moves on to the next node instead of stopping
@@ -1199,7 +1197,7 @@ namespace PWDiagnosisScanManager
                 catch (Exception ex)
                 {
                     string message = string.Format("Error occured in OnResponseWaitTimeElapsed of '{0}'.", GetType().FullName);
-                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR, message + Environment.NewLine + ex.ToString());
+                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, message + Environment.NewLine + ex.ToString());
                     if (OnDiagnosisUpdateFinished != null)
                     {
                         OnDiagnosisUpdateFinished(this, new OnDiagnosisUpdateFinishedEventArgs(mIPACTwareProjectNodeCollection, false));
@@ -1298,7 +1296,7 @@ namespace PWDiagnosisScanManager
             {
                 try
                 {
-                    bool isCurrentConnectingNode = mCurrentConnectingNode.id.Equals(nodeId);
+                    bool isCurrentConnectingNode = ((IPACTwareDescriptor)mCurrentConnectingNode).id.Equals(nodeId);
                     bool isParentNodeIdOfCurrentConnectingNode = !success &&
                                                                  IsNodeIdParentNodeOf(mCurrentConnectingNode, nodeId);
                     // A failed connect event for an ancestor also settles the node being
@@ -1307,7 +1305,6 @@ namespace PWDiagnosisScanManager
                     {
                         currentConnectingNode = mCurrentConnectingNode;
                         mCurrentConnectingNode = null;
-                        ((IPACTwareProject3)mPWBO.Project()).RemoveEventSink3(this);
 
                         // Nodes already removed in Connect are not removed twice.
                         if (mNodesToConnect.Contains(currentConnectingNode))
@@ -1326,19 +1323,19 @@ namespace PWDiagnosisScanManager
 
                             DiagnosisUpdateOfCurrentNodeFailed((IPACTwareProjectNode3)currentConnectingNode,
                                                                PACTwareEnumProjectNodeDiagnosisState.
-                                                                   UserInformationQuestion);
+                                                                   NOT_SUPPORTED);
                         }
                     }
                 }
                 catch (Exception e)
                 {
                     string message = string.Format("Error occurred while trying to connect DTM!"); ;
-                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR, message + Environment.NewLine + e.ToString());
+                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, message + Environment.NewLine + e.ToString());
 
                     if (currentConnectingNode != null)
                     {
                         DiagnosisUpdateOfCurrentNodeFailed((IPACTwareProjectNode3)currentConnectingNode,
-                            PACTwareEnumProjectNodeDiagnosisState.UserInformationQuestion);
+                            PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED);
                     }
                 }
             }
@@ -1352,7 +1349,7 @@ namespace PWDiagnosisScanManager
                 IPACTwareProjectNode parentNode = projectNode.Parents.Item(1);
                 if (parentNode != null)
                 {
-                    string parentNodeId = parentNode.id;
+                    string parentNodeId = ((IPACTwareDescriptor)parentNode).id;
                     if (parentNodeIdToCheck == parentNodeId)
                     {
                         isParentNodeIdOfCurrentConnectingNode = true;
@@ -1376,7 +1373,7 @@ namespace PWDiagnosisScanManager
             {
                 try
                 {
-                    bool isCurrentConnectingNode = mCurrentDisconnectingNode.id.Equals(id);
+                    bool isCurrentConnectingNode = ((IPACTwareDescriptor)mCurrentDisconnectingNode).id.Equals(id);
 
                     // Only the disconnect event of the node this class started is handled; others
                     // are ignored.
@@ -1384,7 +1381,6 @@ namespace PWDiagnosisScanManager
                     {
                         currentDisconnectingNode = mCurrentDisconnectingNode;
                         mCurrentDisconnectingNode = null;
-                        ((IPACTwareProject3)mPWBO.Project()).RemoveEventSink3(this);
 
                         bool success2 = false;
                         if (mNodesToDisconnect.Count > 0)
@@ -1403,7 +1399,7 @@ namespace PWDiagnosisScanManager
                 catch (Exception e)
                 {
                     string message = string.Format("Error occurred while trying to disconnect DTM '{0}'!", (currentDisconnectingNode != null) ? currentDisconnectingNode.Caption : "n/a");
-                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR, message + Environment.NewLine + e.ToString());
+                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, message + Environment.NewLine + e.ToString());
                 }
             }
         }
@@ -1444,7 +1440,7 @@ namespace PWDiagnosisScanManager
             }
             catch (Exception e)
             {
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR, e.ToString());
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, e.ToString());
                 if (mLoadedScanComponents != null)
                 {
                     // On error, the whole cache is dropped, so components are created again on the
@@ -1477,7 +1473,7 @@ namespace PWDiagnosisScanManager
                 string defaultString = "Changing the topology is not possible while reading device state from devices is in progress. Please wait until the reading of device states is completely finished or stop the reading of device states manually.";
                 string message = mMainLanguage.GetString(formName, resource, defaultString);
                 string title = mMainLanguage.GetString(formName, "MessageBoxTitlePactware", "PACTware");
-                mPWPO.ShowMessageBox(this, message, title, PACTwareEnumMessageTypes.MBO_OK | PACTwareEnumMessageTypes.MBI_INFORMATION);
+                mPWPO.ShowMessageBox(this, message, title, PACTwareEnumMessageTypes.ID_MSG_OKONLY | PACTwareEnumMessageTypes.ID_MSG_INFORMATION);
             }
             return isTopologyChangeAllowed;
         }
@@ -1492,7 +1488,7 @@ namespace PWDiagnosisScanManager
                 string defaultString = "Disconnect not possible while reading device state from devices is in progress. Please stop the reading of device states manually or wait until the reading of device states is completely finished.";
                 string message = mMainLanguage.GetString(formName, resource, defaultString);
                 string title = mMainLanguage.GetString(formName, "MessageBoxTitlePactware", "PACTware");
-                mPWPO.ShowMessageBox(this, message, title, PACTwareEnumMessageTypes.MBO_OK | PACTwareEnumMessageTypes.MBI_INFORMATION);
+                mPWPO.ShowMessageBox(this, message, title, PACTwareEnumMessageTypes.ID_MSG_OKONLY | PACTwareEnumMessageTypes.ID_MSG_INFORMATION);
             }
             return isDisconnectAllowed;
         }
@@ -1580,10 +1576,10 @@ namespace PWDiagnosisScanManager
 
         private void ShowAndLogUnknownError(Exception ex, string details)
         {
-            GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.PWID_LOG_ERROR,
+            GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR,
                                        modMessage.GetMessage(mMainLanguage, 1000) + Environment.NewLine + details + Environment.NewLine + ex.ToString());
             // The user always sees the same generic message 1000; the details only go to the log.
-            modMessage.ShowMessage(mMainLanguage, mPWPO, 1000, PACTwareEnumMessageTypes.MBO_OK | PACTwareEnumMessageTypes.MBI_ERROR, "");
+            modMessage.ShowMessage(mMainLanguage, mPWPO, 1000, PACTwareEnumMessageTypes.ID_MSG_OKONLY | PACTwareEnumMessageTypes.ID_MSG_CRITICAL, "");
         }
 
         #endregion

@@ -64,9 +64,10 @@ namespace PWDiagnosisScanManager
             m_Name = myass.FullName;
             m_Name = PWUtil4.clsStringUtil.NextString(ref m_Name, ",", ref tmpstr, true);
             m_DebugClass = new PWUtil4.clsDebug();
+            m_Initialized = true;
             // The external tracer is created only when its window is open; without it tracing
             // still goes to the PACTware log.
-            if (modDebug.FindWindow(0, "SELBERO Debug Tracer") != System.IntPtr.Zero)
+            if (Environment.OSVersion.Platform == PlatformID.Win32NT && modDebug.FindWindow(0, "SELBERO Debug Tracer") != System.IntPtr.Zero)
             {
                 try
                 {
@@ -106,14 +107,14 @@ namespace PWDiagnosisScanManager
                 switch (typ)
                 {
                     case PROT.ERROR:
-                        logressource = PWID.PACTwareEnumLogTyp.PACTware_LogTyp_Error;
+                        logressource = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR;
                         break;
                     case PROT.TRACE:
-                        logressource = PWID.PACTwareEnumLogTyp.PACTware_LogTyp_Trace;
+                        logressource = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE;
                         break;
                     // Every type other than ERROR and TRACE is logged as internal.
                     default:
-                        logressource = PWID.PACTwareEnumLogTyp.PACTware_LogTyp_Intern;
+                        logressource = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG;
                         break;
                 }
                 m_PWBOLog.Add(m_DebugClass, logressource, datastr);

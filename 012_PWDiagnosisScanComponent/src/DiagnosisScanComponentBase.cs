@@ -25,7 +25,7 @@ namespace PWDiagnosisScanComponent
         /// </summary>
         private string mInstanceId = System.Guid.NewGuid().ToString();
         private bool mIsCanceled = false;
-        private PWUtil4.clsLanguage mMainLanguage;
+        protected PWUtil4.clsLanguage mMainLanguage;
         /// <summary>
         /// Guards only the cancel flag; event raising uses its own lock so that a long listener
         /// call does not block IsCanceled.
@@ -203,10 +203,10 @@ namespace PWDiagnosisScanComponent
                 this.mPWBO = pwbo;
 
                 // store interfaces for later use
-                PWUtil4.GlobalVariables.PWErrorHandler = pwbo as IPACTwareErrorHandler;
+                GlobalVariables.PWErrorHandler = pwbo as IPACTwareErrorHandler;
 
                 //installing log interface
-                PWUtil4.GlobalVariables.PWLog3 = pwbo as IPACTwareLog3;
+                GlobalVariables.PWLog3 = pwbo as IPACTwareLog3;
 
                 mAssociatedProjectNode = node;
 
@@ -223,7 +223,7 @@ namespace PWDiagnosisScanComponent
 
                 // If the failure happened before PWLog3 was set, or the host lacks IPACTwareLog3,
                 // PWLog3 is null here and this call throws out of the catch block.
-                PWUtil4.GlobalVariables.PWLog3.Add(this, null, PWID.PACTwareEnumLogTyp.PT_ERROR, s);
+                GlobalVariables.PWLog3.Add(this, null, PWID.PACTwareEnumLogTyp.ID_LOG_ERROR, s);
 
                 success = false;
             }
@@ -297,7 +297,7 @@ namespace PWDiagnosisScanComponent
         /// </summary>
         public override PWID.PACTwareEnumObjectTyp IPACTwareDescriptor_typ
         {
-            get { return PWID.PACTwareEnumObjectTyp.PT_ProjectNodeDeviceDiagnosis; }
+            get { return PWID.PACTwareEnumObjectTyp.ID_OTHERS; }
         }
 
         #endregion
@@ -329,7 +329,7 @@ namespace PWDiagnosisScanComponent
         {
             // Used when the device cannot be scanned at all; the node is reported as not supported
             // rather than as faulted.
-            this.LogExceptionError(ex, details, fdtCall, PACTwareEnumProjectNodeDiagnosisState.PTPNDIANOTSUPPORTED);
+            this.LogExceptionError(ex, details, fdtCall, PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED);
         }
 
         /// <summary>
@@ -387,7 +387,7 @@ namespace PWDiagnosisScanComponent
             }
 
             // log the error
-            GlobalVariables.PWLog3.Add(this, null, PWID.PACTwareEnumLogTyp.PT_ERROR, errorString +
+            GlobalVariables.PWLog3.Add(this, null, PWID.PACTwareEnumLogTyp.ID_LOG_ERROR, errorString +
                                                                System.Environment.NewLine + detailsBuilder.ToString());
 
             if (ex != null)

@@ -87,7 +87,7 @@ namespace PWDiagnosisScanComponent
                                     "Error in IDtmSingleDeviceDataAccessEvents.OnItemListResponse of DTM '{0}'. Response invoke id does not equal to current request id({1})!",
                                     this.mAssociatedProjectNode.Caption, this.mCurrentRequestId);
 
-                            GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Warning, errorMessage);
+                            GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_WARNING, errorMessage);
                             Log.Info(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, errorMessage, null, this);
                         }
                         else
@@ -188,7 +188,7 @@ namespace PWDiagnosisScanComponent
                                 string.Format(
                                     "Error in IDtmSingleDeviceDataAccessEvents.OnReadResponse of DTM '{0}'. Response invoke id does not equal to current request id({1})!",
                                     this.mAssociatedProjectNode.Caption, this.mCurrentRequestId);
-                            GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Warning, exMessage);
+                            GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_WARNING, exMessage);
                             Log.Info(this.mAssociatedProjectNode, FDTCALL_OnReadResponse, exMessage, null, this);
                         }
                         else
@@ -226,7 +226,7 @@ namespace PWDiagnosisScanComponent
                                         string.Format(
                                             "Fatal error while trying to cast ProjectNode to IPACTwareProjectNodeDiagnosis in IDtmSingleDeviceDataAccessEvents.OnReadResponse of DTM '{0}'.",
                                             this.mAssociatedProjectNode.Caption);
-                                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Warning, exMessage);
+                                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_WARNING, exMessage);
                                     Log.Error(this.mAssociatedProjectNode, FDTCALL_OnReadResponse, exMessage, response, this);
                                     throw new Exception(exMessage);
                                 }
@@ -239,7 +239,7 @@ namespace PWDiagnosisScanComponent
                                         " ReadResponse Xml:\n\n{1}", this.mAssociatedProjectNode.Caption,
                                         response);
 
-                                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Warning, exMessage);
+                                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_WARNING, exMessage);
                                 Log.Error(this.mAssociatedProjectNode, FDTCALL_OnReadResponse, exMessage, response, this);
                                 throw new Exception(exMessage);
                             }
@@ -360,7 +360,7 @@ namespace PWDiagnosisScanComponent
         /// <returns></returns>
         private PACTwareEnumProjectNodeDiagnosisState GetDiagnosisState(XmlNode dtmItemNode, XmlNamespaceManager namespaceManager, ref string communicationErrorText)
         {
-            PACTwareEnumProjectNodeDiagnosisState diagnosisState = PACTwareEnumProjectNodeDiagnosisState.Undefined;
+            PACTwareEnumProjectNodeDiagnosisState diagnosisState = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
             XmlNode numberDataNode = dtmItemNode.SelectSingleNode("fdt:Variant/fdt:NumberData", namespaceManager);
 
             if (numberDataNode != null) //Number Data Node was transmitted -> That means that the value was read successfully.
@@ -410,7 +410,7 @@ namespace PWDiagnosisScanComponent
                 }
 
                 diagnosisState =
-                    PACTwareEnumProjectNodeDiagnosisState.Undefined;
+                    PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
 
                 // The caller's error text starts empty, so an empty text here means no
                 // communication error was found.
@@ -476,7 +476,7 @@ namespace PWDiagnosisScanComponent
 			catch (Exception ex)
 			{
 				string exMessage = string.Format("Error while initializing diagnosis fdt scan component of DTM '{0}'.", this.mAssociatedProjectNode.Caption);
-				GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.fatal, exMessage + Environment.NewLine + ex.ToString());
+				GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, exMessage + Environment.NewLine + ex.ToString());
                 success = false;
             }
 
@@ -519,7 +519,7 @@ namespace PWDiagnosisScanComponent
                 this.Cancel();
 				string exMessage = string.Format("Error occured while trying to start ItemListRequest in '{0}' of DTM '{1}'", this.GetType().FullName, this.mAssociatedProjectNode.Caption);
 				exMessage += Environment.NewLine + ex.ToString();
-				GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.fatal, exMessage);
+				GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, exMessage);
                 success = false;
 			}		
 
@@ -532,8 +532,8 @@ namespace PWDiagnosisScanComponent
 		/// <returns></returns>
 		public override object Clone()
 		{
-			// Returns a fresh unconfigured instance; no language or project node is copied.
-			return new DiagnosisScanComponentFdt();
+			// Returns a fresh instance with the same language; no project node is copied.
+			return new DiagnosisScanComponentFdt(mMainLanguage);
 		}
 
 		/// <summary>
@@ -564,7 +564,7 @@ namespace PWDiagnosisScanComponent
                 }
                 catch (Exception ex)
                 {
-                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.fatal, "Error in DiagnosisScanComponentFdt.Cancel():" + Environment.NewLine + ex.ToString());
+                    GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, "Error in DiagnosisScanComponentFdt.Cancel():" + Environment.NewLine + ex.ToString());
                     Log.Exception(this.mAssociatedProjectNode, FDTCALL_CancelRequest, null, null, ex, this);
                 }
 

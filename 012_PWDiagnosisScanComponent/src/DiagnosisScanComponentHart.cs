@@ -248,28 +248,28 @@ namespace PWDiagnosisScanComponent
         private PACTwareEnumProjectNodeDiagnosisState GetDiagnosisState(int statusValue)
         {
             // Undefined cannot be returned, since one of the checks below always matches.
-            PACTwareEnumProjectNodeDiagnosisState diagnosisState = PACTwareEnumProjectNodeDiagnosisState.Undefined;
+            PACTwareEnumProjectNodeDiagnosisState diagnosisState = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
 
             // Only bits 0x01, 0x10 and 0x80 are evaluated; for example status 0x14 gives
-            // CheckFunction, and 0x91 gives DeviceDisconnected, because bit 0x01 is tested first.
+            // CheckFunction, and 0x91 gives Failure, because bit 0x80 is tested first.
             if (((statusValue & 1) == 0) && ((statusValue & 16) == 0) && ((statusValue & 128) == 0))
             {
-                return PACTwareEnumProjectNodeDiagnosisState.DiagnosisOk;
-            }
-
-            if ((statusValue & 1) != 0)
-            {
-                return PACTwareEnumProjectNodeDiagnosisState.DeviceDisconnected;
-            }
-
-            if ((statusValue & 16) != 0)
-            {
-                return PACTwareEnumProjectNodeDiagnosisState.CheckFunction;
+                return PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_ACTIVE;
             }
 
             if ((statusValue & 128) != 0)
             {
-                return PACTwareEnumProjectNodeDiagnosisState.DeviceError;
+                return PACTwareEnumProjectNodeDiagnosisState.FAILURE;
+            }
+
+            if ((statusValue & 1) != 0)
+            {
+                return PACTwareEnumProjectNodeDiagnosisState.OUT_OF_SPECIFICATION;
+            }
+
+            if ((statusValue & 16) != 0)
+            {
+                return PACTwareEnumProjectNodeDiagnosisState.CHECK_FUNCTION;
             }
 
             return diagnosisState;
@@ -281,7 +281,7 @@ namespace PWDiagnosisScanComponent
         /// <returns></returns>
         public override object Clone()
         {
-            return new DiagnosisScanComponentHart();
+            return new DiagnosisScanComponentHart(mMainLanguage);
         }
 
         #endregion

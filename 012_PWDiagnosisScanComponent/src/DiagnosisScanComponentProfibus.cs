@@ -869,7 +869,7 @@ namespace PWDiagnosisScanComponent
 			// Returns the koresponding Diagnosis state (0 = OK)
 			const int FW_PROB = 0x01, HW_PROB = 0x02, REF_PROB = 0x04, MECH_PROB = 0x08;
 								
-			PACTwareEnumProjectNodeDiagnosisState retValue = PACTwareEnumProjectNodeDiagnosisState.DEVICE_STATE_NOT_UPDATED;
+			PACTwareEnumProjectNodeDiagnosisState retValue = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
 			
 			
 			// Parses the whole hex string as one int, so at most 8 hex digits (4 bytes) fit;
@@ -895,8 +895,9 @@ namespace PWDiagnosisScanComponent
 					((byteOne & MECH_PROB) == 0) &&
 					((byteOne & 0x10) == 0) &&
 					((byteOne & 0x20) == 0) &&
-					((byteOne & 0x80) == 0)){
-					return PACTwareEnumProjectNodeDiagnosisState.DEVICE_DIAG_OK;
+					((byteOne & 0x80) == 0) &&
+					((byteTwo & (FW_PROB | HW_PROB | REF_PROB | MECH_PROB)) == 0)){
+					return PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_ACTIVE;
 				} // FATAL ERROR
 				else if (((byteZero & FW_PROB) > 0) ||
 					((byteZero & HW_PROB) > 0) ||
@@ -907,7 +908,7 @@ namespace PWDiagnosisScanComponent
 					((byteOne & FW_PROB) > 0) ||
 					((byteOne & HW_PROB) > 0) ||
 					((byteTwo & FW_PROB) > 0)){
-					return PACTwareEnumProjectNodeDiagnosisState.DEVICE_DIAG_FATAL_ERROR;
+					return PACTwareEnumProjectNodeDiagnosisState.FAILURE;
 				} // CRITICAL ERROR 
 				else if (((byteZero & REF_PROB) > 0) ||
 					((byteZero & MECH_PROB) > 0) ||
@@ -915,15 +916,15 @@ namespace PWDiagnosisScanComponent
 					((byteOne & 0x20) > 0) ||
 					((byteOne & 0x80) > 0) ||
 					((byteTwo & HW_PROB) > 0)){
-					return PACTwareEnumProjectNodeDiagnosisState.DEVICE_DIAG_CRITICAL_ERROR;
+					return PACTwareEnumProjectNodeDiagnosisState.MAINTENANCE_REQUIRED;
 				} // MIDDLE_ERROR
 				else if (((byteOne & MECH_PROB) > 0) ||
 					((byteOne & 0x10) > 0) ||
 					((byteTwo & REF_PROB) > 0)){
-					return PACTwareEnumProjectNodeDiagnosisState.DEVICE_PROCESS_VAL_NEG;
+					return PACTwareEnumProjectNodeDiagnosisState.CHECK_FUNCTION;
 				} // WARNING
 				else if (((byteTwo & MECH_PROB) > 0)){
-					return PACTwareEnumProjectNodeDiagnosisState.DEVICE_DIAG_WARNING; 
+					return PACTwareEnumProjectNodeDiagnosisState.OUT_OF_SPECIFICATION; 
 				}
 				
 			}
@@ -979,9 +980,8 @@ namespace PWDiagnosisScanComponent
 		#region IDtm
 
 		public override object Clone(){
-            // Returns a fresh instance with the default constructor, so the language and scan
-            // state are not carried over.
-            return new DiagnosisScanComponentProfibus();
+            // Returns a fresh instance with the same language; the scan state is not carried over.
+            return new DiagnosisScanComponentProfibus(mMainLanguage);
 		}
 		#endregion
     }

@@ -44,7 +44,7 @@ namespace PWDiagnosisScanComponent
         /// The state stays _Unknown until the protocol handler sets it. It is stored only when a
         /// disconnect response arrives.
         /// </summary>
-        protected PACTwareEnumProjectNodeDiagnosisState mDiagnosisState = PACTwareEnumProjectNodeDiagnosisState._Unknown;
+        protected PACTwareEnumProjectNodeDiagnosisState mDiagnosisState = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
         /// <summary>
         /// The value -1 only marks that no address has been read yet. A read that fails gives
         /// int.MinValue.
@@ -112,7 +112,7 @@ namespace PWDiagnosisScanComponent
             catch (Exception ex)
             {
                 // Add exception log protocol.
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Error, ex.ToString());
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, ex.ToString());
                 Logging.Log.Exception(mAssociatedProjectNode, FDTCALL_Abort, null, null, ex,this);
             }
 
@@ -231,11 +231,9 @@ namespace PWDiagnosisScanComponent
                 if (mAssociatedProjectNode != null)
                     nodeName = mAssociatedProjectNode.Caption;
                 string my_message = String.Format("Error on trying to start diagnosis update for '{0}'.", nodeName);
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Error, my_message + Environment.NewLine + ex.ToString());
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, my_message + Environment.NewLine + ex.ToString());
                 // Any failure before or during ConnectRequest makes the method return false.
                 result = false;
-                // release IPACTwareProject-Pointer
-                mAssociatedProjectNode.ReleaseObjectPointer();
             }
             mAssociatedProjectNode.ReleaseObjectPointer();
 
@@ -358,7 +356,7 @@ namespace PWDiagnosisScanComponent
             {
                 // Item is one-based, so this is the first parent. A node whose first parent is not
                 // a Channel node throws instead of being searched further.
-                if (mAssociatedProjectNode.Parents.Item(1).Typ == PACTwareEnumProjectNodeTyp.Channel)
+                if (mAssociatedProjectNode.Parents.Item(1).Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                 {
                     projectNode = mAssociatedProjectNode.Parents.Item(1);
                 }
@@ -517,7 +515,7 @@ namespace PWDiagnosisScanComponent
                     {
                         // Received invokeId is wrong, ignore
                         string message = string.Format("Error in IFdtCommunicationEvents.OnConnectResponse of DTM '{0}'. Response invoke id does not equal to current request id({1})!", mAssociatedProjectNode.Caption, mCurrentRequestId);
-                        GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Info, message);
+                        GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_DEBUG, message);
                         Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnConnectResponse, message, null, this);
                     }
                     else
@@ -582,7 +580,7 @@ namespace PWDiagnosisScanComponent
                         // Received invokeId is wrong, ignore
                         string message = string.Format("Error in IFdtCommunicationEvents.OnDisconnectResponse of DTM '{0}'. Response invoke id does not equal to current request id({1})!"
                             , mAssociatedProjectNode.Caption, mCurrentRequestId);
-                        GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Info, message);
+                        GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_DEBUG, message);
                         Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnDisconnectResponse, message, null, this);
                     }
                     else
@@ -619,7 +617,7 @@ namespace PWDiagnosisScanComponent
                         // Received invokeId is wrong, ignore
                         string message = string.Format("Error in IFdtCommunicationEvents.OnTransactionResponse of '{0}' of DTM '{1}'. Response invoke id does not equal to current request id({2})!"
                             , this.GetType().FullName, mAssociatedProjectNode.Caption, mCurrentRequestId);
-                        GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.Info, message);
+                        GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_DEBUG, message);
                         Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnTransactionResponse, message, null, this);
                     }
                     else
@@ -649,7 +647,7 @@ namespace PWDiagnosisScanComponent
             catch (ProfibusProfileNotSupportedException ex)
             {
                 // In this catch, diagnosis state has be set to "Unsupported".
-                LogExceptionError(ex, response, FDTCALL_OnTransactionResponse, PACTwareEnumProjectNodeDiagnosisState.Unsupported);
+                LogExceptionError(ex, response, FDTCALL_OnTransactionResponse, PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED);
             }
             catch (Exception ex)
             {

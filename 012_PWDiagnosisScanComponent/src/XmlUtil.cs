@@ -45,15 +45,16 @@ namespace PWDiagnosisScanComponent
         /// </summary>
         /// <param name="node">the node to extract the attribute from</param>
         /// <param name="attrname">the name of the attribute desired</param>
-        /// <returns>the attribute value or 0</returns>
+        /// <returns>the attribute value or Int32.MinValue</returns>
         public static int GetAttributeValueAsInt32(XmlNode node, string attrname)
         {
             int value = Int32.MinValue;
             try
             {
-                // Convert.ToInt32 of a null string returns 0, so a missing attribute or node gives
-                // 0; non-numeric or out-of-range text throws FormatException or OverflowException.
-                value = System.Convert.ToInt32(GetAttributeValue(node, attrname));
+                // A missing attribute or node gives Int32.MinValue; non-numeric or out-of-range
+                // text throws FormatException or OverflowException.
+                string text = GetAttributeValue(node, attrname);
+                if (text != null) value = System.Convert.ToInt32(text);
             }
             catch (Exception e)
             {

@@ -61,10 +61,11 @@ namespace PWDiagnosisScanComponent
 			m_Name = clsStringUtil.NextString(ref m_Name, ",", ref dummyStr, true);
 
             m_DebugClass = new clsDebug();
+            m_Initialized = true;
 
             // The COM tracer is only created when a window with this title exists, so the ProgID
             // lookup costs nothing in normal runs.
-            if (FindWindow(0, "SELBERO Debug Tracer")!=IntPtr.Zero)
+            if (Environment.OSVersion.Platform == PlatformID.Win32NT && FindWindow(0, "SELBERO Debug Tracer")!=IntPtr.Zero)
             {
                 //tracer found
                 try
@@ -102,13 +103,13 @@ namespace PWDiagnosisScanComponent
                 switch (typ)
                 {
                     case PROT.ERROR:
-                        logType = PWID.PACTwareEnumLogTyp.PT_ERROR;
+                        logType = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR;
                         break;
                     case PROT.TRACE:
-                        logType = PWID.PACTwareEnumLogTyp.PT_TRACE;
+                        logType = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE;
                         break;
                     default:
-                        logType = PWID.PACTwareEnumLogTyp.PT_INFORMATION;
+                        logType = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG;
                         break;
                 }
 

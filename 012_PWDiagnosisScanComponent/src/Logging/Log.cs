@@ -33,7 +33,7 @@ namespace PWDiagnosisScanComponent.Logging
             // "C:\PW\App\ScanComponents.log".
             LogFile = GlobalConstants.CLOGGING_FILE.Replace(
                 GlobalConstants.CPACTWARE_PATH_PLACEHOLDER,
-                GlobalVariables.PWStandardFunctionality.Path + @"\App");
+                GlobalVariables.PWStandardFunctionality.Path.TrimEnd('\\', '/') + @"\App").Replace('\\', Path.DirectorySeparatorChar);
         }
 
 
@@ -206,7 +206,7 @@ namespace PWDiagnosisScanComponent.Logging
                         // Failures are reported to the host log instead of thrown, so logging can
                         // never break a scan; PWLog3 must be set by then or this throws out of
                         // Write.
-                        GlobalVariables.PWLog3.Add((IPACTwareDescriptor)projectNode, null, PACTwareEnumLogTyp.Error,
+                        GlobalVariables.PWLog3.Add((IPACTwareDescriptor)projectNode, null, PACTwareEnumLogTyp.ID_LOG_ERROR,
                             extMessage + Environment.NewLine + ex.ToString());
                     }
                 }
