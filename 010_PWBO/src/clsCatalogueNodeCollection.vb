@@ -99,13 +99,13 @@ Public Class clsCatalogueNodeCollection
             Do_col = PWBOInt.DeviceObjects()
             m_CatalogueNodeCol = New clsCollection
             root = m_Xml.GetFirstElement("PACTwareCatalogue/Nodes")
-            Max = m_Xml.ChildNodes.Count
+            Max = root.ChildNodes.Count
 
             nele = m_Xml.GetFirstChildElement(root)
             l = 0
             While Not nele Is Nothing
                 l = l + 1
-                SetState(l, "")
+                If Not SetState(l, "") Then Exit While
                 doID = m_Xml.GetInformationByElement(nele, CXML_DEVICEOBJECTID)
                 ' A failed lookup is treated like an unknown device object, so one bad entry
                 ' does not stop the load.
@@ -244,6 +244,7 @@ Public Class clsCatalogueNodeCollection
         xmlDoc.Save(xtw)
         xtw.Close()
         '65792 Neu hinzugefügt
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Exit Sub ' the ACL calls exist on Windows only
         sid = New Security.Principal.SecurityIdentifier _
                 (Security.Principal.WellKnownSidType.BuiltinUsersSid, Nothing)
         ' The built-in Users group gets full control, so any local user can later rewrite the
@@ -279,9 +280,9 @@ Public Class clsCatalogueNodeCollection
 
         If LoadCatalogue Then
             Dim ret As String
-            ret = PWPOUiKernel.ShowProgressWindow(Me, "Lade Gerätekatalog")
             m_LoadStarted = True
-            LoadCatalogue = (ret <> "")
+            ret = PWPOUiKernel.ShowProgressWindow(Me, "Lade Gerätekatalog")
+            LoadCatalogue = (ret <> "") And Not m_Cancel
         End If
         m_Xml = Nothing
 

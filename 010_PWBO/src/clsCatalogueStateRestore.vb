@@ -156,6 +156,7 @@ Public Class clsCatalogueStateRestore
             Next
             sw.Close()
             '65792 Neu hinzugefügt
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then ' the ACL calls exist on Windows only
             Dim sid As Security.Principal.SecurityIdentifier = _
                 New Security.Principal.SecurityIdentifier _
                 (Security.Principal.WellKnownSidType.BuiltinUsersSid, Nothing)
@@ -169,6 +170,7 @@ Public Class clsCatalogueStateRestore
             ' The built-in Users group gets full control, so other local users can rewrite the
             ' state file. Any error in this method is shown, not rethrown.
             System.IO.File.SetAccessControl(PACTware.CommonAppSettingsPath & CCAT_STATE_FILE, fseq)
+            End If
             'Bis hierher
 
             TraceOut()

@@ -155,7 +155,7 @@ Public Class clsPWBO
         Dim sName As String
 
         PrepareUnloadProject = False
-        If PWUA.UserRole >= PWID.PACTwareEnumUserRole.FieldUser Then
+        If PWUA.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_OPERATOR Then
             PrepareUnloadProject = True
 
             For lngCounter = PWPOWindowCol.Count To 1 Step -1
@@ -163,7 +163,7 @@ Public Class clsPWBO
                 If Not (tmpWin Is Nothing) Then
                     If TypeOf tmpWin.Source Is PWID.IPACTwareProjectNode Then
                         If Not tmpWin.Unload Then
-                            ShowMessage(217, PWID.PACTwareEnumMessageTypes.ErrorMessage, 0, tmpWin.Caption)
+                            ShowMessage(217, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, tmpWin.Caption)
                             PrepareUnloadProject = False
                             Exit For
                         End If
@@ -177,9 +177,9 @@ Public Class clsPWBO
                 'ÄNDERUNGSTATUS SETZTEN UND KYPARAMETER ÜBERPRÜFEN
                 CType(PWBO.Project, clsProject).TriggerChange()
 
-                If ((PWBO.Project.Changed) Or (PWBO3.Plant.Changed)) And (mode = PACTwareEnumSaveMode.ModeAsk) Then
+                If ((PWBO.Project.Changed) Or (PWBO3.Plant.Changed)) And (mode = PACTwareEnumSaveMode.ID_SAVE_ASK) Then
                     m_AskChangeState = 0
-                    PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.UIDialog, "######SAVEDIALOG#######")
+                    PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "######SAVEDIALOG#######")
                     Select Case m_AskChangeState
                         'Abbrechen
                         Case 0
@@ -187,7 +187,7 @@ Public Class clsPWBO
                         Case 1
                             PrepareUnloadProject = True
                         Case 2
-                            If PWUA.UserRole = PACTwareEnumUserRole.FieldUser Then
+                            If PWUA.UserRole = PACTwareEnumUserRole.ID_USER_OPERATOR Then
                                 sName = ""
                             Else
                                 sName = PWBO.Project.Name
@@ -252,8 +252,7 @@ Public Class clsPWBO
                 m_AktDO = PWBOInt.DeviceObjects.Item(m_DoColPos)
                 m_AktDO.AddEventSink(Me)
 
-                cancel = Not (m_AktDO.GetCatalogueNodes)
-                If cancel Then ReadNextDeviceCatalogue(Nothing, cancel)
+                If Not (m_AktDO.GetCatalogueNodes) Then ReadNextDeviceCatalogue(Nothing, False)
             End If
             TraceOut()
         Catch ex As System.Exception
@@ -451,7 +450,7 @@ Public Class clsPWBO
                 ScanDeviceCatalogue = False
             End Try
             If Not ScanDeviceCatalogue Then
-                ShowMessage(216, PWID.PACTwareEnumMessageTypes.ErrorMessage, 0, "")
+                ShowMessage(216, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
             End If
             If (ScanDeviceCatalogue) Then
                 processingcallbacks = CType(m_CallbackCol.Clone, clsCollection)
@@ -499,12 +498,9 @@ Public Class clsPWBO
             strPath = IO.Path.GetDirectoryName(name)
             strName = IO.Path.GetFileName(name)
 
-            name = strPath & "\~$" & strName
-            If (System.IO.File.Exists(name)) Then
-                System.IO.File.Delete(name)
-            Else
-                KillSaveCopy = True
-            End If
+            name = IO.Path.Combine(strPath, "~$" & strName)
+            If (System.IO.File.Exists(name)) Then System.IO.File.Delete(name)
+            KillSaveCopy = True
 
             TraceOut()
         Catch ex As System.Exception
@@ -546,7 +542,7 @@ Public Class clsPWBO
                 strPath = System.IO.Path.GetDirectoryName(name)
                 strName = System.IO.Path.GetFileName(name)
 
-                name = strPath & "\~$" & strName
+                name = IO.Path.Combine(strPath, "~$" & strName)
             End If
 
 
@@ -581,7 +577,7 @@ Public Class clsPWBO
             Else
                 If (SaveProject) Then
                     Try
-                        IO.File.SetAttributes(name, IO.FileAttributes.Hidden + IO.File.GetAttributes(name))
+                        IO.File.SetAttributes(name, IO.FileAttributes.Hidden Or IO.File.GetAttributes(name))
                     Catch ex As Exception
 
                     End Try
@@ -696,12 +692,12 @@ Public Class clsPWBO
         End Try
     End Function
 
-    Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareAction.GetUserInterfaceProgId
+    Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareControlInformation.GetUserInterfaceProgId
         GetUserInterfaceProgId = ""
         Try
             TraceIn()
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.UIDialog
+                Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     Select Case typinfo
                         Case "######SAVEDIALOG#######"
                             GetUserInterfaceProgId = "ctrlChanged"
@@ -724,13 +720,13 @@ Public Class clsPWBO
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.EventStatic
+            IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.ID_PWBO
         End Get
     End Property
 
 #Region "EEVENTS IPACTwareCatalogueNodeEvents - Implementation"
 
-    Public Sub OnGetCatalogueNodes(ByVal nodes As PWID.IPACTwareCatalogueNodeCollection) Implements PWID.IPACTwareCatalogueNodeEvents.OnGetCatalogueNodes
+    Public Sub OnGetCatalogueNodes(ByVal nodes As PWID.IPACTwareCatalogueNodeCollection) Implements PWID.IPACTwareDeviceEvents.OnGetCatalogueNodes
         Try
             TraceIn()
             If PWPOGuiInvoke.BeginInvoke(New DelegateReadNextDeviceCatalogue(AddressOf ReadNextDeviceCatalogue), New Object() {nodes, False}) Is Nothing Then
@@ -743,13 +739,13 @@ Public Class clsPWBO
         End Try
     End Sub
 
-    Public Sub OnCreateNode(node As IPACTwareProjectNode) Implements IPACTwareCatalogueNodeEvents.OnCreateNode
+    Public Sub OnCreateNode(node As IPACTwareProjectNode) Implements IPACTwareDeviceEvents.OnCreateNode
     End Sub
 
-    Public Sub OnDeleteNode(node As IPACTwareProjectNode) Implements IPACTwareCatalogueNodeEvents.OnDeleteNode
+    Public Sub OnDeleteNode(node As IPACTwareProjectNode) Implements IPACTwareDeviceEvents.OnDeleteNode
     End Sub
 
-    Public Sub OnMoveNode(node As IPACTwareProjectNode, newparentnode As IPACTwareProjectNode, oldparentnode As IPACTwareProjectNode) Implements IPACTwareCatalogueNodeEvents.OnMoveNode
+    Public Sub OnMoveNode(node As IPACTwareProjectNode, newparentnode As IPACTwareProjectNode, oldparentnode As IPACTwareProjectNode) Implements IPACTwareDeviceEvents.OnMoveNode
     End Sub
 
 #End Region
@@ -850,7 +846,7 @@ Public Class clsPWBO
         End Get
     End Property
 
-    Private ReadOnly Property IPACTwareLog_Item(ByVal id As Object) As PWID.IPACTwareLogDescriptor Implements PWID.IPACTwareLog.Item
+    Private ReadOnly Property IPACTwareLog_Item(ByVal id As Object) As PWID.IPACTwareLogDescriptor Implements PWID.IPACTwareLog.LogItem
         Get
             Try
                 IPACTwareLog_Item = CType(m_LogCol.Item(id), PWID.IPACTwareLogDescriptor)
@@ -860,7 +856,7 @@ Public Class clsPWBO
         End Get
     End Property
 
-    Public Overloads Sub Add(ByVal src As PWID.IPACTwareDescriptor, ByVal dest As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumLogTyp, ByVal desc As String) Implements PWID.IPACTwareLog.Add
+    Public Overloads Sub Add(ByVal src As PWID.IPACTwareDescriptor, ByVal dest As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumLogTyp, ByVal desc As String) Implements PWID.IPACTwareLog3.Add
         Dim lngCounter As Integer
         Dim objEventArgs As clsLogDescriptor
         Dim strKey As String
@@ -1202,7 +1198,7 @@ Public Class clsPWBO
         End Set
     End Property
 
-    Public Function DeviceObjects() As PWID.IPACTwareDeviceCollection Implements PWID.IPACTwareKernel3.DeviceObjects
+    Public Function DeviceObjects() As PWID.IPACTwareDeviceCollection Implements PWID.IPACTwareKernelInt.DeviceObjects
         DeviceObjects = Nothing
         Try
             TraceIn()
@@ -1240,10 +1236,11 @@ Public Class clsPWBO
 
             strAppSettingsPath = PACTware.CommonAppSettingsPath
             If Not (IO.Directory.Exists(strAppSettingsPath)) Then
+                IO.Directory.CreateDirectory(strAppSettingsPath)
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then ' the ACL calls exist on Windows only
                 Dim sid As New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing)
                 Dim groupEveryone As System.Security.Principal.NTAccount = sid.Translate(GetType(System.Security.Principal.NTAccount))
 
-                IO.Directory.CreateDirectory(strAppSettingsPath)
                 Dim directorySecurity As System.Security.AccessControl.DirectorySecurity = IO.Directory.GetAccessControl(strAppSettingsPath)
                 Dim rule = New System.Security.AccessControl.FileSystemAccessRule(
                     groupEveryone,
@@ -1253,6 +1250,7 @@ Public Class clsPWBO
                     System.Security.AccessControl.AccessControlType.Allow)
                 directorySecurity.AddAccessRule(rule)
                 IO.Directory.SetAccessControl(PACTware.CommonAppSettingsPath, directorySecurity)
+                End If
             End If
 
             PWPOUiKernel = kernel
@@ -1270,12 +1268,12 @@ Public Class clsPWBO
 
             m_Name = ""
             m_UserRole = PWUA.Login(m_Name)
-            If (m_UserRole = PWID.PACTwareEnumUserRole.None) Then Exit Function
+            If (m_UserRole = PWID.PACTwareEnumUserRole.ID_USER_NOTHING) Then Exit Function
 
             strSections = clsRegistry.EnumerateSections(Microsoft.Win32.Registry.LocalMachine, PACTware.LocalMachineRegistryPath & "\PWDO")
             If (strSections Is Nothing) Then strSections = New Collection
             If (strSections.Count = 0) Then
-                ShowMessage(208, PWID.PACTwareEnumMessageTypes.ErrorMessage, 0, "")
+                ShowMessage(208, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
             End If
 
             For lngCounter = 1 To strSections.Count
@@ -1352,7 +1350,11 @@ Public Class clsPWBO
 
         Try
             TraceIn()
-            If (m_CatalogueChanged) Then m_CatalogueInt.SaveCatalogue()
+            Try
+                If (m_CatalogueChanged) Then m_CatalogueInt.SaveCatalogue()
+            Catch ex As System.Exception
+                ShowExeption(ex)
+            End Try
 
             PWPOUiKernel = Nothing
             PWPOWindowCol = Nothing
@@ -1372,6 +1374,7 @@ Public Class clsPWBO
                 Catch ex As System.Exception
                 End Try
             Next
+            If (PWDBInt IsNot Nothing) Then PWDBInt.Terminate() : PWDBInt = Nothing
 
             PACTware = Nothing
             TraceOut()
@@ -1408,7 +1411,7 @@ Public Class clsPWBO
 
 #Region "Interface IPACTwareAction - Further Event-Implementation"
 
-    Function SaveDeviceCatalogue() As Boolean Implements PWID.IPACTwareAction.SaveDeviceCatalogue
+    Function SaveDeviceCatalogue() As Boolean Implements PWID.IPACTwareKernelInt.SaveDeviceCatalogue
         Dim actionCallback As IPACTwareActionEvents
         Dim lngCounter As Long
         Dim processingcallbacks As clsCollection
@@ -1509,7 +1512,7 @@ Public Class clsPWBO
         End Get
     End Property
 
-    Private ReadOnly Property IPACTwareErrorHandler_Item(ByVal id As Object) As PWID.IPACTwareErrorDescriptor Implements PWID.IPACTwareErrorHandler.Item
+    Private ReadOnly Property IPACTwareErrorHandler_Item(ByVal id As Object) As PWID.IPACTwareErrorDescriptor Implements PWID.IPACTwareErrorHandler.ErrorItem
         Get
             IPACTwareErrorHandler_Item = Nothing
             Try
@@ -1542,7 +1545,7 @@ Public Class clsPWBO
 
 
 #Region"Interface IPACTwareControlInformation"
-    Public Sub OnChange(ByVal descriptor As PWID.IPACTwareDescriptor) Implements PWID.IPACTwareControlInformation.OnChange
+    Public Sub OnChange(ByVal descriptor As PWID.IPACTwareDescriptor) Implements PWID.IPACTwareCatalogueNodeEvents.OnChange
         Try
             TraceIn()
             CatalogueChanged = True
@@ -1552,7 +1555,7 @@ Public Class clsPWBO
         End Try
     End Sub
 
-    Public Sub OnVisible(ByVal descriptor As PWID.IPACTwareDescriptor, ByVal flag As Boolean) Implements PWID.IPACTwareControlInformation.OnVisible
+    Public Sub OnVisible(ByVal descriptor As PWID.IPACTwareDescriptor, ByVal flag As Boolean) Implements PWID.IPACTwareCatalogueNodeEvents.OnVisible
         Try
             TraceIn()
             TraceOut()

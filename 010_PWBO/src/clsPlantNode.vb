@@ -146,7 +146,7 @@ Public Class clsPlantNode
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            Return PACTwareEnumObjectTyp.PLANTNODE
+            Return PACTwareEnumObjectTyp.ID_PLANTVIEWNODE
         End Get
     End Property
 
@@ -470,20 +470,20 @@ Public Class clsPlantNode
                     writer.AddData(CNODE_ICON, m_Icon)
                     ' A missing link is written as an empty string. SetData reads an empty id
                     ' as no link.
-                    If m_ProjectNode Is Nothing Then
+                    If ProjectNode Is Nothing Then
                         writer.AddData(CNODE_PROJECTNODE, "")
                     Else
-                        writer.AddData(CNODE_PROJECTNODE, CType(m_ProjectNode, IPACTwareDescriptor).id())
+                        writer.AddData(CNODE_PROJECTNODE, CType(ProjectNode, IPACTwareDescriptor).id())
                     End If
-                    If m_Parent Is Nothing Then
+                    If Parent Is Nothing Then
                         writer.AddData(CNODE_PARENT, "")
                     Else
-                        writer.AddData(CNODE_PARENT, CType(m_Parent, IPACTwareDescriptor).id)
+                        writer.AddData(CNODE_PARENT, CType(Parent, IPACTwareDescriptor).id)
                     End If
-                    If m_Previous Is Nothing Then
+                    If Previous Is Nothing Then
                         writer.AddData(CNODE_PREVIOUS, "")
                     Else
-                        writer.AddData(CNODE_PREVIOUS, CType(m_Previous, IPACTwareDescriptor).id)
+                        writer.AddData(CNODE_PREVIOUS, CType(Previous, IPACTwareDescriptor).id)
                     End If
                     ' Entries are numbered from 1 as DataId1/Data1, DataId2/Data2 and so on.
                     ' Str(1) gives " 1" with a sign space, which Trim removes. SetData reads
@@ -518,10 +518,10 @@ Public Class clsPlantNode
     ReadOnly Property ParentNode() As IPACTwareDescriptor Implements IPACTwarePersistentData.ParentNode
         Get
             ' A node without a parent reports PWBO as its owner.
-            If m_Parent Is Nothing Then
+            If Parent Is Nothing Then
                 Return CType(PWBO, IPACTwareDescriptor)
             Else
-                Return CType(m_Parent, IPACTwareDescriptor)
+                Return CType(Parent, IPACTwareDescriptor)
             End If
         End Get
     End Property

@@ -59,7 +59,7 @@ Public Class clsProgressAction
         Return ret
     End Function
 
-    ReadOnly Property WindowTitle() As String Implements PWID.IPACTwareWindowEvents.Title
+    ReadOnly Property WindowTitle() As String
         Get
             Return m_Title
         End Get
@@ -106,14 +106,14 @@ Public Class clsProgressAction
                     Start = True
                 End If
             Else
-                If PWPOUiKernel.ShowModalWindow(Me, PWID.PACTwareEnumUserinterfaceType.D, PWID.PACTWareConstants.PROGRESSDIALOG) <> "" Then
+                If PWPOUiKernel.ShowModalWindow(Me, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, PWID.PACTWareConstants.PROGRESSDIALOG) <> "" Then
                     Start = True
                 End If
             End If
         Else
             ' Without UI the callback is queued through BeginInvoke. Only START is ever sent
             ' on this path, never STOPVALID.
-            If PWPOGuiInvoke.BeginInvoke(m_ActionCallback, CALLBACK_TYPE.START, m_CallbackData) IsNot Nothing Then Start = True
+            If PWPOGuiInvoke.BeginInvoke(m_ActionCallback, New Object() {CALLBACK_TYPE.START, m_CallbackData}) IsNot Nothing Then Start = True
         End If
 
     End Function
@@ -179,7 +179,7 @@ Public Class clsProgressAction
         Try
             TraceIn()
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.D
+                Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     Select Case typinfo
                         Case PACTWareConstants.SAVEDIALOG
                             ' Maps the dialog kinds to control names. Any other combination

@@ -20,7 +20,7 @@ Public Class clsProject : Inherits clsPWBase
     Private m_ProjectCollectionInt As clsProjectNodeCollection ' reference auf die Interne Collection
     Private m_ProjectCollection As IPACTwareProjectNodeCollection ' refrence auf die öffentlich Collection in ienem Spezialfall kann diese sich zwischendurch ändern, falls man z.B. nach einem namen sortiert projectcollection.sorted()
     ''' <summary>
-    ''' Pending adds as "parentid|catalogueid|refid" strings. An entry is consumed by
+    ''' Pending adds as "parentid,catalogueid,refid" strings. An entry is consumed by
     ''' OnCreateNode, or by AddProjectNode when CreateNode fails.
     ''' </summary>
     Private m_AddRefIdCol As clsCollection ' Collection mit allen Refids welche es zu einem Addnode ausgelöst haben
@@ -51,8 +51,8 @@ Public Class clsProject : Inherits clsPWBase
     Private Event OnDownloadNode(ByVal sender As Object, ByVal e As IProjectNodeActionEventArgs) Implements IPACTwareProject.OnDownloadNode
     Private Event OnUploadNode(ByVal sender As Object, ByVal e As IProjectNodeActionEventArgs) Implements IPACTwareProject.OnUploadNode
     Private Event OnSortProjectNodes(ByVal sender As Object, ByVal e As IProjectNodeActionEventArgs) Implements IPACTwareProject.OnSortProjectNodes
-    Public Event ExchangeProjectNodeAllowed(ByVal sender As Object, ByVal e As IExchangeProjectNodeAllowedEventArgs) Implements IPACTwareProject3.ExchangeProjectNodeAllowed
-    Public Event OnExchangeProjectNode(ByVal sender As Object, ByVal e As IOnExchangeProjectNodeEventArgs) Implements IPACTwareProject3.OnExchangeProjectNode
+    Public Event ExchangeProjectNodeAllowed(ByVal sender As Object, ByVal e As IExchangeProjectNodeAllowedEventArgs) Implements IPACTwareProject.ExchangeProjectNodeAllowed
+    Public Event OnExchangeProjectNode(ByVal sender As Object, ByVal e As IOnExchangeProjectNodeEventArgs) Implements IPACTwareProject.OnExchangeProjectNode
 
     ' Interne Eventmethoden. gedacht um aus den Internen Helpern den Eventtriggern zu nutzen
 
@@ -92,7 +92,7 @@ Public Class clsProject : Inherits clsPWBase
         Dim callback3 As IPACTwareProjectEvents3
         ' The refid recorded by RemoveNode or RemoveAllNodes is taken out here so it is
         ' reported once. A node with no recorded removal is reported with an empty refid.
-        Dim refid As String = m_DelRefIdCol.Item(CType(node, IPACTwareDescriptor).id, "")
+        Dim refid As String = If(node Is Nothing, "", m_DelRefIdCol.Item(CType(node, IPACTwareDescriptor).id, ""))
         If refid <> "" Then m_DelRefIdCol.Remove(CType(node, IPACTwareDescriptor).id)
 
         ' Listeners are told before the node leaves the collection, so GetProjectNode still
@@ -343,11 +343,11 @@ Public Class clsProject : Inherits clsPWBase
         ' always pass usercancel False.
         Dim successstatus As PACTwareEnumSuccess
         If success Then
-            successstatus = PACTwareEnumSuccess.YES
+            successstatus = PACTwareEnumSuccess.ID_OK
         ElseIf usercancel Then
-            successstatus = PACTwareEnumSuccess.USER_CANCEL
+            successstatus = PACTwareEnumSuccess.ID_USERABORT
         Else
-            successstatus = PACTwareEnumSuccess.NO
+            successstatus = PACTwareEnumSuccess.ID_FAILED
         End If
         e = New clsProjectNodeActionEventArgs(node, successstatus)
         ' The event args are disposed right after the event is raised, so handlers must not
@@ -379,11 +379,11 @@ Public Class clsProject : Inherits clsPWBase
 
         Dim successstatus As PACTwareEnumSuccess
         If success Then
-            successstatus = PACTwareEnumSuccess.YES
+            successstatus = PACTwareEnumSuccess.ID_OK
         ElseIf usercancel Then
-            successstatus = PACTwareEnumSuccess.USER_CANCEL
+            successstatus = PACTwareEnumSuccess.ID_USERABORT
         Else
-            successstatus = PACTwareEnumSuccess.NO
+            successstatus = PACTwareEnumSuccess.ID_FAILED
         End If
         e = New clsProjectNodeActionEventArgs(node, successstatus)
         Using e
@@ -413,11 +413,11 @@ Public Class clsProject : Inherits clsPWBase
 
         Dim successstatus As PACTwareEnumSuccess
         If success Then
-            successstatus = PACTwareEnumSuccess.YES
+            successstatus = PACTwareEnumSuccess.ID_OK
         ElseIf usercancel Then
-            successstatus = PACTwareEnumSuccess.USER_CANCEL
+            successstatus = PACTwareEnumSuccess.ID_USERABORT
         Else
-            successstatus = PACTwareEnumSuccess.NO
+            successstatus = PACTwareEnumSuccess.ID_FAILED
         End If
         e = New clsProjectNodeActionEventArgs(node, successstatus)
         Using e
@@ -445,11 +445,11 @@ Public Class clsProject : Inherits clsPWBase
 
         Dim successstatus As PACTwareEnumSuccess
         If success Then
-            successstatus = PACTwareEnumSuccess.YES
+            successstatus = PACTwareEnumSuccess.ID_OK
         ElseIf usercancel Then
-            successstatus = PACTwareEnumSuccess.USER_CANCEL
+            successstatus = PACTwareEnumSuccess.ID_USERABORT
         Else
-            successstatus = PACTwareEnumSuccess.NO
+            successstatus = PACTwareEnumSuccess.ID_FAILED
         End If
         e = New clsProjectNodeActionEventArgs(node, successstatus)
         Using e
@@ -646,10 +646,12 @@ Public Class clsProject : Inherits clsPWBase
                         Catch ex1 As Exception
                             AddProjectNode = False
                         End Try
-                        catognod = projecttreenode.CatalogueObject
+                        catognod = projecttreenode?.CatalogueObject
                         ' This is the same protocol rule as IsValidParent. It is applied once
                         ' to the given parent, without climbing to ancestors.
-                        If parentid = "" Then
+                        If catognod Is Nothing Then
+                            AddProjectNode = False
+                        ElseIf parentid = "" Then
                             AddProjectNode = (catognod.RequiredProtocols.Count = 0)
                         Else
                             requ = catognod.RequiredProtocols
@@ -695,12 +697,12 @@ Public Class clsProject : Inherits clsPWBase
                 ' Jetzt kann ernsthaft gearbeitet werden
                 If clipboardid = "" Then ' Neuerstellung eines nodes durchführen
 
-                    ' Each pending add is stored as one string "parentid|catalogueid|refid".
-                    ' For example, parent "P1", catalogue "C7" and refid "R3" give "P1|C7|R3".
+                    ' Each pending add is stored as one string "parentid,catalogueid,refid".
+                    ' For example, parent "P1", catalogue "C7" and refid "R3" give "P1,C7,R3".
                     ' OnCreateNode and the failure loop below read the three parts back in
                     ' that order with successive NextString calls, so the layout here and
                     ' those readers must change together.
-                    projectnodeid = parentid & "|" & catalognodeid & "|" & refid
+                    projectnodeid = parentid & "," & catalognodeid & "," & refid
                     m_AddRefIdCol.Add(projectnodeid)
                     ' projectparentnode may now be an ancestor of parentid rather than
                     ' parentid's own node. The pending entry and the AddProjectNodeValid calls
@@ -761,7 +763,7 @@ Public Class clsProject : Inherits clsPWBase
                             projectnodes.Add(projectnodeid, CType(projecttreenode, IPACTwareDescriptor).id)
                         Else
                             errid = 201
-                            errtyp = PACTwareEnumMessageTypes.ERR_MSG
+                            errtyp = PACTwareEnumMessageTypes.ID_MSG_CRITICAL
                             errcode = 0
                             errmsg = projecttreenode.CatalogueObject.Name
                             ShowMessage(errid, errtyp, errcode, errmsg)
@@ -797,7 +799,7 @@ Public Class clsProject : Inherits clsPWBase
                     catalogname = catognod.Name
                 End If
                 errid = 201
-                errtyp = PACTwareEnumMessageTypes.ERR_MSG
+                errtyp = PACTwareEnumMessageTypes.ID_MSG_CRITICAL
                 errcode = 0
                 errmsg = catalogname
                 ShowMessage(errid, errtyp, errcode, errmsg)
@@ -825,7 +827,7 @@ Public Class clsProject : Inherits clsPWBase
         Return ConnectNode(id, childsflag, True)
     End Function
 
-    Public Function ConnectNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject.ConnectNode
+    Public Function ConnectNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject4.ConnectNode
         ConnectNode = False
         Try
             TraceIn()
@@ -836,8 +838,8 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Function
 
-    Public Function DisconnectNode(ByVal id As String, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject.DisconnectNode
-        DisconnectNode = True
+    Public Function DisconnectNode(ByVal id As String, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject4.DisconnectNode
+        DisconnectNode = False
         Try
             TraceIn()
             DisconnectNode = clsProjectDisconnectHelper.Start(id, verbose)
@@ -862,7 +864,7 @@ Public Class clsProject : Inherits clsPWBase
         Return DownloadNode(id, childsflag, True)
     End Function
 
-    Public Function DownloadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject.DownloadNode
+    Public Function DownloadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject4.DownloadNode
         DownloadNode = False
         Try
             TraceIn()
@@ -934,10 +936,11 @@ Public Class clsProject : Inherits clsPWBase
             ' The transaction is always ended with True, whatever the removal result.
             invokeid = DoTransactionStart()
             node = m_ProjectCollection.Item(id)
+            RemoveProjectNode = node IsNot Nothing
             If RemoveProjectNode Then
                 RemoveProjectNode = RemoveNode(node, refid, True)
                 If Not RemoveProjectNode Then
-                    ShowMessage(203, PACTwareEnumMessageTypes.ERR_MSG, 0, "")
+                    ShowMessage(203, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                 End If
             End If
             If RemoveProjectNode Then
@@ -965,7 +968,7 @@ Public Class clsProject : Inherits clsPWBase
         Return UploadNode(id, childsflag, True)
     End Function
 
-    Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject.UploadNode
+    Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements IPACTwareProject4.UploadNode
         UploadNode = False
         Try
             TraceIn()
@@ -989,7 +992,7 @@ Public Class clsProject : Inherits clsPWBase
             node = m_ProjectCollection.Item(id)
             If node IsNot Nothing Then MoveProjectNode = True
             ' A node that is downloading or uploading is never moved.
-            If node.OnlineState = PACTwareEnumNodeOnlineState.DOWNLOAD Or node.OnlineState = PACTwareEnumNodeOnlineState.UPLOAD Then MoveProjectNode = False
+            If node.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or node.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then MoveProjectNode = False
             ' if in Process return false.
             If MoveProjectNode Then   ' check parent allowed
                 ' The new parent must accept the node's catalogue protocols, by the same rule
@@ -1032,7 +1035,7 @@ Public Class clsProject : Inherits clsPWBase
                 For i = 1 To m_ProjectCollection.Count
                     projnod = m_ProjectCollection.Item(i)
                     changed = False
-                    If projnod.ChangeState = PACTwareEnumNodeChangeState.CHANGED Then
+                    If projnod.ChangeState = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Then
                         changed = True
                         Exit For
                     End If
@@ -1082,7 +1085,7 @@ Public Class clsProject : Inherits clsPWBase
             End Try
             ' Only nodes whose catalogue object supports the CONFIGURATOR use case can be
             ' exchanged.
-            If ExchangeProjectNode Then ExchangeProjectNode = exchangenode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.CONFIGURATOR)
+            If ExchangeProjectNode Then ExchangeProjectNode = exchangenode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_EXCHANGENODE)
             If ExchangeProjectNode Then ' Benötigten Catnode holen
                 Try
                     catalognode = PWBO.Catalogue.Item(catalogueid)
@@ -1122,7 +1125,7 @@ Public Class clsProject : Inherits clsPWBase
     ''' Löst ein Changed event aus für ein Projekt. wird vom Templateknoten benötigt wenn
     ''' dieser fremd auf einen Cat/Projectnode zugreift.
     ''' </summary>
-    Public Function TriggerProjectChange() As Boolean Implements IPACTwareProject4.TriggerProjectChange
+    Public Function TriggerProjectChange() As Boolean Implements IPACTwareProject3.TriggerProjectChange
         TriggerProjectChange = False
         Try
             TraceIn()
@@ -1135,7 +1138,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Function
 
-    Public Function AddEventSink3(ByVal sink As IPACTwareProjectEvents3) As Boolean Implements IPACTwareProject3.AddEventSink
+    Public Function AddEventSink3(ByVal sink As IPACTwareProjectEvents3) As Boolean Implements IPACTwareProject3.AddEventSink3
         AddEventSink3 = False
         Try
             TraceIn()
@@ -1155,7 +1158,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Function
 
-    Public Function RemoveEventSink3(ByVal sink As IPACTwareProjectEvents3) As Boolean Implements IPACTwareProject3.RemoveEventSink
+    Public Function RemoveEventSink3(ByVal sink As IPACTwareProjectEvents3) As Boolean Implements IPACTwareProject3.RemoveEventSink3
         RemoveEventSink3 = False
         Try
             TraceIn()
@@ -1170,7 +1173,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Function
 
-    Public Sub OnMoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode, ByVal oldparentnode As IPACTwareProjectNode, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnMoveNode
+    Public Sub OnMoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode, ByVal oldparentnode As IPACTwareProjectNode, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnMoveNode
         Try
             TraceIn()
             Dim i As Integer
@@ -1201,7 +1204,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnCreateNode(ByVal parent As IPACTwareProjectNode, ByVal node As IPACTwareProjectNode, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnCreateNode
+    Public Sub OnCreateNode(ByVal parent As IPACTwareProjectNode, ByVal node As IPACTwareProjectNode, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnCreateNode
         Try
             TraceIn()
 
@@ -1266,7 +1269,7 @@ Public Class clsProject : Inherits clsPWBase
                 node.AddEventSink(CType(Me, IPACTwareProjectNodeEvents))
                 CType(node, IPACTwareProjectNodeInt).AddEventSink(Me)
                 m_ProjectChanged = True
-                If node.ChangeState = PACTwareEnumNodeChangeState.CHANGED Then SetChangeFlag(True)
+                If node.ChangeState = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Then SetChangeFlag(True)
             End If
             TraceOut()
         Catch e As Exception
@@ -1274,7 +1277,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnDeleteNode(ByVal node As IPACTwareProjectNode, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnDeleteNode
+    Public Sub OnDeleteNode(ByVal node As IPACTwareProjectNode, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnDeleteNode
         Try
             TraceIn()
             ' Failed deletes are ignored. Nodes are not disposed on this path.
@@ -1285,11 +1288,11 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnGetCatalogueNodes(ByVal nodes As IPACTwareCatalogueNodeCollection, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnGetCatalogueNodes
+    Public Sub OnGetCatalogueNodes(ByVal nodes As IPACTwareCatalogueNodeCollection, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnGetCatalogueNodes
         'Nothing to do
     End Sub
 
-    Public Sub OnMoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode, ByVal oldparentnode As IPACTwareProjectNode) Implements IPACTwareProjectNodeIntEvents2.OnMoveNode
+    Public Sub OnMoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode, ByVal oldparentnode As IPACTwareProjectNode) Implements IPACTwareDeviceEvents.OnMoveNode
         Try
             TraceIn()
             OnMoveNode(node, newparentnode, oldparentnode, True)
@@ -1299,7 +1302,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnCreateNode(ByVal node As IPACTwareProjectNode) Implements IPACTwareProjectNodeIntEvents2.OnCreateNode
+    Public Sub OnCreateNode(ByVal node As IPACTwareProjectNode) Implements IPACTwareDeviceEvents.OnCreateNode
         Try
             TraceIn()
             Dim parent As IPACTwareProjectNode
@@ -1320,7 +1323,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnDeleteNode(ByVal node As IPACTwareProjectNode) Implements IPACTwareProjectNodeIntEvents2.OnDeleteNode
+    Public Sub OnDeleteNode(ByVal node As IPACTwareProjectNode) Implements IPACTwareDeviceEvents.OnDeleteNode
         Try
             TraceIn()
             OnDeleteNode(node, True)
@@ -1330,7 +1333,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnGetCatalogueNodes(ByVal nodes As IPACTwareCatalogueNodeCollection) Implements IPACTwareProjectNodeIntEvents2.OnGetCatalogueNodes
+    Public Sub OnGetCatalogueNodes(ByVal nodes As IPACTwareCatalogueNodeCollection) Implements IPACTwareDeviceEvents.OnGetCatalogueNodes
         'Nothing to do
     End Sub
 
@@ -1346,18 +1349,18 @@ Public Class clsProject : Inherits clsPWBase
         Try
             TraceIn()
             ' Only CHANGED sets the flag. Other states never clear it.
-            If state = PACTwareEnumNodeChangeState.CHANGED Then SetChangeFlag(True)
+            If state = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Then SetChangeFlag(True)
             TraceOut()
         Catch e As Exception
             ShowExeption(e)
         End Try
     End Sub
 
-    Public Sub OnIcon(ByVal descriptor As IPACTwareDescriptor, ByVal icon As System.Drawing.Icon) Implements IPACTwareDeviceEvents.OnIcon
+    Public Sub OnIcon(ByVal descriptor As IPACTwareDescriptor, ByVal icon As System.Drawing.Icon) Implements IPACTwareProjectNodeEvents.OnIcon
         'Nothing to do
     End Sub
 
-    Public Sub OnOnlineState(ByVal descriptior As IPACTwareDescriptor, ByVal state As PACTwareEnumNodeOnlineState) Implements IPACTwareDeviceEvents.OnOnlineState
+    Public Sub OnOnlineState(ByVal descriptior As IPACTwareDescriptor, ByVal state As PACTwareEnumNodeOnlineState) Implements IPACTwareProjectNodeEvents.OnOnlineState
         'Nothing to do
     End Sub
 
@@ -1376,7 +1379,7 @@ Public Class clsProject : Inherits clsPWBase
 
             For i = 1 To col.Count
                 node = col.Item(i)
-                found = node.ChangeState = PACTwareEnumNodeChangeState.CHANGED
+                found = node.ChangeState = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
                 If found Then Exit For
             Next
             ' After a load, the unsaved flag reflects only nodes that already report CHANGED,
@@ -1415,33 +1418,33 @@ Public Class clsProject : Inherits clsPWBase
 
     End Function
 
-    Public Sub OnConnect(ByVal nodeid As String) Implements IPACTwareDeviceEvents.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnConnect
         ' The version-1 device events are forwarded as successes.
         OnConnect(nodeid, True)
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String) Implements IPACTwareDeviceEvents.OnDisConnect
+    Public Sub OnDisConnect(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnDisConnect
         OnDisConnect(nodeid, True)
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String) Implements IPACTwareDeviceEvents.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnDownload
         OnDownload(nodeid, True)
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements IPACTwareDeviceEvents.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements IPACTwareDeviceEvents.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String) Implements IPACTwareDeviceEvents.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String) Implements IPACTwareProjectNodeIntEvents.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String) Implements IPACTwareDeviceEvents.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnUpload
         OnUpload(nodeid, True)
     End Sub
 
-    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnConnect
         Try
             TraceIn()
             Dim node As IPACTwareDescriptor
@@ -1455,7 +1458,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnDisConnect
+    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnDisConnect
         Try
             TraceIn()
             Dim node As IPACTwareDescriptor
@@ -1467,7 +1470,7 @@ Public Class clsProject : Inherits clsPWBase
         End Try
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnDownload
         Try
             TraceIn()
             Dim node As IPACTwareDescriptor
@@ -1480,16 +1483,16 @@ Public Class clsProject : Inherits clsPWBase
 
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareDeviceEvents2.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnUpload
         Try
             TraceIn()
             Dim node As IPACTwareDescriptor

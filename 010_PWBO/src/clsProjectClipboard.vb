@@ -119,7 +119,7 @@ Public Class clsProjectClipboard
             End Try
             If Not AddEventSink Then
                 ' Already connected, do not generate error
-                Call ShowData(MSG_SEVERITY.SEV_Error, "Eventsink already defined! (" & id.id & ")")
+                Call ShowData(PROT_ERROR, "Eventsink already defined! (" & id.id & ")")
             End If
 
             Call modDebug.TraceOut()
@@ -315,19 +315,19 @@ Public Class clsProjectClipboard
         End Try
     End Function
     
-    Public Function ConnectNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject2.ConnectNode
+    Public Function ConnectNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.ConnectNode
         Return False
     End Function
     
-    Public Function DisconnectNode(ByVal id As String, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject2.DisconnectNode
+    Public Function DisconnectNode(ByVal id As String, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.DisconnectNode
         Return False
     End Function
     
-    Public Function DownloadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject2.DownloadNode
+    Public Function DownloadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.DownloadNode
         Return False
     End Function
     
-    Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject2.UploadNode
+    Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.UploadNode
         Return False
     End Function
     
@@ -347,11 +347,11 @@ Public Class clsProjectClipboard
         Return False
     End Function
     
-    Public Function TriggerProjectChange() As Boolean Implements PWID.IPACTwareProjectInt.TriggerProjectChange
+    Public Function TriggerProjectChange() As Boolean Implements PWID.IPACTwareProject3.TriggerProjectChange
         Return True
     End Function
     
-    Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.AddEventSink
+    Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.AddEventSink3
         Dim id As PWID.IPACTwareDescriptor
 
         AddEventSink3 = False
@@ -366,7 +366,7 @@ Public Class clsProjectClipboard
                 AddEventSink3 = m_CallbackCol3.Add(sink, id.id)
                 If Not AddEventSink3 Then
                     ' Already connected, do not generate error
-                    Call ShowData(MSG_SEVERITY.SEV_Error, "Eventsink already defined! (" & id.id & ")")
+                    Call ShowData(PROT_ERROR, "Eventsink already defined! (" & id.id & ")")
                 End If
             End If
 
@@ -376,7 +376,7 @@ Public Class clsProjectClipboard
         End Try
     End Function
     
-    Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.RemoveEventSink
+    Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.RemoveEventSink3
         Dim id As PWID.IPACTwareDescriptor
 
         RemoveEventSink3 = False
@@ -399,7 +399,7 @@ Public Class clsProjectClipboard
     ''' Replaces the clipboard content with the subtree of node. Passing Nothing only empties the
     ''' clipboard. Returns True unless an exception was reported.
     ''' </summary>
-    Public Function AddProjectNode(ByVal node As IPACTwareProjectNode) As Boolean Implements IPACTwareProject3.AddProjectNode
+    Public Function AddProjectNode(ByVal node As IPACTwareProjectNode) As Boolean Implements IPACTwareProjectInt.AddProjectNode
         Dim c1 As Integer
         Dim c2 As Integer
         Dim sink As PWID.IPACTwareProjectEvents

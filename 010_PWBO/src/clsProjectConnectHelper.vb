@@ -118,7 +118,7 @@ Friend Class clsProjectConnectHelper
 			For count = 1 To nodcol.Count
 				
 				tnode = nodcol.Item(count)
-				If ((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_SENSBYPARENT) And (tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTWARE_USECASE_WEBSITE))) Then
+				If ((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) And (tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT))) Then
 					
 					erg = False
 					Exit For
@@ -133,7 +133,7 @@ Friend Class clsProjectConnectHelper
 					' Because of the AndAlso with website support, the "Or Not website" part can
 					' never decide the result. This reduces to: website-capable and neither online
 					' nor sensed by parent.
-					If (((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_SENSBYPARENT)) Or Not tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTWARE_USECASE_WEBSITE)) AndAlso tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTWARE_USECASE_WEBSITE) Then
+					If (((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)) Or Not tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT)) AndAlso tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
 					
 					m_Col.Add(tnode, vbNullString, Nothing, Nothing)
 					End If
@@ -148,7 +148,7 @@ Friend Class clsProjectConnectHelper
 			' Stop build list on valid connected node
 
 			erg = True
-			If ((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_SENSBYPARENT) And (tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTWARE_USECASE_WEBSITE))) Then
+			If ((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) And (tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT))) Then
 				
 				erg = False
 				m_Col.Add(tnode, vbNullString, Nothing, Nothing)
@@ -161,13 +161,14 @@ Friend Class clsProjectConnectHelper
 					
 					If tnode.Parents.Count = 0 Then Exit Do
                     tnode = tnode.Parents.Item(1)
-                    If Not (((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_SENSBYPARENT)) Or Not tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTWARE_USECASE_WEBSITE)) Then Exit Do
-                    If tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTWARE_USECASE_WEBSITE) Then
+                    If Not (((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)) Or Not tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT)) Then Exit Do
+                    If tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                         m_Col.Add(tnode, vbNullString, 1, Nothing)
                     End If
 				Loop 
 				
 			End If
+			If m_ChildFlag Then AddChildsToConnect(nodcol.Item(m_NodeId), erg)
 			
 		End If
 		
@@ -197,6 +198,15 @@ Friend Class clsProjectConnectHelper
 		Return (erg And (Not m_Cancel))
     End Function
 	
+    ''' <summary>Queues, depth first, the nodes below node that support Connect and are not connected.</summary>
+    Private Sub AddChildsToConnect(ByVal node As PWID.IPACTwareProjectNode, ByRef erg As Boolean)
+        For i As Integer = 1 To node.Childs.Count
+            Dim child As PWID.IPACTwareProjectNode = node.Childs.Item(i)
+            If child.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE AndAlso child.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE AndAlso child.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then m_Col.Add(child) : erg = False
+            AddChildsToConnect(child, erg)
+        Next
+    End Sub
+
     Private Function ConnectCallbackStopValid() As Boolean
         Dim erg As Boolean
         Dim resp As PACTwareEnumMessageReturn
@@ -208,7 +218,7 @@ Friend Class clsProjectConnectHelper
 		If (m_Active) Then
 			
             resp = modMessage.ShowMessage(204, CType(292, PACTwareEnumMessageTypes), 0, "")
-			If resp = PACTwareEnumMessageReturn.PACTWARE_APPLMSGRET_YES Then erg = True
+			If resp = PACTwareEnumMessageReturn.ID_MSGRC_YES Then erg = True
 			
 			
 			If erg Then
@@ -305,7 +315,7 @@ Friend Class clsProjectConnectHelper
                         m_CurrentNode = CType(m_Col.Item(1), PWID.IPACTwareProjectNode)
                         m_Col.Remove(1)
 
-                        If (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_OFFLINE) Or (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_NOTDEFINED) Then
+                        If (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION) Or (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN) Then
 
                             node = CType(m_CurrentNode, PWID.IPACTwareProjectNodeInt)
                             node.AddEventSink(Me)
@@ -353,7 +363,7 @@ Friend Class clsProjectConnectHelper
 
     End Sub
 
-    Public Overloads Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
+    Public Overloads Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
         Try
             Call TraceIn()
 
@@ -369,45 +379,45 @@ Friend Class clsProjectConnectHelper
         End Try
     End Sub
 
-    Public Overloads Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisConnect
+    Public Overloads Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisConnect
     End Sub
 
-    Public Overloads Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
+    Public Overloads Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
     End Sub
 
-    Public Overloads Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
+    Public Overloads Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
     End Sub
 
-    Public Overloads Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
+    Public Overloads Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
         ' The result-less version of the event is treated as a successful connect.
         Me.OnConnect(nodeid, True)
     End Sub
 
-    Public Overloads Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisConnect
+    Public Overloads Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisConnect
     End Sub
 
-    Public Overloads Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
+    Public Overloads Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
     End Sub
 
-    Public Overloads Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
+    Public Overloads Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
     End Sub
 
 

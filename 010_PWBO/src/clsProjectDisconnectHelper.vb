@@ -106,9 +106,9 @@ Friend Class clsProjectDisconnectHelper
 
                 ' The whole project is queued if at least one node is connected and supports
                 ' Connect. Otherwise nothing is queued and the result is True.
-                If (childnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.Connected Or _
-                    childnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.OnlineChanged) And _
-                    childnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Connect) Then
+                If (childnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or _
+                    childnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And _
+                    childnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
 
                     success = False
                     Exit For
@@ -132,9 +132,9 @@ Friend Class clsProjectDisconnectHelper
 
             ' The given node is queued only if it is itself connected. Otherwise nothing is queued
             ' and the result is True.
-            If (node.OnlineState = PWID.PACTwareEnumNodeOnlineState.Connected Or _
-                node.OnlineState = PWID.PACTwareEnumNodeOnlineState.OnlineChanged) And _
-                node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Connect) Then
+            If (node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or _
+                node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And _
+                node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
 
                 'add
                 AddToDisconnectCol(node)
@@ -182,11 +182,11 @@ Friend Class clsProjectDisconnectHelper
     Private Sub AddToDisconnectCol(ByVal node As PWID.IPACTwareProjectNode)
 
         'if online and connected -> add to disconnect col
-        If (node.OnlineState = PWID.PACTwareEnumNodeOnlineState.Connected Or _
-            node.OnlineState = PWID.PACTwareEnumNodeOnlineState.OnlineChanged Or _
-            Not node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Connect)) Then
+        If (node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or _
+            node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or _
+            Not node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT)) Then
 
-            If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Connect) Then
+            If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                 ' Collection.Add with Before 1 needs an existing item, so the first node is added
                 ' plainly.
                 If (m_Col.Count = 0) Then
@@ -216,14 +216,14 @@ Friend Class clsProjectDisconnectHelper
 
         If m_Active Then
             Select Case ShowMessage(215, _
-                                    PWID.PACTwareEnumMessageTypes.Question Or PWID.PACTwareEnumMessageTypes.YesNoCancel Or PWID.PACTwareEnumMessageTypes.DefaultButton2, _
+                                    PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNOCANCEL Or PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, _
                                     0, _
                                     "")
-                Case PWID.PACTwareEnumMessageReturn.Yes
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES
                     cancel = True
                     m_Cancel = True
 
-                Case PWID.PACTwareEnumMessageReturn.Cancel
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_CANCEL
                     ' cancel for running operation
                     If Not m_CurrentNode Is Nothing Then
                         If CType(m_CurrentNode, PWID.IPACTwareProjectNodeInt).Cancel() Then
@@ -231,9 +231,9 @@ Friend Class clsProjectDisconnectHelper
                         End If
                     End If
 
-                Case PWID.PACTwareEnumMessageReturn.Abort, _
-                     PWID.PACTwareEnumMessageReturn.Retry, _
-                     PWID.PACTwareEnumMessageReturn.Ignore
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_ABORT, _
+                     PWID.PACTwareEnumMessageReturn.ID_MSGRC_RETRY, _
+                     PWID.PACTwareEnumMessageReturn.ID_MSGRC_IGNORE
 
             End Select
 

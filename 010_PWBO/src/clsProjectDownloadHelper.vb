@@ -190,9 +190,9 @@ Friend Class clsProjectDownloadHelper
             Dim msgid As Short = 206
 
             If ShowMessage(msgid, _
-                           PWID.PACTwareEnumMessageTypes.Question Or PWID.PACTwareEnumMessageTypes.YesNo Or PWID.PACTwareEnumMessageTypes.DefaultButton2, _
+                           PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, _
                            0, _
-                           "") = PWID.PACTwareEnumMessageReturn.Yes Then
+                           "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                 cancel = True
             End If
 
@@ -209,9 +209,9 @@ Friend Class clsProjectDownloadHelper
                     If Not cancel Then
                         msgid = 218
                         If ShowMessage(msgid, _
-                                       PWID.PACTwareEnumMessageTypes.Question Or PWID.PACTwareEnumMessageTypes.YesNo Or PWID.PACTwareEnumMessageTypes.DefaultButton2, _
+                                       PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, _
                                        0, _
-                                       "") = PWID.PACTwareEnumMessageReturn.Yes Then
+                                       "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                             cancel = True
                         End If
                     End If
@@ -234,7 +234,7 @@ Friend Class clsProjectDownloadHelper
     ''' walked. A node reached through two parents is queued twice.
     ''' </summary>
     Private Sub AddToDownloadCol(ByVal node As PWID.IPACTwareProjectNode)
-        If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Download) Then
+        If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_DOWNLOAD) Then
             m_Col.Add(node)
         End If
 
@@ -313,22 +313,6 @@ Friend Class clsProjectDownloadHelper
             End If
 
 
-            ' After the last node, project downloads are ended in reverse start order, so children
-            ' end before their parents. This also runs when the last node failed.
-            If Not m_Cancel And m_Col.Count = 0 Then
-                Dim i As Integer
-
-                ' end all prjdownload
-                For i = m_ColEndDownload.Count To 1 Step -1
-
-                    Dim projnodeint As PWID.IPACTwareProjectNodeInt
-
-                    projnodeint = m_ColEndDownload.Item(i)
-                    projnodeint.EndProjectDownload()
-
-                Next i
-            End If
-
             If (success) Then
                 success = False
 
@@ -347,13 +331,13 @@ Friend Class clsProjectDownloadHelper
 
                     ' A node that is not online needs the user's consent to connect. No ends the
                     ' whole run.
-                    If m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.Connected And _
-                       m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.OnlineChanged Then
+                    If m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE And _
+                       m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then
 
                         If ShowMessage(205, _
-                                        PWID.PACTwareEnumMessageTypes.Question Or PWID.PACTwareEnumMessageTypes.YesNo, _
+                                        PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO, _
                                         0, _
-                                        m_CurrentNode.Caption) = PWID.PACTwareEnumMessageReturn.Yes Then
+                                        m_CurrentNode.Caption) = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
 
                             ' The child flag is passed on, so children are connected too.
                             success = PWBO.Project.ConnectNode(CType(m_CurrentNode, PWID.IPACTwareDescriptor).id, m_ChildFlag)
@@ -393,6 +377,10 @@ Friend Class clsProjectDownloadHelper
             If Not success Then
                 ' clean up
                 m_Active = False
+                ' Every run end (also an early one) ends the started project downloads in reverse start order, children first.
+                For i As Integer = m_ColEndDownload.Count To 1 Step -1
+                    CType(m_ColEndDownload.Item(i), PWID.IPACTwareProjectNodeInt).EndProjectDownload()
+                Next i
 
                 If (m_Col.Count > 0) Then
                     m_Cancel = True

@@ -101,7 +101,7 @@ Public Class clsProjectNodeClipboard
 
 	Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
 		Get
-			Return PWID.PACTwareEnumObjectTyp.ProjectNode
+			Return PWID.PACTwareEnumObjectTyp.ID_PWPROJECTNODE
 		End Get
 	End Property
 #End Region
@@ -237,7 +237,7 @@ Public Class clsProjectNodeClipboard
 
 	ReadOnly Property ChangeState() As PWID.PACTwareEnumNodeChangeState Implements PWID.IPACTwareProjectNode.ChangeState
 		Get
-			Return PWID.PACTwareEnumNodeChangeState.NOTCHANGED
+			Return PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED
 		End Get
 	End Property
 
@@ -294,7 +294,7 @@ Public Class clsProjectNodeClipboard
 
 	ReadOnly Property OnlineState() As PWID.PACTwareEnumNodeOnlineState Implements PWID.IPACTwareProjectNode.OnlineState
 		Get
-			Return PWID.PACTwareEnumNodeOnlineState.OFFLINE
+			Return PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
 		End Get
 	End Property
 
@@ -450,7 +450,7 @@ Public Class clsProjectNodeClipboard
 	''' The first entry in the one-based parent collection is the parent. Nothing is returned for a
 	''' copy made without a clip parent.
 	''' </summary>
-	Public ReadOnly Property ParentNode() As PWID.IPACTwareDescriptor Implements PWID.IPACTwareProjectNodeTopology.ParentNode
+	Public ReadOnly Property ParentNode() As PWID.IPACTwareDescriptor Implements PWID.IPACTwarePersistentData.ParentNode
 		Get
 			If m_ParentsCol.Count = 0 Then
 				Return Nothing

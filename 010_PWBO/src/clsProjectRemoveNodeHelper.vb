@@ -94,7 +94,7 @@ Friend Class clsProjectRemoveNodeHelper
 				If success = False Then
 					' On a failed delete, answering Yes removes the node from the project anyway
 					' and counts it as success.
-					If ShowMessage(200, CType(PWID.PACTwareEnumMessageTypes.ErrorYesNo, PWID.PACTwareEnumMessageTypes), 0, m_CurrentNode.Caption) = PWID.PACTwareEnumMessageReturn.Yes Then
+					If ShowMessage(200, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, m_CurrentNode.Caption) = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
 						Try
 							DirectCast(PWBO.Project, PWBO.clsProject).NodeDestroyed(m_CurrentNode, True)
 						Catch ex As Exception
@@ -107,6 +107,7 @@ Friend Class clsProjectRemoveNodeHelper
 
 			' Stops at the first failure or after a No in the stop dialog; stopping clears state
 			' and closes the window.
+			If Not success Then m_Success = False
 			If blnNodesLeft = True And success = True And m_Cancel = False Then
 				RemoveNextNode()
 			Else
@@ -131,13 +132,13 @@ Friend Class clsProjectRemoveNodeHelper
 					' No allows the stop and ends the run after the current node. Cancel forces
 					' the current node out of the project and ends the run at once. Yes returns
 					' False and deletion goes on.
-					Select Case ShowMessage(207, CType(PWID.PACTwareEnumMessageTypes.WarningYesNoCancel, PWID.PACTwareEnumMessageTypes))
+					Select Case ShowMessage(207, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNOCANCEL Or PWID.PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION)
 
-						Case PWID.PACTwareEnumMessageReturn.No
+						Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_NO
 							ret = True
 							m_Cancel = True
 
-						Case PWID.PACTwareEnumMessageReturn.Cancel
+						Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_CANCEL
 
 							If m_CurrentNode Is Nothing = False Then
 								DirectCast(PWBO.Project, PWBO.clsProject).NodeDestroyed(m_CurrentNode, True)

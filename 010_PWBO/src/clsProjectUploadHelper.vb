@@ -142,7 +142,7 @@ Friend Class clsProjectUploadHelper
         If m_Active Then
             Dim node As PWID.IPACTwareProjectNodeInt
             'Stop
-            If ShowMessage(214, PWID.PACTwareEnumMessageTypes.YesNo Or PWID.PACTwareEnumMessageTypes.Question Or PWID.PACTwareEnumMessageTypes.DefaultButton2, 0, "") = PWID.PACTwareEnumMessageReturn.Yes Then
+            If ShowMessage(214, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, 0, "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                 UploadCallbackStopValid = True
             End If
             If UploadCallbackStopValid Then
@@ -152,7 +152,7 @@ Friend Class clsProjectUploadHelper
                     ' whether to stop anyway.
                     UploadCallbackStopValid = node.Cancel
                     If Not UploadCallbackStopValid Then
-                        If ShowMessage(218, PWID.PACTwareEnumMessageTypes.YesNo Or PWID.PACTwareEnumMessageTypes.Question Or PWID.PACTwareEnumMessageTypes.DefaultButton2, 0, "") = PWID.PACTwareEnumMessageReturn.Yes Then
+                        If ShowMessage(218, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, 0, "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                             UploadCallbackStopValid = True
                         End If
                     End If
@@ -177,7 +177,7 @@ Friend Class clsProjectUploadHelper
     ''' </summary>
     Private Sub AddToUploadCol(ByVal node As PWID.IPACTwareProjectNode)
         With node
-            If .CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Parameter) Then
+            If .CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_UPLOAD) Then
                 m_Col.Add(node, , , )
             End If
             Dim a As Long
@@ -255,9 +255,9 @@ Friend Class clsProjectUploadHelper
                     node = DirectCast(m_CurrentNode, PWID.IPACTwareProjectNodeInt)
                     'Adjust progressbar
                     m_Progress.SetState(m_Progress.CurrentValue + 1, m_CurrentNode.Caption)
-                    If m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.Online And _
-                        m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.OnlineNewCreated Then
-                        If ShowMessage(205, PWID.PACTwareEnumMessageTypes.YesNo Or PWID.PACTwareEnumMessageTypes.Question, 0, m_CurrentNode.Caption) = PWID.PACTwareEnumMessageReturn.Yes Then
+                    If m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE And _
+                        m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
+                        If ShowMessage(205, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION, 0, m_CurrentNode.Caption) = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                             ' The node is connected only after the user agrees; answering No
                             ' ends the whole run.
                             success = PWBO.Project.ConnectNode(DirectCast(m_CurrentNode, PWID.IPACTwareDescriptor).id, m_ChildFlag)
@@ -296,7 +296,7 @@ Friend Class clsProjectUploadHelper
 
 #Region "IPACTwareProjectNodeIntEvents"
 
-    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
         Try
             Call TraceIn()
             If Not Me.IsDisposed Then
@@ -315,27 +315,27 @@ Friend Class clsProjectUploadHelper
 
 #Region "Not handled variant"
 
-    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
         'Do nothing
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisConnect
+    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisConnect
         'Do nothing
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
         'Do nothing
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
         'Do nothing
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
         'Do nothing
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
         'Do nothing
     End Sub
 
@@ -343,39 +343,35 @@ Friend Class clsProjectUploadHelper
 
 #Region "Variant 2"
 
-    ''' <summary>
-    ''' Forwards to the two-argument OnDownload, which does nothing.
-    ''' </summary>
-    Public Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
         'OnDownload
-        OnDownload(nodeid, True)
     End Sub
 
-    Public Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
         'OnConnect
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisConnect
+    Public Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisConnect
         'OnDisconnect
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
         'OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
         'OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
         'OnTerminateApplication
     End Sub
 
     ''' <summary>
-    ''' Only the OnUpload variant carrying a result advances the queue; this one does nothing.
+    ''' The version-1 event carries no result and counts as a successful upload.
     ''' </summary>
-    Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
-        'OnUpload
+    Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
+        OnUpload(nodeid, True)
     End Sub
 
 #End Region
