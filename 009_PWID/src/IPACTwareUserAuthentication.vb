@@ -9,6 +9,6 @@ Public Interface IPACTwareUserAuthentication
     ''' <summary>
     ''' name is ByRef, so Login may replace the caller's value; the result is the granted role.
     ''' </summary>
-    Function Login(ByRef name As String, ByVal password As String, ByVal connect As String) As PACTwareEnumUserRole
+    Function Login(ByRef name As String, Optional ByVal password As String = "", Optional ByVal connect As String = "") As PACTwareEnumUserRole
     ReadOnly Property ExtendedSettings() As String
 End Interface
