@@ -8,10 +8,13 @@ runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 # The tests get a registry of their own (Mono keeps it in files).
 export MONO_REGISTRY_PATH="$(mktemp -d)"
 cd bin || exit 1
-rm -f test-results.xml
-xvfb-run -a mono "$runner" VBTests.dll CSTests.dll -noshadow -xml test-results.xml
-code=$?
-passed=$(grep -o '<assembly [^>]*' test-results.xml 2>/dev/null | grep -o ' passed="[0-9]*"' | grep -o '[0-9]*' | paste -sd+ | bc)
-failed=$(grep -o '<assembly [^>]*' test-results.xml 2>/dev/null | grep -o ' failed="[0-9]*"' | grep -o '[0-9]*' | paste -sd+ | bc)
+code=0
+for t in VBTests CSTests; do
+  rm -f $t.xml
+  # One runner a test assembly: two in one Mono process crash the runner.
+  xvfb-run -a mono "$runner" $t.dll -noshadow -xml $t.xml || code=1
+done
+passed=$(cat VBTests.xml CSTests.xml 2>/dev/null | grep -o '<assembly [^>]*' | grep -o ' passed="[0-9]*"' | grep -o '[0-9]*' | paste -sd+ | bc)
+failed=$(cat VBTests.xml CSTests.xml 2>/dev/null | grep -o '<assembly [^>]*' | grep -o ' failed="[0-9]*"' | grep -o '[0-9]*' | paste -sd+ | bc)
 echo "${passed:-0} passed, ${failed:-0} failed"
 [ "$code" = 0 ] && [ -n "$passed" ]
