@@ -120,6 +120,8 @@ Partial Friend Class clsLoadProjectPW2
 
         ' The file name goes straight into the connection string. The Jet 4.0 provider only loads
         ' in a 32-bit process.
+        ' Mono has no OleDb: a connection object built there throws again in its finalizer, ending the process.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Throw New PlatformNotSupportedException("OleDb (Microsoft.Jet.OLEDB.4.0) is not available here.")
         db = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & filename & ";")
         'Daten selektieren
         dh1 = New OleDbDataAdapter("SELECT * FROM PARAMETER ORDER BY TREELEVEL ASC", db)
@@ -227,6 +229,7 @@ Partial Friend Class clsLoadProjectPW2
                                             Case 3
                                                 '32 Bit
                                                 Dim b(4) As Byte
+                                                wert = Left(wert & ChrW(0) & ChrW(0) & ChrW(0) & ChrW(0), 4)
                                                 For b0 As Integer = 1 To 4
                                                     b(b0 - 1) = Asc(Mid(wert, b0, 1))
                                                 Next
@@ -312,7 +315,7 @@ Partial Friend Class clsLoadProjectPW2
                                 End If
                                 If ok = True Then
                                     ' The device object gets the resx as UTF-8 text.
-                                    CType(cnode.DeviceObject, IPACTwareDeviceInt).CreateNodeFromBlob(descriptor, System.Text.Encoding.UTF8.GetString((ms.ToArray)))
+                                    If Not CType(cnode.DeviceObject, IPACTwareDeviceInt).CreateNodeFromBlob(descriptor, System.Text.Encoding.UTF8.GetString((ms.ToArray))) Then found = False
                                 End If
                                 rt = True
                                 ' Ends the catalogue search for this row, so the device-name check
@@ -358,6 +361,7 @@ Partial Friend Class clsLoadProjectPW2
                                     If lrow.Item(CNODE_NAME) = "ChannelNumber" Then
                                         wert = lrow.Item("DATA")
                                         Dim b(4) As Byte
+                                        wert = Left(wert & ChrW(0) & ChrW(0) & ChrW(0) & ChrW(0), 4)
                                         For b0 As Integer = 1 To 4
                                             b(b0 - 1) = Asc(Mid(wert, b0, 1))
                                         Next
@@ -395,7 +399,7 @@ Partial Friend Class clsLoadProjectPW2
                                     For Each lrow In dr
                                         If lrow.Item(CNODE_NAME) = "PropertyBagSimple" Then
                                             wert = lrow.Item("DATA")
-                                            Dim b(Len(wert)) As Byte
+                                            Dim b(Len(wert) - 1) As Byte
                                             For b0 As Integer = 1 To Len(wert)
                                                 b(b0 - 1) = Asc(Mid(wert, b0, 1))
                                             Next
@@ -407,7 +411,7 @@ Partial Friend Class clsLoadProjectPW2
                                     Next
                                     xmlw.Generate()
                                 End Using
-                                CType(cnode.DeviceObject, IPACTwareDeviceInt).CreateNodeFromBlob(descriptor, System.Text.Encoding.UTF8.GetString((ms.ToArray)))
+                                If Not CType(cnode.DeviceObject, IPACTwareDeviceInt).CreateNodeFromBlob(descriptor, System.Text.Encoding.UTF8.GetString((ms.ToArray))) Then found = False
                                 ' Called with the GUID just written as Id, after the node was
                                 ' created from the blob.
                                 CreateChannelNodes(tmp)

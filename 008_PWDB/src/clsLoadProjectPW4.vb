@@ -94,7 +94,7 @@ Friend Class clsLoadProjectPW4
                                   Nothing, _
                                   "")
       ' A file from another creator is rejected without a message, unlike a version mismatch.
-      result = CBool(tmpstr = PWDB.id)
+      result = CBool(tmpstr = CType(PWDB, IPACTwareDescriptor).id)
     End If
 
     ' ---------------------------------------
@@ -217,7 +217,6 @@ Friend Class clsLoadProjectPW4
           nodeid = CBool(loadcol.Item(info1, False))
           If Not nodeid Then
             nodeelement = xml.GetFirstElement(CPROJ_HEAD & "/" & _
-                                            CPROJ_MAIN & "/" & _
                                             CPROJ_NODES & "/" & _
                                             CPROJ_NODE & _
                                             "[@NodeId='" & info1 & "']", _
@@ -244,6 +243,7 @@ Friend Class clsLoadProjectPW4
               info1 = xml.GetInformation(CPROJ_DATAELEMENT & "/" & _
                                          CPROJ_DATAATTRIBUTE, element, "")
               CType(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(info1)
+              loadcol.Add(CObj(True), nodename, Nothing, Nothing)
 
             Case PACTwareEnumObjectTyp.ID_PWPROJECTNODE
               nodestr = xml.GetInformation(CPROJ_NODEBASETYPE, element, "")

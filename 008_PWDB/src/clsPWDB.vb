@@ -269,7 +269,7 @@ Public Class clsPWDB
                         If m_Filename <> "" Then
                             Dim file_extend As String = clsFile.GetExtension(m_Filename)
                             ' Opening a template leaves the last project folder unchanged.
-                            If String.Compare(file_extend, "TPW") <> 0 Then
+                            If String.Compare(file_extend, "TPW", True) <> 0 Then
                                 m_LastDirectory = clsFile.GetPath(m_Filename)
                             End If
                         End If
@@ -298,9 +298,9 @@ Public Class clsPWDB
             ' back without its dot.
             Dim fileextend As String = clsFile.GetExtension(name).ToUpper
 
-            ' An empty name and the older PW and PW3 formats always go through the dialog. This
+            ' An empty name and the older PW and PW3 formats (but no "~$" safe copy) go through the dialog. This
             ' way an old-format file is saved as a new PW4 file and not overwritten.
-            If name = "" Or fileextend = "PW" Or fileextend = "PW3" Then
+            If name = "" Or ((fileextend = "PW" Or fileextend = "PW3") And Not clsFile.StripPath(name).StartsWith("~$")) Then
                 Dim fDlg = New System.Windows.Forms.SaveFileDialog
                 With fDlg
                     .Filter = "PACTware 4.x (*.PW4)|*.PW4|PACTware Template (*.TPW)|*.TPW"
@@ -346,7 +346,7 @@ Public Class clsPWDB
                 fileextend = clsFile.GetExtension(filename)
                 ' Saving a template leaves the last folder alone, so the project dialogs keep
                 ' opening in the project folder.
-                If Not (String.Compare(fileextend, "TPW") = 0) Then
+                If Not (String.Compare(fileextend, "TPW", True) = 0) Then
                     ' dont save last used path when save templates
                     m_LastDirectory = clsFile.GetPath(filename)
                 End If
@@ -633,9 +633,14 @@ Public Class clsPWDB
         End If
         ' The loader stays in m_LoadProject during the load so that CancelAction can reach it.
         ' Clearing it afterwards turns a late cancel into a no-op.
-        result = m_LoadProject.LoadProject(m_Filename, events, refid)
+        Try
+            result = m_LoadProject.LoadProject(m_Filename, events, refid)
+        Catch ex As Exception
+            ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, m_Filename & "|" & ex.Message)
+        End Try
         m_LoadProject = Nothing
         ' The caller is always told the load ended, whatever the result.
         events.OnEndAction(refid, result)
+        Return result
     End Function
 End Class

@@ -189,10 +189,10 @@ Friend Class clsSaveProject
 		' Call all objects to store their private data
 
 		If success = True Then
-			' The check ignores case. For such files the callbacks receive an empty file name.
+			' The check ignores case. Such files get no callbacks.
 			If clsFile.GetExtension(filename).ToLower(System.Globalization.CultureInfo.InvariantCulture) = "tpw" Then
-				' TPW cannot have any data file extension
-				filename = ""
+				' A template is no save of the open project: its name and changed state stay.
+				Return success
 			End If
 
 			'update the screen
