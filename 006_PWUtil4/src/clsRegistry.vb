@@ -79,6 +79,7 @@ Public Class clsRegistry
         Try
             'pick a sub key as target
             If subsection <> "" Then mainsection = mainsection & "\" & subsection
+            mainsection = System.Text.RegularExpressions.Regex.Replace(mainsection, "\\+", "\") ' a doubled separator counts once (as on Windows)
             'Tell registry you wish to open a (read only) sub key
             Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, False)
             If Not (k Is Nothing) Then
@@ -104,6 +105,7 @@ Public Class clsRegistry
             Result = False
             'pick a sub key as target
             If subsection <> "" Then mainsection = mainsection & "\" & subsection
+            mainsection = System.Text.RegularExpressions.Regex.Replace(mainsection, "\\+", "\") ' a doubled separator counts once (as on Windows)
 
             'Tell registry you wish to open a (read/write) sub key
             Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, True)
@@ -127,6 +129,7 @@ Public Class clsRegistry
             Result = False
             'pick a sub key as target
             If subsection <> "" Then mainsection = mainsection & "\" & subsection
+            mainsection = System.Text.RegularExpressions.Regex.Replace(mainsection, "\\+", "\") ' a doubled separator counts once (as on Windows)
             'Tell registry you wish to open a (read/write) sub key
             Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, True)
             If Not (k Is Nothing) Then

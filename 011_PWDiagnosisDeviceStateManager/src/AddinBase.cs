@@ -77,7 +77,7 @@ namespace PWDiagnosisDeviceStateManager
                 // checked state and action follow the window.
                 if (PwuiKernel is IPACTwareAddinKernelEvents)
                 {
-                    (PwuiKernel as IPACTwareAddinKernelEvents).OnMenuChanged(this, PACTwareEnumMenuTyp.PACTwareEnumMenuTypView);
+                    (PwuiKernel as IPACTwareAddinKernelEvents).OnMenuChanged(this, PACTwareEnumMenuTyp.ID_MENU_VIEW);
                 }
             }
         }
@@ -121,7 +121,7 @@ namespace PWDiagnosisDeviceStateManager
 
         public PACTwareEnumObjectTyp typ
         {
-            get { return PACTwareEnumObjectTyp.PACTwareEnumObjectTypTool; }
+            get { return PACTwareEnumObjectTyp.ID_PWADDIN; }
         }
 
         public string id
@@ -212,7 +212,7 @@ namespace PWDiagnosisDeviceStateManager
         /// </summary>
         public PACTwareEnumAddinTyp Typ
         {
-            get { return PACTwareEnumAddinTyp.PACTwareEnumAddinTypInternet; }
+            get { return PACTwareEnumAddinTyp.ID_ADDIN_GENERAL; }
         }
 
         /// <summary>
@@ -234,6 +234,7 @@ namespace PWDiagnosisDeviceStateManager
                 mManager.Dispose();
                 mManager = null;
             }
+            (mPWKernel as IPACTwareAction)?.RemoveEventSink(this);
 
             if (mPWProject != null)
             {
@@ -256,7 +257,7 @@ namespace PWDiagnosisDeviceStateManager
 
             try
             {
-                if ( typ == PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceTypDefault)
+                if ( typ == PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD)
                 {
                     switch ( typinfo)
                     {
@@ -311,7 +312,7 @@ namespace PWDiagnosisDeviceStateManager
             IPACTwareMenu menu = null;
 
             // Project menu
-            if (typ == PACTwareEnumMenuTyp.PACTwareEnumMenuTypProject)
+            if (typ == PACTwareEnumMenuTyp.ID_MENU_PROJECT)
             {
                 if ( mPWProject.Collection.Count > 0 )
                 {
@@ -346,12 +347,12 @@ namespace PWDiagnosisDeviceStateManager
                             // The entry is enabled only if a child is a project, or a project node
                             // that has children of its own, so that there are device states to
                             // read.
-                            if (child.Typ == PACTwareEnumProjectNodeTyp.PACTwareEnumProjectNodeTypProject)
+                            if (child.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                             {
                                 HasDeviceState = true;
                                 break;
                             }
-                            else if (child.Typ == PACTwareEnumProjectNodeTyp.PACTwareEnumProjectNodeTypProjectNode)
+                            else if (child.Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                             {
                                 if (child.Childs != null && child.Childs.Count > 0)
                                 {
@@ -368,7 +369,7 @@ namespace PWDiagnosisDeviceStateManager
                     HasDeviceState = HasDeviceState && !isDeviceStateManagerOpen;
 
                     MenuItem = new clsMenuItem(this.Name, isDeviceStateManagerOpen, HasDeviceState, null, null,
-                                                PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceTypDefault,
+                                                PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD,
                                                 CUIPWDIAGNOSTICSCANPLUGINLOAD);
                     Menu.Add(MenuItem);
                     // The clicked node becomes the root for the window that is about to open.
@@ -383,14 +384,14 @@ namespace PWDiagnosisDeviceStateManager
             }
 
             // view menu main entry
-            if (typ == PACTwareEnumMenuTyp.PACTwareEnumMenuTypView)
+            if (typ == PACTwareEnumMenuTyp.ID_MENU_VIEW)
             {
                 clsMenu    Menu = new clsMenu();
                 clsMenuItem MenuItem;
                 // When the window is open the view entry is checked and unloads the window. When
                 // it is closed the entry loads it through the view-menu id.
                 MenuItem = new clsMenuItem(this.Name, mDeviceStateManagerWndId != "", true, null, null,
-                                            PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceTypDefault,
+                                            PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD,
                                             (mDeviceStateManagerWndId != "" ? CUIPWDIAGNOSTICSCANPLUGINUNLOAD : CUIPWDIAGNOSTICSCANPLUGINLOAD_VIA_VIEW_MENU));
 
                 Menu.Add(MenuItem);
@@ -469,7 +470,7 @@ namespace PWDiagnosisDeviceStateManager
         {
             switch (typ)
             {
-                case PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceTypDefault:
+                case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD:
                     switch (typinfo)
                     {
                         // Both load ids open the same form. Unloading is not a form and is handled
@@ -479,7 +480,7 @@ namespace PWDiagnosisDeviceStateManager
                             return "PWDiagnosisDeviceStateManager.GUI.MainForm";
                     }
                     break;
-                case PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceTypInfo:
+                case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT:
                     return "PWDiagnosisDeviceStateManager.GUI.ctrlAbout";
             }
 
@@ -595,7 +596,7 @@ namespace PWDiagnosisDeviceStateManager
                 string defaulttext = "Changing the topology is not possible while reading device state from devices is in progress. Please wait until the reading of device states is completely finished or stop the reading of device states manually.";
                 string message = mMainLanguage.GetString(sectionName, keyName, defaulttext);
                 string caption = mMainLanguage.GetString(sectionName, "MessageBoxTitlePactware", "PACTware");
-                mPWUIKernel.ShowMessageBox(this, message, caption, PACTwareEnumMessageTypes.PACTwareEnumMessageTypeserror);
+                mPWUIKernel.ShowMessageBox(this, message, caption, PACTwareEnumMessageTypes.ID_MSG_CRITICAL);
             }
             return isAllowed;
         }
@@ -610,7 +611,7 @@ namespace PWDiagnosisDeviceStateManager
                 string defaulttext = "Disconnect not possible while reading device state from devices is in progress. Please stop the reading of device states manually or wait until the reading of device states is completely finished.";
                 string message = mMainLanguage.GetString(sectionName, keyName, defaulttext);
                 string caption = mMainLanguage.GetString(sectionName, "MessageBoxTitlePactware", "PACTware");
-                mPWUIKernel.ShowMessageBox(this, message, caption, PACTwareEnumMessageTypes.PACTwareEnumMessageTypeserror);
+                mPWUIKernel.ShowMessageBox(this, message, caption, PACTwareEnumMessageTypes.ID_MSG_CRITICAL);
             }
             return isAllowed;
         }
@@ -670,7 +671,7 @@ namespace PWDiagnosisDeviceStateManager
         {
             // If the stored root no longer exists in the project, it is cleared so the view falls
             // back to having no root.
-            if (this.mRootNode != null && this.mPWKernel.Project().GetProjectNode(this.mRootNode.id) == null)
+            if (this.mRootNode != null && this.mPWKernel.Project().GetProjectNode(((IPACTwareDescriptor)this.mRootNode).id) == null)
             {
                 this.mRootNode = null;
             }

@@ -70,7 +70,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
                 {
                     IPACTwareProjectNode pn = proj.Collection.Item(iCounter);
 
-                    if (pn.Typ == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice && pn is IPACTwareProjectNodeDiagnosis)
+                    if (pn.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE && pn is IPACTwareProjectNodeDiagnosis)
                     {
                         if (pn.Parents == null || pn.Parents.Count < 1)
                         {
@@ -271,7 +271,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             // Check if pn is device DTM
             if (pn != null)
             {
-                if (pn.Type == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice)
+                if (pn.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                 {
                     ArrayList usedProts = pn.GetUsedProtocols();
                     // Clearing first means a device with no matching protocol ends deselected.
@@ -315,7 +315,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             // Check if pn is device dtm
             if (pn != null)
             {
-                if (pn.Type == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice)
+                if (pn.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                 {
                     pn.NodeState = NodeState.INACTIVE;
                 }
@@ -337,31 +337,31 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             DiagnosisStatePriority retVal = DiagnosisStatePriority.NotSupported;
             switch (diagnosisState)
             {
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateNotSupported:
+                case PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED:
                     retVal = DiagnosisStatePriority.NotSupported;                    
                     break;
 
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStatePassive:
+                case PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE:
                     retVal = DiagnosisStatePriority.DiagnosisPassive;                    
                     break;
 
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateOk:
+                case PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_ACTIVE:
                     retVal = DiagnosisStatePriority.DiagnosisActive;
                     break;
 
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateMaintenanceRequired:
+                case PACTwareEnumProjectNodeDiagnosisState.MAINTENANCE_REQUIRED:
                     retVal = DiagnosisStatePriority.MaintenanceRequired;
                     break;
 
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateOutOfSpecification:
+                case PACTwareEnumProjectNodeDiagnosisState.OUT_OF_SPECIFICATION:
                     retVal = DiagnosisStatePriority.OutOfSpecification;
                     break;
 
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateCheckFunction:
+                case PACTwareEnumProjectNodeDiagnosisState.CHECK_FUNCTION:
                     retVal = DiagnosisStatePriority.CheckFunction;
                     break;
 
-                case PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateFailure:
+                case PACTwareEnumProjectNodeDiagnosisState.FAILURE:
                     retVal = DiagnosisStatePriority.Failure;
                     break;
 
@@ -383,7 +383,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             // Check if pn is device DTM
             if (pn != null)
             {
-                if (pn.Type == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice)
+                if (pn.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                 {
                     pn.AddNodeEventSink(this);
                     pn.NodeStateChanged += new Node.NodeStateChangedHandler(RefreshGUI);
@@ -471,7 +471,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             // Only device nodes reach the screen, and nothing happens while no handler is
             // attached.
             if (n != null
-                && n.Type == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice
+                && n.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE
                 && DoRefreshEvent != null)
             {
                 DoRefreshEvent(n, isCalledByDiagnosisUpdateEvent);
@@ -547,7 +547,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
         /// </summary>
         public string id { get { if (string.IsNullOrEmpty(mIPACTwareDescriptor_id)) mIPACTwareDescriptor_id = Guid.NewGuid().ToString("B").ToUpper(); return mIPACTwareDescriptor_id; } }
 
-        public PWID.PACTwareEnumObjectTyp typ { get { return PWID.PACTwareEnumObjectTyp.PACTwareObjectTypNode; } }
+        public PWID.PACTwareEnumObjectTyp typ { get { return PWID.PACTwareEnumObjectTyp.ID_OTHERS; } }
 
         public string version
         {
@@ -722,7 +722,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             {
                 if (IsProjectNodeAlive((Node)pn))
                 {
-                    if (pn.Type == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice)
+                    if (pn.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                     {
                         if (pn.Selected)
                         {

@@ -67,7 +67,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             set 
             {
                 // Field device nodes can never be selected; setting them is ignored without error.
-                if (Type != PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypFieldDevice)
+                if (Type != PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                 {
                     if (mSelected != value)
                     {
@@ -145,7 +145,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             {
                 bool isDeviceDtmNode = false;
 
-                if (Type == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypDevice)
+                if (Type == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                 {
                         isDeviceDtmNode = true;
                 }
@@ -179,7 +179,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
         {
             get 
             {
-                PACTwareEnumProjectNodeDiagnosisState diagState = PACTwareEnumProjectNodeDiagnosisState.PACTwareProjectNodeDiagnosisStateNotSupported;
+                PACTwareEnumProjectNodeDiagnosisState diagState = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
                 IPACTwareProjectNodeDiagnosis pnDiag = mProjectNode as IPACTwareProjectNodeDiagnosis;
                 if (pnDiag != null)
                 {
@@ -296,7 +296,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
                     parent = mProjectNode.Parents.Item(1); // is HOST if devDtm is pasted into PACTware root node
                     
                     // this's not a real hostPC differenziating by PWNodeClassId so we need to go deeper ...
-                    if (parent.Typ == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypFieldDevice)
+                    if (parent.Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                     {
                         parent = parent.Parents.Item(1);
                     }
@@ -362,7 +362,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             get { return "4.1.0.41"; }
         }
 
-        public PWID.PACTwareEnumObjectTyp typ { get { return PWID.PACTwareEnumObjectTyp.PACTwareObjectTypNode; } }
+        public PWID.PACTwareEnumObjectTyp typ { get { return PWID.PACTwareEnumObjectTyp.ID_OTHERS; } }
 
         /// <summary>
         /// Descriptor id built from the wrapped project node id; it differs from ID, which is the

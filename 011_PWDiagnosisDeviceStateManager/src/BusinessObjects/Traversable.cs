@@ -71,7 +71,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             {
                 mIsCurrentlyScanned = value;
                 string logMessage = string.Format("Property IsCurrentlyScanned set to '{0}' for DSM node '{1}'.", value, mName);
-                GlobalVariables.PWLogger.Add(null, null, PACTwareEnumLogTyp.PACTwareLogTypInfo, logMessage); 
+                GlobalVariables.PWLogger.Add(null, null, PACTwareEnumLogTyp.ID_LOG_DEBUG, logMessage); 
             }
         }
 
@@ -91,7 +91,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
                 for (int i = 1; i <= count; i++)
                 {
                     IPACTwareProjectNode child = pn.Childs.Item(i);
-                    if (child is IPACTwareProjectNodeDiagnosis || child.Typ == PACTwareEnumProjectNodeTyp.PACTwareProjectNodeTypFieldDevice)
+                    if (child is IPACTwareProjectNodeDiagnosis || child.Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                     {
                         mChilds.Add(new Node(child));
                     }

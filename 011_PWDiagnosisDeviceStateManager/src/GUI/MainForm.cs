@@ -910,7 +910,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     this.fgTree.SetCellImage(0, this.fgTree.Cols[this.mSortColumnName].Index, this.fgTree.Glyphs[glyph]);
                 }
             } catch(Exception ex) {
-                (GlobalVariables.PWErrorHandler as IPACTwareLog).Add(this, PACTwareEnumLogTyp.TYPE_ERR, "Error occurred while trying to load sort settings for Diagnosis state view!" + Environment.NewLine + ex.ToString());
+                (GlobalVariables.PWErrorHandler as IPACTwareLog).Add(this, PACTwareEnumLogTyp.ID_LOG_ERROR, "Error occurred while trying to load sort settings for Diagnosis state view!" + Environment.NewLine + ex.ToString());
                 this.mSortColumnName = String.Empty;
                 this.mSortOrder = SortFlags.Ascending;
             }
@@ -1277,14 +1277,14 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             // Only TYP_NODE entries get a row of their own. Children of other entries are added at
             // the same level, so non-node layers flatten into their parent's level.
             if(n != null && 
-               n.Type == PACTwareEnumProjectNodeTyp.TYP_NODE) {
+               n.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
                 Node rowNode = this.InsertNode(t, this.fgTree.Rows.Count, level);
                 this.FillColumns(rowNode.Row, t);
             }
             if(t.Childs != null && t.Childs.Length > 0) {
                 for(int i = 0; i < t.Childs.Length; i++) {
                     if(n != null && 
-                       n.Type == PACTwareEnumProjectNodeTyp.TYP_NODE) {
+                       n.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
                         this.ShowTree((Traversable)t.Childs[i], this.fgTree.Rows.Count, level + 1);
                     } else {
                         this.ShowTree((Traversable)t.Childs[i], this.fgTree.Rows.Count, level);
@@ -1377,7 +1377,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 }
             } catch(Exception e) {
                 msg = string.Format("Error occurred while trying to display updated diagnosis state for DTM '{0}'.", n.ProjectNode.Caption);
-                (GlobalVariables.PWErrorHandler as IPACTwareLog3).Add(this.mAddinBase, null, PACTwareEnumLogTyp.TYPE_ERR, msg + Environment.NewLine + e.ToString());
+                (GlobalVariables.PWErrorHandler as IPACTwareLog3).Add(this.mAddinBase, null, PACTwareEnumLogTyp.ID_LOG_ERROR, msg + Environment.NewLine + e.ToString());
                 GlobalVariables.PWErrorHandler.Add(this.mAddinBase, msg);
             }
         }
@@ -1450,7 +1450,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         private bool CheckFailureAvailable(PWDiagnosisDeviceStateManager.BusinessObjects.Node node) {
             bool failureAvailable;
             failureAvailable = false;
-            if(node.DiagnosisState == PACTwareEnumProjectNodeDiagnosisState.FAULT) {
+            if(node.DiagnosisState == PACTwareEnumProjectNodeDiagnosisState.FAILURE) {
                 failureAvailable = true;
             }
             return failureAvailable;
@@ -1496,16 +1496,16 @@ namespace PWDiagnosisDeviceStateManager.GUI {
 
         private void SetOnlineState(Row r, PACTwareEnumNodeOnlineState onlineState) {
             switch(onlineState) {
-                case PACTwareEnumNodeOnlineState.CONNECTED_OFFLINE:
+                case PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE:
                     this.fgTree.SetCellImage(r.Index, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, this.mImageList.Images[mStateConnectedOffline]);
                     break;
-                case PACTwareEnumNodeOnlineState.CONNECTED_ONLINE:
+                case PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE:
                     this.fgTree.SetCellImage(r.Index, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, this.mImageList.Images[mStateConnectedOnline]);
                     break;
-                case PACTwareEnumNodeOnlineState.NOT_CONNECTED:
+                case PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION:
                     this.fgTree.SetCellImage(r.Index, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, this.mImageList.Images[mStateNoConnection]);
                     break;
-                case PACTwareEnumNodeOnlineState.UNKNOWN:
+                case PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN:
                     this.fgTree.SetCellImage(r.Index, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, this.mImageList.Images[mStateUnknown]);
                     break;
                 default:
@@ -1551,8 +1551,8 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     (this.mAddinBase.PWBO as IPACTwareDiagnosis).CancelDiagnosisUpdate();
                 }
             } catch(Exception ex) {
-                GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.TYPE_ERR, ex.ToString());
-                (this.mAddinBase.PwuiKernel as IPACTwareDiagnosis).CancelDiagnosisUpdate();
+                GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, ex.ToString());
+                (this.mAddinBase.PWBO as IPACTwareDiagnosis).CancelDiagnosisUpdate();
             }
         }
 
@@ -1636,8 +1636,8 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     (this.mAddinBase.PWBO as IPACTwareDiagnosis).CancelDiagnosisUpdate();
                 }
             } catch(Exception ex) {
-                GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.TYPE_ERR, ex.ToString());
-                (this.mAddinBase.PwuiKernel as IPACTwareDiagnosis).CancelDiagnosisUpdate();
+                GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, ex.ToString());
+                (this.mAddinBase.PWBO as IPACTwareDiagnosis).CancelDiagnosisUpdate();
             }
         }
 
@@ -1731,12 +1731,12 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             if(this.mStateViewAddin == null) {
                 string message = mAddinBase.MainLanguage.GetString("MainForm", "DSVAddinNotLoaded", "The add-in \"Device state view\" is currently not loaded. Please use the Add-in manager to load this add-in!");
                 string caption = mAddinBase.MainLanguage.GetString("MainForm", "DSVAddinNotLoadedTitle", "Add-in \"Device state view\" is not loaded");
-                this.mAddinBase.PwuiKernel.ShowMessageBox(this, message, caption, PACTwareEnumMessageTypes.ICON_INFORMATION);
+                this.mAddinBase.PwuiKernel.ShowMessageBox(this, message, caption, PACTwareEnumMessageTypes.ID_MSG_INFORMATION);
             }
             if(this.mStateViewAddin != null &&
                this.mAddinBase != null &&
                this.mAddinBase.PwuiKernel != null) {
-                this.mAddinBase.PwuiKernel.ShowWindow(this.mStateViewAddin, PACTwareEnumUserinterfaceType.TYPE_WINDOW, "###DiagnosisSTATEVIEWLOAD###");
+                this.mAddinBase.PwuiKernel.ShowWindow(this.mStateViewAddin, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "###DiagnosisSTATEVIEWLOAD###");
             }
         }
 
@@ -1899,7 +1899,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         void IPACTwareProjectNodeEvents3.OnAddress(IPACTwareDescriptor descriptor, string oldaddress, string newaddress) {
             IPACTwareProjectNode projectNode = descriptor as IPACTwareProjectNode;
             if(projectNode != null &&
-               projectNode.Typ == PACTwareEnumProjectNodeTyp.TYP_NODE) {
+               projectNode.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
                 this.UpdateProjectNodeAddress(projectNode, newaddress);
             }
         }
@@ -1911,7 +1911,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         void IPACTwareProjectNodeEvents3.OnSetTagname(IPACTwareDescriptor descriptor, string oldtagname, string newtagname, bool success) {
             IPACTwareProjectNode projectNode = descriptor as IPACTwareProjectNode;
             if(projectNode != null &&
-               projectNode.Typ == PACTwareEnumProjectNodeTyp.TYP_NODE) {
+               projectNode.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
                 this.UpdateProjectNodeTagname(projectNode, newtagname);
             }
         }
@@ -1936,14 +1936,14 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     if(node != null) {
                         string text;
                         text = String.Format("Style of DSM node '{0}' before changing it is '{1}' (Details: bool IsCurrentlyScanned={2}; ProjectNode OnlineState={3})", projnode.Tagname, r.Style.Name, node.IsCurrentlyScanned, projnode.OnlineState);
-                        GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.TYPE_INFO, text);
+                        GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.ID_LOG_DEBUG, text);
 
                         // The row style follows the online state. A connected row is bold and a
                         // row being scanned takes the scan style. The online-state cell gets its
                         // own icon, plus a numeric ONLINESTATE_SORT value that is used for
                         // sorting.
                         switch(projnode.OnlineState) {
-                            case PACTwareEnumNodeOnlineState.CONNECTED_OFFLINE:
+                            case PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE:
                                 if(node.IsCurrentlyScanned) {
                                     r.Style = this.fgTree.Styles[CSTYLE_SCAN_HIGHLIGHT];
                                 } else {
@@ -1953,7 +1953,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                                 this.fgTree.SetCellImage(rowIndex, i, this.mImageList.Images[mStateConnectedOffline]);
                                 this.fgTree[rowIndex, Columns.ONLINESTATE_SORT.ToString()] = mStateConnectedOffline;
                                 break;
-                            case PACTwareEnumNodeOnlineState.CONNECTED_ONLINE:
+                            case PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE:
                                 if(node.IsCurrentlyScanned) {
                                     r.Style = this.fgTree.Styles[CSTYLE_SCAN_HIGHLIGHT];
                                 } else {
@@ -1963,7 +1963,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                                 this.fgTree.SetCellImage(rowIndex, i, this.mImageList.Images[mStateConnectedOnline]);
                                 this.fgTree[rowIndex, Columns.ONLINESTATE_SORT.ToString()] = mStateConnectedOnline;
                                 break;
-                            case PACTwareEnumNodeOnlineState.NOT_CONNECTED:
+                            case PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION:
                                 r.Style = this.fgTree.Styles[CSTYLE_NORMAL];
                                 cr.Style = this.fgTree.Styles[CSTYLE_NORMAL];
                                 this.fgTree.SetCellImage(rowIndex, i, this.mImageList.Images[mStateNoConnection]);
@@ -1985,14 +1985,14 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                         tempStyle.ImageAlign = ImageAlignEnum.CenterCenter;
                         cr.Style = tempStyle;
                         text = String.Format("Style of DSM node '{0}' after changing it is '{1}' (Details: bool IsCurrentlyScanned={2}; ProjectNode OnlineState={3})", projnode.Tagname, r.Style.Name, node.IsCurrentlyScanned, projnode.OnlineState);
-                        GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.TYPE_INFO, text);
+                        GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.ID_LOG_DEBUG, text);
                     } else {
                         string errMsg = string.Format("Could not find DSM node associated to project node '{0}'. Row style could not be set for this node.", projnode.Tagname);
-                        GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.TYPE_ERR, errMsg);
+                        GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, errMsg);
                     }
                 } else {
                     string errMsg = string.Format("Could not find row for project node '{0}'", projnode.Tagname);
-                    GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.TYPE_ERR, errMsg);
+                    GlobalVariables.PWLogger.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, errMsg);
                 }
                 modDebug.TraceOut();
             }
@@ -2094,7 +2094,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                         // replaces every DSM node object.
                         PWDiagnosisDeviceStateManager.BusinessObjects.Node selDsmNode = mManager.GetNode(nodeIdToSelect);
                         if(selDsmNode != null)
-                            selDsmNode.Selected = false;
+                            selDsmNode.Selected = true;
                     }
                 } finally {
                     this.Cursor = Cursors.Default;
@@ -2171,7 +2171,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     }
                     if(dsmNode != null &&
                        dsmNode.ProjectNode != null &&
-                       dsmNode.ProjectNode.Typ == PACTwareEnumProjectNodeTyp.TYP_NODE) {
+                       dsmNode.ProjectNode.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
                         flexGrid.Rows[i].Node.Sort(order, sortCol, sortCol);
                     }
                 }
@@ -2207,7 +2207,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         private void EditNode(int row) {
             PWDiagnosisDeviceStateManager.BusinessObjects.Node n = (fgTree.Rows[row].UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node);
             if(n != null) {
-                (this.mAddinBase.PwuiKernel as IPACTwareUIKernelAction).DoProjectNodeAction(n.ProjectNode, PACTwareEnumUserinterfaceType.TYPE_VIEWDEVICE, "");
+                (this.mAddinBase.PwuiKernel as IPACTwareUIKernelAction).DoProjectNodeAction(n.ProjectNode, PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, "");
             }
         }
 
@@ -2215,7 +2215,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             if(this.mLastClickedRowIndex > 0) {
                 PWDiagnosisDeviceStateManager.BusinessObjects.Node nodeToProces = (fgTree.Rows[this.mLastClickedRowIndex].UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node);
                 if(nodeToProces != null) {
-                    (this.mAddinBase.PwuiKernel as IPACTwareUIKernelAction).DoProjectNodeAction(nodeToProces.ProjectNode, PACTwareEnumUserinterfaceType.TYPE_VIEWDEVICE, "");
+                    (this.mAddinBase.PwuiKernel as IPACTwareUIKernelAction).DoProjectNodeAction(nodeToProces.ProjectNode, PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, "");
                 }
             }
         }
