@@ -81,7 +81,7 @@ Partial Class ctrlUserLogin
         Me.txtPassword.Cursor = System.Windows.Forms.Cursors.IBeam
         Me.txtPassword.ForeColor = System.Drawing.SystemColors.WindowText
         Me.txtPassword.Location = New System.Drawing.Point(148, 32)
-        Me.txtPassword.MaxLength = 8
+        Me.txtPassword.MaxLength = 100
         Me.txtPassword.Name = "txtPassword"
         Me.txtPassword.PasswordChar = Global.Microsoft.VisualBasic.ChrW(42)
         Me.txtPassword.RightToLeft = System.Windows.Forms.RightToLeft.No

@@ -66,7 +66,7 @@ Public Class clsAddin
                 ' The typinfo is the marker, a "|" and the error id. GetUserInterfaceProgId
                 ' matches this marker to pick ctrlErrorMsg, so the two strings must stay
                 ' identical.
-                m_PWUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PACTUIT_ErrorMessage, "####ERRORMESSAGE####|" & id)
+                m_PWUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "####ERRORMESSAGE####|" & id)
             End If
             TraceOut()
         Catch ex As Exception
@@ -108,7 +108,7 @@ Public Class clsAddin
     End Sub
 
     'PROPERTIES
-    Public Overrides ReadOnly Property IPACTwareInfomation_Name() As String Implements IPACTwareInfomation.Name
+    Public Overrides ReadOnly Property IPACTwareInfomation_Name() As String
         Get
             Return m_NameStr
         End Get
@@ -119,7 +119,7 @@ Public Class clsAddin
         Try
             TraceIn()
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.PACTUIT_ErrorMessage
+                Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     str1 = typinfo
                     str1 = clsStringUtil.NextString(str1, "|")
                     Select Case str1
@@ -128,7 +128,7 @@ Public Class clsAddin
                         Case "####ERRORMESSAGE####"
                             returnvalue = "ctrlErrorMsg"
                     End Select
-                Case PACTwareEnumUserinterfaceType.PACTUIT_About
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
                     returnvalue = "ctrlAbout"
             End Select
             TraceOut()
@@ -143,24 +143,24 @@ Public Class clsAddin
     ''' </summary>
     Private m_ShowErrorsFlag As Boolean = True
 
-    Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String Implements IPACTwareDescriptor.id
+    Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
             Return "{D9A8E21A-4043-49a9-86BC-2F14FBB2EA4D}"
         End Get
     End Property
-    Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+    Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PWID.PACTwareEnumObjectTyp.PACTOT_ADDIN
+            Return PWID.PACTwareEnumObjectTyp.ID_PWADDIN
         End Get
     End Property
     Private m_NameStr As String
 
-    Public Function GetMenu(ByVal typ As PWID.PACTwareEnumMenuTyp, ByVal node As PWID.IPACTwareProjectNode) As PWID.IPACTwareMenu Implements IPACTwareControlInformation.GetMenu
+    Public Function GetMenu(ByVal typ As PWID.PACTwareEnumMenuTyp, ByVal node As PWID.IPACTwareProjectNode) As PWID.IPACTwareMenu Implements IPACTwareAddinKernel.GetMenu
         Return Nothing
     End Function
 
     'METHODS
-    Public Function Initialise(ByVal kernel As IPACTwareUIKernel) As Boolean Implements IPACTwareInitialise.Initialise
+    Public Function Initialise(ByVal kernel As IPACTwareUIKernel) As Boolean Implements IPACTwareAddinKernel.Initialise
         Dim result As Boolean = False
         Try
             TraceIn()
@@ -197,7 +197,7 @@ Public Class clsAddin
         Return result
     End Function
 
-    Public Function Unload() As Boolean Implements IPACTwareInitialise.Unload
+    Public Function Unload() As Boolean Implements IPACTwareAddinKernel.Unload
         Dim result As Boolean = False
         Try
             TraceIn()
@@ -217,7 +217,7 @@ Public Class clsAddin
         Return result
     End Function
 
-    Public Property Language() As Integer Implements IPACTwareInitialise.Language
+    Public Property Language() As Integer Implements IPACTwareAddinKernel.Language
         Get
             Return m_MainLanguage.SelectedLCID
         End Get
@@ -226,8 +226,8 @@ Public Class clsAddin
             SetLanguage()
         End Set
     End Property
-    Public Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareControlInformation.StartApplication
-        Dim result As Boolean = False
+    Public Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareAddinKernel.StartApplication
+        Dim result As String = ""
         Try
             TraceIn()
             TraceOut()
@@ -238,7 +238,7 @@ Public Class clsAddin
         Return result
     End Function
 
-    Public Function TerminateApplication(ByVal refid As String) As Boolean Implements IPACTwareControlInformation.TerminateApplication
+    Public Function TerminateApplication(ByVal refid As String) As Boolean Implements IPACTwareAddinKernel.TerminateApplication
         Dim result As Boolean = False
         Try
             TraceIn()
@@ -252,7 +252,7 @@ Public Class clsAddin
 
     Public ReadOnly Property Typ() As PWID.PACTwareEnumAddinTyp Implements IPACTwareAddinKernel.Typ
         Get
-            Return PWID.PACTwareEnumAddinTyp.PACTADT_Invisible
+            Return PWID.PACTwareEnumAddinTyp.ID_ADDIN_GENERAL
         End Get
     End Property
 
@@ -268,7 +268,7 @@ Public Class clsAddin
                 Dim err As PWID.IPACTwareErrorDescriptor
                 Dim source As String
                 Dim ignore As String
-                err = PWBOError.get_ErrorItem(id)
+                err = PWBOError.ErrorItem(id)
                 If Not err Is Nothing Then
                     ignore = ""
 

@@ -1,6 +1,9 @@
 Imports Xunit
 Imports PWUtil4
 
+' The parts keep module globals (kernel, log, error handler): tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class PWUtil4Tests
     <Fact>
     Public Sub FilePathsSplitOnBothSeparators()
