@@ -5,8 +5,8 @@ cd "$(dirname "$0")" || exit 1
 export MONO_IOMAP=all
 dotnet build Program.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-# The tests get a registry of their own (Mono keeps it in files).
-export MONO_REGISTRY_PATH="$(mktemp -d)"
+# The tests get a registry of their own (Mono keeps HKLM in MONO_REGISTRY_PATH, HKCU under HOME).
+export MONO_REGISTRY_PATH="$(mktemp -d)" HOME="$(mktemp -d)"
 cd bin || exit 1
 code=0
 for t in VBTests CSTests; do

@@ -12,6 +12,6 @@ namespace PWDiagnosisData
         /// implement the error handler interface, and every catch block here calls it without a
         /// null check.
         /// </summary>
-        public static IQuaneVelErrorHandler PWErrorHandler = null;
+        public static IPACTwareErrorHandler PWErrorHandler = null;
     }
 }

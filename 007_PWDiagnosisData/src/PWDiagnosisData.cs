@@ -4,37 +4,37 @@ namespace PWDiagnosisData
     using C1.Data;
     using PWID;
     using PWUtil4;
-    using PWDiagnosisData.PWDiagnosisScan;
+    using global::PWDiagnosisData.PWDiagnosisScan;
 
     /// <summary>
     /// Thin facade that forwards the diagnosis data interfaces to a DiagnosisDataManager created in
     /// Initialize.
     /// </summary>
-    public class PWDiagnosisData : IQuaneVelDiagnosisData, IQuaneVelDiagnosisData2
+    public class PWDiagnosisData : IPACTwareDiagnosisData, IPACTwareDiagnosisData2
     {
         private DiagnosisDataManager mDiagnosisDataManager;
 
-        #region IQuaneVelDiagnosisData Members
+        #region IPACTwareDiagnosisData Members
 
         /// <summary>
         /// Initialize must run before any other member, because the forwarding members use the
         /// manager without a null check.
         /// </summary>
-        bool IQuaneVelDiagnosisData.Initialize(IQuaneVelKernel pwbo, IQuaneVelGUIThreadInvoker guiThreadInvoker)
+        bool IPACTwareDiagnosisData.Initialize(IPACTwareKernel pwbo, IPACTwareGUIThreadInvoker guiThreadInvoker)
         {
             // The "as" cast yields null when the kernel lacks the interface, which leaves error
             // reporting without a handler.
-            GlobalVariables.PWErrorHandler = pwbo as IQuaneVelErrorHandler;
+            GlobalVariables.PWErrorHandler = pwbo as IPACTwareErrorHandler;
 
             // The kernel is cast to the diagnosis interface; if that yields null, the manager
             // constructor fails on the event subscription and reports through the handler set
             // above.
-            mDiagnosisDataManager = new DiagnosisDataManager(pwbo as IQuaneVelDiagnosis, guiThreadInvoker);
+            mDiagnosisDataManager = new DiagnosisDataManager(pwbo as IPACTwareDiagnosis, guiThreadInvoker);
 
             return true;
         }
 
-        object IQuaneVelDiagnosisData.CurrentStateDataView
+        object IPACTwareDiagnosisData.CurrentStateDataView
         {
             get
             {
@@ -42,7 +42,7 @@ namespace PWDiagnosisData
             }
         }
 
-        object IQuaneVelDiagnosisData.HistoryStateDataView
+        object IPACTwareDiagnosisData.HistoryStateDataView
         {
             get
             {
@@ -50,7 +50,7 @@ namespace PWDiagnosisData
             }
         }
 
-        void IQuaneVelDiagnosisData.EnableGuiThreadAccess(object control)
+        void IPACTwareDiagnosisData.EnableGuiThreadAccess(object control)
         {
             // A non-control argument becomes null, which has the same effect as disabling GUI
             // thread access.
@@ -58,12 +58,12 @@ namespace PWDiagnosisData
             mDiagnosisDataManager.ControlToAccessGuiThread = ControlToAccessGuiThreadA;
         }
 
-        void IQuaneVelDiagnosisData.DisableGuiThreadAccess()
+        void IPACTwareDiagnosisData.DisableGuiThreadAccess()
         {
             mDiagnosisDataManager.DisableGuiThreadAccess();
         }
 
-        bool IQuaneVelDiagnosisData.SetRowFilter(string tableName, string conditionText, bool showOnlyLastState)
+        bool IPACTwareDiagnosisData.SetRowFilter(string tableName, string conditionText, bool showOnlyLastState)
         {
             bool RetValue = false;
 
@@ -73,23 +73,23 @@ namespace PWDiagnosisData
           
         }
 
-        void IQuaneVelDiagnosisData.ExportToCsv(string fullFileName, bool includeHeaderRow)
+        void IPACTwareDiagnosisData.ExportToCsv(string fullFileName, bool includeHeaderRow)
         {
             mDiagnosisDataManager.ExportToCsv(fullFileName, includeHeaderRow);
         }
-        void IQuaneVelDiagnosisData.ImportFromCsv(string fullFileName)
+        void IPACTwareDiagnosisData.ImportFromCsv(string fullFileName)
         {
             mDiagnosisDataManager.ImportFromCsv(fullFileName);
         }
 
-        void IQuaneVelDiagnosisData.Clear(string tableName)
+        void IPACTwareDiagnosisData.Clear(string tableName)
         {
             mDiagnosisDataManager.Clear(tableName);
         }
 
         #endregion
 
-        #region IQuaneVelDiagnosisData2 Members
+        #region IPACTwareDiagnosisData2 Members
 
         /// <summary>
         /// Without a manager the current time is returned, the same fallback the manager uses when

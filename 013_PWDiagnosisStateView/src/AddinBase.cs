@@ -101,7 +101,7 @@ namespace PWDiagnosisStateView
                 // keeps its previous state.
                 if (this.mPWPOUIKernel is IPACTwareAddinKernelEvents)
                 {
-                    ((IPACTwareAddinKernelEvents)this.mPWPOUIKernel).OnMenuChanged(this, PACTwareEnumMenuTyp.View);
+                    ((IPACTwareAddinKernelEvents)this.mPWPOUIKernel).OnMenuChanged(this, PACTwareEnumMenuTyp.ID_MENU_VIEW);
                 }
                 modDebug.TraceOut();
             }
@@ -146,7 +146,7 @@ namespace PWDiagnosisStateView
 
         public override PACTwareEnumObjectTyp IPACTwareDescriptor_typ
         {
-            get { return PACTwareEnumObjectTyp.USERINTERFACE; }
+            get { return PACTwareEnumObjectTyp.ID_PWUSERINTERFACE; }
         }
 
         public override string IPACTwareDescriptor_id
@@ -208,7 +208,7 @@ namespace PWDiagnosisStateView
         {
             get
             {
-                return PACTwareEnumAddinTyp.ATNormal;
+                return PACTwareEnumAddinTyp.ID_ADDIN_GENERAL;
             }
         }
 
@@ -287,7 +287,7 @@ namespace PWDiagnosisStateView
 
             switch (typ)
             {
-                case PACTwareEnumUserinterfaceType.VIEW:
+                case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD:
                     switch (typinfo)
                     {
                         case CUIDiagnosisSTATEVIEWUNLOAD:
@@ -331,7 +331,7 @@ namespace PWDiagnosisStateView
 
             switch (typ)
             {
-                case PACTwareEnumMenuTyp.View:
+                case PACTwareEnumMenuTyp.ID_MENU_VIEW:
                     menu = new clsMenu();
                     // Checked while a window is open. Choosing the entry then sends the close
                     // token, otherwise the open token.
@@ -340,7 +340,7 @@ namespace PWDiagnosisStateView
                                            true, 
                                            null,
                                            null,
-                                           PACTwareEnumUserinterfaceType.VIEW,
+                                           PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD,
                                            this.mDiagnosisStateViewWndId != "" ? AddinBase.CUIDiagnosisSTATEVIEWUNLOAD : AddinBase.CUIDiagnosisSTATEVIEWLOAD);
                     menu.Add(item);
                     break;
@@ -416,7 +416,7 @@ namespace PWDiagnosisStateView
 
             switch (typ)
             {
-                case PACTwareEnumUserinterfaceType.VIEW:
+                case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD:
                     switch (typinfo)
                     {
                         case CUIDiagnosisSTATEVIEWLOAD:
@@ -424,7 +424,7 @@ namespace PWDiagnosisStateView
                             break;
                     }
                     break;
-                case PACTwareEnumUserinterfaceType.ABOUT:
+                case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT:
                     functionReturnValue = "PWDiagnosisStateView.GUI.ctrlAbout";
                     break;
             }
@@ -447,7 +447,7 @@ namespace PWDiagnosisStateView
 
             if (clsRegistry.GetSettingExt(clsRegistry.CREGPATHUSER, clsPACTware.CSETTINGSUSER, clsPACTware.CSETTINGSITEMVIEW2, "0").Trim() == "1")
             {
-                this.mPWPOUIKernel.ShowWindow(this, PACTwareEnumUserinterfaceType.VIEW, CUIDiagnosisSTATEVIEWLOAD);
+                this.mPWPOUIKernel.ShowWindow(this, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, CUIDiagnosisSTATEVIEWLOAD);
             }
 
             modDebug.TraceOut();

@@ -15,7 +15,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
     /// <summary>
     /// Delegate for creating the entries in the current state data set
     /// </summary>
-    internal delegate void UpdateDataSetDelegate(C1.Data.C1DataSet dataSet, IQuaneVelProjectNodeDiagnosis diagnosisNode);
+    internal delegate void UpdateDataSetDelegate(C1.Data.C1DataSet dataSet, IPACTwareProjectNodeDiagnosis diagnosisNode);
 
     /// <summary>
     /// Working class behind PWDiagnosisData.
@@ -25,7 +25,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
         #region Member-Variablen
 
         // Controlling:
-        private IQuaneVelDiagnosis mPWBO = null;
+        private IPACTwareDiagnosis mPWBO = null;
         /// <summary>
         /// Serializes export, clear and live updates, which all read or change the current-state
         /// table and the last-state cache.
@@ -51,7 +51,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
         private C1SchemaDef mHistoryStateSchemaDef;
 
         // Invoking the QuaneVel GUI thread
-        private IQuaneVelGUIThreadInvoker mGuiThreadInvoker = null;
+        private IPACTwareGUIThreadInvoker mGuiThreadInvoker = null;
 
         // Remember last state for each project node:
         private Dictionary<string, C1DataRow> mLastDiagnosisStates = new Dictionary<string, C1DataRow>();
@@ -80,7 +80,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
             InitializeComponent();
         }
 
-        public DiagnosisDataManager(IQuaneVelDiagnosis pwbo, IQuaneVelGUIThreadInvoker guiThreadInvoker)
+        public DiagnosisDataManager(IPACTwareDiagnosis pwbo, IPACTwareGUIThreadInvoker guiThreadInvoker)
             : this()
         {
             try
@@ -347,9 +347,9 @@ namespace PWDiagnosisData.PWDiagnosisScan
 
                             foreach (DataField field in mCurrentStateDataSet.Tables["CurrentDiagnosisStateTable"].Fields)
                             {
-                                // Values are written by ToString in the current culture with no
-                                // quoting, so a value holding a comma moves all later columns.
-                                stringBuilderForCsvConversion.Append(delimiter).Append(row[field.Name]);
+                                // Values are written by ToString in the current culture, quoted
+                                // ("" inside), so a value holding a comma stays in its column.
+                                stringBuilderForCsvConversion.Append(delimiter).Append('"').Append(Convert.ToString(row[field.Name]).Replace("\"", "\"\"")).Append('"');
                                 delimiter = separator;
                             }
 
@@ -412,7 +412,8 @@ namespace PWDiagnosisData.PWDiagnosisScan
                         {
                             // Columns by position: 0 serial, 1 timestamp, 2 tag, 3 address, 4
                             // status, 5 device type, 6 node id.
-                            row = inputLine.Split(separator);
+                            row = System.Text.RegularExpressions.Regex.Split(inputLine, ",(?=(?:[^\"]*\"[^\"]*\")*[^\"]*$)");
+                            for (int i = 0; i < row.Length; i++) if (row[i].StartsWith("\"")) row[i] = row[i].Substring(1, row[i].Length - 2).Replace("\"\"", "\"");
 
                             newRow = this.mHistoryStateDataSet.TableViews["HistoryDiagnosisStateTable"].AddNew();
                             // A bad value or a short line throws and stops the import; rows added
@@ -627,7 +628,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
         /// Returns true for an unknown node and false if the check itself fails, so an error drops
         /// the update instead of adding a row.
         /// </summary>
-        private bool CheckIfStatusHasChanged(string projectNodeId, QuaneVelEnumProjectNodeDiagnosisState projectNodeDiagnosisState)
+        private bool CheckIfStatusHasChanged(string projectNodeId, PACTwareEnumProjectNodeDiagnosisState projectNodeDiagnosisState)
         {
             bool RetVal = true;
 
@@ -665,7 +666,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
         /// GUI thread.
         /// </summary>
         private void UpdateDataSet(
-            C1DataSet dataSet, IQuaneVelProjectNodeDiagnosis diagnosisNode)
+            C1DataSet dataSet, IPACTwareProjectNodeDiagnosis diagnosisNode)
         {
             // The lock is also taken by Export and Clear; the GUI thread running this can wait
             // here while an export runs.
@@ -674,8 +675,8 @@ namespace PWDiagnosisData.PWDiagnosisScan
                 
                 try
                 {
-                    // Get IQuaneVelDescriptor and node class:
-                    IQuaneVelDescriptor tagV2 = diagnosisNode as IQuaneVelDescriptor;
+                    // Get IPACTwareDescriptor and node class:
+                    IPACTwareDescriptor tagV2 = diagnosisNode as IPACTwareDescriptor;
                     if (tagV2 != null)
                     {
                         // Repeated reports of the same state for a node add no new row; only
@@ -684,15 +685,15 @@ namespace PWDiagnosisData.PWDiagnosisScan
 
                         if (statusHasChanged)
                         {
-                            IQuaneVelProjectNode node = diagnosisNode as IQuaneVelProjectNode;
-                            IQuaneVelProjectNode3 node3 = diagnosisNode as IQuaneVelProjectNode3;
+                            IPACTwareProjectNode node = diagnosisNode as IPACTwareProjectNode;
+                            IPACTwareProjectNode3 node3 = diagnosisNode as IPACTwareProjectNode3;
                             // Recast from the project node interface so the id written below comes
                             // from the same object as the tag and name.
-                            tagV2 = node as IQuaneVelDescriptor;
+                            tagV2 = node as IPACTwareDescriptor;
 
                             if (node != null && node3 != null && tagV2 != null)
                             {
-                                IQuaneVelCatalogueNode template = node.CatalogueObject;
+                                IPACTwareCatalogueNode template = node.CatalogueObject;
 
                                 if (template != null)
                                 {

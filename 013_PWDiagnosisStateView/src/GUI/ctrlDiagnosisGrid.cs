@@ -964,7 +964,7 @@ namespace PWDiagnosisStateView.GUI
             IPACTwareProjectNode projectNode = GetProjectNode(row);
             if( projectNode != null )
             {
-                ((IPACTwareUIKernelAction)m_Source.PwuiKernel).DoProjectNodeAction(projectNode, PACTwareEnumUserinterfaceType.DevicePropertyEditDlg, "");
+                ((IPACTwareUIKernelAction)m_Source.PwuiKernel).DoProjectNodeAction(projectNode, PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, "");
             }
         }
         
@@ -1111,9 +1111,6 @@ namespace PWDiagnosisStateView.GUI
             PerformFiltering();
         }
 
-        /// <summary>
-        /// The not-supported box is not copied into the result.
-        /// </summary>
         public FilterSettings GetCurrentFilterSettings()
         {
             FilterSettings filterSettings = new FilterSettings();
@@ -1128,6 +1125,7 @@ namespace PWDiagnosisStateView.GUI
             filterSettings.StateOutOfSpecChecked = mCheckBoxOutOfSpec.Checked;
             filterSettings.StateMaintenanceChecked = mCheckBoxMaintenance.Checked;
             filterSettings.StateFailureChecked = mCheckBoxFailure.Checked;
+            filterSettings.StateNotSupportedChecked = mCheckBoxNotSupported.Checked;
 
             return filterSettings;
         }

@@ -26,8 +26,8 @@ namespace PWDiagnosisStateView.GUI
     public class ctrlDiagnosisStateView : ctrlPWBase
     {
 
-        private const string c_RegKeyUserSettings = "Software\\QuaneVel\\QuaneVel 4.0\\Settings";
-        private const string c_RegKeyAddinSettings = "Software\\QuaneVel\\QuaneVel 4.0\\PWADDIN";
+        private const string c_RegKeyUserSettings = clsRegistry.CREGPATHUSER + "Settings";
+        private const string c_RegKeyAddinSettings = clsRegistry.CREGPATHUSER + "PWADDIN";
         private const string c_SubKeyName = "{4CAF0B76-D1B3-4cca-B66A-752B598BAB0A}";
         private const string c_Grid_Col_Name_Serial_No = "Serial No";
         private const string c_Grid_UUID_CurrentStatus = "{020AE088-141E-4666-99BB-D9084C239A0E}";
@@ -37,10 +37,10 @@ namespace PWDiagnosisStateView.GUI
         private string mFileDialogDefaultExt = "csv";
         private String mFileDialogLastSelecetedDirectory;
 
-        private IQuaneVelWindow m_PWWindow;
-        private IQuaneVelControlEvents m_PWEvent;
-        private IQuaneVelDiagnosisData mPWDiagnosisData;
-        private IQuaneVelDiagnosis mPWBODiagnosis;
+        private IPACTwareWindow m_PWWindow;
+        private IPACTwareControlEvents m_PWEvent;
+        private IPACTwareDiagnosisData mPWDiagnosisData;
+        private IPACTwareDiagnosis mPWBODiagnosis;
         private AddinBase m_Source;
         private Manager mManager;
         private clsControlLanguageHelper m_Language;
@@ -314,7 +314,7 @@ namespace PWDiagnosisStateView.GUI
             }
             catch (Exception ex)
             {
-                ((IQuaneVelLog)GlobalVariables.PWErrorHandler).Add(this, QuaneVelEnumLogTyp.erros, "Error occurred while trying to load sort settings for Diagnosis state view!" + Environment.NewLine + ex.ToString());
+                ((IPACTwareLog)GlobalVariables.PWErrorHandler).Add(this, PACTwareEnumLogTyp.ID_LOG_ERROR, "Error occurred while trying to load sort settings for Diagnosis state view!" + Environment.NewLine + ex.ToString());
                 // The fallback values are set after the error is logged, but the Sort call above
                 // is skipped, so this grid stays unsorted until the next sort.
                 grid.CurrentSortColumnName = c_Grid_Col_Name_Serial_No;
@@ -451,9 +451,9 @@ namespace PWDiagnosisStateView.GUI
 
 
 
-        #region IQuaneVel methods
+        #region IPACTware methods
 
-        public override string IQuaneVelDescriptor_id
+        public override string IPACTwareDescriptor_id
         {
             get
             {
@@ -461,7 +461,7 @@ namespace PWDiagnosisStateView.GUI
             }
         }
 
-        public override Icon IQuaneVelInfomation_Icon
+        public override Icon IPACTwareInfomation_Icon
         {
             get
             {
@@ -475,31 +475,31 @@ namespace PWDiagnosisStateView.GUI
         /// the current state page. The refresh handler is attached last, so loading the settings
         /// cannot switch tabs.
         /// </summary>
-        public override Boolean IQuaneVelControl_Initialise(IQuaneVelControlEvents eventsink, IQuaneVelDescriptor srcobj, QuaneVelEnumUserinterfaceType typ, String typinfo)
+        public override Boolean IPACTwareControl_Initialise(IPACTwareControlEvents eventsink, IPACTwareDescriptor srcobj, PACTwareEnumUserinterfaceType typ, String typinfo)
         {
             Boolean result = false;
             modDebug.TraceIn();
 
-            base.IQuaneVelControl_Initialise(eventsink, srcobj, typ, typinfo);
+            base.IPACTwareControl_Initialise(eventsink, srcobj, typ, typinfo);
 
             m_PWEvent = eventsink;
-            m_PWWindow = (IQuaneVelWindow)eventsink;
+            m_PWWindow = (IPACTwareWindow)eventsink;
 
             m_Source = (AddinBase)srcobj;
             // Registers this window's id with the add-in. Unload clears it to an empty string.
-            m_Source.DiagnosisStateViewWndId = ((IQuaneVelDescriptor)m_PWWindow).id;
+            m_Source.DiagnosisStateViewWndId = ((IPACTwareDescriptor)m_PWWindow).id;
 
             mManager = m_Source.Manager;
 
-            mPWBODiagnosis = m_Source.PWBO as IQuaneVelDiagnosis;
+            mPWBODiagnosis = m_Source.PWBO as IPACTwareDiagnosis;
             mPWDiagnosisData = mPWBODiagnosis.PWDiagnosisData;
             // Lets the diagnosis data reach the GUI thread through this control. Unload calls
             // DisableGuiThreadAccess to undo it.
             mPWDiagnosisData.EnableGuiThreadAccess(this);
 
-            this.mGridCurrentState.IQuaneVelControl_Initialise(eventsink, srcobj, typ, typinfo);
+            this.mGridCurrentState.IPACTwareControl_Initialise(eventsink, srcobj, typ, typinfo);
             this.mGridCurrentState.SetDataSource(mManager.CurrentStateDataView);
-            this.mGridHistory.IQuaneVelControl_Initialise(eventsink, srcobj, typ, typinfo);
+            this.mGridHistory.IPACTwareControl_Initialise(eventsink, srcobj, typ, typinfo);
             this.mGridHistory.SetDataSource(mManager.HistoryStateDataView);
 
             m_Language = new clsControlLanguageHelper(m_Source.MainLanguage, this, null);
@@ -536,7 +536,7 @@ namespace PWDiagnosisStateView.GUI
         /// Filter settings are stored on the add-in before any fields are cleared, so a later
         /// Initialise can restore them from the grids' Load events.
         /// </summary>
-        public override Boolean IQuaneVelControl_Unload()
+        public override Boolean IPACTwareControl_Unload()
         {
             Boolean result = false;
 
@@ -577,8 +577,8 @@ namespace PWDiagnosisStateView.GUI
 
                 mGridCurrentState.FlexGrid.AfterDataRefresh -= new ListChangedEventHandler(FlexGrid_AfterDataRefresh);
 
-                this.mGridCurrentState.IQuaneVelControl_Unload();
-                this.mGridHistory.IQuaneVelControl_Unload();
+                this.mGridCurrentState.IPACTwareControl_Unload();
+                this.mGridHistory.IPACTwareControl_Unload();
 
                 m_PWEvent = null;
                 m_PWWindow = null;
@@ -611,22 +611,20 @@ namespace PWDiagnosisStateView.GUI
         }
 
         /// <summary>
-        /// Both registry keys are written from the grid that is on screen, so the current state key
-        /// and the history key get the same layout and sort.
+        /// Each grid's layout and sort is written under its own registry key.
         /// </summary>
         private void SaveGridLayout()
         {
-            SaveGridLayout(c_Grid_UUID_CurrentStatus);
-            SaveGridLayout(c_Grid_UUID_History);
+            SaveGridLayout(c_Grid_UUID_CurrentStatus, mGridCurrentState);
+            SaveGridLayout(c_Grid_UUID_History, mGridHistory);
         }
 
 
-        private void SaveGridLayout(string controlUUID)
+        private void SaveGridLayout(string controlUUID, ctrlDiagnosisGrid grid)
         {
             string col_infos;
             Int32 _loop = 0;
-            C1FlexGrid fg = CurrentlyDisplayedFlexGrid;
-            ctrlDiagnosisGrid grid = CurrentlyDisplayedGrid;
+            C1FlexGrid fg = grid.FlexGrid;
 
             if (fg != null)
             {
@@ -649,7 +647,7 @@ namespace PWDiagnosisStateView.GUI
         /// Prefers the add-in's main language when there is one. Setting the language changes the
         /// add-in's language, the texts of this panel and both grids.
         /// </summary>
-        public override int IQuaneVelControl_Language
+        public override int IPACTwareControl_Language
         {
             get
             {
@@ -657,12 +655,12 @@ namespace PWDiagnosisStateView.GUI
                 {
                     return m_Source.MainLanguage.SelectedLCID;
                 }
-                return base.IQuaneVelControl_Language;
+                return base.IPACTwareControl_Language;
             }
             set
             {
                 modDebug.TraceIn();
-                base.IQuaneVelControl_Language = value;
+                base.IPACTwareControl_Language = value;
                 if (m_Source != null && m_Source.MainLanguage != null)
                 {
                     m_Source.MainLanguage.SetLanguageLcid(value, false);
@@ -671,11 +669,11 @@ namespace PWDiagnosisStateView.GUI
 
                 if (mGridCurrentState != null)
                 {
-                    this.mGridCurrentState.IQuaneVelControl_Language = value;
+                    this.mGridCurrentState.IPACTwareControl_Language = value;
                 }
                 if (mGridHistory != null)
                 {
-                    this.mGridHistory.IQuaneVelControl_Language = value;
+                    this.mGridHistory.IPACTwareControl_Language = value;
                 }
 
                 modDebug.TraceOut();
@@ -946,7 +944,7 @@ namespace PWDiagnosisStateView.GUI
             // mGridCurrentState
             // 
             this.mGridCurrentState.Dock = System.Windows.Forms.DockStyle.Fill;
-            this.mGridCurrentState.IQuaneVelControl_Language = 0;
+            this.mGridCurrentState.IPACTwareControl_Language = 0;
             this.mGridCurrentState.Location = new System.Drawing.Point(0, 0);
             this.mGridCurrentState.Name = "mGridCurrentState";
             this.mGridCurrentState.Size = new System.Drawing.Size(654, 198);
@@ -975,7 +973,7 @@ namespace PWDiagnosisStateView.GUI
             // mGridHistory
             // 
             this.mGridHistory.Dock = System.Windows.Forms.DockStyle.Fill;
-            this.mGridHistory.IQuaneVelControl_Language = 0;
+            this.mGridHistory.IPACTwareControl_Language = 0;
             this.mGridHistory.Location = new System.Drawing.Point(0, 0);
             this.mGridHistory.Name = "mGridHistory";
             this.mGridHistory.Size = new System.Drawing.Size(654, 201);
