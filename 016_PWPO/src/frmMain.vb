@@ -1,0 +1,535 @@
+Imports System.Reflection
+
+''' <summary>
+''' The main window and UI kernel: project tree, device catalogue, menus; shows the parts' windows,
+''' message boxes and progress windows; holds the add-ins and the program parameters.
+''' </summary>
+Public Class frmMain : Inherits Form
+    Implements IPACTwareUIKernel, IPACTwareUIKernel3, IPACTwareUIKernelAction, IPACTwareWindowCollection, IPACTwareGUIThreadInvoker,
+        IPACTwareProgramParameter, IPACTwareAddinCollection, IPACTwareAsyncActionEvents, IPACTwareDescriptor, IPACTwareProjectEvents, IPACTwareActionEvents
+
+    Friend k As IPACTwareKernel, Act As IPACTwareAction
+    Private m_Lang As Integer = &H407, m_Run As AsyncRun, m_Dirty, m_Exit As Boolean
+    Private ReadOnly m_Ui As New List(Of IPACTwareUIKernelEvents), m_Ui3 As New List(Of IPACTwareUIKernelEvents3)
+    Private ReadOnly m_Par As New List(Of IPACTwareProgramParameterEvents), m_ColS As New List(Of IPACTwareWindowCollectionEvents)
+    Private ReadOnly m_Wnds As New List(Of Wnd), m_Addins As New Dictionary(Of String, IPACTwareAddinKernel)(StringComparer.OrdinalIgnoreCase)
+    Private m_Xml As String = "<PACTware xmlns=""urn:pwpo-parameter""><Parameters><ShowDialogOnDeviceError showDialogOnDeviceError=""1""/>" &
+        "<DiagnosisScanTimeout diagnosisScanTimeout=""15000""/><UseDTMMemoryManagement useDTMMemoryManagement=""0""/>" &
+        "<UseExternalCatalogScanner useExternalCatalogScanner=""0""/></Parameters></PACTware>"
+    Private ReadOnly tv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False}
+    Private ReadOnly lv As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False}
+    Private ReadOnly mb As New MenuStrip, stUser As New ToolStripStatusLabel, mView, mProj, mLang As ToolStripMenuItem
+
+    Public Sub New()
+        IsMdiContainer = True : Size = New Size(1000, 700)
+        Dim sp As New SplitContainer With {.Dock = DockStyle.Left, .Width = 300, .Orientation = Orientation.Horizontal}, st As New StatusStrip
+        sp.Panel1.Controls.Add(tv) : sp.Panel2.Controls.Add(lv) : st.Items.Add(stUser)
+        lv.Columns.Add("Device", 170) : lv.Columns.Add("Vendor", 110)
+        Controls.Add(sp) : Controls.Add(st) : Controls.Add(mb) : MainMenuStrip = mb : sp.SplitterDistance = sp.Height \ 2
+        Dim f = Top("&File"), d = Top("&Device")
+        Itm(f, "&New", Sub() Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
+        Itm(f, "&Open...", Sub() Act.OpenProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
+        Itm(f, "&Save", Sub() Act.SaveProject(k.Project.Name))
+        Itm(f, "Save &as...", Sub() Act.SaveProject(""))
+        Itm(f, "Open &template...", Sub() Act.OpenTemplate(PACTwareEnumSaveMode.ID_SAVE_ASK))
+        Itm(f, "Save t&emplate...", Sub() Act.SaveTemplate())
+        Itm(f, "S&can device catalogue", Sub() Act.ScanDeviceCatalogue())
+        Itm(f, "E&xit", AddressOf Close)
+        Itm(d, "&Add", Sub() If k.SelectedCatalogueNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), "", IdOf(k.SelectedCatalogueNode), NewId()))
+        Dv(d, "&Remove", Sub(n) k.Project.RemoveProjectNode(IdOf(n), NewId()))
+        Dv(d, "&Connect", Sub(n) k.Project.ConnectNode(IdOf(n), False))
+        Dv(d, "&Disconnect", Sub(n) k.Project.DisconnectNode(IdOf(n)))
+        Dv(d, "&Upload from device", Sub(n) k.Project.UploadNode(IdOf(n), False))
+        Dv(d, "Down&load to device", Sub(n) k.Project.DownloadNode(IdOf(n), False))
+        Dv(d, "&Parameter", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, ""))
+        Dv(d, "Pr&operties", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, ""))
+        Dv(d, "Cop&y", Sub(n) CType(k.Clipboard, IPACTwareProjectInt).AddProjectNode(n))
+        Itm(d, "&Paste", Sub() If k.SelectedClipboardNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), IdOf(k.SelectedClipboardNode), "", NewId()))
+        mView = Top("&View") : mProj = Top("&Project") : mLang = Top("&Language")
+        AddHandler mView.DropDownOpening, Sub() AddinMenu(mView.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_VIEW, Nothing)
+        AddHandler mProj.DropDownOpening, Sub() AddinMenu(mProj.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_PROJECT, k.SelectedProjectNode)
+        AddHandler tv.AfterSelect, Sub(s, e) k.SelectedProjectNode = TryCast(e.Node.Tag, IPACTwareProjectNode)
+        AddHandler tv.NodeMouseClick, Sub(s, e) If e.Button = MouseButtons.Right AndAlso e.Node.Tag IsNot Nothing Then tv.SelectedNode = e.Node : ShowDeviceMenu(CType(e.Node.Tag, IPACTwareProjectNode))
+        AddHandler lv.SelectedIndexChanged, Sub() If lv.SelectedItems.Count > 0 Then k.SelectedCatalogueNode = CType(lv.SelectedItems(0).Tag, IPACTwareCatalogueNode)
+    End Sub
+
+    ''' <summary>After the kernel's Initialise: event sinks, add-ins, languages, views; /PROJECT=file opens a project.</summary>
+    Friend Sub Start()
+        Act = CType(k, IPACTwareAction)
+        k.Project.AddEventSink(Me) : Act.AddEventSink(Me)
+        stUser.Text = k.UserName & " (" & Mid(k.UserRole.ToString(), 9) & ")"
+        Dim r = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG & "PWADDIN")
+        For Each s In If(r Is Nothing, New String() {}, r.GetSubKeyNames())
+            Try
+                Dim a = TryCast(LoadObj("PWADDIN\" & s, GetType(IPACTwareAddinKernel)), IPACTwareAddinKernel)
+                If a IsNot Nothing AndAlso a.Initialise(Me) Then m_Addins(If(TryCast(a, IPACTwareDescriptor)?.id, s)) = a
+            Catch ex As Exception
+                Console.Error.WriteLine(s & ": " & ex.ToString())
+            End Try
+        Next
+        Dim lng As New clsLanguage(New clsPACTware, "PWBOLNG", "", "GER", "Deutsch", &H407)
+        For i = 0 To lng.LanguageCount - 1
+            Dim lcid = lng.GetLanguageLcid(i)
+            With Itm(mLang, lng.Name(i), Sub() SetLanguage(lcid))
+                .Tag = lcid : .Checked = (lcid = m_Lang)
+            End With
+        Next
+        AddinMenu(mView.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_VIEW, Nothing) : AddinMenu(mProj.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_PROJECT, Nothing)
+        RefreshTree() : RefreshCat()
+        Raise(m_Ui, Sub(s) s.OnInitialisedFinished())
+        Dim prj = Array.Find(Environment.GetCommandLineArgs(), Function(a) a.StartsWith("/PROJECT=", StringComparison.OrdinalIgnoreCase))
+        If prj IsNot Nothing Then AddHandler Shown, Sub() Act.OpenProject(prj.Substring(9), PACTwareEnumSaveMode.ID_SAVE_NO)
+    End Sub
+
+    ''' <summary>Exit: unload the project (asks to save; cancel keeps the program), add-ins, windows, kernel.</summary>
+    Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
+        If Not m_Exit Then
+            e.Cancel = True
+            If Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK) Then
+                For Each a In m_Addins.Values.ToArray()
+                    a.Unload()
+                Next
+                m_Addins.Clear()
+                For Each w In m_Wnds.ToArray()
+                    w.Unload()
+                Next
+                CType(k, IPACTwareKernelInt).Terminate()
+                m_Exit = True
+                BeginInvoke(New MethodInvoker(AddressOf Close))
+            End If
+        End If
+        MyBase.OnFormClosing(e)
+    End Sub
+
+    Private Sub SetLanguage(lcid As Integer)
+        m_Lang = lcid : CType(k, IPACTwareKernelInt).Language = lcid
+        For Each a In m_Addins.Values
+            a.Language = lcid
+        Next
+        For Each w In m_Wnds
+            w.Language = lcid
+        Next
+        For Each m As ToolStripMenuItem In mLang.DropDownItems
+            m.Checked = (m.Tag IsNot Nothing AndAlso CInt(m.Tag) = lcid)
+        Next
+    End Sub
+
+#Region "Views and menus"
+    Private Function Top(t As String) As ToolStripMenuItem
+        Top = New ToolStripMenuItem(t)
+        mb.Items.Add(Top)
+    End Function
+
+    Private Function Itm(m As ToolStripMenuItem, t As String, a As Action) As ToolStripMenuItem
+        Return CType(m.DropDownItems.Add(t, Nothing, Sub() a()), ToolStripMenuItem)
+    End Function
+
+    ''' <summary>A Device menu command on the selected project node.</summary>
+    Private Sub Dv(m As ToolStripMenuItem, t As String, a As Action(Of IPACTwareProjectNode))
+        Itm(m, t, Sub() If k.SelectedProjectNode IsNot Nothing Then a(k.SelectedProjectNode))
+    End Sub
+
+    Private Function SelId() As String
+        Return If(k.SelectedProjectNode Is Nothing, "", IdOf(k.SelectedProjectNode))
+    End Function
+
+    ''' <summary>Adds a part's menu (Parent = nesting, caption "-" = separator); a click raises OnShowDeviceMenu(seq) and runs the item.</summary>
+    Private Sub AddMenu(items As ToolStripItemCollection, m As IPACTwareMenu, run As Action(Of IPACTwareMenuItem), Optional seq As String = "")
+        Dim map As New Dictionary(Of IPACTwareMenuItem, ToolStripMenuItem)
+        For i = 1 To CInt(If(m Is Nothing, 0, m.Count))
+            Dim it = m.Item(i), p As ToolStripMenuItem = Nothing, dest = If(it.Parent IsNot Nothing AndAlso map.TryGetValue(it.Parent, p), p.DropDownItems, items)
+            If it.Caption = "-" Then
+                dest.Add(New ToolStripSeparator)
+            Else
+                Dim mi As New ToolStripMenuItem(it.Caption, If(it.Icon Is Nothing, Nothing, it.Icon.ToBitmap())) With {.Enabled = it.Enabled, .Checked = it.Checked}
+                AddHandler mi.Click, Sub()
+                                         If mi.DropDownItems.Count > 0 Then Return
+                                         If seq <> "" Then Raise(m_Ui, Sub(s) s.OnShowDeviceMenu(seq, it))
+                                         run(it)
+                                     End Sub
+                map(it) = mi : dest.Add(mi)
+            End If
+        Next
+    End Sub
+
+    Private Sub AddinMenu(items As ToolStripItemCollection, t As PACTwareEnumMenuTyp, n As IPACTwareProjectNode, Optional seq As String = "")
+        If seq = "" Then items.Clear()
+        For Each a In m_Addins.Values
+            Try
+                AddMenu(items, a.GetMenu(t, n), Sub(it) RunAddin(a, it), seq)
+            Catch ex As Exception
+                Console.Error.WriteLine(ex.ToString())
+            End Try
+        Next
+        If items.Count = 0 Then items.Add("(none)").Enabled = False
+    End Sub
+
+    Private Sub RunAddin(a As IPACTwareAddinKernel, it As IPACTwareMenuItem)
+        a.StartApplication(it.UiTyp, it.UiTypInfo)
+        If TypeOf a Is IPACTwareControlInformation Then ShowWindow(CType(a, IPACTwareDescriptor), it.UiTyp, it.UiTypInfo)
+    End Sub
+
+    Private Sub Upd()
+        If m_Dirty OrElse m_Exit Then Return
+        m_Dirty = True
+        BeginInvoke(New MethodInvoker(AddressOf RefreshTree))
+    End Sub
+
+    Private Sub RefreshTree()
+        m_Dirty = False
+        Dim p = k.Project(), col = p.Collection, map As New Dictionary(Of String, TreeNode)(StringComparer.OrdinalIgnoreCase), t As TreeNode = Nothing
+        Text = If(p.Name = "", "(new project)", p.Name) & If(p.Changed, " *", "")
+        tv.BeginUpdate() : tv.Nodes.Clear()
+        Dim root = tv.Nodes.Add(If(p.Name = "", "Project", IO.Path.GetFileName(p.Name)))
+        For i = 1 To col.Count
+            map(IdOf(col.Item(i))) = New TreeNode(col.Item(i).Caption) With {.Tag = col.Item(i)}
+        Next
+        For i = 1 To col.Count
+            Dim n = col.Item(i), pa = If(n.Parents Is Nothing OrElse n.Parents.Count = 0, Nothing, n.Parents.Item(1))
+            If pa IsNot Nothing AndAlso map.TryGetValue(IdOf(pa), t) Then t.Nodes.Add(map(IdOf(n))) Else root.Nodes.Add(map(IdOf(n)))
+        Next
+        tv.ExpandAll() : tv.EndUpdate()
+        If k.SelectedProjectNode IsNot Nothing AndAlso map.TryGetValue(IdOf(k.SelectedProjectNode), t) Then tv.SelectedNode = t
+    End Sub
+
+    Private Sub RefreshCat()
+        Dim c = k.Catalogue()
+        lv.BeginUpdate() : lv.Items.Clear()
+        For i = 1 To If(c Is Nothing, 0, c.Count)
+            If c.Item(i).Visible Then lv.Items.Add(New ListViewItem({c.Item(i).Name, c.Item(i).Vendor}) With {.Tag = c.Item(i)})
+        Next
+        lv.EndUpdate()
+    End Sub
+
+    ''' <summary>Makes the control a part names through IPACTwareControlInformation ("[file|][Namespace.]Class").</summary>
+    Private Function MakeCtrl(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As IPACTwareControl
+        Dim p As String = CType(src, IPACTwareControlInformation).GetUserInterfaceProgId(uityp, typinfo), asm = src.GetType().Assembly
+        If p = "" Then Return Nothing
+        If InStr(p, "|") > 0 Then asm = Assembly.LoadFrom(Replace(Split(p, "|")(0), PWPATH, AppPath())) : p = Split(p, "|")(1)
+        Dim t = If(asm.GetType(If(InStr(p, ".") > 0, p, asm.GetName.Name & "." & p)), Array.Find(asm.GetTypes(), Function(x) x.Name = p))
+        Return If(t Is Nothing, Nothing, TryCast(Activator.CreateInstance(t), IPACTwareControl))
+    End Function
+#End Region
+
+#Region "Windows"
+    Private Function NewWnd(src As IPACTwareDescriptor, typ As PACTwareEnumWindowTyp, uityp As PACTwareEnumUserinterfaceType, typinfo As String, c As IPACTwareControl, title As String) As Wnd
+        Dim w As New Wnd(Me, src, typ, uityp, typinfo, c) With {.Text = title}
+        m_Wnds.Add(w)
+        Raise(m_ColS, Sub(s) s.OnAdd(w.id))
+        If TypeOf src Is IPACTwareWindowEvents Then w.AddEventSink(CType(src, IPACTwareWindowEvents))
+        Return w
+    End Function
+
+    Friend Sub Removed(w As Wnd)
+        If m_Wnds.Remove(w) Then Raise(m_ColS, Sub(s) s.OnRemove(w.id))
+    End Sub
+
+    ''' <summary>Opens src's control in a window (MDI child, or modal until closed); returns the window id.</summary>
+    Private Function Open(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String, modal As Boolean) As String
+        Dim a As New AllowArgs(src, uityp, typinfo)
+        If modal Then RaiseEvent ShowModalWindowAllowed(Me, a) Else RaiseEvent ShowWindowAllowed(Me, a)
+        If Not a.Allowed Then Return ""
+        Dim c = MakeCtrl(src, uityp, typinfo)
+        If c Is Nothing Then Return ""
+        Dim w = NewWnd(src, If(modal, PACTwareEnumWindowTyp.ID_WINDOW_MODAL, PACTwareEnumWindowTyp.ID_WINDOW_MDI), uityp, typinfo, c, ""), ok As Boolean
+        Try
+            ok = c.Initialise(w, src, uityp, typinfo)
+        Finally
+            If Not ok Then Removed(w) : w.Dispose()
+        End Try
+        If Not ok Then Return ""
+        w.Language = m_Lang
+        If modal Then
+            AddHandler w.Shown, Sub() Raise(m_Ui, Sub(s) s.OnShowModalWindow(w.id, w))
+            RunModal(w)
+        Else
+            AddHandler w.Shown, Sub() Raise(m_Ui, Sub(s) s.OnShowWindow(w.id, w))
+            w.MdiParent = Me : w.Show()
+        End If
+        Return w.id
+    End Function
+
+    Private Sub RunModal(w As Wnd)
+        If Visible Then w.ShowDialog(Me) Else w.ShowDialog()
+        Removed(w) : w.Dispose()
+    End Sub
+
+    Public ReadOnly Property Count As Integer Implements IPACTwareWindowCollection.Count
+        Get
+            Return m_Wnds.Count
+        End Get
+    End Property
+
+    ''' <summary>By 1-based number or by id (case-insensitive); Nothing if not there.</summary>
+    Public Function Item(index As Object) As IPACTwareWindow Implements IPACTwareWindowCollection.Item
+        If TypeOf index Is String Then Return m_Wnds.Find(Function(w) String.Equals(w.id, CStr(index), StringComparison.OrdinalIgnoreCase))
+        Dim i = CInt(index)
+        Return If(i >= 1 AndAlso i <= m_Wnds.Count, m_Wnds(i - 1), Nothing)
+    End Function
+
+    Public Function AddEventSink(sink As IPACTwareWindowCollectionEvents) As Boolean Implements IPACTwareWindowCollection.AddEventSink
+        Return AddTo(m_ColS, sink)
+    End Function
+
+    Public Function RemoveEventSink(sink As IPACTwareWindowCollectionEvents) As Boolean Implements IPACTwareWindowCollection.RemoveEventSink
+        Return m_ColS.Remove(sink)
+    End Function
+#End Region
+
+#Region "IPACTwareUIKernel, IPACTwareUIKernel3, IPACTwareUIKernelAction"
+    Public Event ShowWindowAllowed As ShowWindowAllowedEventHandler Implements IPACTwareUIKernel.ShowWindowAllowed
+    Public Event ShowModalWindowAllowed As ShowWindowAllowedEventHandler Implements IPACTwareUIKernel.ShowModalWindowAllowed
+    Public Event ShowNonModalProgressWindowAllowed As ShowNonModalProgressWindowEventHandler Implements IPACTwareUIKernel.ShowNonModalProgressWindowAllowed
+    Public Event ShowMessageBoxAllowed As ShowMessageBoxAllowedEventHandler Implements IPACTwareUIKernel.ShowMessageBoxAllowed
+    Public Event OnExchangeProjectNode As OnExchangeProjectNodeEventHandler Implements IPACTwareUIKernelAction.OnExchangeProjectNode
+
+    Friend Shared Function AddTo(Of T)(l As List(Of T), sink As T) As Boolean
+        If sink Is Nothing OrElse l.Contains(sink) Then Return False
+        l.Add(sink)
+        Return True
+    End Function
+
+    Private Shared Sub Raise(Of T)(l As List(Of T), a As Action(Of T))
+        For Each s In l.ToArray()
+            a(s)
+        Next
+    End Sub
+
+    Public Function AddEventSink(sink As IPACTwareUIKernelEvents) As Boolean Implements IPACTwareUIKernel.AddEventSink
+        Return AddTo(m_Ui, sink)
+    End Function
+
+    Public Function RemoveEventSink(sink As IPACTwareUIKernelEvents) As Boolean Implements IPACTwareUIKernel.RemoveEventSink
+        Return m_Ui.Remove(sink)
+    End Function
+
+    Public Function AddEventSink3(sink As IPACTwareUIKernelEvents3) As Boolean Implements IPACTwareUIKernel3.AddEventSink3
+        Return AddTo(m_Ui3, sink)
+    End Function
+
+    Public Function RemoveEventSink3(sink As IPACTwareUIKernelEvents3) As Boolean Implements IPACTwareUIKernel3.RemoveEventSink3
+        Return m_Ui3.Remove(sink)
+    End Function
+
+    Public Function PACTwareKernel() As IPACTwareKernel Implements IPACTwareUIKernel.PACTwareKernel
+        Return k
+    End Function
+
+    Public ReadOnly Property Language As Integer Implements IPACTwareUIKernel.Language
+        Get
+            Return m_Lang
+        End Get
+    End Property
+
+    Public Function ShowWindow(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As String Implements IPACTwareUIKernel.ShowWindow
+        If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowWindow(src, uityp, typinfo))))
+        Return Open(src, uityp, typinfo, False)
+    End Function
+
+    Public Function ShowModalWindow(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As String Implements IPACTwareUIKernel.ShowModalWindow
+        If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowModalWindow(src, uityp, typinfo))))
+        Return Open(src, uityp, typinfo, True)
+    End Function
+
+    ''' <summary>typ: buttons, icon and default button as Win32 MB_ flags; returns the Win32 IDOK..IDNO.</summary>
+    Public Function ShowMessageBox(src As IPACTwareDescriptor, message As String, Title As String, typ As PACTwareEnumMessageTypes) As PACTwareEnumMessageReturn Implements IPACTwareUIKernel.ShowMessageBox
+        If InvokeRequired Then Return CType(Invoke(New Func(Of PACTwareEnumMessageReturn)(Function() ShowMessageBox(src, message, Title, typ))), PACTwareEnumMessageReturn)
+        Dim a As New AllowArgs(src, msg:=message, ttl:=Title, mt:=typ)
+        RaiseEvent ShowMessageBoxAllowed(Me, a)
+        If a.Handled OrElse Not a.Allowed Then Return a.MessageReturn
+        Return CType(MessageBox.Show(If(Visible, Me, Nothing), message, Title, CType(typ And &HF, MessageBoxButtons), CType(typ And &HF0, MessageBoxIcon), CType(typ And &HF00, MessageBoxDefaultButton)), PACTwareEnumMessageReturn)
+    End Function
+
+    ''' <summary>Popup of the node's menus and the add-ins' project menus; returns the seqid of OnShowDeviceMenu.</summary>
+    Public Function ShowDeviceMenu(node As IPACTwareProjectNode) As String Implements IPACTwareUIKernel.ShowDeviceMenu
+        If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowDeviceMenu(node))))
+        Dim seq = NewId(), cm As New ContextMenuStrip
+        For Each t In {PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN, PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL, PACTwareEnumMenuTyp.ID_MENU_DEVICE_PRINT}
+            Try
+                AddMenu(cm.Items, CType(node, IPACTwareProjectNodeInt).GetMenu(t), Sub(it) ShowWindow(CType(node, IPACTwareDescriptor), it.UiTyp, it.UiTypInfo), seq)
+            Catch ex As Exception
+                Console.Error.WriteLine(ex.ToString())
+            End Try
+        Next
+        AddinMenu(cm.Items, PACTwareEnumMenuTyp.ID_MENU_PROJECT, node, seq)
+        cm.Show(Cursor.Position)
+        Return seq
+    End Function
+
+    ''' <summary>The frame's own modal progress window; src gets OnLoad once it is shown and does its work there.</summary>
+    Public Function ShowProgressWindow(src As IPACTwareDescriptor, title As String) As String Implements IPACTwareUIKernel.ShowProgressWindow
+        If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowProgressWindow(src, title))))
+        Dim w = NewWnd(src, PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS, 0, "", Nothing, title)
+        AddHandler w.Shown, Sub() Raise(m_Ui, Sub(s) s.OnShowProgressWindow(w.id, w))
+        RunModal(w)
+        Return w.id
+    End Function
+
+    Public Function ShowNonModalProgressWindow(src As IPACTwareDescriptor, title As String) As String Implements IPACTwareUIKernel.ShowNonModalProgressWindow
+        If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowNonModalProgressWindow(src, title))))
+        Dim a As New AllowArgs(src, ttl:=title)
+        RaiseEvent ShowNonModalProgressWindowAllowed(Me, a)
+        If Not a.Allowed Then Return ""
+        Dim w = NewWnd(src, PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS, 0, "", Nothing, title)
+        w.Show(Me)
+        Return w.id
+    End Function
+
+    Public Function GetWindowControl(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As IPACTwareWindow Implements IPACTwareUIKernel.GetWindowControl
+        Return Nothing
+    End Function
+
+    Public Function ShowPlantNodeMenu(node As IPACTwarePlantNode3) As String Implements IPACTwareUIKernel3.ShowPlantNodeMenu
+        Return ""
+    End Function
+
+    ''' <summary>Runs the providers one by one in a progress window, then raises OnStartAsyncAction once.</summary>
+    Public Function StartAsyncAction(refid As String, title As String, actioncol As IPACTwareAsyncActionProviderCollection) As Boolean Implements IPACTwareUIKernel3.StartAsyncAction
+        If InvokeRequired Then Return CBool(Invoke(New Func(Of Boolean)(Function() StartAsyncAction(refid, title, actioncol))))
+        If actioncol Is Nothing OrElse m_Run IsNot Nothing Then Return False
+        m_Run = New AsyncRun(Me, refid, actioncol)
+        Dim run = m_Run, w = NewWnd(Me, PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS, 0, "", Nothing, title)
+        w.AddEventSink(run)
+        Try
+            RunModal(w)
+        Finally
+            m_Run = Nothing
+        End Try
+        Raise(m_Ui3, Sub(s) s.OnStartAsyncAction(refid, run.Ok))
+        Return True
+    End Function
+
+    Private Sub OnMessage(refid As String, message As String) Implements IPACTwareAsyncActionEvents.OnMessage
+        If m_Run IsNot Nothing AndAlso m_Run.W IsNot Nothing Then m_Run.W.OnProgress(-1, message)
+    End Sub
+
+    Private Sub OnEndAction(refid As String, success As Boolean) Implements IPACTwareAsyncActionEvents.OnEndAction
+        If m_Run IsNot Nothing Then m_Run.EndOk = success : m_Run.Ended = True
+    End Sub
+
+    Public Function DoProjectNodeAction(projectnode As IPACTwareProjectNode, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As String Implements IPACTwareUIKernelAction.DoProjectNodeAction
+        k.SelectedProjectNode = projectnode
+        Return ShowWindow(CType(projectnode, IPACTwareDescriptor), uityp, typinfo)
+    End Function
+
+    Public Function ExchangeProjectNode(prjnod As IPACTwareProjectNode, refid As String) As Boolean Implements IPACTwareUIKernelAction.ExchangeProjectNode
+        Return False
+    End Function
+#End Region
+
+#Region "IPACTwareGUIThreadInvoker: Nothing once the window is gone (callers then run inline)"
+    Private Function BI(d As [Delegate]) As IAsyncResult Implements IPACTwareGUIThreadInvoker.BeginInvoke
+        Return BI(d, Nothing)
+    End Function
+
+    Private Function BI(d As [Delegate], args() As Object) As IAsyncResult Implements IPACTwareGUIThreadInvoker.BeginInvoke
+        Return If(IsHandleCreated AndAlso Not IsDisposed, MyBase.BeginInvoke(d, args), Nothing)
+    End Function
+
+    Private Function IV(d As [Delegate]) As Object Implements IPACTwareGUIThreadInvoker.Invoke
+        Return MyBase.Invoke(d)
+    End Function
+
+    Private Function IV(d As [Delegate], args() As Object) As Object Implements IPACTwareGUIThreadInvoker.Invoke
+        Return MyBase.Invoke(d, args)
+    End Function
+#End Region
+
+#Region "IPACTwareProgramParameter, IPACTwareAddinCollection, IPACTwareDescriptor"
+    Public Function AddEventSink(sink As IPACTwareProgramParameterEvents) As Boolean Implements IPACTwareProgramParameter.AddEventSink
+        If Not AddTo(m_Par, sink) Then Return False
+        sink.OnSetParameter(m_Xml)
+        Return True
+    End Function
+
+    Public Function RemoveEventSink(sink As IPACTwareProgramParameterEvents) As Boolean Implements IPACTwareProgramParameter.RemoveEventSink
+        Return m_Par.Remove(sink)
+    End Function
+
+    Public Function GetParameter() As String Implements IPACTwareProgramParameter.GetParameter
+        Return m_Xml
+    End Function
+
+    Public Function SetParameter(xmlstream As String) As Boolean Implements IPACTwareProgramParameter.SetParameter
+        If Not m_Par.ToArray().All(Function(s) s.SetParameterValid(xmlstream)) Then Return False
+        m_Xml = xmlstream
+        Raise(m_Par, Sub(s) s.OnSetParameter(xmlstream))
+        Return True
+    End Function
+
+    Private ReadOnly Property AddinCount As Integer Implements IPACTwareAddinCollection.Count
+        Get
+            Return m_Addins.Count
+        End Get
+    End Property
+
+    Private Function AddinItem(descriptorId As String) As IPACTwareDescriptor Implements IPACTwareAddinCollection.Item
+        Dim a As IPACTwareAddinKernel = Nothing
+        Return If(m_Addins.TryGetValue(descriptorId, a), TryCast(a, IPACTwareDescriptor), Nothing)
+    End Function
+
+    Public ReadOnly Property id As String Implements IPACTwareDescriptor.id
+        Get
+            Return "{4F1C3B0E-7D2A-4C5B-9E61-2A8D0F3B7C11}"
+        End Get
+    End Property
+
+    Public ReadOnly Property version As String Implements IPACTwareDescriptor.version
+        Get
+            Return "1.0"
+        End Get
+    End Property
+
+    Public ReadOnly Property typ As PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+        Get
+            Return PACTwareEnumObjectTyp.ID_PWPO
+        End Get
+    End Property
+#End Region
+
+#Region "Project and action events: keep the tree, the title and the catalogue current"
+    Private Function Valid(a As String) As Boolean Implements IPACTwareProjectEvents.DisconnectNodeValid
+        Return True
+    End Function
+
+    Private Function Valid(a As String, b As String) As Boolean Implements IPACTwareProjectEvents.RemoveProjectNodeValid
+        Return True
+    End Function
+
+    Private Function Valid(a As String, b As String, c As String) As Boolean Implements IPACTwareProjectEvents.AddProjectNodeValid
+        Return True
+    End Function
+
+    Private Function Valid() As Boolean Implements IPACTwareActionEvents.ScanDeviceCatalogueValid
+        Return True
+    End Function
+
+    Private Sub Upd0() Implements IPACTwareActionEvents.OnSaveProject
+        Upd()
+    End Sub
+
+    Private Sub Upd1(b As Boolean) Implements IPACTwareProjectEvents.OnChanged, IPACTwareActionEvents.OnOpenProject, IPACTwareActionEvents.OnNewProject
+        Upd()
+    End Sub
+
+    Private Sub Upd1(a As String) Implements IPACTwareProjectEvents.OnConnectNode, IPACTwareProjectEvents.OnDisconnectNode, IPACTwareProjectEvents.OnProjectNameChanged
+        Upd()
+    End Sub
+
+    Private Sub Upd2(a As String, b As String) Implements IPACTwareProjectEvents.OnAddProjectNode, IPACTwareProjectEvents.OnRemoveProjectNode
+        Upd()
+    End Sub
+
+    Private Sub Upd2(a As String, b As Boolean) Implements IPACTwareProjectEvents.OnDownloadNode, IPACTwareProjectEvents.OnUploadNode, IPACTwareProjectEvents.OnSaveProjectNode, IPACTwareActionEvents.OnChangeState
+        Upd()
+    End Sub
+
+    Private Sub Upd3(a As String, b As String, c As String) Implements IPACTwareProjectEvents.OnMoveProjectNode
+        Upd()
+    End Sub
+
+    Private Sub OnScanDeviceCatalogue(success As Boolean) Implements IPACTwareActionEvents.OnScanDeviceCatalgue
+        BeginInvoke(New MethodInvoker(AddressOf RefreshCat))
+    End Sub
+#End Region
+End Class
