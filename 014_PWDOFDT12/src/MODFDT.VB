@@ -52,7 +52,7 @@ Public Class clsActionAddDevice
         'if no catalogue node is set, cancel
         If m_CatalogueNode Is Nothing Then
             SetErrorText("No catalogue node defined")
-            SetState(enumPWActionState.Failed)
+            SetState(enumPWActionState.DONEERROR)
             errFree = False
         End If
 
@@ -66,7 +66,7 @@ Public Class clsActionAddDevice
             'failure, if no prject connection could be accessed
             If m_Project Is Nothing Then
                 SetErrorText("PACTware Project collection not found")
-                SetState(enumPWActionState.Failed)
+                SetState(enumPWActionState.DONEERROR)
                 errFree = False
             End If
         End If
@@ -75,21 +75,21 @@ Public Class clsActionAddDevice
             Dim parentid As String = ""
             'get the parent project
             If Not m_Parent Is Nothing Then
-                parentid = m_Parent.id
+                parentid = CType(m_Parent, IPACTwareDescriptor).id
             End If
             'start project action
             m_RefId = "{" & System.Guid.NewGuid.ToString.ToUpper & "}"
             'Add event sink for project access
             m_Project.AddEventSink3(Me)
             'add project node
-            If Not m_Project.AddProjectNode(parentid, "", m_CatalogueNode.id, m_RefId) Then
+            If Not CType(m_Project, IPACTwareProject).AddProjectNode(parentid, "", CType(m_CatalogueNode, IPACTwareDescriptor).id, m_RefId) Then
                 'failure: release the project interface
                 If Not m_Project Is Nothing Then
                     m_Project.RemoveEventSink3(Me)
                 End If
-                If Me.State = enumPWActionState.Busy Then
+                If Me.State = enumPWActionState.ACTIVE Then
                     SetErrorText("AddProjectNode returned false")
-                    SetState(enumPWActionState.Failed)
+                    SetState(enumPWActionState.DONEERROR)
                 End If
             End If
         End If
@@ -101,18 +101,18 @@ Public Class clsActionAddDevice
             m_Project.RemoveEventSink3(Me)
             If success Then
                 'validate the new project note
-                m_NewDevice = m_Project.GetProjectNode(id)
+                m_NewDevice = CType(m_Project, IPACTwareProject).GetProjectNode(id)
                 If m_NewDevice Is Nothing Then
                     'failure, if new device was not found
                     SetErrorText("New device not found")
-                    SetState(enumPWActionState.Failed)
+                    SetState(enumPWActionState.DONEERROR)
                 Else
                     'success, if everything went well
-                    SetState(enumPWActionState.Succeeded)
+                    SetState(enumPWActionState.DONESUCCESS)
                 End If
             Else
                 SetErrorText("OnAddProjectNode returned false")
-                SetState(enumPWActionState.Failed)
+                SetState(enumPWActionState.DONEERROR)
             End If
 
             m_Project = Nothing
@@ -180,7 +180,7 @@ Public Class clsActionExchangeDevice
         m_NodeTag = node.Tagname
         If m_Node.Parents.Count > 0 Then
             m_ParentNode = m_Node.Parents.Item(1)
-            If m_ParentNode.Typ = PACTwareEnumProjectNodeTyp.deviceHost Then
+            If m_ParentNode.Typ = PACTwareEnumProjectNodeTyp.ID_CHANNEL Then
                 m_DeviceParentNode = m_ParentNode.Parents.Item(1)
             Else
                 m_DeviceParentNode = m_ParentNode
@@ -235,26 +235,26 @@ Public Class clsActionExchangeDevice
                     SetErrorText(removeaction.ErrorText)
                     RemoveHandler removeaction.StateChanged, AddressOf OnStateChanged
                     removeaction.Dispose()
-                    SetState(enumPWActionState.Failed)
+                    SetState(enumPWActionState.DONEERROR)
                 End If
             Case enumAddState.Add
                 Dim addaction As New clsActionAddDevice(UIKernel, m_ParentNode, m_CatalogNode)
                 AddHandler addaction.StateChanged, AddressOf OnStateChanged
                 If Not m_DeviceParentNode Is Nothing Then
-                    FDTContainer.AddNodeToSuppressActiveXList(m_DeviceParentNode.id)
+                    FDTContainer.AddNodeToSuppressActiveXList(CType(m_DeviceParentNode, IPACTwareDescriptor).id)
                     modFdtCall.PrivateDialogEnabled(m_DeviceParentNode, m_DeviceParentNode.GetObjectPointer, False, "")
                     m_DeviceParentNode.ReleaseObjectPointer()
                 End If
                 If Not addaction.StartAction Then
                     If Not m_DeviceParentNode Is Nothing Then
-                        FDTContainer.RemoveNodeFromSuppressActiveXList(m_DeviceParentNode.id)
+                        FDTContainer.RemoveNodeFromSuppressActiveXList(CType(m_DeviceParentNode, IPACTwareDescriptor).id)
                         modFdtCall.PrivateDialogEnabled(m_DeviceParentNode, m_DeviceParentNode.GetObjectPointer, True, "")
                         m_DeviceParentNode.ReleaseObjectPointer()
                     End If
                     SetErrorText(addaction.ErrorText)
                     RemoveHandler addaction.StateChanged, AddressOf OnStateChanged
                     addaction.Dispose()
-                    SetState(enumPWActionState.Failed)
+                    SetState(enumPWActionState.DONEERROR)
                 End If
             Case enumAddState.SetData
                 StateMachine_SetData()
@@ -314,7 +314,7 @@ Public Class clsActionExchangeDevice
                             addressSetted = True
 
                             'copy the new address information into the brain-out-string
-                            brainStr = "<?xml version=""1.0"" encoding=""UTF-8""?>" + vbCrLf + "<FDT xmlns=""x-schema:DTMDeviceListSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" + vbCrLf + "<DeviceList>" + vbCrLf + "<Device fdt:systemTag=""" + m_NewProjectNode.id + """>" + vbCrLf + "<BusAddressList>" + vbCrLf + "<BusAddress fdt:busAddress=""" + m_NodeAddress + """/>" + vbCrLf + "</BusAddressList>" + vbCrLf + "</Device>" + vbCrLf + "</DeviceList>" + vbCrLf + "</FDT>"
+                            brainStr = "<?xml version=""1.0"" encoding=""UTF-8""?>" + vbCrLf + "<FDT xmlns=""x-schema:DTMDeviceListSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" + vbCrLf + "<DeviceList>" + vbCrLf + "<Device fdt:systemTag=""" + CType(m_NewProjectNode, IPACTwareDescriptor).id + """>" + vbCrLf + "<BusAddressList>" + vbCrLf + "<BusAddress fdt:busAddress=""" + m_NodeAddress + """/>" + vbCrLf + "</BusAddressList>" + vbCrLf + "</Device>" + vbCrLf + "</DeviceList>" + vbCrLf + "</FDT>"
 
                             'set parameter
                             'get the new brain xml
@@ -389,16 +389,16 @@ Public Class clsActionExchangeDevice
 
         If Not success Then
             SetErrorText("Error settig device address")
-            SetState(enumPWActionState.Failed)
+            SetState(enumPWActionState.DONEERROR)
         Else
-            SetState(enumPWActionState.Succeeded)
+            SetState(enumPWActionState.DONESUCCESS)
         End If
     End Sub
 
     Private Sub OnStateChanged(ByVal sender As Object, ByVal newstate As enumPWActionState)
         Dim vendchannelaction As clsPWBaseAction = TryCast(sender, clsPWBaseAction)
         Select Case newstate
-            Case enumPWActionState.Succeeded
+            Case enumPWActionState.DONESUCCESS
                 Dim nextState As enumAddState = CType(m_State + 1, enumAddState)
                 RemoveHandler vendchannelaction.StateChanged, AddressOf OnStateChanged
                 Select Case nextState
@@ -407,7 +407,7 @@ Public Class clsActionExchangeDevice
                         StateMachine()
                     Case enumAddState.SetData
                         If Not m_DeviceParentNode Is Nothing Then
-                            FDTContainer.RemoveNodeFromSuppressActiveXList(m_DeviceParentNode.id)
+                            FDTContainer.RemoveNodeFromSuppressActiveXList(CType(m_DeviceParentNode, IPACTwareDescriptor).id)
                             modFdtCall.PrivateDialogEnabled(m_DeviceParentNode, m_DeviceParentNode.GetObjectPointer, True, "")
                             m_DeviceParentNode.ReleaseObjectPointer()
                         End If
@@ -416,15 +416,15 @@ Public Class clsActionExchangeDevice
                         StateMachine()
 
                     Case enumAddState.Done
-                        SetState(enumPWActionState.Succeeded)
+                        SetState(enumPWActionState.DONESUCCESS)
                 End Select
                 vendchannelaction.Dispose()
 
-            Case enumPWActionState.Cancelled, enumPWActionState.Failed
+            Case enumPWActionState.DONECANCEL, enumPWActionState.DONEERROR
                 RemoveHandler vendchannelaction.StateChanged, AddressOf OnStateChanged
                 SetErrorText(vendchannelaction.ErrorText)
                 vendchannelaction.Dispose()
-                SetState(enumPWActionState.Failed)
+                SetState(enumPWActionState.DONEERROR)
 
         End Select
     End Sub
@@ -480,7 +480,7 @@ Public Class clsActionRemoveDevice
         'if no project node is set, cancel
         If m_ProjectNode Is Nothing Then
             SetErrorText("No device defined")
-            SetState(enumPWActionState.Failed)
+            SetState(enumPWActionState.DONEERROR)
             errFree = False
         End If
 
@@ -494,25 +494,25 @@ Public Class clsActionRemoveDevice
             'failure, if no prject connection could be accessed
             If m_Project Is Nothing Then
                 SetErrorText("PACTware Project collection not found")
-                SetState(enumPWActionState.Failed)
+                SetState(enumPWActionState.DONEERROR)
                 errFree = False
             End If
         End If
 
         If errFree Then
             'get the node
-            Dim nodeid As String = m_ProjectNode.id
+            Dim nodeid As String = CType(m_ProjectNode, IPACTwareDescriptor).id
             'start project action
             'Add event sink for project access
             m_Project.AddEventSink3(Me)
             'create a guid for filtering
             m_RefId = clsGuid.GetGuid
             'remove project node
-            If Not m_Project.RemoveProjectNode(nodeid, m_RefId) Then
+            If Not CType(m_Project, IPACTwareProject).RemoveProjectNode(nodeid, m_RefId) Then
                 'failure: release the project interface
                 m_Project.RemoveEventSink3(Me)
                 SetErrorText("RemoveProjectNode returned false")
-                SetState(enumPWActionState.Failed)
+                SetState(enumPWActionState.DONEERROR)
                 m_Project = Nothing
             End If
         End If
@@ -528,12 +528,12 @@ Public Class clsActionRemoveDevice
 
             If Not success Then
                 SetErrorText("Remove device failed")
-                SetState(enumPWActionState.Failed)
+                SetState(enumPWActionState.DONEERROR)
             Else
                 'release the project interface
                 m_Project.RemoveEventSink3(Me)
                 'success, if everything went well
-                SetState(enumPWActionState.Succeeded)
+                SetState(enumPWActionState.DONESUCCESS)
             End If
         End If
     End Sub

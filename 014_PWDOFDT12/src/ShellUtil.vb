@@ -21,7 +21,7 @@ Module ShellUtil
         If app <> "" Then
             Call Shell(app & " " & file, 1)
         Else
-            Call RunShellExecute(file)
+            Call Process.Start(file)
         End If
         Exit Sub
 

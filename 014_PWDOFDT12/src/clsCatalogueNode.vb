@@ -311,7 +311,7 @@ Public Class clsCatalogueNode
 
     Public Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, _
                                            ByVal typinfo As String) As String _
-                                    Implements PWID.IPACTwareCatalogueNode.GetUserInterfaceProgId
+                                    Implements PWID.IPACTwareControlInformation.GetUserInterfaceProgId
 
         Dim res As String = ""
 
@@ -320,7 +320,7 @@ Public Class clsCatalogueNode
 
             Select Case typ
 
-                Case PWID.PACTwareEnumUserinterfaceType.PWUi_CatalogueAbout
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
                     ' Only the About interface is provided; every other type returns an empty
                     ' string.
                     res = "ctrlAbout"
@@ -394,7 +394,7 @@ Public Class clsCatalogueNode
     Public Function GetPersistentData(ByVal Descriptor As _
                                       PWID.IPACTwareDescriptor) _
                                         As String _
-                                        Implements PWID.IPACTwarePersistentData.GetPersistentData
+                                        Implements PWID.IPACTwareCatalogueNode.GetPersistentData
         Dim res As String = ""
         Dim data As clsDataSet = Nothing
 
@@ -424,7 +424,7 @@ Public Class clsCatalogueNode
                                       PWID.IPACTwareDescriptor, _
                                       ByVal data As String) As _
                                       Boolean _
-                                      Implements PWID.IPACTwarePersistentData.SetPersistentData
+                                      Implements PWID.IPACTwareCatalogueNode.SetPersistentData
         Dim res As Boolean = False
 
         Try
@@ -463,25 +463,25 @@ Public Class clsCatalogueNode
 #Region "IPACTwareCatalogueNodeInfo                                         "
 
     Public ReadOnly Property Description() As String _
-                Implements PWID.IPACTwareCatalogueNodeInfo.Description
+                Implements PWID.IPACTwareCatalogueNode.Description
         Get
             Return Me.m_Description
         End Get
     End Property
     '--------------------------------------------------------------------
-    Public ReadOnly Property DeviceObject() As PWID.IPACTwareDevice Implements PWID.IPACTwareCatalogueNodeInfo.DeviceObject
+    Public ReadOnly Property DeviceObject() As PWID.IPACTwareDevice Implements PWID.IPACTwareCatalogueNode.DeviceObject
         Get
             Return PWDO
         End Get
     End Property
     '--------------------------------------------------------------------
-    Public ReadOnly Property DeviceTypeid() As String Implements PWID.IPACTwareCatalogueNodeInfo.DeviceTypeid
+    Public ReadOnly Property DeviceTypeid() As String Implements PWID.IPACTwareCatalogueNode.DeviceTypeid
         Get
             Return m_DeviceTypeid
         End Get
     End Property
     '--------------------------------------------------------------------
-    Public ReadOnly Property Group() As String Implements PWID.IPACTwareCatalogueNodeInfo.Group
+    Public ReadOnly Property Group() As String Implements PWID.IPACTwareCatalogueNode.Group
         Get
             Dim g$ = ""
             ' An empty group returns "" without consulting GroupCol.
@@ -491,7 +491,7 @@ Public Class clsCatalogueNode
     End Property
 
     '--------------------------------------------------------------------
-    Public ReadOnly Property Icon() As System.Drawing.Icon Implements PWID.IPACTwareCatalogueNodeInfo.Icon
+    Public ReadOnly Property Icon() As System.Drawing.Icon Implements PWID.IPACTwareCatalogueNode.Icon
         Get
             ' The lock keeps the check of m_Icon and its assignment together when several callers
             ' ask at once.
@@ -504,7 +504,7 @@ Public Class clsCatalogueNode
                     ' share one Icon instance, cached in m_Icon after the first match.
                     If Not String.IsNullOrEmpty(m_IconPath) Then
                         'search for a bitmap 
-                        For Each d As PWDescriptor In PWBO.Catalogue()
+                        For i As Integer = 1 To PWBO.Catalogue().Count : Dim d As PWID.IPACTwareDescriptor = PWBO.Catalogue().Item(i)
                             If TypeOf d Is clsCatalogueNode Then
                                 'strange condition:
                                 'people might change the iconpath to alter the icon on the fly
@@ -527,7 +527,7 @@ Public Class clsCatalogueNode
         End Get
     End Property
     '--------------------------------------------------------------------
-    Public Property Language() As Integer Implements PWID.IPACTwareCatalogueNodeInfo.Language
+    Public Property Language() As Integer Implements PWID.IPACTwareCatalogueNode.Language
         Get
             ' Language is not part of the record written by GetData.
             Return Me.m_Language
@@ -537,34 +537,34 @@ Public Class clsCatalogueNode
         End Set
     End Property
     '--------------------------------------------------------------------
-    Public ReadOnly Property Name() As String Implements PWID.IPACTwareCatalogueNodeInfo.Name
+    Public ReadOnly Property Name() As String Implements PWID.IPACTwareCatalogueNode.Name
         Get
             Return Me.m_Name
         End Get
     End Property
     '--------------------------------------------------------------------
-    Public ReadOnly Property RequiredProtocols() As PWID.IPACTwareProtocolCollection Implements PWID.IPACTwareCatalogueNodeInfo.RequiredProtocols
+    Public ReadOnly Property RequiredProtocols() As PWID.IPACTwareProtocolCollection Implements PWID.IPACTwareCatalogueNode.RequiredProtocols
         Get
             Return m_RequiredProtocols
         End Get
     End Property
 
     '--------------------------------------------------------------------
-    Public ReadOnly Property SupportedProtocols() As PWID.IPACTwareProtocolCollection Implements PWID.IPACTwareCatalogueNodeInfo.SupportedProtocols
+    Public ReadOnly Property SupportedProtocols() As PWID.IPACTwareProtocolCollection Implements PWID.IPACTwareCatalogueNode.SupportedProtocols
         Get
             Return m_SupportedProtocols
         End Get
     End Property
 
     '--------------------------------------------------------------------
-    Public ReadOnly Property Vendor() As String Implements PWID.IPACTwareCatalogueNodeInfo.Vendor
+    Public ReadOnly Property Vendor() As String Implements PWID.IPACTwareCatalogueNode.Vendor
         Get
             Return Me.m_Vendor
         End Get
     End Property
 
     '--------------------------------------------------------------------
-    Public Property Visible() As Boolean Implements PWID.IPACTwareCatalogueNodeInfo.Visible
+    Public Property Visible() As Boolean Implements PWID.IPACTwareCatalogueNode.Visible
         Get
             Return Me.m_Visible
         End Get
@@ -593,7 +593,7 @@ Public Class clsCatalogueNode
         End Set
     End Property
     '--------------------------------------------------------------------
-    Public ReadOnly Property PrivateNode() As Boolean Implements PWID.IPACTwareCatalogueNodeInfo.PrivateNode
+    Public ReadOnly Property PrivateNode() As Boolean Implements PWID.IPACTwareCatalogueNode.PrivateNode
         Get
             ' Needs m_DtmBehavior, which the parameterless constructor leaves Nothing until
             ' SetData has run.
@@ -601,7 +601,7 @@ Public Class clsCatalogueNode
         End Get
     End Property
     '--------------------------------------------------------------------
-    Public Function UseCaseSupported(ByVal usecase As PWID.PACTwareEnumDeviceUseCase) As Boolean Implements PWID.IPACTwareCatalogueNodeInfo.UseCaseSupported
+    Public Function UseCaseSupported(ByVal usecase As PWID.PACTwareEnumDeviceUseCase) As Boolean Implements PWID.IPACTwareCatalogueNode.UseCaseSupported
         Dim res As Boolean = False
 
         Try
@@ -609,15 +609,15 @@ Public Class clsCatalogueNode
             ' Write and Visit both follow the upload/download flag. Use cases not listed here
             ' count as supported. An exception yields False.
             Select Case usecase
-                Case PWID.PACTwareEnumDeviceUseCase.PWDeviceUseCaseWrite   ''PWWrite
+                Case PWID.PACTwareEnumDeviceUseCase.ID_DOWNLOAD   ''PWWrite
                     res = Me.m_UploadDownloadFlag
-                Case PWID.PACTwareEnumDeviceUseCase.PWDeviceUseCaseVisit   ''PWView
+                Case PWID.PACTwareEnumDeviceUseCase.ID_UPLOAD   ''PWView
                     res = Me.m_UploadDownloadFlag
-                Case PWID.PACTwareEnumDeviceUseCase.PWDeviceUseCaseframe_communication  '' PWFrame_Communication
+                Case PWID.PACTwareEnumDeviceUseCase.ID_FRAMECOMMUNICTION  '' PWFrame_Communication
                     res = Me.m_DtmBehavior.FrameCommunication
-                Case PWID.PACTwareEnumDeviceUseCase.PWDeviceUseCaseStartWizard  '' PWDeviceUsecaseStartWizard
+                Case PWID.PACTwareEnumDeviceUseCase.ID_IS_GENERIC  '' PWDeviceUsecaseStartWizard
                     res = Me.m_DtmBehavior.IsGeneric
-                Case PWID.PACTwareEnumDeviceUseCase.PWDeviceUseCaseUploadAfterTopologyAdd  '' PWDeviceUseCaseUploadAfterScanAdd
+                Case PWID.PACTwareEnumDeviceUseCase.ID_SCAN_UPLOAD  '' PWDeviceUseCaseUploadAfterScanAdd
                     res = Me.m_DtmBehavior.UploadAfterTopologyScanAdd
                 Case Else
                     res = True
@@ -631,7 +631,7 @@ Public Class clsCatalogueNode
     End Function
 
     '--------------------------------------------------------------------
-    Public ReadOnly Property Changed() As Boolean
+    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwarePersistentData.Changed
         Get
             Return m_Changed
         End Get
@@ -641,7 +641,7 @@ Public Class clsCatalogueNode
 
 #Region "ControlInformation                                                 "
 
-    Public Function GetData() As String Implements PWID.IPACTwareControlInformation.GetData
+    Public Function GetData() As String Implements PWID.IPACTwarePersistentData.GetData
         Dim res As String = ""
 
         Try
@@ -766,7 +766,7 @@ Public Class clsCatalogueNode
         Return res
     End Function
 
-    Public Sub SetData(ByVal data As String) Implements PWID.IPACTwareControlInformation.SetData
+    Public Sub SetData(ByVal data As String) Implements PWID.IPACTwarePersistentData.SetData
 
         Try
             TraceIn()
@@ -1028,7 +1028,7 @@ Public Class clsCatalogueNode
     ''' <summary>
     ''' dummy
     ''' </summary>
-    Public Function LockData() As Boolean Implements PWID.IPACTwareControlInformation.LockData
+    Public Function LockData() As Boolean Implements PWID.IPACTwarePersistentData.LockData
         Dim res As Boolean = False
 
         Try
@@ -1044,7 +1044,7 @@ Public Class clsCatalogueNode
 
 
     Public ReadOnly Property ParentNode() As PWID.IPACTwareDescriptor _
-                            Implements PWID.IPACTwareControlInformation.ParentNode
+                            Implements PWID.IPACTwarePersistentData.ParentNode
         Get
             Return PWDO
         End Get
@@ -1053,7 +1053,7 @@ Public Class clsCatalogueNode
     ''' <summary>
     ''' dummy
     ''' </summary>
-    Public Function UnlockData() As Boolean Implements PWID.IPACTwareControlInformation.UnlockData
+    Public Function UnlockData() As Boolean Implements PWID.IPACTwarePersistentData.UnlockData
 
     End Function
 

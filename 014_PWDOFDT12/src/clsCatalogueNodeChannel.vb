@@ -261,7 +261,7 @@ Public Class clsCatalogueNodeChannel
     End Function
 
     Private m_SupportedProtocols As PWID.IPACTwareProtocolCollection = New clsProtocolCollection
-    Public ReadOnly Property SupportedProtocolsDirectAccessor() As PWID.IPACTwareProtocolCollection Implements IPACTwareCatalogueNode.SupportedProtocolsDirectAccessor
+    Public ReadOnly Property SupportedProtocolsDirectAccessor() As PWID.IPACTwareProtocolCollection Implements IPACTwareCatalogueNode.SupportedProtocols
         Get
             Return m_SupportedProtocols
         End Get

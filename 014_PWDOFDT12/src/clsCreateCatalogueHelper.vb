@@ -32,7 +32,7 @@ Friend Class clsCreateCatalogueHelper
                     ' A running scan is stopped only after the user confirms. Disposing the
                     ' scanner ends it, and returning True lets the window close.
                     If m_Active Then
-                        If (ShowMessage(1400, PWID.PACTwareEnumMessageTypes.question Or PWID.PACTwareEnumMessageTypes.YesNoQuestion, 0, "") = PWID.PACTwareEnumMessageReturn.yes) Then
+                        If (ShowMessage(1400, PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO, 0, "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES) Then
                             m_Cancel = True
                             If (m_CatalogScanner IsNot Nothing) Then
                                 m_CatalogScanner.Dispose()
@@ -63,7 +63,7 @@ Friend Class clsCreateCatalogueHelper
                             NextString(catalogscannerpath, "file:\", "", False)
                         End If
                         If (Not (IO.File.Exists(catalogscannerpath))) Then
-                            ShowMessage(1408, PWID.PACTwareEnumMessageTypes.warning, 0, catalogscannerpath)
+                            ShowMessage(1408, PWID.PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, catalogscannerpath)
                             internalcatalogscanning = False
                         End If
                     End If

@@ -19,19 +19,19 @@ Public Class clsDeviceVariant
   Private m_Name As String
   Private m_OrderCode As String
 
-  Public ReadOnly Property Info() As String
+  Public ReadOnly Property Info() As String Implements PWID.IPACTwareDeviceVariant.Info
     Get
       Return m_Info
     End Get
   End Property
 
-  Public ReadOnly Property Name() As String
+  Public ReadOnly Property Name() As String Implements PWID.IPACTwareDeviceVariant.Name
     Get
       Return m_Name
     End Get
   End Property
 
-  Public ReadOnly Property OrderCode() As String
+  Public ReadOnly Property OrderCode() As String Implements PWID.IPACTwareDeviceVariant.OrderCode
     Get
       Return m_OrderCode
     End Get

@@ -278,11 +278,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmEvents_OnUploadFinished : Events.OnUploadFinished(CStr(arg1), CBool(arg2))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
             Case EnumObserverCallbackInterface.IDtmEvents2
@@ -295,11 +295,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmEvents2_OnStateChanged : Events.OnStateChanged(CStr(arg1), CStr(arg2))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
             Case EnumObserverCallbackInterface.IDtmScanEvents
@@ -313,11 +313,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmScanEvents_OnScanResponse : Events.OnScanResponse(CStr(arg1), CStr(arg2))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
             Case EnumObserverCallbackInterface.IDtmAuditTrailEvents
@@ -332,11 +332,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmAuditTrailEvents_OnStartTransaction : Events.OnStartTransaction(CStr(arg1))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
             Case EnumObserverCallbackInterface.IDtmRedundancyEvents
@@ -350,11 +350,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmRedundancyEvents_OnRemovedRedundantChild : Events.OnRemovedRedundantChild(CStr(arg1), CStr(arg2))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
             Case EnumObserverCallbackInterface.IDtmSingleDeviceDataAccessEvents
@@ -370,11 +370,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmSingleDeviceDataAccessEvents_OnWriteResponse : Events.OnWriteResponse(CStr(arg1), CStr(arg2))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
             Case EnumObserverCallbackInterface.IDtmSingleInstanceDataAccessEvents
@@ -387,11 +387,11 @@ Public Class clsFDTContainer
                             Case EnumObserverCallback.IDtmSingleInstanceDataAccessEvents_OnInstanceItemListChanged : Events.OnInstanceItemListChanged(CStr(arg1))
                             Case Else
                                 result = False
-                                ShowData(eEvent.Error, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
+                                ShowData(PROT_ERROR, "Error invoke ObserverObject! Unsupported Function:" & callbacktype.ToString, Nothing, Nothing)
                         End Select
                     Catch ex As Exception
                         result = False
-                        ShowData(eEvent.Error, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
+                        ShowData(PROT_ERROR, "Error invoke ObserverObject! Function:" & callbacktype.ToString, Nothing, Nothing)
                     End Try
                 End If
         End Select
@@ -558,7 +558,7 @@ Public Class clsFDTContainer
         Dim bRet As Boolean = False
 
         If systemtag Is Nothing Then
-            ShowData(eEvent.Error, "NULL Systemtag not supported!", PWDO, Nothing)
+            ShowData(PROT_ERROR, "NULL Systemtag not supported!", PWDO, Nothing)
         Else
             If systemtag.Length > 0 Then
                 bRet = (systemtag.Substring(0, 1) = "-")
@@ -719,7 +719,7 @@ Public Class clsFDTContainer
             If Not desc Is Nothing Then
                 desc.CallbackIDtmEvents_OnApplicationClosed(invokeid)
             Else
-                ShowData(eEvent.Error, "Invalid invokeid received <" & invokeid & ">", Nothing, Nothing)
+                ShowData(PROT_ERROR, "Invalid invokeid received <" & invokeid & ">", Nothing, Nothing)
             End If
 
             CallObserverCallback(EnumObserverCallbackInterface.IDtmEvents, EnumObserverCallback.IDtmEvents_OnApplicationClosed, systemtag, invokeid)
@@ -813,14 +813,14 @@ Public Class clsFDTContainer
                 'The object the occured the error
                 PWBOError.Add(desc, errorMessage)
 
-                ShowData(eEvent.Error, errorMessage, desc, Nothing)
+                ShowData(PROT_ERROR, errorMessage, desc, Nothing)
             Else
                 ' Without a node the error is filed against PWDO, with the tag written into
                 ' the text so it can still be traced. This covers dummy, unknown and
                 ' unresolvable tags.
                 PWBOError.Add(CType(PWDO, PWID.IPACTwareDescriptor), "Tag: " & systemtag & " Error: " & errorMessage)
 
-                ShowData(eEvent.Error, "Tag: " & systemtag & " Error: " & errorMessage, Nothing, Nothing)
+                ShowData(PROT_ERROR, "Tag: " & systemtag & " Error: " & errorMessage, Nothing, Nothing)
             End If
 
 
@@ -1527,7 +1527,7 @@ Public Class clsFDTContainer
                 ' not affect this request. Clearing desc skips the rest, and the out-trace
                 ' then runs without a node.
                 If CStr(m_SuppressActiveXCol.Item(systemtag, "")) <> "" Then
-                    ShowData(eEvent.Information, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
+                    ShowData(PROT_INFO, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
                     desc = Nothing
                 End If
             End SyncLock
@@ -1715,7 +1715,7 @@ Public Class clsFDTContainer
             'in the same event
             SyncLock m_SuppressActiveXCol.SyncRoot
                 If CStr(m_SuppressActiveXCol.Item(parentsystemtag, "")) <> "" Then
-                    ShowData(eEvent.Information, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
+                    ShowData(PROT_INFO, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
                     desc = Nothing
                 End If
             End SyncLock
@@ -1826,7 +1826,7 @@ Public Class clsFDTContainer
             'in the same event
             SyncLock m_SuppressActiveXCol.SyncRoot
                 If CStr(m_SuppressActiveXCol.Item(systemTag, "")) <> "" Then
-                    ShowData(eEvent.Information, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
+                    ShowData(PROT_INFO, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
                     desc = Nothing
                 End If
             End SyncLock
@@ -1886,7 +1886,7 @@ Public Class clsFDTContainer
             'in the same event
             SyncLock m_SuppressActiveXCol.SyncRoot
                 If CStr(m_SuppressActiveXCol.Item(parentsystemtag, "")) <> "" Then
-                    ShowData(eEvent.Information, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
+                    ShowData(PROT_INFO, "Open ActiveX suppressed. (" & functionCall & ")", Me, desc)
                     desc = Nothing
                 End If
             End SyncLock
@@ -2001,7 +2001,7 @@ Public Class clsFDTContainer
                     result = desc.CallbackIFdtContainer_SaveRequest()
                 End If
             Else
-                ShowData(eEvent.Error, "IFdtContainer->SaveRequest not supported with user role less or equal operator", desc, Nothing)
+                ShowData(PROT_ERROR, "IFdtContainer->SaveRequest not supported with user role less or equal operator", desc, Nothing)
             End If
 
             TraceCallbackFDTOut("IFdtContainer->SaveRequest", desc)
@@ -2187,10 +2187,10 @@ Public Class clsFDTContainer
                         dialogResult = defaultResult
                         If Not desc Is Nothing Then
                             PWBOError.Add(desc, text)
-                            ShowData(eEvent.Error, text, desc, Nothing)
+                            ShowData(PROT_ERROR, text, desc, Nothing)
                         Else
                             PWBOError.Add(CType(PWDO, PWID.IPACTwareDescriptor), "Tag: " & systemtag & " Error: " & text)
-                            ShowData(eEvent.Error, "Tag: " & systemtag & " Error: " & text, Nothing, Nothing)
+                            ShowData(PROT_ERROR, "Tag: " & systemtag & " Error: " & text, Nothing, Nothing)
                         End If
                     Else
                         ' buttons, icon and defaultButton are ORed into one message type, so

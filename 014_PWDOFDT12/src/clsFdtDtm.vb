@@ -262,9 +262,9 @@ Partial Friend Class clsFdtDtm
     ' empty and nothing is sent to the DTM.
     If TypeOf Me.FdtDtm Is fdt.IDtmParameter Then
       Select Case m_OperationState
-        Case PACTwareEnumProjectNodeState.IsCommunicating, PACTwareEnumProjectNodeState.IsConnected, _
-        PACTwareEnumProjectNodeState.IsCommunicatingOnlineSubruntime, PACTwareEnumProjectNodeState.ConnectionHasBeenEstablished, _
-        PACTwareEnumProjectNodeState.ConnectionHasBeenEstablishedOnlineSubruntimeInactive
+        Case PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET, PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+        PACTwareEnumProjectNodeState.STATE_ONLINE, PACTwareEnumProjectNodeState.STATE_ONLINE, _
+        PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
           gototyp = ""
           newstream = GetParameters(m_oProjectNode, m_FdtDtm, "FDT", gototyp)
         Case Else
@@ -335,7 +335,7 @@ Partial Friend Class clsFdtDtm
         If GetEditUi = "" Then
           ' When offline or with an online sub-runtime the online editor is tried first; otherwise
           ' the offline one is. Configuration is the last resort in both cases.
-          If CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.Offline Or CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.HasOnlineSubRuntime Then
+          If CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then
             GetEditUi = Me.TryInterface(xml, "fdtOnlineParameterize")
             If GetEditUi = "" Then GetEditUi = Me.TryInterface(xml, "fdtOfflineParameterize")
             If GetEditUi = "" Then GetEditUi = Me.TryInterface(xml, "fdtConfiguration")
@@ -486,7 +486,7 @@ Partial Friend Class clsFdtDtm
               ' if such a function exists.
               If Not ui Then
                 menuitem = New clsMenuItem("-", False, True, _
-                                           Nothing, Nothing, PACTwareEnumUserinterfaceType.FdtOfflineParameterize, _
+                                           Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, _
                                            "")
                 menu.Add(menuitem)
                 ui = True
@@ -507,7 +507,7 @@ Partial Friend Class clsFdtDtm
         If TypeOf parentnode Is PWFDTCONNECTOR.IPWFDTConnector Then
 
           oPWFDTConnector = parentnode
-          parentmenu = oPWFDTConnector.GetMenu(oProjectNode, PACTwareEnumMenuTyp.ProjectTreeMenu)
+          parentmenu = oPWFDTConnector.GetMenu(oProjectNode, PACTwareEnumMenuTyp.ID_MENU_DEVICE)
           If Not parentmenu Is Nothing Then
 
             If menu Is Nothing Then menu = New PWUtil4.clsMenu
@@ -543,7 +543,7 @@ Partial Friend Class clsFdtDtm
     ElseIf Not TypeOf m_FdtDtm Is fdt.IDtmDocumentation Then 'A591001
       oProjectNode = Nothing
     ElseIf FdtFunctionsXml = "" Then
-      menu = Nothing
+      oProjectNode = Nothing
     End If
     If oProjectNode Is Nothing Then Return menu
 
@@ -559,8 +559,8 @@ Partial Friend Class clsFdtDtm
     oElement = xml.GetFirstElement("x:FDT/x:Functions")
     Call InterpretFunction(xml, xmlmenu, oElement, Nothing, False, True)
 
-    For index = 1 To xmlmenu.IPACTwareMenu_Count
-      xmlenu = xmlmenu.IPACTwareMenu_Item(index)
+    For index = 1 To xmlmenu.Count
+      xmlenu = xmlmenu.Item(index)
       ' Only entries that InterpretFunction enabled for printing are kept. Their ancestors were
       ' enabled too, so the hierarchy stays intact.
       If xmlenu.Enabled Then menu.Add(xmlenu)
@@ -834,7 +834,7 @@ Partial Friend Class clsFdtDtm
               brc = True
             Else
               If PWDOInt.ProjectShutdownActive Then
-                ok = ShowMessage(CInt(1407), PACTwareEnumMessageTypes.BoolQuestion, , oProjectNode.Caption) = PACTwareEnumMessageReturn.Yes
+                ok = ShowMessage(CInt(1407), PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES
                 If ok Then
                   brc = True
                   errorstr = ""
@@ -861,7 +861,7 @@ Partial Friend Class clsFdtDtm
 
           ' The state and the connection flags are reset even when the release failed, so the node
           ' always shows as disconnected afterwards.
-          Call SetOperationState(PACTwareEnumProjectNodeState.IsConnected)
+          Call SetOperationState(PACTwareEnumProjectNodeState.STATE_CONFIGURED)
 
           m_CommunicationState = CCOM_NOTHING
           m_Connected = False
@@ -919,7 +919,7 @@ Partial Friend Class clsFdtDtm
           inputok = com IsNot Nothing
           If Not inputok Then
             oCatNode = CType(oProjectNode, IPACTwareProjectNode).CatalogueObject
-            If oCatNode.FDTVersion >= FDTEnumCtVersionType.afFdtVersion120 Then inputok = True
+            If oCatNode.FDTVersion >= FDT_VERSION.FDT_1_2_0 Then inputok = True
           End If
 
           If inputok Then
@@ -928,7 +928,7 @@ Partial Friend Class clsFdtDtm
             If oProjectNodeParent IsNot Nothing Then oProjectNodeParent.GarbageCollectionBlocked = True
             ok = SetCommunication(oProjectNode, m_FdtDtm, com, "")
             If ok Then
-              Call SetOperationState(PACTwareEnumProjectNodeState.IsCommunicating)
+              Call SetOperationState(PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET)
               m_CommunicationState = CCOM_SET
             End If
           Else
@@ -982,7 +982,7 @@ Partial Friend Class clsFdtDtm
           inputok = Not com Is Nothing
           If inputok = False Then
             oCatNode = CType(oProjectNode, IPACTwareProjectNode).CatalogueObject
-            If oCatNode.FDTVersion >= FDTEnumCtVersionType.afFdtVersion120 Then inputok = True
+            If oCatNode.FDTVersion >= FDT_VERSION.FDT_1_2_0 Then inputok = True
           End If
 
 
@@ -1011,7 +1011,7 @@ Partial Friend Class clsFdtDtm
                 ok = True
               Else
                 If PWDOInt.ProjectShutdownActive Then
-                  If ShowMessage(CInt(1407), PACTwareEnumMessageTypes.BoolQuestion, , oProjectNode.Caption) = PACTwareEnumMessageReturn.Yes Then
+                  If ShowMessage(CInt(1407), PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                     inputok = False
                     ok = True
                     showstr = ""
@@ -1056,7 +1056,7 @@ Partial Friend Class clsFdtDtm
     Static s_selfcall As Boolean = False
     Dim statechange As PACTwareEnumNodeChangeState
 
-    statechange = PACTwareEnumNodeChangeState.DeviceHasBeenEdited
+    statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
 
     If Not s_selfcall Then
 
@@ -1115,9 +1115,9 @@ Partial Friend Class clsFdtDtm
           ' for DTMs without IDtmParameter, the caption is built from the catalogue name alone.
           If TypeOf Me.FdtDtm Is fdt.IDtmParameter Then
             Select Case m_OperationState
-              Case PACTwareEnumProjectNodeState.IsCommunicating, PACTwareEnumProjectNodeState.IsConnected, _
-              PACTwareEnumProjectNodeState.IsCommunicatingOnlineSubruntime, PACTwareEnumProjectNodeState.ConnectionHasBeenEstablished, _
-              PACTwareEnumProjectNodeState.ConnectionHasBeenEstablishedOnlineSubruntimeInactive
+              Case PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET, PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+              PACTwareEnumProjectNodeState.STATE_ONLINE, PACTwareEnumProjectNodeState.STATE_ONLINE, _
+              PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
                 params = GetParameters(oProjectNode, m_FdtDtm, "FDT")
               Case Else
                 params = ""
@@ -1125,8 +1125,8 @@ Partial Friend Class clsFdtDtm
 
             ' With IDtmParameter the default becomes IsUnchanged/Online. This is overridden only
             ' by state fields actually present in the parameter XML.
-            statechange = PACTwareEnumNodeChangeState.IsUnchanged
-            vDeviceState = PACTwareEnumDeviceChangeState.Online
+            statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED
+            vDeviceState = PACTwareEnumDeviceChangeState.ID_DSTATE_UNCHANGED
             If params <> "" And Not params Is Nothing Then
 
               xml = New PWUtil4.clsXml
@@ -1189,16 +1189,16 @@ Partial Friend Class clsFdtDtm
                 newiconpath = Trim(.GetInformation("x:FDT/fdt:DtmDeviceType/fdt:DeviceIcon/path"))
 
                 modifiedflag = False
-                vDeviceState = PACTwareEnumDeviceChangeState.Online
+                vDeviceState = PACTwareEnumDeviceChangeState.ID_DSTATE_UNCHANGED
                 statestr = .GetInformation("x:FDT/fdt:modifiedInDevice")
                 If statestr <> "" Then
                   modifiedflag = True
                   ' Any numeric non-zero value means modified in the device; zero or non-numeric
                   ' text means modified on the CoE side.
                   If Val(statestr) <> 0 Then
-                    vDeviceState = PACTwareEnumDeviceChangeState.ModifiedOnDevice
+                    vDeviceState = PACTwareEnumDeviceChangeState.ID_DSTATE_CHANGED
                   Else
-                    vDeviceState = PACTwareEnumDeviceChangeState.ModifiedOnCoE
+                    vDeviceState = PACTwareEnumDeviceChangeState.ID_DSTATE_CHANGED
                   End If
                 End If
 
@@ -1208,18 +1208,18 @@ Partial Friend Class clsFdtDtm
                 ' present. Otherwise statechange keeps its default.
                 If statestr <> "" And statusstr <> "" Then
                   If statestr = "default" Then
-                    statechange = PACTwareEnumNodeChangeState.DeviceIsDefault
+                    statechange = PACTwareEnumNodeChangeState.ID_PSTATE_DEFAULTVALUE
                   ElseIf statestr = "allDataLoaded" Then
                     If statusstr = "persistent" Then
-                      statechange = PACTwareEnumNodeChangeState.DeviceHasBeenEdited
+                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
                     Else
-                      statechange = PACTwareEnumNodeChangeState.CoEDataHasBeenLoaded
+                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTLOADED
                     End If
                   Else
                     If statusstr = "persistent" Then
-                      statechange = PACTwareEnumNodeChangeState.DeviceHasBeenEdited
+                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
                     Else
-                      statechange = PACTwareEnumNodeChangeState.DeviceHasBeenModified
+                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
                     End If
                   End If
                 End If
@@ -1273,13 +1273,13 @@ Partial Friend Class clsFdtDtm
             If TypeOf m_FdtDtm Is fdt.IDtm2 Then
               Select Case m_OperationState
                 Case _
-                PACTwareEnumProjectNodeState.NodeHasBeenLoaded, _
-                PACTwareEnumProjectNodeState.IsDisconnected, _
-                PACTwareEnumProjectNodeState.IsConnected, _
-                PACTwareEnumProjectNodeState.IsCommunicating, _
-                PACTwareEnumProjectNodeState.IsCommunicatingOnlineSubruntime, _
-                PACTwareEnumProjectNodeState.ConnectionHasBeenEstablished, _
-                PACTwareEnumProjectNodeState.ConnectionHasBeenEstablishedOnlineSubruntimeInactive
+                PACTwareEnumProjectNodeState.STATE_UP, _
+                PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+                PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+                PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET, _
+                PACTwareEnumProjectNodeState.STATE_ONLINE, _
+                PACTwareEnumProjectNodeState.STATE_ONLINE, _
+                PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
 
                   pofxml = "<?xml version=""1.0""?>" & vbCrLf & _
                            "<FDT xmlns=""x-schema:DTMSystemGuiLabelSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" & vbCrLf & _
@@ -1347,7 +1347,7 @@ Partial Friend Class clsFdtDtm
     oProjectNode = m_oProjectNode
     If oProjectNode IsNot Nothing Then
 
-      Call SetOperationState(PACTwareEnumProjectNodeState.IsPreparedToRelease)
+      Call SetOperationState(PACTwareEnumProjectNodeState.STATE_DESTROYED)
 
       ShowData(2, "Shutdown Dtm: " & Me.m_SystemTag & " (" & Me.m_sClassName & ")", oProjectNode)
 
@@ -1386,7 +1386,7 @@ Partial Friend Class clsFdtDtm
 
       errorstr = ""
       showstr = ""
-      If m_OperationState >= PACTwareEnumProjectNodeState.NodeHasBeenLoaded Or m_OperationState = PACTwareEnumProjectNodeState.IsPreparedToDelete Then
+      If m_OperationState >= PACTwareEnumProjectNodeState.STATE_UP Or m_OperationState = PACTwareEnumProjectNodeState.STATE_ZOMBIE Then
         calldtm = False
         ' While set, this suppresses ValidateNumberOfChannels in TriggerParameterVariables,
         ' because the DTM may report parameter changes during the release.
@@ -1400,7 +1400,7 @@ Partial Friend Class clsFdtDtm
           If errorstr = "" Then
             showstr = "Dtm.PrepareToRelease returned FALSE!"
             If m_DeletePermanent = False Then
-              If ShowMessage(CInt(1406), PACTwareEnumMessageTypes.BoolQuestion, , oProjectNode.Caption) = PACTwareEnumMessageReturn.Yes Then
+              If ShowMessage(CInt(1406), PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                 ok = True
                 calldtm = True
               End If
@@ -1570,7 +1570,7 @@ Partial Friend Class clsFdtDtm
       appendstate = False
 
       ' Darf vor Prepare to Release passieren
-      If m_GarbageCollectionFlag = False And m_OperationState > PACTwareEnumProjectNodeState.NodeHasBeenLoaded Then
+      If m_GarbageCollectionFlag = False And m_OperationState > PACTwareEnumProjectNodeState.STATE_UP Then
         If m_DeletePermanent Then
 
           brc = ValidateRemove()
@@ -1578,7 +1578,7 @@ Partial Friend Class clsFdtDtm
         End If
       End If
 
-      If m_GarbageCollectionFlag = False And m_OperationState >= PACTwareEnumProjectNodeState.NodeHasBeenLoaded Then
+      If m_GarbageCollectionFlag = False And m_OperationState >= PACTwareEnumProjectNodeState.STATE_UP Then
         If brc Then
           If Not parentnode Is Nothing Then
 
@@ -1595,7 +1595,7 @@ Partial Friend Class clsFdtDtm
         End If
       End If
 
-      If m_OperationState > PACTwareEnumProjectNodeState.NodeHasBeenLoaded And brc = True And m_DeletePermanent = True Then
+      If m_OperationState > PACTwareEnumProjectNodeState.STATE_UP And brc = True And m_DeletePermanent = True Then
 
         errorstr = ""
         showstr = ""
@@ -1618,12 +1618,12 @@ Partial Friend Class clsFdtDtm
         If showstr <> "" Then Call ShowData(1, showstr, oProjectNode)
 
         If brc = True Then
-          Call SetOperationState(PACTwareEnumProjectNodeState.IsPreparedToDelete)
+          Call SetOperationState(PACTwareEnumProjectNodeState.STATE_ZOMBIE)
         End If
       End If
 
 
-      If brc = True And (m_OperationState >= PACTwareEnumProjectNodeState.NodeHasBeenLoaded Or m_OperationState = PACTwareEnumProjectNodeState.IsPreparedToDelete) Then
+      If brc = True And (m_OperationState >= PACTwareEnumProjectNodeState.STATE_UP Or m_OperationState = PACTwareEnumProjectNodeState.STATE_ZOMBIE) Then
         brc = PrepareToRelease()
       End If
 
@@ -1858,7 +1858,7 @@ Partial Friend Class clsFdtDtm
               If typeuibitflag = False Then
 
                 If oParent Is Nothing Then
-                  uicontext = PACTwareEnumUserinterfaceType.FdtOfflineParameterize
+                  uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
                 Else
                   uicontext = oParent.UiTyp
                 End If
@@ -1893,7 +1893,7 @@ Partial Friend Class clsFdtDtm
         Case "Document"
           iteminfo = xml.GetInformation("label", element)
           If oParent Is Nothing Then
-            uicontext = PACTwareEnumUserinterfaceType.FdtOfflineParameterize
+            uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
           Else
             uicontext = oParent.UiTyp
           End If
@@ -1923,7 +1923,7 @@ Partial Friend Class clsFdtDtm
             functionid = xml.GetInformation("fdt:name", element)
 
             If oParent Is Nothing Then
-              uicontext = PACTwareEnumUserinterfaceType.FdtOfflineParameterize
+              uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
             Else
               uicontext = oParent.UiTyp
             End If
@@ -1959,7 +1959,7 @@ Partial Friend Class clsFdtDtm
               functionid = xml.GetInformation("fdt:name", element)
 
               If oParent Is Nothing Then
-                uicontext = PACTwareEnumUserinterfaceType.FdtOfflineParameterize
+                uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
               Else
                 uicontext = oParent.UiTyp
               End If
@@ -1993,11 +1993,11 @@ Partial Friend Class clsFdtDtm
         ' A printable item enables every ancestor, so the print menu can reach it.
         If enflagig And Not menuitem.Parent Is Nothing Then
           Dim xmlenu As clsMenuItem
-          xmlenu = pmenus.IPACTwareMenu_Item(CType(menuitem.Parent, IPACTwareDescriptor).id)
+          xmlenu = pmenus.Item(CType(menuitem.Parent, IPACTwareDescriptor).id)
           Do
             xmlenu.SetEnabled(True)
             If xmlenu.Parent Is Nothing Then Exit Do
-            xmlenu = pmenus.IPACTwareMenu_Item(CType(xmlenu.Parent, IPACTwareDescriptor).id)
+            xmlenu = pmenus.Item(CType(xmlenu.Parent, IPACTwareDescriptor).id)
           Loop
         End If
       End If
@@ -2060,32 +2060,32 @@ Partial Friend Class clsFdtDtm
 
     Select Case sType
       Case "fdtOfflineParameterize"
-        Return PACTwareEnumUserinterfaceType.FdtOfflineParameterize
+        Return PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
       Case "fdtOnlineParameterize"
-        Return PACTwareEnumUserinterfaceType.FdtOnlineParameterize
+        Return PACTwareEnumUserinterfaceType.PW_FRM_ONLINE
       Case "fdtConfiguration"
-        Return PACTwareEnumUserinterfaceType.FdtConfiguration
+        Return PACTwareEnumUserinterfaceType.PW_FRM_CONFIGURATION
       Case "fdtObserve"
-        Return PACTwareEnumUserinterfaceType.FdtOnlineObserve
+        Return PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT
       Case "fdtForce"
-        Return PACTwareEnumUserinterfaceType.FdtForce
+        Return PACTwareEnumUserinterfaceType.PW_FRM_SIMULATE
       Case "fdtDiagnosis"
-        Return PACTwareEnumUserinterfaceType.FdtDiagnosis
+        Return PACTwareEnumUserinterfaceType.PW_FRM_DIAGNOSIS
       Case "fdtOfflineCompare"
-        Return PACTwareEnumUserinterfaceType.FdtOfflineCompare
+        Return PACTwareEnumUserinterfaceType.PW_FRM_OFFLINE_COMPARE
       Case "fdtOnlineCompare"
-        Return PACTwareEnumUserinterfaceType.FdtOnlineCompare
+        Return PACTwareEnumUserinterfaceType.PW_FRM_ONLINE_COMPARE
       Case "fdtAdjustSetValue"
-        Return PACTwareEnumUserinterfaceType.FdtAdjustSetValue
+        Return PACTwareEnumUserinterfaceType.PW_FRM_SETVALUE
       Case "fdtManagement"
-        Return PACTwareEnumUserinterfaceType.FdtManagement
+        Return PACTwareEnumUserinterfaceType.PW_FRM_MANAGEMENT
       Case "fdtAssetManagement"
-        Return PACTwareEnumUserinterfaceType.FdtAssetManagement
+        Return PACTwareEnumUserinterfaceType.PW_FRM_ASSET_MANAGEMENT
       Case "fdtAuditTrail"
-        Return PACTwareEnumUserinterfaceType.FdtAuditTrail
+        Return PACTwareEnumUserinterfaceType.PW_FRM_AUDIT_TRAIL
       ' Unknown ids fall back to offline parameterize.
       Case Else
-        Return PACTwareEnumUserinterfaceType.FdtOfflineParameterize
+        Return PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
     End Select
   End Function
 
@@ -2096,12 +2096,12 @@ Partial Friend Class clsFdtDtm
     ' the edit UI come out empty.
     Select Case m_OperationState
       Case _
-      PACTwareEnumProjectNodeState.ConnectionHasBeenEstablished, _
-      PACTwareEnumProjectNodeState.IsDisconnected, _
-      PACTwareEnumProjectNodeState.IsConnected, _
-      PACTwareEnumProjectNodeState.IsCommunicating, _
-      PACTwareEnumProjectNodeState.IsCommunicatingOnlineSubruntime, _
-      PACTwareEnumProjectNodeState.ConnectionHasBeenEstablishedOnlineSubruntimeInactive
+      PACTwareEnumProjectNodeState.STATE_ONLINE, _
+      PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+      PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+      PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET, _
+      PACTwareEnumProjectNodeState.STATE_ONLINE, _
+      PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
 
         m_FdtFunctionsXml = GetFunctions(m_oProjectNode, m_FdtDtm, GetOperationPhaseXml())
 
@@ -2114,7 +2114,7 @@ Partial Friend Class clsFdtDtm
   Private Sub InitiateMembers()
 
     m_CommunicationState = 0
-    Call SetOperationState(PACTwareEnumProjectNodeState.NotSet)
+    Call SetOperationState(PACTwareEnumProjectNodeState.STATE_NOTLOADED)
 
     m_DeviceTypeXml = ""
     m_ApplicationCol = New PWUtil4.clsCollection
@@ -2244,7 +2244,7 @@ Partial Friend Class clsFdtDtm
 
     ' The call template is loaded once and cached across calls.
     If m_XmlStreamPatternDocument = "" Then
-      m_XmlStreamPatternDocument = LoadXmlFile("PWFUNCTIONCALL.XML", False, True)
+      m_XmlStreamPatternDocument = LoadXmlFile("PWFunctionCall.xml", False, True)
     End If
 
     xmlstreameditable = m_XmlStreamPatternDocument
@@ -2356,10 +2356,9 @@ Partial Friend Class clsFdtDtm
 
         ok = CancelDiagnosisRequest(oProjectNode, m_FdtDtm, requestId, errorstr)
 
-      End If
-    Else
+      Else
       Call PWBOError.Add(oProjectNode, "DTM does not support IDtmSingleDeviceDataAccess! CancelRequest not possible.")
-
+      End If
     End If
 
     Return ok
@@ -2400,13 +2399,13 @@ Partial Friend Class clsFdtDtm
           ' prepare release instead of being released directly.
           Select Case m_OperationState
             Case _
-            PACTwareEnumProjectNodeState.NodeHasBeenLoaded, _
-            PACTwareEnumProjectNodeState.IsDisconnected, _
-            PACTwareEnumProjectNodeState.IsConnected, _
-            PACTwareEnumProjectNodeState.IsCommunicating, _
-            PACTwareEnumProjectNodeState.IsCommunicatingOnlineSubruntime, _
-            PACTwareEnumProjectNodeState.ConnectionHasBeenEstablished, _
-            PACTwareEnumProjectNodeState.ConnectionHasBeenEstablishedOnlineSubruntimeInactive
+            PACTwareEnumProjectNodeState.STATE_UP, _
+            PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+            PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
+            PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET, _
+            PACTwareEnumProjectNodeState.STATE_ONLINE, _
+            PACTwareEnumProjectNodeState.STATE_ONLINE, _
+            PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
 
               Call FDTContainer.AddLoadErrorDtm(m_SystemTag, m_FdtDtm)
               Call modFdtCall.PrepareToRelease(m_oProjectNode, m_FdtDtm)

@@ -87,7 +87,7 @@ Partial Public Class clsPWDO
 
     Friend Event CreationState(ByRef cancel As Boolean)
 
-    Public Event OnExchangeProjectNode As PWID.OnExchangeProjectNodeEventHandler Implements PWID.IPACTwareDevice2.OnExchangeProjectNode
+    Public Event OnExchangeProjectNode As PWID.OnExchangeProjectNodeEventHandler Implements PWID.IPACTwareDevice.OnExchangeProjectNode
 
 
     ''' <summary>
@@ -186,7 +186,7 @@ Partial Public Class clsPWDO
         End If
     End Sub
 
-    Friend Function GuiThreadBeginInvoke(ByVal dlgt As System.Delegate, Optional ByVal args() As Object = Nothing) As System.IAsyncResult
+    Friend Function GuiThreadBeginInvoke(ByVal dlgt As System.Delegate, ByVal ParamArray args() As Object) As System.IAsyncResult
         Dim result As System.IAsyncResult
 
         result = Nothing
@@ -197,7 +197,7 @@ Partial Public Class clsPWDO
         Return result
     End Function
 
-    Friend Function GuiThreadInvoke(ByVal dlgt As System.Delegate, Optional ByVal args() As Object = Nothing) As Object
+    Friend Function GuiThreadInvoke(ByVal dlgt As System.Delegate, ByVal ParamArray args() As Object) As Object
         Dim retVal As Object = Nothing
 
         If IsDisposed Then Return Nothing
@@ -670,6 +670,58 @@ Partial Public Class clsPWDO
         Return res
     End Function
 
+    ''' <summary>
+    ''' Creates a device node below parentnode: a new one (isnew), or one from the data of a saved
+    ''' project or of the clipboard. A new device added to a device node with channels goes below
+    ''' the channel node that supports its protocol; when several do, the user chooses one
+    ''' ("##SELECTCHANNEL##"). The node is in the list of new nodes until the kernel has taken it;
+    ''' a new node's DTM is created at once.
+    ''' </summary>
+    Private Function CreateNode(ByVal parentnode As IPACTwareProjectNode, ByVal catnode As IPACTwareCatalogueNode, ByVal systemtag As String, _
+                                ByVal channel As String, ByVal data As String, ByVal clipboardflag As CLIPBOARDFLAG, ByVal isnew As Boolean) As Boolean
+        Dim node As clsProjectNode
+        Dim chnode As IPACTwareProjectNode
+        Dim chlist As New List(Of IPACTwareProjectNode)
+        Dim i As Integer
+
+        If isnew And TypeOf parentnode Is clsProjectNode Then
+            For i = 1 To parentnode.Childs.Count
+                chnode = parentnode.Childs.Item(i)
+                If TypeOf chnode Is clsProjectNodeChannel AndAlso IsCreateAllowed(chnode, catnode, Nothing) Then chlist.Add(chnode)
+            Next
+            If chlist.Count > 1 Then
+                m_SelectChannelCol = New clsCollection
+                m_SelectChannelDeviceNameCol = New clsCollection
+                For Each chnode In chlist
+                    m_SelectChannelCol.Add(chnode.Caption)
+                    m_SelectChannelDeviceNameCol.Add(parentnode.Caption)
+                Next
+                m_SelectedChannel = -1
+                PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "##SELECTCHANNEL##")
+                If m_SelectedChannel < 1 Then Return False
+                parentnode = chlist(m_SelectedChannel - 1)
+            ElseIf chlist.Count = 1 Then
+                parentnode = chlist(0)
+            End If
+        End If
+        If TypeOf parentnode Is clsProjectNodeChannel Then channel = parentnode.Caption
+
+        node = New clsProjectNode(parentnode, catnode, systemtag, channel, data, clipboardflag)
+        SyncLock m_NewProjectNodeList
+            m_NewProjectNodeList.Add(node)
+        End SyncLock
+        Try
+            If Not parentnode Is Nothing Then CType(parentnode, IPACTwareProjectNodeTopology).OnAddChild(node)
+            DoOnCreateNodeCallback(parentnode, node, True)
+            If isnew Then CType(node, IPACTwareProjectNode).ForceLoad()
+        Finally
+            SyncLock m_NewProjectNodeList
+                m_NewProjectNodeList.Remove(node)
+            End SyncLock
+        End Try
+        Return True
+    End Function
+
     Public Overrides ReadOnly Property IPACTwareInfomation_Name() As String
         Get
             Return "PWDO_FDT12"
@@ -683,7 +735,7 @@ Partial Public Class clsPWDO
     End Property
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            Return PACTwareEnumObjectTyp.typDeviceHost
+            Return PACTwareEnumObjectTyp.ID_PWDO
         End Get
     End Property
 
@@ -735,7 +787,7 @@ Partial Public Class clsPWDO
     ''' The handler stays attached while the action runs. It is detached and the action disposed
     ''' either here, when starting fails, or in ExchangeDevice_StateChanged.
     ''' </summary>
-    Public Function ExchangeProjectNode(prjnod As IPACTwareProjectNode, cataloguenod As IPACTwareCatalogueNode, refid As String) As Boolean Implements PWID.IPACTwareDevice2.ExchangeProjectNode
+    Public Function ExchangeProjectNode(prjnod As IPACTwareProjectNode, cataloguenod As IPACTwareCatalogueNode, refid As String) As Boolean Implements PWID.IPACTwareDevice.ExchangeProjectNode
         Dim res As Boolean = False
         Dim action As clsActionExchangeDevice
 
@@ -828,7 +880,7 @@ Partial Public Class clsPWDO
         Return res
     End Function
 
-    Public Function GetCatalogueNodes() As Boolean Implements PWID.IPACTwareDevice2.GetCatalogueNodes
+    Public Function GetCatalogueNodes() As Boolean Implements PWID.IPACTwareDevice.GetCatalogueNodes
         Dim res As Boolean = False
         Dim cat As clsCreateCatalogueHelper
 
@@ -861,7 +913,7 @@ Partial Public Class clsPWDO
     ''' or Nothing for a top-level node. The move callback is raised with the result even when
     ''' the move fails.
     ''' </summary>
-    Public Function MoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareDevice2.MoveNode
+    Public Function MoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareDevice.MoveNode
         Dim oldparentnd As IPACTwareProjectNode
         Dim res As Boolean = False
 
@@ -884,7 +936,7 @@ Partial Public Class clsPWDO
         Return res
     End Function
 
-    Public Function Initialise(ByVal kernel As IPACTwareKernel) As Boolean Implements IPACTwareControlInformation.Initialise
+    Public Function Initialise(ByVal kernel As IPACTwareKernel) As Boolean Implements IPACTwareDeviceInt.Initialise
         Dim res As Boolean = False
         Dim localregistrybase As String
         Dim objstring As String
@@ -1026,7 +1078,7 @@ Partial Public Class clsPWDO
         Next
     End Sub
 
-    Public Sub Terminate() Implements IPACTwareControlInformation.Terminate
+    Public Sub Terminate() Implements IPACTwareDeviceInt.Terminate
         Dim ix As Integer
         Dim snc As clsSynchronizer
 
@@ -1093,7 +1145,7 @@ Partial Public Class clsPWDO
         End Try
     End Sub
 
-    Public Function CreateCatalogueNodeFromBlob(ByVal data As String) As IPACTwareCatalogueNode Implements PWID.IPACTwareDevice2.CreateCatalogueNodeFromBlob
+    Public Function CreateCatalogueNodeFromBlob(ByVal data As String) As IPACTwareCatalogueNode Implements PWID.IPACTwareDeviceInt.CreateCatalogueNodeFromBlob
         Dim res As IPACTwareCatalogueNode = Nothing
         Dim catnode As clsCatalogueNode
         Dim pers As IPACTwarePersistentData
@@ -1113,7 +1165,7 @@ Partial Public Class clsPWDO
         Return res
     End Function
 
-    Public Function CreateNodeFromBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwareDevice2.CreateNodeFromBlob
+    Public Function CreateNodeFromBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwareDeviceInt.CreateNodeFromBlob
         Dim res As Boolean = False
         Dim catnode As clsCatalogueNode
         Dim catnodecoll As IPACTwareCatalogueNodeCollection
@@ -1179,7 +1231,7 @@ Partial Public Class clsPWDO
         Return res
     End Function
 
-    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As String Implements PWID.IPACTwareDevice2.CreateNodeFromClipboardBlob
+    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As String Implements PWID.IPACTwareDeviceInt.CreateNodeFromClipboardBlob
         Dim res As String = ""
 
         Try
@@ -1197,7 +1249,7 @@ Partial Public Class clsPWDO
     ''' With rootnode False, the node is created as a clipboard child node instead of a
     ''' clipboard root node.
     ''' </summary>
-    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String, ByVal rootnode As Boolean) As String
+    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String, ByVal rootnode As Boolean) As String Implements PWID.IPACTwareDeviceInt2.CreateNodeFromClipboardBlob
         Dim res As String = ""
 
         ' Exposed through CreateNodeFromClipboardActive while the paste runs. The flag is
@@ -1288,13 +1340,13 @@ Partial Public Class clsPWDO
     ''' "".
     ''' </summary>
     Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, _
-                                           ByVal typinfo As String) As String
+                                           ByVal typinfo As String) As String Implements IPACTwareControlInformation.GetUserInterfaceProgId
         Dim res As String = ""
 
         Try
             TraceIn()
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.uitOther
+                Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     Select Case typinfo
                         Case "##SELECTCHANNEL##"
                             res = CCTRL_CHANNELSELECT
@@ -1428,7 +1480,7 @@ Partial Public Class clsPWDO
         Return True
     End Function
 
-    Public Sub OnChangeState(ByVal id As String, ByVal state As Boolean) Implements PWID.IPACTwareProgramParameterEvents.OnChangeState
+    Public Sub OnChangeState(ByVal id As String, ByVal state As Boolean) Implements PWID.IPACTwareActionEvents.OnChangeState
 
     End Sub
 
@@ -1436,43 +1488,43 @@ Partial Public Class clsPWDO
     ''' The shutdown flag is set only in BeforeNewProject and is cleared again once a project
     ''' has been created or opened.
     ''' </summary>
-    Public Sub OnNewProject(ByVal success As Boolean) Implements IPACTwareProjectEvents.OnNewProject
+    Public Sub OnNewProject(ByVal success As Boolean) Implements IPACTwareActionEvents.OnNewProject
         m_ProjectShutDownActive = False
     End Sub
 
-    Public Sub OnOpenProject(ByVal success As Boolean) Implements IPACTwareProjectEvents.OnOpenProject
+    Public Sub OnOpenProject(ByVal success As Boolean) Implements IPACTwareActionEvents.OnOpenProject
         m_ProjectShutDownActive = False
     End Sub
 
-    Public Sub OnSaveProject() Implements IPACTwareProjectEvents.OnSaveProject
+    Public Sub OnSaveProject() Implements IPACTwareActionEvents.OnSaveProject
 
     End Sub
 
-    Public Sub OnScanDeviceCatalgue(ByVal success As Boolean) Implements IPACTwareProjectEvents.OnScanDeviceCatalgue
+    Public Sub OnScanDeviceCatalgue(ByVal success As Boolean) Implements IPACTwareActionEvents.OnScanDeviceCatalgue
 
     End Sub
 
-    Public Function ScanDeviceCatalogueValid() As Boolean Implements IPACTwareProjectEvents.ScanDeviceCatalogueValid
+    Public Function ScanDeviceCatalogueValid() As Boolean Implements IPACTwareActionEvents.ScanDeviceCatalogueValid
         Return True
     End Function
 
-    Public Sub BeforeNewProject() Implements PWID.IPACTwareProjectEvents.BeforeNewProject
+    Public Sub BeforeNewProject() Implements PWID.IPACTwareActionEvents2.BeforeNewProject
         m_ProjectShutDownActive = True
     End Sub
 
-    Public Sub BeforeOpenProject() Implements PWID.IPACTwareProjectEvents.BeforeOpenProject
+    Public Sub BeforeOpenProject() Implements PWID.IPACTwareActionEvents2.BeforeOpenProject
 
     End Sub
 
-    Public Sub BeforeSaveProject() Implements PWID.IPACTwareProjectEvents.BeforeSaveProject
+    Public Sub BeforeSaveProject() Implements PWID.IPACTwareActionEvents2.BeforeSaveProject
 
     End Sub
 
-    Public Sub BeforeScanDeviceCatalogue() Implements PWID.IPACTwareProjectEvents.BeforeScanDeviceCatalogue
+    Public Sub BeforeScanDeviceCatalogue() Implements PWID.IPACTwareActionEvents2.BeforeScanDeviceCatalogue
 
     End Sub
 
-    Public Sub OnSaveProject2(ByVal success As Boolean) Implements PWID.IPACTwareProjectEvents.OnSaveProject2
+    Public Sub OnSaveProject2(ByVal success As Boolean) Implements PWID.IPACTwareActionEvents2.OnSaveProject2
 
     End Sub
 
@@ -1526,10 +1578,10 @@ Partial Public Class clsPWDO
         Select Case newstate
             ' Only terminal states end the exchange. Success is reported only for
             ' stateFinished, and both error and abort are reported as failed.
-            Case PWUtil4.enumPWActionState.stateError, PWUtil4.enumPWActionState.stateAborted, PWUtil4.enumPWActionState.stateFinished
+            Case PWUtil4.enumPWActionState.DONEERROR, PWUtil4.enumPWActionState.DONECANCEL, PWUtil4.enumPWActionState.DONESUCCESS
                 action = CType(sender, clsActionExchangeDevice)
                 RemoveHandler action.StateChanged, AddressOf ExchangeDevice_StateChanged
-                Using earg As New clsOnExchangeProjectNodeEventArgs(action.NewDevice, action.RefId, CType(IIf(newstate = enumPWActionState.stateFinished, PACTwareEnumSuccess.stsSuccess, PACTwareEnumSuccess.stsFailed), PACTwareEnumSuccess), action.ErrorText)
+                Using earg As New clsOnExchangeProjectNodeEventArgs(action.NewDevice, action.RefId, CType(IIf(newstate = enumPWActionState.DONESUCCESS, PACTwareEnumSuccess.ID_OK, PACTwareEnumSuccess.ID_FAILED), PACTwareEnumSuccess), action.ErrorText)
                     RaiseEvent OnExchangeProjectNode(Me, earg)
                 End Using
                 action.Dispose()

@@ -51,7 +51,7 @@ Public Class clsProgressAction
     ''' Once cancelled, every later call returns False at once, because nothing here clears
     ''' m_Cancel.
     ''' </summary>
-    Public Function SetState(ByRef Value As Long, ByRef statestr As String) As Boolean
+    Public Function SetState(ByRef Value As Long, Optional ByRef statestr As String = "") As Boolean
         If m_Cancel Then
             Return False
         End If

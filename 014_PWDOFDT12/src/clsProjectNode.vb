@@ -79,8 +79,8 @@ Public Class clsProjectNode
     Private m_LastCaption As String
     Private m_LastTagname As String
     Private m_LastAddress As String
-    Private m_LastConnectState As PWID.PACTwareEnumNodeOnlineState = PWID.PACTwareEnumNodeOnlineState.Disconnected
-    Private m_LastDeviceChangeState As PWID.PACTwareEnumDeviceChangeState = PWID.PACTwareEnumDeviceChangeState.NoChange
+    Private m_LastConnectState As PWID.PACTwareEnumNodeOnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
+    Private m_LastDeviceChangeState As PWID.PACTwareEnumDeviceChangeState = PWID.PACTwareEnumDeviceChangeState.ID_DSTATE_UNCHANGED
     Private m_Loaded As Boolean
     Private m_LoadErrorFlag As Boolean
     ''' <summary>
@@ -103,9 +103,9 @@ Public Class clsProjectNode
     Private m_DeleteBlocked As Integer = 0
 
 #Region "Diagnosis"
-    Private m_DiagnosisState As PWID.PACTwareEnumProjectNodeDiagnosisState = PWID.PACTwareEnumProjectNodeDiagnosisState.NotSupported
+    Private m_DiagnosisState As PWID.PACTwareEnumProjectNodeDiagnosisState = PWID.PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED
     Private m_DiagnosisTimeStamp As Date
-    Private m_DiagnosisSource As PWID.PACTwareEnumProjectNodeDiagnosisSource = PWID.PACTwareEnumProjectNodeDiagnosisSource.None
+    Private m_DiagnosisSource As PWID.PACTwareEnumProjectNodeDiagnosisSource = PWID.PACTwareEnumProjectNodeDiagnosisSource.NOT_AVAILABLE
     Private m_DiagnosisKernel As PWID.IPACTwareDiagnosisKernel = Nothing
     Private m_DiagnosisKernelInitialized As Boolean = False
 
@@ -143,7 +143,7 @@ Public Class clsProjectNode
         m_Comment = ""
         m_CreationDate = Now()
         m_ChangeDate = Now()
-        m_ChangeState = PWID.PACTwareEnumNodeChangeState.DataChanged
+        m_ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
         m_PersistentDataChanged = True
 
         m_CallbackIntCol = New PWUtil4.clsCollection
@@ -196,7 +196,7 @@ Public Class clsProjectNode
                             reader.GetValue("Channel", m_Channel, "")
                             reader.GetValue("CreationDate", m_CreationDate, Now())
                             reader.GetValue("ChangeDate", m_ChangeDate, Now())
-                            m_ChangeState = PWID.PACTwareEnumNodeChangeState.NothingChanged
+                            m_ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED
                             m_PersistentDataChanged = False
                         End If
 
@@ -461,7 +461,7 @@ Public Class clsProjectNode
             If PWDOInt.OnCreationState Then
                 ' The stored connect state decides whether the DTM is connected right after
                 ' instantiation.
-                connectstate = (m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.Connected)
+                connectstate = (m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)
                 If tmpSync Is Nothing Then
                     ' A caller on a thread other than PWDOInt.Thread must hand instantiation over
                     ' to the GUI thread.
@@ -680,7 +680,7 @@ Public Class clsProjectNode
                         End If
                     End Try
                 End If
-            Catch ex As Exception
+            Finally
                 SyncLock m_DtmWrapperLock
                     m_GarbageCollectionBlockedCount -= 1
                 End SyncLock
@@ -712,13 +712,13 @@ Public Class clsProjectNode
             ' check if DTM supports a FDT specific scan component
             m_DiagnosisKernel = GetFdtScanComponent()
             If (Not m_DiagnosisKernel Is Nothing) Then
-                m_DiagnosisSource = PWID.PACTwareEnumProjectNodeDiagnosisSource.Protocol
+                m_DiagnosisSource = PWID.PACTwareEnumProjectNodeDiagnosisSource.IDTM_SINGLE_DEVICE_DATA_ACCESS
                 Return
             End If
             ' check if device supports the HART / PROFIBUS diagnosis
             m_DiagnosisKernel = GetProtocolScanComponent()
             If (Not m_DiagnosisKernel Is Nothing) Then
-                m_DiagnosisSource = PWID.PACTwareEnumProjectNodeDiagnosisSource.Subdevice
+                m_DiagnosisSource = PWID.PACTwareEnumProjectNodeDiagnosisSource.PROTOCOL
                 Return
             End If
         End If
@@ -737,11 +737,11 @@ Public Class clsProjectNode
                 returnValue = GetScanComponentByRegistryEntry(catalogueInfo.ProgId, "DEVICE")
             End If
             If (returnValue Is Nothing) Then
-                ShowData(PWID.LogEntryType.Trace, String.Format("INFO: There exists no device specific scan component for DTM '{0}'.", Caption), Me)
+                ShowData(PROT_TRACE, String.Format("INFO: There exists no device specific scan component for DTM '{0}'.", Caption), Me)
             End If
         Catch ex As Exception
             Dim errorInfo As String = String.Format("Error occured in GetDeviceScanComponent of '{0}'", Me.GetType().FullName)
-            ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString(), Me)
+            ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString(), Me)
             returnValue = Nothing
         End Try
         Return returnValue
@@ -781,7 +781,7 @@ Public Class clsProjectNode
             Next
         Catch ex As Exception
             Dim errorInfo As String = String.Format("Error occured in GetDeviceScanComponentByRegistryEntry of '{0}'", Me.GetType().FullName)
-            ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString(), Me)
+            ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString(), Me)
             returnValue = Nothing
         End Try
         Return returnValue
@@ -800,11 +800,11 @@ Public Class clsProjectNode
                     returnValue = GetScanComponentByRegistryEntry("FDT_1_2_1", "FDTTYPE")
                 End If
                 If (returnValue Is Nothing) Then
-                    ShowData(PWID.LogEntryType.Trace, String.Format("INFO: There exists no FDT specific scan component for DTM '{0}'.", Caption), Me)
+                    ShowData(PROT_TRACE, String.Format("INFO: There exists no FDT specific scan component for DTM '{0}'.", Caption), Me)
                 End If
             Catch ex As Exception
                 Dim errorInfo As String = String.Format("Error occured in GetFdtScanComponent of '{0}'", Me.GetType().FullName)
-                ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString(), Me)
+                ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString(), Me)
                 returnValue = Nothing
             Finally
                 IPACTwareProjectNode3_ReleaseObjectPointer()
@@ -828,7 +828,7 @@ Public Class clsProjectNode
                 deviceDtm = m_ParentNode.Parents.Item(1)
             End If
             ' check if device can be accessed online
-            If (Not deviceDtm Is Nothing) AndAlso Not deviceDtm.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Diagnosis) Then
+            If (Not deviceDtm Is Nothing) AndAlso Not deviceDtm.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                 ' A device DTM without the Diagnosis use case rules out the protocol lookup.
                 deviceDtm = Nothing
             End If
@@ -865,14 +865,14 @@ Public Class clsProjectNode
             End If
             If (returnValue Is Nothing) Then
                 Dim infoMessage As String = String.Format("INFO: There exists no protocol specific (Hart/Profibus) scan component for DTM '{0}'.", Caption)
-                If ((Not deviceDtm Is Nothing) AndAlso Not deviceDtm.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Diagnosis)) Then
-                    infoMessage = infoMessage & String.Format(" Possible reason: '{0}' device use case is not supported.", PWID.PACTwareEnumDeviceUseCase.Diagnosis.ToString)
+                If ((Not deviceDtm Is Nothing) AndAlso Not deviceDtm.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT)) Then
+                    infoMessage = infoMessage & String.Format(" Possible reason: '{0}' device use case is not supported.", PWID.PACTwareEnumDeviceUseCase.ID_CONNECT.ToString)
                 End If
-                ShowData(PWID.LogEntryType.Trace, infoMessage, Me)
+                ShowData(PROT_TRACE, infoMessage, Me)
             End If
         Catch ex As Exception
             Dim errorInfo As String = String.Format("Error occured in GetProtocolScanComponent of '{0}'", Me.GetType().FullName)
-            ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString())
+            ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString())
             returnValue = Nothing
         End Try
         Return returnValue
@@ -900,7 +900,7 @@ Public Class clsProjectNode
             scanComponent = TryCast(scanComponentAssembly.CreateInstance(scanComponentObjectName, False, System.Reflection.BindingFlags.CreateInstance, Nothing, New Object() {MainLanguage}, Nothing, Nothing), PWID.IPACTwareDiagnosisKernel)
         Catch ex As Exception
             Dim errorInfo As String = "Error occured while trying to load / instantiate scan component. Check method LoadScanComponent of class ScanManager."
-            ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString())
+            ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString())
             scanComponent = Nothing
         End Try
         Return scanComponent
@@ -923,11 +923,11 @@ Public Class clsProjectNode
                 returnValue = GetProtocolIdsFromParametersXml(parameters)
             Else
                 Dim errorMessage As String = String.Format("Error while trying to cast DTM '{0}' into IDtmParameter.", Caption)
-                ShowData(PWID.LogEntryType.Error_, errorMessage, Me)
+                ShowData(PROT_ERROR, errorMessage, Me)
             End If
         Catch ex As Exception
             Dim errorInfo As String = String.Format("Error occured in GetProtocolIdsOfDeviceDtm of '{0}'", Me.GetType().FullName)
-            ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString())
+            ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString())
             returnValue = Nothing
         Finally
             IPACTwareProjectNode3_ReleaseObjectPointer()
@@ -956,7 +956,7 @@ Public Class clsProjectNode
             End If
         Catch ex As Exception
             Dim errorInfo As String = String.Format("Error occured in GetProtocolIdsFromDeviceInfo of '{0}'", Me.GetType().FullName)
-            ShowData(PWID.LogEntryType.Error_, errorInfo & vbNewLine & ex.ToString())
+            ShowData(PROT_ERROR, errorInfo & vbNewLine & ex.ToString())
             returnValue = Nothing
         End Try
         Return returnValue
@@ -1290,7 +1290,7 @@ Public Class clsProjectNode
                     PWBOError.Add(PWDO, FormatString(FillString(GetMessage(&H57D), m_DtmWrapper.Caption & "|" & tmperr)))
                 End If
                 If newsystemtag <> "" Then
-                    ShowData(PWID.LogEntryType.Error_, "Error creating dtm: " + m_DtmWrapper.Caption + " Error: " + newsystemtag)
+                    ShowData(PROT_ERROR, "Error creating dtm: " + m_DtmWrapper.Caption + " Error: " + newsystemtag)
                 End If
             End If
 
@@ -1495,7 +1495,7 @@ Public Class clsProjectNode
         ' if a persistent dataset is already existing within *.akt file, there is no need to
         ' read persistent data and to save it into a file. So the request for persistent data
         ' only should be done if necessary
-        If m_DtmWrapper.TriggerParameterVariables(False, False, True) = PWID.PACTwareEnumNodeChangeState.DataChanged Or m_PersistentDataFile = "" Or m_PersistentDataChanged Or m_DataVersion < CAKTVERSION Then
+        If m_DtmWrapper.TriggerParameterVariables(False, False, True) = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Or m_PersistentDataFile = "" Or m_PersistentDataChanged Or m_DataVersion < CAKTVERSION Then
             ' The dataset is rebuilt in four cases: the DTM reports DataChanged, no temp file
             ' exists yet, node data changed, or the stored version is below CAKTVERSION (compared
             ' as strings). In every other case the file written earlier is still current, so the
@@ -1507,7 +1507,7 @@ Public Class clsProjectNode
         ' Without a temp file nothing could restore the DTM later, so it is not unloaded and the
         ' result stays False.
         If m_PersistentDataFile <> "" Then
-            ShowData(PWID.LogEntryType.Trace, "Begin Shutdown Dtm: " + m_SystemTag, Me)
+            ShowData(PROT_TRACE, "Begin Shutdown Dtm: " + m_SystemTag, Me)
 
             'Store some data in node for the case that the dtm is marked in the future for deletion
             'so every base read out will have some required information ( at least Vendor and Devicename )
@@ -1549,7 +1549,7 @@ Public Class clsProjectNode
                 End If
             End If
         Else
-            ShowData(PWID.LogEntryType.Trace, "No Persistent data", Me)
+            ShowData(PROT_TRACE, "No Persistent data", Me)
         End If
 
 
@@ -1672,14 +1672,14 @@ Public Class clsProjectNode
             ' A pending comment or data change overrides the requested state, so DataChanged
             ' cannot be reset here. Only GetData with resetchangeflag clears the pending flags.
             If m_CommentChanged Or m_PersistentDataChanged Then
-                Value = PWID.PACTwareEnumNodeChangeState.DataChanged
+                Value = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
             End If
 
             If Value <> m_ChangeState Then
                 m_ChangeState = Value
 
                 'Security problem Need properties to set Callback from 
-                If Value = PWID.PACTwareEnumNodeChangeState.DataChanged Or Value = PWID.PACTwareEnumNodeChangeState.SettingsChanged Then
+                If Value = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Or Value = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTMODIFIED Then
                     ' Data and settings changes stamp the change date and must be saved.
                     m_PersistentDataChanged = True
                     m_ChangeDate = Now()
@@ -1847,7 +1847,7 @@ Public Class clsProjectNode
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PWID.PACTwareEnumObjectTyp.Dtm
+            Return PWID.PACTwareEnumObjectTyp.ID_PWPROJECTNODE
         End Get
     End Property
 
@@ -1862,7 +1862,7 @@ Public Class clsProjectNode
         End Get
     End Property
 
-    Public Overloads Property DiagnosisSource() As PWID.PACTwareEnumProjectNodeDiagnosisSource Implements PWID.IPACTwareProjectNodeDiagnosis.DiagnosisSource
+    Public Overloads Property DiagnosisSource() As PWID.PACTwareEnumProjectNodeDiagnosisSource Implements PWID.IPACTwareProjectNodeDiagnosis2.DiagnosisSource
         Get
             ' ensure to have a full initialized DiagnosisKernel
             InitializeDiagnosisKernel()
@@ -1874,7 +1874,7 @@ Public Class clsProjectNode
         End Set
     End Property
 
-    Public Function GetDiagnosisKernel() As PWID.IPACTwareDiagnosisKernel Implements PWID.IPACTwareProjectNodeDiagnosis.GetDiagnosisKernel
+    Public Function GetDiagnosisKernel() As PWID.IPACTwareDiagnosisKernel Implements PWID.IPACTwareProjectNodeDiagnosis2.GetDiagnosisKernel
         Dim returnValue As PWID.IPACTwareDiagnosisKernel = Nothing
         ' ensure to have a full initialized DiagnosisKernel
         InitializeDiagnosisKernel()
@@ -1942,7 +1942,7 @@ Public Class clsProjectNode
         End Try
     End Function
 
-    Public Function AddObjectCallbackObserver(ByVal sink As Object) As Boolean
+    Public Function AddObjectCallbackObserver(ByVal sink As Object) As Boolean Implements PWID.IPACTwareProjectNode.AddObjectCallbackObserver
         Dim tmpDtmWrapper As clsFdtDtm
         Dim tmpAddState As Boolean = False
 
@@ -1984,7 +1984,7 @@ Public Class clsProjectNode
 
     End Function
 
-    Public Function RemoveObjectCallbackObserver(ByVal sink As Object) As Boolean
+    Public Function RemoveObjectCallbackObserver(ByVal sink As Object) As Boolean Implements PWID.IPACTwareProjectNode.RemoveObjectCallbackObserver
         Dim tmpDtmWrapper As clsFdtDtm
         Dim tmpRemoveState As Boolean = False
         Try
@@ -2034,7 +2034,7 @@ Public Class clsProjectNode
         End Get
     End Property
 
-    Public Function GetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor) As String
+    Public Function GetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor) As String Implements PWID.IPACTwareProjectNode.GetPersistentData
         Dim dataset As clsDataSet
         Dim tmpRetData As String = ""
 
@@ -2065,7 +2065,7 @@ Public Class clsProjectNode
     End Function
 
 
-    Public Function SetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean
+    Public Function SetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwareProjectNode.SetPersistentData
         Dim dataset As clsDataSet
         SetPersistentData = False
 
@@ -2215,19 +2215,19 @@ Public Class clsProjectNode
 
             Try
                 If m_DtmWrapper.Connected Then
-                    OnlineState = PWID.PACTwareEnumNodeOnlineState.Connected
+                    OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE
                 Else
-                    OnlineState = PWID.PACTwareEnumNodeOnlineState.Disconnected
+                    OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
                 End If
 
                 ' Online takes precedence over Connected.
                 If m_DtmWrapper.Online Then
-                    OnlineState = PWID.PACTwareEnumNodeOnlineState.Online
+                    OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE
                 End If
 
             Catch ex As Exception
                 ' An unreachable wrapper reports Undetermined instead of throwing.
-                OnlineState = PWID.PACTwareEnumNodeOnlineState.Undetermined
+                OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN
             End Try
 
         End Get
@@ -2312,7 +2312,7 @@ Public Class clsProjectNode
 
     Public ReadOnly Property Typ() As PWID.PACTwareEnumProjectNodeTyp Implements PWID.IPACTwareProjectNode.Typ
         Get
-            Typ = PWID.PACTwareEnumProjectNodeTyp.Normal
+            Typ = PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE
         End Get
     End Property
 
@@ -2328,7 +2328,7 @@ Public Class clsProjectNode
         End Set
     End Property
 
-    Public ReadOnly Property Address() As String Implements PWID.IPACTwareProjectNode.Address
+    Public ReadOnly Property Address() As String Implements PWID.IPACTwareProjectNode3.Address
         Get
             Dim tmpDtmWrapper As clsFdtDtm
 
@@ -2352,7 +2352,7 @@ Public Class clsProjectNode
     End Property
 
 
-    Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectNodeEvents3) As Boolean Implements PWID.IPACTwareProjectNode.AddEventSink3
+    Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectNodeEvents3) As Boolean Implements PWID.IPACTwareProjectNode3.AddEventSink3
         Dim desc As PWID.IPACTwareDescriptor
         AddEventSink3 = False
         Try
@@ -2405,7 +2405,7 @@ Public Class clsProjectNode
     Public ReadOnly Property ProjectNodeState() As PWID.PACTwareEnumProjectNodeState Implements PWID.IPACTwareProjectNode3.ProjectNodeState
         Get
             ' Unknown while no DTM is loaded.
-            ProjectNodeState = PWID.PACTwareEnumProjectNodeState.Unknown
+            ProjectNodeState = PWID.PACTwareEnumProjectNodeState.STATE_NOTLOADED
             Dim dtm As clsFdtDtm = m_DtmWrapper
             If m_Loaded And Not dtm Is Nothing Then
                 ProjectNodeState = dtm.OperationState
@@ -2413,7 +2413,7 @@ Public Class clsProjectNode
         End Get
     End Property
 
-    Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectNodeEvents3) As Boolean Implements PWID.IPACTwareProjectNode.RemoveEventSink3
+    Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectNodeEvents3) As Boolean Implements PWID.IPACTwareProjectNode3.RemoveEventSink3
         Dim desc As PWID.IPACTwareDescriptor
         RemoveEventSink3 = False
 
@@ -2434,7 +2434,7 @@ Public Class clsProjectNode
         End Try
     End Function
 
-    Public Function SetTagname(ByVal tagname As String) As Boolean Implements PWID.IPACTwareProjectNode.SetTagname
+    Public Function SetTagname(ByVal tagname As String) As Boolean Implements PWID.IPACTwareProjectNode3.SetTagname
         Dim oldcomment As String
 
         SetTagname = False
@@ -2598,25 +2598,25 @@ Public Class clsProjectNode
         Get
             ' States without their own icon show the NotSupported icon.
             Select Case m_DiagnosisState
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.CheckFunction
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.CHECK_FUNCTION
                     Return clsDiagnosisIconsHelper.CheckFunction
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DiagnosisActive
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_ACTIVE
                     Return clsDiagnosisIconsHelper.DiagnosisActive
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DiagnosisPassive
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE
                     Return clsDiagnosisIconsHelper.DiagnosisPassive
 
                 Case PWID.PACTwareEnumProjectNodeDiagnosisState.Failure
                     Return clsDiagnosisIconsHelper.Failure
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.MaintenanceRequired
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.MAINTENANCE_REQUIRED
                     Return clsDiagnosisIconsHelper.MaintenanceRequired
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.NotSupported
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED
                     Return clsDiagnosisIconsHelper.NotSupported
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.OutOfSpecification
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.OUT_OF_SPECIFICATION
                     Return clsDiagnosisIconsHelper.OutOfSpecification
 
                 Case Else
@@ -2652,25 +2652,25 @@ Public Class clsProjectNode
             ' The texts are the localised ones set by SetLanguageDiagnosisState. Unknown states
             ' show the NotSupported text.
             Select Case m_DiagnosisState
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.CheckFunction
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.CHECK_FUNCTION
                     Return m_CheckFunctionText
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DiagnosisActive
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_ACTIVE
                     Return m_ActiveText
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DiagnosisPassive
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE
                     Return m_PassiveText
 
                 Case PWID.PACTwareEnumProjectNodeDiagnosisState.Failure
                     Return m_FailureText
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.MaintenanceRequired
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.MAINTENANCE_REQUIRED
                     Return m_MaintenanceRequiredText
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.NotSupported
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED
                     Return m_NotSupportedText
 
-                Case PWID.PACTwareEnumProjectNodeDiagnosisState.OutOfSpecification
+                Case PWID.PACTwareEnumProjectNodeDiagnosisState.OUT_OF_SPECIFICATION
                     Return m_OutOfSpecText
 
                 Case Else
@@ -2749,7 +2749,7 @@ Public Class clsProjectNode
     ''' <summary>
     ''' Cancels only on a loaded DTM. It returns False otherwise.
     ''' </summary>
-    Public Function Cancel() As Boolean
+    Public Function Cancel() As Boolean Implements PWID.IPACTwareProjectNodeInt.Cancel
         Dim tmpDtmWrapper As clsFdtDtm
 
         Cancel = False
@@ -2783,7 +2783,7 @@ Public Class clsProjectNode
 
     End Function
 
-    Public Function GetMenu(ByVal type As PWID.PACTwareEnumMenuTyp) As PWID.IPACTwareMenu Implements PWID.IPACTwareProjectNode.GetMenu
+    Public Function GetMenu(ByVal type As PWID.PACTwareEnumMenuTyp) As PWID.IPACTwareMenu Implements PWID.IPACTwareProjectNodeInt.GetMenu
         GetMenu = Nothing
         Try
 
@@ -2796,13 +2796,13 @@ Public Class clsProjectNode
                 ' Building a menu loads the DTM. Unknown menu types return Nothing.
                 If CType(Me, PWID.IPACTwareProjectNode).ForceLoad Then
                     Select Case type
-                        Case PWID.PACTwareEnumMenuTyp.DTM
+                        Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN
                             GetMenu = m_DtmWrapper.GetStandardMenu(Nothing)
 
-                        Case PWID.PACTwareEnumMenuTyp.AdditionalMenus
+                        Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL
                             GetMenu = m_DtmWrapper.GetAdditionalMenu
 
-                        Case PWID.PACTwareEnumMenuTyp.PringMenu
+                        Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_PRINT
                             GetMenu = m_DtmWrapper.GetPrintMenu
 
                         Case Else
@@ -2896,8 +2896,8 @@ Public Class clsProjectNode
                 prCallback = False
                 ' Only a stored state of Disconnected or below in enum order is changed. Otherwise
                 ' the result stays False.
-                If m_LastConnectState <= PWID.PACTwareEnumNodeOnlineState.Disconnected Then
-                    m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.Connected
+                If m_LastConnectState <= PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION Then
+                    m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE
                     UpdateOnlineState()
                     DoOnConnect(True)
                     Connect = True
@@ -2942,8 +2942,8 @@ Public Class clsProjectNode
                 ' An unloaded node only resets its stored state. Nothing is loaded just to
                 ' disconnect.
                 If Not m_Loaded Then
-                    If m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.Connected Then
-                        m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.Disconnected
+                    If m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
+                        m_LastConnectState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
                         Me.UpdateOnlineState()
                         Disconnect = True
                         Me.DoOnDisconnect(Disconnect)
@@ -3127,7 +3127,7 @@ Public Class clsProjectNode
 
 #End Region
 
-    Public Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareProjectNode.GetUserInterfaceProgId
+    Public Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareControlInformation.GetUserInterfaceProgId
         Dim tmptyp As String
         GetUserInterfaceProgId = ""
         Try
@@ -3148,7 +3148,7 @@ Public Class clsProjectNode
                     Select Case typ
                         ' Properties uses the parameter control when the DTM offers an edit UI,
                         ' which requires loading it.
-                        Case PWID.PACTwareEnumUserinterfaceType.Properties
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_EDIT
                             'Parameter Edit Button
                             If CType(Me, PWID.IPACTwareProjectNode).ForceLoad Then
                                 If m_DtmWrapper.GetEditUi <> "" Then
@@ -3163,10 +3163,10 @@ Public Class clsProjectNode
                                 GetUserInterfaceProgId = CCTRL_PROPERTIES
                             End If
 
-                        Case PWID.PACTwareEnumUserinterfaceType.Parameter
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES
                             GetUserInterfaceProgId = CCTRL_PROPERTIES
 
-                        Case PWID.PACTwareEnumUserinterfaceType.Userinterface
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                             Select Case typinfo
                                 Case "##SCANLIST##"
                                     GetUserInterfaceProgId = CCTRL_SCANLIST
@@ -3240,7 +3240,7 @@ Public Class clsProjectNode
     'Handles Method GetData in interface IPACTwareProjectNode 
     'Handles Method GetData in interface IPACTwarePersistentData 
     'Technical interface function doesn't parameter data is stored into a file managed by PW.dll
-    Public Function GetData(ByVal resetchangeflag As Boolean) As String Implements PWID.IPACTwareProjectNode.GetData, PWID.IPACTwarePersistentData.GetData
+    Public Function GetData(ByVal resetchangeflag As Boolean) As String Implements PWID.IPACTwarePersistentDataInfo.GetData
         GetData = ""
         Try
             TraceIn()
@@ -3274,7 +3274,7 @@ Public Class clsProjectNode
                         GetData = GetPersistentData()
                         If resetchangeflag Then
                             ' This sets the state without notifying sinks.
-                            m_ChangeState = PWID.PACTwareEnumNodeChangeState.NothingChanged
+                            m_ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED
                         End If
                     End If
 
@@ -3298,19 +3298,19 @@ Public Class clsProjectNode
 
     End Function
 
-    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwareProjectNode.Changed
+    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwarePersistentData.Changed
         Get
             ' Only DataChanged counts. SettingsChanged alone does not.
-            Changed = (m_ChangeState = PWID.PACTwareEnumNodeChangeState.DataChanged)
+            Changed = (m_ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED)
         End Get
     End Property
 
-    Public Function GetData() As String Implements PWID.IPACTwareProjectNode.GetData
+    Public Function GetData() As String Implements PWID.IPACTwarePersistentData.GetData
         ' The parameterless form always resets the change flags.
         GetData = GetData(True)
     End Function
 
-    Public Function LockData() As Boolean Implements PWID.IPACTwareProjectNode.LockData
+    Public Function LockData() As Boolean Implements PWID.IPACTwarePersistentData.LockData
         LockData = False
         Try
             TraceIn()
@@ -3339,7 +3339,7 @@ Public Class clsProjectNode
 
     'Handles Method SetData in interface IPACTwareProjectNode 
     'Handles Method SetData in interface IPACTwarePersistentData 
-    Public Sub SetData(ByVal data As String) Implements PWID.IPACTwarePersistentData.SetData, PWID.IPACTwareProjectNode.SetData
+    Public Sub SetData(ByVal data As String) Implements PWID.IPACTwarePersistentData.SetData
         ' Data is accepted only through the constructor. This call stores nothing.
         Try
             TraceIn()
@@ -3354,7 +3354,7 @@ Public Class clsProjectNode
         End Try
     End Sub
 
-    Public Function UnlockData() As Boolean Implements PWID.IPACTwareProjectNode.UnlockData
+    Public Function UnlockData() As Boolean Implements PWID.IPACTwarePersistentData.UnlockData
         Try
             TraceIn()
 
@@ -3486,15 +3486,15 @@ Public Class clsProjectNode
         If currentState <> "" Then
             Select Case currentState
                 Case "communicationSet"
-                    operationState = PWID.PACTwareEnumProjectNodeState.WaitComSteady
+                    operationState = PWID.PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
                     ' Leaving online and reaching online also update the wrapper's Online flag.
                     CallbackIDtmEvents_OnOnlineStateChanged(False)
                 Case "goingOnline"
-                    operationState = PWID.PACTwareEnumProjectNodeState.Connecting
+                    operationState = PWID.PACTwareEnumProjectNodeState.STATE_GOINGONLINE
                 Case "goingOffline"
-                    operationState = PWID.PACTwareEnumProjectNodeState.Disconnecting
+                    operationState = PWID.PACTwareEnumProjectNodeState.STATE_GOINGOFFLINE
                 Case "online"
-                    operationState = PWID.PACTwareEnumProjectNodeState.Online
+                    operationState = PWID.PACTwareEnumProjectNodeState.STATE_ONLINE
                     CallbackIDtmEvents_OnOnlineStateChanged(True)
                 Case Else
                     ' An unrecognised state is ignored.
@@ -3691,7 +3691,7 @@ Public Class clsProjectNode
 
         If Not m_DtmWrapper Is Nothing Then
             ' The print window receives the fixed id, 0 and functionCall, joined with "|".
-            PWPOUiKernel.ShowWindow(CType(Me, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.Print, "{71A9A3FC-C869-4fa9-BA90-02184542424D}|" & 0 & "|" & functionCall)
+            PWPOUiKernel.ShowWindow(CType(Me, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.PW_FRM_DEVICEDEFINED, "{71A9A3FC-C869-4fa9-BA90-02184542424D}|" & 0 & "|" & functionCall)
         End If
 
     End Sub
@@ -3754,6 +3754,45 @@ Public Class clsProjectNode
             ' Only a matching id frees the slot. A finished call for an older id is ignored.
             m_InvokedFunctionId = ""
             FDTContainer.RemoveInvokeFunction(invokeid)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The DTM application started under invokeid has closed: it leaves the wrapper's list (GUI thread).
+    ''' </summary>
+    Friend Sub CallbackIDtmEvents_OnApplicationClosed(ByVal invokeid As String)
+        If Me.IsDisposed Or m_DtmWrapper Is Nothing Then Exit Sub
+        PWDOInt.GuiThreadBeginInvoke(New AsyncCallbackOnApplicationClosed(
+            Sub()
+                Dim tmpDtmWrapper As clsFdtDtm = m_DtmWrapper
+                If tmpDtmWrapper Is Nothing Then Exit Sub
+                For i As Integer = tmpDtmWrapper.ApplicationCol.Count To 1 Step -1
+                    Dim app As clsApplicationDataSet = CType(tmpDtmWrapper.ApplicationCol.Item(i, Nothing), clsApplicationDataSet)
+                    If String.Compare(RemoveBraces(app.Id), RemoveBraces(invokeid), True) = 0 Then tmpDtmWrapper.RemoveApplication(app.Id)
+                Next
+            End Sub))
+    End Sub
+
+    ''' <summary>
+    ''' The DTM is ready to be released: the wrapper being unloaded (or the loaded one) finishes the
+    ''' release on the GUI thread.
+    ''' </summary>
+    Friend Sub CallbackIDtmEvents_OnPreparedToRelease()
+        If Me.IsDisposed Then Exit Sub
+        Dim tmpDtmWrapper As clsFdtDtm = If(m_DtmWrapperGarbageCollect, m_DtmWrapper)
+        If Not tmpDtmWrapper Is Nothing Then
+            PWDOInt.GuiThreadBeginInvoke(New AsyncCallbackOnPreparedToRelease(AddressOf tmpDtmWrapper.OnPreparedToRelease))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The DTM is ready to give up its communication: the release runs on the GUI thread.
+    ''' </summary>
+    Friend Sub CallbackIDtmEvents_OnPreparedToReleaseCommunication()
+        If Me.IsDisposed Then Exit Sub
+        Dim tmpDtmWrapper As clsFdtDtm = m_DtmWrapper
+        If Not tmpDtmWrapper Is Nothing Then
+            PWDOInt.GuiThreadBeginInvoke(New AsyncCallbackReleaseCommunication(AddressOf tmpDtmWrapper.ReleaseCommunication), False)
         End If
     End Sub
 

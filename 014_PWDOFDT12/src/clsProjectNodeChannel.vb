@@ -324,13 +324,13 @@ Public Class clsProjectNodeChannel
          ' While the comment-change flag is set, any requested state is forced to ChangedData, so
          ' Normal can only be reached after that flag is cleared.
          If m_CommentChanged Then
-            Value = PACTwareEnumNodeChangeState.ChangedData
+            Value = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
          End If
          If Value <> m_ChangeState Then
             m_ChangeState = Value
             ' The change date moves only for data or topology changes; returning to Normal keeps
             ' the last change date.
-            If Value = PACTwareEnumNodeChangeState.ChangedData Or Value = PACTwareEnumNodeChangeState.ChangedTopologie Then
+            If Value = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Or Value = PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTMODIFIED Then
                m_ChangeDate = Now
             End If
             For Each cb In m_CallbackCol
@@ -380,7 +380,7 @@ Public Class clsProjectNodeChannel
 
    Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
       Get
-         Return PWID.PACTwareEnumObjectTyp.ChannelNode
+         Return PWID.PACTwareEnumObjectTyp.ID_PWPROJECTNODE
       End Get
    End Property
 
@@ -607,7 +607,7 @@ Public Class clsProjectNodeChannel
       Return Nothing
    End Function
 
-   Public Sub ReleaseObjectPointer()
+   Public Sub ReleaseObjectPointer() Implements IPACTwareProjectNode.ReleaseObjectPointer
       ' Handled in Wrapper
       ' Do Nothing 
    End Sub
@@ -618,7 +618,7 @@ Public Class clsProjectNodeChannel
          ' Dead when the node is disposed, has no clsProjectNode parent, or the loaded parent has
          ' no wrapper. Conflict when the parent is not loaded or its wrapper is not connected.
          ' Otherwise the wrapper's Online flag picks Online or Offline.
-         Dim retwert As PACTwareEnumNodeOnlineState = PACTwareEnumNodeOnlineState.Dead
+         Dim retwert As PACTwareEnumNodeOnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN
          Dim dtmw As clsFdtDtm
          Dim node As clsProjectNode = Nothing
 
@@ -631,16 +631,16 @@ Public Class clsProjectNodeChannel
                   If dtmw IsNot Nothing Then
                      If dtmw.Connected Then
                         If dtmw.Online Then
-                           retwert = PACTwareEnumNodeOnlineState.Online
+                           retwert = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE
                         Else
-                           retwert = PACTwareEnumNodeOnlineState.Offline
+                           retwert = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE
                         End If
                      Else
-                        retwert = PACTwareEnumNodeOnlineState.Conflict
+                        retwert = PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
                      End If
                   End If
                Else
-                  retwert = PACTwareEnumNodeOnlineState.Conflict
+                  retwert = PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
                End If
             End If
          End If
@@ -700,7 +700,7 @@ Public Class clsProjectNodeChannel
    ' returns the Type of the node
    Public ReadOnly Property Typ() As PACTwareEnumProjectNodeTyp Implements IPACTwareProjectNode.Typ
       Get
-         Return PACTwareEnumProjectNodeTyp.CHANNEL
+         Return PACTwareEnumProjectNodeTyp.ID_CHANNEL
       End Get
    End Property
 
@@ -769,7 +769,7 @@ Public Class clsProjectNodeChannel
 
 #Region " Kommando handling "
    ' stop any action on the node
-   Public Function Cancel() As Boolean Implements IPACTwareProjectNode.Cancel
+   Public Function Cancel() As Boolean Implements IPACTwareProjectNodeInt.Cancel
       Dim retwert As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -782,12 +782,12 @@ Public Class clsProjectNodeChannel
    End Function
 
    ' returns the requested Menu
-   Public Function GetMenu(ByVal type As PACTwareEnumMenuTyp) As IPACTwareMenu Implements IPACTwareProjectNode.GetMenu
+   Public Function GetMenu(ByVal type As PACTwareEnumMenuTyp) As IPACTwareMenu Implements IPACTwareProjectNodeInt.GetMenu
       Dim retval As IPACTwareMenu = Nothing
       Try
          TraceIn(Nothing, Nothing)
          Select Case type
-            Case PACTwareEnumMenuTyp.FUNCTIONMENU
+            Case PACTwareEnumMenuTyp.ID_MENU_DEVICE
                ' The parent is force-loaded first, because the menu comes from its DTM wrapper and
                ' is looked up by this channel's name. Menu types other than FUNCTIONMENU return
                ' Nothing.
@@ -859,7 +859,7 @@ Public Class clsProjectNodeChannel
 #Region " Methods and Properties IPACTwareProjectNodeFunction "
 
    ' Connect the node to the instance 
-   Public Function Connect() As Boolean Implements PWID.IPACTwareProjectNodeFunction.Connect
+   Public Function Connect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Connect
       ' Always returns False.
       Dim retwert As Boolean = False
       Try
@@ -873,14 +873,14 @@ Public Class clsProjectNodeChannel
       Return retwert
    End Function
 
-   Public ReadOnly Property DeviceObject() As IPACTwareDevice Implements IPACTwareProjectNodeFunction.DeviceObject
+   Public ReadOnly Property DeviceObject() As IPACTwareDevice Implements IPACTwareProjectNodeInt.DeviceObject
       Get
          Return PWDO
       End Get
    End Property
 
    ' disconnects the node from the instance 
-   Public Function Disconnect() As Boolean Implements PWID.IPACTwareProjectNodeFunction.Disconnect
+   Public Function Disconnect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Disconnect
       ' Always returns False.
       Dim retwert As Boolean = False
       Try
@@ -893,7 +893,7 @@ Public Class clsProjectNodeChannel
       Return retwert
    End Function
 
-   Public Function Download() As Boolean Implements IPACTwareProjectNodeFunction.Download
+   Public Function Download() As Boolean Implements IPACTwareProjectNodeInt.Download
       Dim retval As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -904,7 +904,7 @@ Public Class clsProjectNodeChannel
       Return retval
    End Function
 
-   Public Function Upload() As Boolean Implements IPACTwareProjectNodeFunction.Upload
+   Public Function Upload() As Boolean Implements IPACTwareProjectNodeInt.Upload
       Dim retval As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -916,13 +916,13 @@ Public Class clsProjectNodeChannel
    End Function
 
    Public Function StartApplication(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String _
-                 Implements IPACTwareProjectNodeFunction.StartApplication
+                 Implements IPACTwareProjectNodeInt.StartApplication
       Dim retval As String = ""
       Return retval
    End Function
 
    ' End of a download transaction
-   Public Function EndProjectDownload() As Boolean Implements IPACTwareProjectNodeFunction.EndProjectDownload
+   Public Function EndProjectDownload() As Boolean Implements IPACTwareProjectNodeInt.EndProjectDownload
       Dim retval As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -935,7 +935,7 @@ Public Class clsProjectNodeChannel
    End Function
 
    ' Begin of a download transaction
-   Public Function StartProjectDownload() As Boolean Implements IPACTwareProjectNodeFunction.StartProjectDownload
+   Public Function StartProjectDownload() As Boolean Implements IPACTwareProjectNodeInt.StartProjectDownload
       Dim retval As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -947,7 +947,7 @@ Public Class clsProjectNodeChannel
       Return retval
    End Function
 
-   Public Function TerminateApplication(ByVal refid As String) As Object Implements IPACTwareProjectNodeFunction.TerminateApplication
+   Public Function TerminateApplication(ByVal refid As String) As Object Implements IPACTwareProjectNodeInt.TerminateApplication
       Dim retval As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -958,7 +958,7 @@ Public Class clsProjectNodeChannel
       Return retval
    End Function
 
-   Public Function FunctionAvailable(ByVal typ As PACTwareEnumNodeFunction) As Object Implements IPACTwareProjectNodeFunction.FunctionAvailable
+   Public Function FunctionAvailable(ByVal typ As PACTwareEnumNodeFunction) As Object Implements IPACTwareProjectNodeInt.FunctionAvailable
       Dim retval As Boolean = False
       Try
          TraceIn(Nothing, Nothing)
@@ -982,8 +982,8 @@ Public Class clsProjectNodeChannel
          Select Case typ
             ' Both property variants map to the properties control; every other type maps to the
             ' parameter control.
-            Case PACTwareEnumUserinterfaceType.PARAMETERPROPERTIES, _
-                 PACTwareEnumUserinterfaceType.PARAMETERNOPROPERTIES
+            Case PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, _
+                 PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES
                retval = CCTRL_PROPERTIES
             Case Else
                retval = CCTRL_PARAMETER
@@ -1002,7 +1002,7 @@ Public Class clsProjectNodeChannel
    ReadOnly Property Changed() As Boolean Implements IPACTwarePersistentData.Changed
       Get
          ' Only ChangedData counts as changed; ChangedTopologie does not.
-         Return (m_ChangeState = PACTwareEnumNodeChangeState.ChangedData)
+         Return (m_ChangeState = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED)
       End Get
    End Property
 
@@ -1055,7 +1055,7 @@ Public Class clsProjectNodeChannel
                ' would turn Normal back into ChangedData.
                m_CommentChanged = False
 
-               Me.ChangeState = PACTwareEnumNodeChangeState.Normal
+               Me.ChangeState = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED
 
                ' UTF-8 here matches the decoding in the data constructor.
                retval = Text.Encoding.UTF8.GetString(instream.ToArray)
@@ -1091,7 +1091,7 @@ Public Class clsProjectNodeChannel
    Public ReadOnly Property ParentNode() As IPACTwareDescriptor Implements IPACTwarePersistentData.ParentNode
       Get
          If m_ParentsCol.Count = 0 Then
-            Return PWDO
+            Return CType(PWDO, IPACTwareDescriptor)
          Else
             Return CType(m_ParentsCol.Item(1), IPACTwareDescriptor)
          End If

@@ -44,7 +44,7 @@ Public Class ctrlChannelParameter
         Try
             TraceIn()
             With CType(m_Source, clsProjectNode).DTMWrapper
-                .RemoveApplication(m_PWWindow.id)
+                .RemoveApplication(CType(m_PWWindow, IPACTwareDescriptor).id)
 
                 ' When the control is already disposed, container removal is skipped. The
                 ' parameter variables are still triggered and the event sink is notified.
@@ -244,7 +244,7 @@ Public Class ctrlChannelParameter
                     End If
                     If res IsNot Nothing Then
                         'FDT12
-                        Dim appid As String = m_PWWindow.id
+                        Dim appid As String = CType(m_PWWindow, IPACTwareDescriptor).id
                         ' Controls with IFdtChannelActiveXControl use Init. All others go through
                         ' Init2, which also receives the function-call add-on.
                         If TypeOf res Is IFdtChannelActiveXControl Then
@@ -261,7 +261,7 @@ Public Class ctrlChannelParameter
                             ' This decides the sizeable state only when the channel control
                             ' reports none. Catalogue entries of FDT 1.2 or later default to
                             ' sizeable.
-                            Dim bSizeable As Boolean = CType(m_Source.CatalogueObject, clsCatalogueNode).FDTVersion >= FDTVersion.FDTVersion12
+                            Dim bSizeable As Boolean = CType(m_Source.CatalogueObject, clsCatalogueNode).FDTVersion >= FDT_VERSION.FDT_1_2_0
                             ' LoadControl can run on a thread other than the one that built this
                             ' control. The resize touches Parent.ClientSize, so it is queued with
                             ' BeginInvoke to the creating thread captured in the constructor.
@@ -289,6 +289,40 @@ Public Class ctrlChannelParameter
         End If
         Return bDtmApplicationInfo
     End Function
+    ''' <summary>
+    ''' Reads the function description (m_TypInfo) for the channel m_Channel: a document opens at once,
+    ''' a function without a user interface is invoked; True only for a user interface to host.
+    ''' </summary>
+    Private Function DetermineUi() As Boolean
+        Dim dtmwrapper As clsFdtDtm = CType(m_Source, clsProjectNode).DTMWrapper
+        Dim oElem As System.Xml.XmlElement
+        Dim strMsg As String = ""
+
+        m_FdtCh = clsFdtDtm.GetChannel(m_Source, dtmwrapper.FdtDtm, m_Channel)
+        m_Xml = New clsXml
+        m_Xml.XmlStream = m_TypInfo
+        oElem = m_Xml.DocumentElement
+        If oElem Is Nothing Or m_FdtCh Is Nothing Then Return False
+        If oElem.Name = "FDT" Then
+            oElem = m_Xml.GetFirstChildElement(oElem)
+            m_FuncId = CLng(Val(m_Xml.GetInformation("func:functionId", oElem, "")))
+        Else
+            m_FuncId = CLng(Val(m_Xml.GetInformation("functionId", Nothing, "")))
+        End If
+
+        If oElem.Name = "Document" Then
+            m_UiTyp = UITYPE_MIME
+            ShellUtil.Execute(m_Xml.GetInformation("OpenWith/programName", oElem, ""), m_Xml.GetInformation("MimeType/mime-type", oElem, ""), m_Xml.GetInformation("path", oElem, ""))
+        ElseIf oElem.Name = "StandardFunction" Or oElem.Name = "FDTFunctionCall" Or m_Xml.GetInformation("hasGUI", oElem, "") = "1" Then
+            m_UiTyp = UITYPE_UI
+        Else
+            m_UiTyp = UITYPE_FUNCTION
+            If Not CType(m_Source, clsProjectNode).DoInvokeFunction(GetFDTFunctionCall(m_FuncId), strMsg) And strMsg = "" Then strMsg = "Error InvokeFunctionRequest: " & m_FuncId
+            If strMsg <> "" Then PWBOError.Add(m_Source, "Error in InvokeFunctionRequest!" & vbCrLf & "Error: " & strMsg)
+        End If
+        Return m_UiTyp = UITYPE_UI
+    End Function
+
     Public Sub New()
         MyBase.New()
 
@@ -325,7 +359,7 @@ Public Class ctrlChannelParameter
 
 
             ' With no user interface type given, the DTM's edit UI description is used as typinfo.
-            If typ = PACTwareEnumUserinterfaceType.Enum_UiNone Then
+            If typ = PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED Then
                 typinfo = CType(m_Source, clsProjectNode).DTMWrapper.GetEditUi()
             End If
 

@@ -75,11 +75,11 @@ Partial Class ctrlDtmUiContainer
         Dim typ As Type = Nothing
         Dim ocx As ctrlPWAxHost = Nothing
 
-        typ = Type.GetTypeFromProgID(classname)
+        Dim obj As Object = CreateObject(classname) : typ = If(TypeOf obj Is Control, obj.GetType(), Type.GetTypeFromProgID(classname))
         If typ.IsSubclassOf(GetType(System.Windows.Forms.Control)) Then
             'control derived from Control
             ShowData(0, "Class <" + classname + "> instantiated as .Net control!", Nothing, Nothing)
-            m_Control = DirectCast(Activator.CreateInstance(typ), Control)
+            m_Control = DirectCast(obj, Control)
         Else
             ShowData(0, "Class <" + classname + "> instantiated as COM control!", Nothing, Nothing)
             ocx = New ctrlPWAxHost(typ)

@@ -481,7 +481,7 @@ Public Class ctrlParameter
 
             ' For the FDT XML type, the function description comes from the DTM wrapper, not from
             ' the caller.
-            If (typ = PWID.PACTwareEnumUserinterfaceType.userInterfaceTypeFDTXml) AndAlso Not fdtdtmWrapper1 Is Nothing Then
+            If (typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_EDIT) AndAlso Not fdtdtmWrapper1 Is Nothing Then
                 typinfo = fdtdtmWrapper1.GetEditUi()
             End If
 

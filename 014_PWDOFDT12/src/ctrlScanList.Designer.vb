@@ -27,7 +27,6 @@ Partial Class ctrlScanList
     Public WithEvents cmbChannel As System.Windows.Forms.ComboBox
     Public WithEvents lblChannel As System.Windows.Forms.Label
     Public WithEvents picNoHtml As System.Windows.Forms.PictureBox
-    Public WithEvents picData As Microsoft.VisualBasic.Compatibility.VB6.PanelArray
     Public WithEvents lblModule As System.Windows.Forms.Label
     Friend WithEvents tabData As System.Windows.Forms.TabControl
     Public WithEvents btRefresh As System.Windows.Forms.Button

@@ -181,7 +181,7 @@ Public Class ctrlScanList
             If Not ptool Is Nothing Then
                 ' This needs m_PWWindow.id, so it must come before m_PWWindow is set to Nothing.
                 ' It pairs with AddApplication in OnLoad.
-                ptool.RemoveApplication(m_PWWindow.id)
+                ptool.RemoveApplication(CType(m_PWWindow, IPACTwareDescriptor).id)
             End If
 
             m_PWEvent.OnUnload()
@@ -249,7 +249,7 @@ Public Class ctrlScanList
             If Not ptool Is Nothing Then
                 ' The window is registered with the driver under its id before the first scan
                 ' starts.
-                ptool.AddApplication(m_PWWindow.id, True, Nothing)
+                ptool.AddApplication(CType(m_PWWindow, IPACTwareDescriptor).id, True, Nothing)
             End If
             StartScan()
 
@@ -379,6 +379,50 @@ Public Class ctrlScanList
 
 #End Region
 
+
+    Public Overrides Function IPACTwareControl_Initialise(ByVal eventsink As IPACTwareControlEvents, ByVal srcobj As IPACTwareDescriptor, ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean
+        MyBase.IPACTwareControl_Initialise(eventsink, srcobj, typ, typinfo)
+        m_PWEvent = eventsink
+        m_PWWindow = CType(eventsink, IPACTwareWindow)
+        m_Source = CType(srcobj, IPACTwareProjectNode)
+        m_Xml = New clsXml
+        SetLanguage()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Lists the DTM's channels in cmbChannel (first call) and asks the selected one for a scan
+    ''' under a new invoke id (upper case, as the container passes it back); OnScanResponse gets
+    ''' the answer.
+    ''' </summary>
+    Private Sub StartScan()
+        Dim ptool As clsFdtDtm = CType(m_Source, clsProjectNode).DTMWrapper
+        Dim i As Integer
+
+        If ptool Is Nothing Then Exit Sub
+        If m_ChannelCol Is Nothing Then
+            m_ChannelCol = modFdtCall.GetChannels(m_Source, ptool.FdtDtm)
+            If m_ChannelCol Is Nothing Then Exit Sub
+            m_ChangeBlocked = True
+            For i = 1 To m_ChannelCol.Count
+                cmbChannel.Items.Add(m_ChannelStr & " " & GetChannelName(modFdtCall.GetChannelPath(m_Source, modFdtCall.Item(m_Source, m_ChannelCol, i))))
+            Next
+            If cmbChannel.Items.Count > 0 Then cmbChannel.SelectedIndex = 0
+            m_ChangeBlocked = False
+        End If
+        If cmbChannel.SelectedIndex < 0 Then Exit Sub
+
+        If m_InvokeId <> "" Then m_Source.RemoveObjectCallbackObserver(Me)
+        m_InvokeId = UCase(clsGuid.GetGuid())
+        m_Source.AddObjectCallbackObserver(Me)
+        Me.picHelp.Visible = True
+        Me.btRefresh.Enabled = False
+        Me.cmbChannel.Enabled = False
+        If Not modFdtCall.ScanRequest(m_Source, modFdtCall.Item(m_Source, m_ChannelCol, cmbChannel.SelectedIndex + 1), m_InvokeId) Then
+            StopScan()
+            m_Source.RemoveObjectCallbackObserver(Me)
+        End If
+    End Sub
 
     Private Sub cmbChannel_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbChannel.SelectedIndexChanged
         Try

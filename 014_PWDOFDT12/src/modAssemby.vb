@@ -18,8 +18,7 @@ Module modAssemby
         Dim Obj As Object = Nothing
 
         Try
-            ClassType = Type.GetTypeFromProgID(classname)
-            Obj = System.Activator.CreateInstance(ClassType)
+            Obj = CreateObject(classname)
             errortext = ""
         Catch exp As System.Exception
             errortext = exp.Message
@@ -74,7 +73,7 @@ Module modAssemby
         ' its message text, so messages always name something.
         If clsname = "" Then clsname = registrypath
 
-        Obj = LoadObject(paths, dllname, msgstr, objecttype, clsname)
+        Obj = LoadObject(paths, msgstr, dllname, objecttype, clsname)
 
         Return Obj
     End Function
@@ -112,7 +111,7 @@ Module modAssemby
         ' check fails, message 1410 is shown and Nothing is returned.
         If objpath = "" And srcobj Is Nothing Then
             If clsFile.FileExist(objpath) = False Then
-                ShowMessage(1410, PACTwareEnumMessageTypes.Errormessage, 0, msgstr & "|" & objpath)
+                ShowMessage(1410, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath)
                 Exit Function
             End If
         End If
@@ -121,7 +120,7 @@ Module modAssemby
             Try
                 Asm = Reflection.Assembly.LoadFrom(objpath)
             Catch exp
-                ShowMessage(1411, PACTwareEnumMessageTypes.Errormessage, 0, msgstr & "|" & objpath & "|" & exp.Message)
+                ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|" & exp.Message)
                 Exit Function
             End Try
         Else
@@ -145,7 +144,7 @@ Module modAssemby
             Next
 
             If Obj Is Nothing Then
-                ShowMessage(1411, PACTwareEnumMessageTypes.Errormessage, 0, msgstr & "|" & objpath & "|NO PWBO object available in DLL")
+                ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|NO PWBO object available in DLL")
             End If
 
         Else
@@ -155,9 +154,9 @@ Module modAssemby
                 If clsname = "" Then clsname = Asm.GetName.Name
                 Obj = Asm.CreateInstance(clsname & "." & objname)
                 ' CreateInstance returns Nothing rather than throwing for an unknown type name.
-                If Obj Is Nothing Then ShowMessage(1411, PACTwareEnumMessageTypes.Errormessage, 0, msgstr & "|" & objpath & "|Object <" & Asm.GetName.Name & "." & objname & "> not in DLL")
+                If Obj Is Nothing Then ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|Object <" & Asm.GetName.Name & "." & objname & "> not in DLL")
             Catch exp3
-                ShowMessage(1411, PACTwareEnumMessageTypes.Errormessage, 0, msgstr & "|" & objpath & "|" & exp3.Message)
+                ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|" & exp3.Message)
                 Exit Function
             End Try
         End If

@@ -74,7 +74,7 @@ Module modDebug
         End Try
     End Sub
 
-    Public Sub ShowData(ByVal typ As Integer, ByVal datastr As String, Optional ByVal src As Object = Nothing, Optional dest As Object = Nothing)
+    Public Sub ShowData(Optional ByVal typ As Integer = PROT_INFO, Optional ByVal datastr As String = "", Optional ByVal src As Object = Nothing, Optional dest As Object = Nothing)
         If m_DebugActive Then
             Dim CustLogTyp As PACTwareEnumLogTyp
             'Send message with class-Name because the PWBOLog-Object is not allowed to know this class
@@ -88,11 +88,11 @@ Module modDebug
             If Not PWBOLog Is Nothing Then
                 Select Case typ
                     Case PROT_ERROR
-                        CustLogTyp = PACTwareEnumLogTyp.ERR
+                        CustLogTyp = PACTwareEnumLogTyp.ID_LOG_ERROR
                     Case PROT_TRACE
-                        CustLogTyp = PACTwareEnumLogTyp.TRACEIN
+                        CustLogTyp = PACTwareEnumLogTyp.ID_LOG_TRACE
                     Case Else
-                        CustLogTyp = PACTwareEnumLogTyp.CUST
+                        CustLogTyp = PACTwareEnumLogTyp.ID_LOG_DEBUG
                 End Select
                 If PWBOLog3 Is Nothing Then
                     PWBOLog.Add(CType(m_DebugClass, PWID.IPACTwareDescriptor), CustLogTyp, datastr)

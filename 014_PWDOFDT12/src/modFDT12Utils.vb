@@ -439,7 +439,6 @@ Friend Module modFDT12Utils
                     busname = busId
                 End If
                 prot = New clsProtocol(busId, busname)
-                colProts.Add(prot)
 
                 ' if it has communication types then look if required or supported:
                 el = xml.GetFirstElement("fdt:CommunicationTypeEntry", element)

@@ -419,6 +419,24 @@ Module modFdtCall
         End If
     End Function
 
+    ''' <summary>
+    ''' The channel at index (from 1) of a channel collection. Nothing, with errstr set, when the call
+    ''' throws.
+    ''' </summary>
+    Friend Function Item(ByVal projnod As PWID.IPACTwareProjectNode, ByVal chcol As IFdtChannelCollection, ByVal index As Integer, Optional ByRef errstr As String = "") As IFdtChannel
+
+        Item = Nothing
+        errstr = ""
+        TraceFDTIn("IFdtChannelCollection->Item", projnod)
+        Try
+            Item = chcol.Item(index)
+        Catch ex As Exception
+            errstr = ex.Message
+            ShowData(1, "Exception in FDT call IFdtChannelCollection->Item. (" & errstr & ")",, Nothing)
+        End Try
+        TraceFDTOut("IFdtChannelCollection->Item", projnod)
+    End Function
+
 #End Region
 
 #Region "IDtmApplication"
@@ -970,12 +988,12 @@ Module modFdtCall
                     ips.Save(cst, True)
                     ' Read after Save returns, so the buffer holds whatever the DTM wrote to the
                     ' stream.
-                    SaveRequest = ms.GetBuffer()
+                    SaveRequest = ms.ToArray()
                 ElseIf TypeOf (dtmcom) Is Jigfdt.COMInterop.UCOMIPersistPropertyBag Then
                     Dim ppb As Jigfdt.COMInterop.UCOMIPersistPropertyBag = CType(dtmcom, Jigfdt.COMInterop.UCOMIPersistPropertyBag)
                     ppb.Save(cst, True, True)
                     cst.Dispose()
-                    SaveRequest = ms.GetBuffer()
+                    SaveRequest = ms.ToArray()
                 End If
 
             End Using

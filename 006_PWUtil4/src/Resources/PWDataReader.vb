@@ -30,11 +30,31 @@ Namespace Resources
             Return m_Valid
         End Function
 
-        ''' <summary>Sets value to the named entry, or to defvalue if it is missing; True if found.</summary>
-        Public Function GetValue(ByVal name As String, ByRef value As Object, Optional ByVal defvalue As Object = Nothing) As Boolean
-            If m_Values.TryGetValue(name, value) Then Return True
+        ''' <summary>Sets value to the named entry, or to defvalue if it is missing; True if found.
+        ''' asInteger reads a stored enum or number as Integer.</summary>
+        Public Function GetValue(ByVal name As String, ByRef value As Object, Optional ByVal defvalue As Object = Nothing, Optional ByVal asInteger As Boolean = False) As Boolean
+            If m_Values.TryGetValue(name, value) Then
+                If asInteger AndAlso value IsNot Nothing Then value = CInt(value)
+                Return True
+            End If
             value = defvalue
             Return False
+        End Function
+
+        ''' <summary>Typed forms of GetValue for callers with Option Strict On.</summary>
+        Public Function GetValue(ByVal name As String, ByRef value As String, Optional ByVal defvalue As String = Nothing) As Boolean
+            Dim v As Object = Nothing
+            GetValue = GetValue(name, v, defvalue) : value = CStr(v)
+        End Function
+
+        Public Function GetValue(ByVal name As String, ByRef value As Date, Optional ByVal defvalue As Date = Nothing) As Boolean
+            Dim v As Object = Nothing
+            GetValue = GetValue(name, v, defvalue) : value = CDate(v)
+        End Function
+
+        Public Function GetValue(ByVal name As String, ByRef value As Boolean, Optional ByVal defvalue As Boolean = False) As Boolean
+            Dim v As Object = Nothing
+            GetValue = GetValue(name, v, defvalue) : value = CBool(v)
         End Function
 
         Public Sub Close()
