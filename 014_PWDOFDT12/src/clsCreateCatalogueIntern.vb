@@ -69,7 +69,7 @@ Friend Class clsCreateCatalogueIntern
     ''' One node per fdt:DtmDeviceType of the DTM's information: names from fdt:VersionInformation
     ''' (description: deviceTypeInformation),
     ''' protocols from fdt:BusCategories ("required" ones as required, the others as supported),
-    ''' group from the first classificationId.
+    ''' group from the first classificationId (of the device type or below).
     ''' </summary>
     Private Function GetCatalogueNodes(ByVal progid As String, ByVal dtm As fdt.IDtm) As List(Of clsCatalogueNode)
         Dim nodes As New List(Of clsCatalogueNode)
@@ -95,7 +95,7 @@ Friend Class clsCreateCatalogueIntern
                                                xml.GetInformationByElement(bus, "busCategoryName"))
                 If xml.GetInformation("fdt:CommunicationTypeEntry/communicationType", bus) = "required" Then reqcol.Add(prot) Else suppcol.Add(prot)
             Next
-            Dim classification As System.Xml.XmlElement = CType(devtype.SelectSingleNode(".//*[@" & CFDT_DEVICETYPE_CLASSIFICATION & "]"), System.Xml.XmlElement)
+            Dim classification As System.Xml.XmlElement = CType(devtype.SelectSingleNode("descendant-or-self::*[@" & CFDT_DEVICETYPE_CLASSIFICATION & "]"), System.Xml.XmlElement)
             nodes.Add(New clsCatalogueNode(progid, xml.GetInformation(CFDT_VERSIONINFO_DEVICE, devtype), _
                                            xml.GetInformationByElement(devtype, CFDT_DEVICETYPE_INFORMATION), _
                                            xml.GetInformation(CFDT_VERSIONINFO_VENDOR, devtype), _

@@ -83,7 +83,7 @@ Friend Class clsCreateChildHelper
             ' after, whatever the result.
             AddHandler PWDOInt.CreationState, AddressOf CreationStateHandler
 
-            success = PWBO.Project.AddProjectNode(DirectCast(m_ParentNode, PWID.IPACTwareDescriptor).id, "", DirectCast(m_CatNode, PWID.IPACTwareDescriptor).id, m_InvokeId)
+            success = PWBO.Project.AddProjectNode(If(m_ParentNode Is Nothing, "", DirectCast(m_ParentNode, PWID.IPACTwareDescriptor).id), "", DirectCast(m_CatNode, PWID.IPACTwareDescriptor).id, m_InvokeId)
 
             RemoveHandler PWDOInt.CreationState, AddressOf CreationStateHandler
 

@@ -122,8 +122,8 @@ Public Class clsDtmBehavior
   Public ReadOnly Property FrameCommunication() As Boolean
     Get
       Dim version, fcminversion As String
-      Dim u As Integer
-      Dim fcminv As Integer
+      Dim u As Long
+      Dim fcminv As Long
       Dim i As Integer
 
       If m_FrameCommunication = enumYesNo.NotInitialized Then
@@ -188,7 +188,7 @@ Public Class clsDtmBehavior
               u = 0
               For i = 0 To 3
                 Try
-                  u = CInt(u * 1000 + Val(clsStringUtil.NextString(version, ".", "", False)))
+                  u = CLng(u * 1000 + Val(clsStringUtil.NextString(version, ".", "", False)))
                 Catch
                   u = -1
                   Exit For
@@ -207,7 +207,7 @@ Public Class clsDtmBehavior
                 fcminv = 0
                 For i = 0 To 3
                   Try
-                    fcminv = CInt(fcminv * 1000 + Val(clsStringUtil.NextString(fcminversion, ".", "", False)))
+                    fcminv = CLng(fcminv * 1000 + Val(clsStringUtil.NextString(fcminversion, ".", "", False)))
                   Catch
                     fcminv = -1
                     Exit For

@@ -2727,7 +2727,7 @@ Public Class clsFDTContainer
                         If parentproject.Parents.Count > 0 Then
                             parentproject = parentproject.Parents.Item(1)
                         Else
-                            desc = Nothing
+                            parentproject = Nothing
                         End If
                     End If
                     If Not parentproject Is Nothing Then

@@ -621,6 +621,7 @@ Partial Public Class clsPWDO
         Dim catprotocol As IPACTwareProtocol
 
         isallowed = True
+        If oCatalogueNode Is Nothing AndAlso oClipboard IsNot Nothing Then oCatalogueNode = oClipboard.CatalogueObject
 
         ' This fails when both the catalogue node and the clipboard node are Nothing.
         If (oCatalogueNode Is Nothing) And (oClipboard Is Nothing) Then
@@ -1417,8 +1418,8 @@ Partial Public Class clsPWDO
                         ' here because this line runs only for counted nodes.
                         strpercent = cnt.ToString & "/" & curnode.ToString & _
                                                     " " & CInt((100 * cnt) \ curnode).ToString("0") & "%"
-                        displstr = msgstr.Replace("%s", prjnodecol.Item(ix).Caption)
-                        displstr = displstr.Replace("%1s", strpercent)
+                        displstr = New Text.RegularExpressions.Regex("%s").Replace(msgstr, prjnodecol.Item(ix).Caption, 1)
+                        displstr = displstr.Replace("%s", strpercent)
                         events.OnMessage(refid, displstr)
 
                         prjnodecol.Item(ix).ForceLoad()

@@ -121,7 +121,7 @@ Public Class clsProjectNodeChannel
                   'DTMBEHAVIOR_CHILDRENFIRST_yes, DTMBEHAVIOR_CHILDRENFIRST_no, DTMBEHAVIOR_CHILDRENFIRST_dynamic
                   If tmp = enumYesNoDynamic.Yes Then
                      m_VisibleFlag = True
-                  Else
+                  ElseIf tmp <> enumYesNoDynamic.NotSet Then
                      m_VisibleFlag = False
                   End If
                End With
@@ -224,7 +224,7 @@ Public Class clsProjectNodeChannel
                'DTMBEHAVIOR_CHILDRENFIRST_yes, DTMBEHAVIOR_CHILDRENFIRST_no, DTMBEHAVIOR_CHILDRENFIRST_dynamic
                If tmp = enumYesNoDynamic.Yes Then
                   m_VisibleFlag = True
-               Else
+               ElseIf tmp <> enumYesNoDynamic.NotSet Then
                   m_VisibleFlag = False
                End If
             End With
@@ -787,7 +787,7 @@ Public Class clsProjectNodeChannel
       Try
          TraceIn(Nothing, Nothing)
          Select Case type
-            Case PACTwareEnumMenuTyp.ID_MENU_DEVICE
+            Case PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN
                ' The parent is force-loaded first, because the menu comes from its DTM wrapper and
                ' is looked up by this channel's name. Menu types other than FUNCTIONMENU return
                ' Nothing.

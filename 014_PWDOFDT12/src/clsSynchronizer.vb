@@ -2,7 +2,7 @@
 ''' A worker thread (STA) that runs the delegates handed to Invoke (waiting for the result) and
 ''' BeginInvoke (returning at once) one after another, like ISynchronizeInvoke.
 ''' </summary>
-Friend Class clsSynchronizer
+Public Class clsSynchronizer
     Implements IDisposable
 
     Private ReadOnly m_Queue As New System.Collections.Concurrent.BlockingCollection(Of Action)

@@ -377,6 +377,7 @@ Public Class ctrlChannelParameter
                 m_Source = m_Source.Parents.Item(1)
             End If
 
+            CType(m_Source, clsProjectNode).SetDeleteBlocked()
             dtm = CType(m_Source, clsProjectNode).DTMWrapper
             If dtm IsNot Nothing Then
                 bUiInit = True
