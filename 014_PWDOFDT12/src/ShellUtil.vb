@@ -20,6 +20,9 @@ Module ShellUtil
 
         If app <> "" Then
             Call Shell(app & " " & file, 1)
+        ElseIf System.Environment.OSVersion.Platform = PlatformID.Unix Then
+            ' Here the desktop's opener picks the program for the file.
+            Call Process.Start("xdg-open", """" & file & """")
         Else
             Call Process.Start(file)
         End If

@@ -21,6 +21,32 @@ Friend Class clsCreateCatalogueHelper
         m_UserExternalCatalogScanner = useexternalcatalogscanner
     End Sub
 
+    ''' <summary>
+    ''' Set on the scanner side (the program started with -CATALOGSCAN=hwnd): every report below goes
+    ''' as a WM_COPYDATA text "COMMAND:payload" to that window, where clsCreateCatalogueExtern reads it.
+    ''' </summary>
+    Private m_Hwnd As IntPtr = IntPtr.Zero
+    Private Declare Unicode Function SendMessage Lib "user32.dll" Alias "SendMessageW" (ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wparam As IntPtr, ByRef lparam As CopyDataStruct) As IntPtr
+    Private Structure CopyDataStruct
+        Public dwData As IntPtr
+        Public cbData As Integer
+        Public lpData As IntPtr
+    End Structure
+
+    Public Sub New(ByVal hwnd As IntPtr)
+        m_Hwnd = hwnd
+    End Sub
+
+    ''' <summary>UTF-16 text with its closing zero, as frmProcessCommunication reads it.</summary>
+    Private Sub Send(ByVal text As String)
+        Dim cds As New CopyDataStruct With {.cbData = (text.Length + 1) * 2, .lpData = Runtime.InteropServices.Marshal.StringToHGlobalUni(text)}
+        Try
+            SendMessage(m_Hwnd, &H4A, IntPtr.Zero, cds)
+        Finally
+            Runtime.InteropServices.Marshal.FreeHGlobal(cds.lpData)
+        End Try
+    End Sub
+
     Private Function CreateCatalogueCallback(ByVal state As clsProgressAction.CALLBACK_TYPE, _
                                              ByVal dataobject As Object) As Boolean
         Dim retval As Boolean = False
@@ -49,14 +75,13 @@ Friend Class clsCreateCatalogueHelper
                 Case clsProgressAction.CALLBACK_TYPE.START
                     Dim internalcatalogscanning As Boolean = True
                     Dim catalogscannerpath As String = ""
-                    ' A requested external scan needs the PACTware.exe under APP. If that file
+                    ' A requested external scan needs the program's exe (PWPO.exe, started with
+                    ' -CATALOGSCAN) in the program folder. If that file
                     ' is missing, a warning is shown and the scan runs in-process instead.
                     internalcatalogscanning = m_UserExternalCatalogScanner
                     If (internalcatalogscanning) Then
-                        catalogscannerpath = IO.Path.Combine( _
-                                                IO.Path.Combine(PACTware.Path, _
-                                                                "APP"), _
-                                                                "PACTware.exe")
+                        catalogscannerpath = IO.Path.Combine(PACTware.Path, _
+                                                                "PWPO.exe")
                         ' File.Exists does not take a "file:\" URI form, so such a prefix is
                         ' handled before the check.
                         If (catalogscannerpath.StartsWith("file:\")) Then
@@ -126,6 +151,7 @@ Friend Class clsCreateCatalogueHelper
     End Function
 
     Public Sub SetProgressMax(ByVal value As Long)
+        If m_Hwnd <> IntPtr.Zero Then Send("PROGRESSMAX:" & value)
         If (m_Progress IsNot Nothing) Then
             m_Progress.Max = value
         End If
@@ -133,6 +159,7 @@ Friend Class clsCreateCatalogueHelper
 
     Public Function SetProgressState(ByVal value As Long, _
                                      ByVal text As String) As Boolean
+        If m_Hwnd <> IntPtr.Zero Then Send("PROGRESSSTATE:" & value & "|" & text)
         If (m_Progress IsNot Nothing) Then
             ' Once SetState reports a stop, m_Cancel stays set and every later call returns
             ' False.
@@ -144,18 +171,21 @@ Friend Class clsCreateCatalogueHelper
     End Function
 
     Public Sub ShowError(ByVal text As String)
+        If m_Hwnd <> IntPtr.Zero Then Send("ERROR:" & text) : Return
         PWBOError.Add(PWDO, text)
     End Sub
 
     Public Sub AddCatalogueNode(ByVal catnode As clsCatalogueNode)
+        If m_Hwnd <> IntPtr.Zero Then Send("CATNODE:" & catnode.GetData()) : Return
         m_CatalogCol.Add(catnode)
     End Sub
 
     Public Sub ProgidDone(ByVal progid As String)
-
+        If m_Hwnd <> IntPtr.Zero Then Send("PROGIDDONE:" & progid)
     End Sub
 
     Public Sub ScanDone()
+        If m_Hwnd <> IntPtr.Zero Then Send("SCANDONE") : Return
         m_Active = False
         m_Progress.PWWindow.Unload()
     End Sub

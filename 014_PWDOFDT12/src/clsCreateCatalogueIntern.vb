@@ -69,7 +69,8 @@ Friend Class clsCreateCatalogueIntern
     ''' One node per fdt:DtmDeviceType of the DTM's information: names from fdt:VersionInformation
     ''' (description: deviceTypeInformation),
     ''' protocols from fdt:BusCategories ("required" ones as required, the others as supported),
-    ''' group from the first classificationId (of the device type or below).
+    ''' group from the first classificationId (of the device type or below), classifications from all of them,
+    ''' device identification per protocol from IDtmInformation2.
     ''' </summary>
     Private Function GetCatalogueNodes(ByVal progid As String, ByVal dtm As fdt.IDtm) As List(Of clsCatalogueNode)
         Dim nodes As New List(Of clsCatalogueNode)
@@ -96,13 +97,22 @@ Friend Class clsCreateCatalogueIntern
                 If xml.GetInformation("fdt:CommunicationTypeEntry/communicationType", bus) = "required" Then reqcol.Add(prot) Else suppcol.Add(prot)
             Next
             Dim classification As System.Xml.XmlElement = CType(devtype.SelectSingleNode("descendant-or-self::*[@" & CFDT_DEVICETYPE_CLASSIFICATION & "]"), System.Xml.XmlElement)
+            Dim classcol As New clsClassificationCollection, identcol As New PWUtil4.clsCollection
+            For Each cl As System.Xml.XmlAttribute In devtype.SelectNodes("descendant-or-self::*/@" & CFDT_DEVICETYPE_CLASSIFICATION)
+                classcol.Add(New clsClassification(cl.Value))
+            Next
+            For i As Integer = 1 To If(TypeOf dtm Is fdt.IDtmInformation2, suppcol.Count + reqcol.Count, 0)
+                Dim p As PWID.IPACTwareProtocol = If(i <= suppcol.Count, suppcol.Item(i), reqcol.Item(i - suppcol.Count))
+                Dim ident As String = modFdtCall.GetDeviceIdentificiationInformation(Nothing, dtm, devtype.OuterXml, p.Id)
+                If ident <> "" Then identcol.Add(New clsDeviceIdentification(p.Id, ident), p.Id)
+            Next
             nodes.Add(New clsCatalogueNode(progid, xml.GetInformation(CFDT_VERSIONINFO_DEVICE, devtype), _
                                            xml.GetInformationByElement(devtype, CFDT_DEVICETYPE_INFORMATION), _
                                            xml.GetInformation(CFDT_VERSIONINFO_VENDOR, devtype), _
                                            xml.GetInformationByElement(classification, CFDT_DEVICETYPE_CLASSIFICATION), Nothing, _
                                            suppcol, reqcol, fdtversion, TypeOf dtm Is fdt.IDtmOnlineParameter, info, devtype.OuterXml, _
                                            New clsDocumentCollection, New clsDeviceVariantCollection, Nothing, Nothing, New clsDatasetFormatCollection, _
-                                           New clsClassificationCollection, "", PWUtil4.clsGuid.GetGuid(), New PWUtil4.clsCollection, _
+                                           classcol, "", PWUtil4.clsGuid.GetGuid(), identcol, _
                                            xml.GetInformation("fdt:DeviceIcon/path", devtype), dtmversion, dtmdate))
         Next
         Return nodes

@@ -299,7 +299,7 @@ Partial Friend Class clsFdtDtm
     End If
     ' The caption and tag callbacks are refreshed only after the DTM accepted the new parameters.
     If brc Then Call TriggerParameterVariables(True)
-
+    Return brc
   End Function
 
   Friend Function GetEditUi() As String
@@ -333,9 +333,9 @@ Partial Friend Class clsFdtDtm
         End If
 
         If GetEditUi = "" Then
-          ' When offline or with an online sub-runtime the online editor is tried first; otherwise
-          ' the offline one is. Configuration is the last resort in both cases.
-          If CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then
+          ' When online the online editor is tried first; otherwise the offline one is.
+          ' Configuration is the last resort in both cases.
+          If CType(oProjectNode, IPACTwareProjectNode).OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then
             GetEditUi = Me.TryInterface(xml, "fdtOnlineParameterize")
             If GetEditUi = "" Then GetEditUi = Me.TryInterface(xml, "fdtOfflineParameterize")
             If GetEditUi = "" Then GetEditUi = Me.TryInterface(xml, "fdtConfiguration")

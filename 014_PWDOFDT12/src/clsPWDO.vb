@@ -673,7 +673,7 @@ Partial Public Class clsPWDO
 
     ''' <summary>
     ''' Creates a device node below parentnode: a new one (isnew), or one from the data of a saved
-    ''' project or of the clipboard. A new device added to a device node with channels goes below
+    ''' project or of the clipboard. A new or pasted device added to a device node with channels goes below
     ''' the channel node that supports its protocol; when several do, the user chooses one
     ''' ("##SELECTCHANNEL##"). The node is in the list of new nodes until the kernel has taken it;
     ''' a new node's DTM is created at once.
@@ -685,7 +685,7 @@ Partial Public Class clsPWDO
         Dim chlist As New List(Of IPACTwareProjectNode)
         Dim i As Integer
 
-        If isnew And TypeOf parentnode Is clsProjectNode Then
+        If (isnew Or clipboardflag = CLIPBOARDFLAG.ROOTNODE) And TypeOf parentnode Is clsProjectNode Then
             For i = 1 To parentnode.Childs.Count
                 chnode = parentnode.Childs.Item(i)
                 If TypeOf chnode Is clsProjectNodeChannel AndAlso IsCreateAllowed(chnode, catnode, Nothing) Then chlist.Add(chnode)
@@ -897,6 +897,18 @@ Partial Public Class clsPWDO
         End Try
 
         Return res
+    End Function
+
+    ''' <summary>
+    ''' The scanner side of the external catalogue scan (the program started with -CATALOGSCAN=hwnd
+    ''' [-LASTPROGID=progid]): the in-process scan after lastprogid, each report sent to the window hwnd.
+    ''' </summary>
+    Public Function CatalogScan(ByVal hwnd As Long, ByVal lastprogid As String) As Boolean
+        modGlobalVariables.PACTware = New clsPACTware
+        modGlobalVariables.DtmBehaviorCol = New clsCollection
+        Using scanner As New clsCreateCatalogueIntern(lastprogid)
+            Return scanner.CreateCatalogue(New clsCreateCatalogueHelper(New IntPtr(hwnd)))
+        End Using
     End Function
 
     Public Property Language() As Integer Implements PWID.IPACTwareDevice.Language

@@ -1715,9 +1715,9 @@ Public Class clsProjectNode
                 ' Only one invoked function may run at a time. The id is claimed under a lock so
                 ' that two callers cannot both start one.
                 If Not Me.IsDisposed And m_InvokedFunctionId = "" Then
-                    ' The GUID is stored without braces.
+                    ' The GUID is stored without braces, in upper case as the container passes it back.
                     ' CallbackIDtmEvents_OnInvokedFunctionFinished matches this exact string.
-                    m_InvokedFunctionId = RemoveBraces(PWUtil4.clsGuid.GetGuid)
+                    m_InvokedFunctionId = UCase(RemoveBraces(PWUtil4.clsGuid.GetGuid))
                     DoInvokeFunction = True
                 End If
             End SyncLock

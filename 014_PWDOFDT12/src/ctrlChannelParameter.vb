@@ -299,6 +299,7 @@ Public Class ctrlChannelParameter
         Dim strMsg As String = ""
 
         m_FdtCh = clsFdtDtm.GetChannel(m_Source, dtmwrapper.FdtDtm, m_Channel)
+        If m_TypInfo = "" Then Return False
         m_Xml = New clsXml
         m_Xml.XmlStream = m_TypInfo
         oElem = m_Xml.DocumentElement
@@ -372,8 +373,10 @@ Public Class ctrlChannelParameter
                 m_Channel = NextString(m_TypInfo, "##||##", "", False)
             Else
                 ' A source that is not a project node is taken as the channel node itself. Its
-                ' caption names the channel, and its first parent becomes the source.
+                ' caption names the channel, and its first parent becomes the source. An item of its
+                ' own menu leads with the channel name and "##||##", which is split off.
                 m_Channel = m_Source.Caption
+                If InStr(m_TypInfo, "##||##") > 0 Then NextString(m_TypInfo, "##||##", "", False)
                 m_Source = m_Source.Parents.Item(1)
             End If
 
@@ -433,13 +436,13 @@ Public Class ctrlChannelParameter
                     ctrl = m_DtmUiContainer.DtmUiControl
                 End If
                 ' A loaded channel control that implements IFdtChannelActiveXControl is asked to
-                ' prepare for release, and that result is returned. OnUnloadControl is not run on
-                ' this path.
+                ' prepare for release, and that result is returned. OnUnloadControl runs once it
+                ' agreed.
                 If ctrl IsNot Nothing AndAlso TypeOf ctrl Is IFdtChannelActiveXControl Then
                     ret = True
                     bRes = modFdtCall.IFdtChannelActiveXControl_PrepareToRelease(m_Source, ctrl, "")
                 End If
-                If Not ret Then
+                If Not ret OrElse bRes Then
                     OnUnloadControl()
                     bRes = True
                 End If

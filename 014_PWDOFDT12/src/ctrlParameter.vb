@@ -565,8 +565,8 @@ Public Class ctrlParameter
     End Function
 
     ''' <summary>
-    ''' For an ActiveX DTM UI, the result of PrepareToRelease is returned, and OnUnloadControl is
-    ''' not called here. A .NET UI, no UI, or a window marked for release unloads immediately.
+    ''' For an ActiveX DTM UI, the result of PrepareToRelease is returned, and OnUnloadControl runs
+    ''' once it agreed. A .NET UI, no UI, or a window marked for release unloads immediately.
     ''' </summary>
     Public Overrides Function IPACTwareControl_Unload() As Boolean
         Dim ocB As Boolean = False
@@ -590,7 +590,7 @@ Public Class ctrlParameter
                     End If
                 End If
 
-                If bIsActiveX = False Then
+                If bIsActiveX = False OrElse ocB Then
                     OnUnloadControl()
                     ocB = True
                 End If

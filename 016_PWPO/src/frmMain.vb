@@ -1,12 +1,12 @@
 Imports System.Reflection
 
 ''' <summary>
-''' The main window and UI kernel: project tree, device catalogue, menus; shows the parts' windows,
+''' The main window and UI kernel: project tree, plant tree, device catalogue, menus; shows the parts' windows,
 ''' message boxes and progress windows; holds the add-ins and the program parameters.
 ''' </summary>
 Public Class frmMain : Inherits Form
     Implements IPACTwareUIKernel, IPACTwareUIKernel3, IPACTwareUIKernelAction, IPACTwareWindowCollection, IPACTwareGUIThreadInvoker,
-        IPACTwareProgramParameter, IPACTwareAddinCollection, IPACTwareAsyncActionEvents, IPACTwareDescriptor, IPACTwareProjectEvents, IPACTwareActionEvents
+        IPACTwareProgramParameter, IPACTwareAddinCollection, IPACTwareAsyncActionEvents, IPACTwareDescriptor, IPACTwareProjectEvents, IPACTwareActionEvents, IPACTwarePlantEvents3, IPACTwareProjectNodeEvents
 
     Friend k As IPACTwareKernel, Act As IPACTwareAction
     Private m_Lang As Integer = &H407, m_Run As AsyncRun, m_Dirty, m_Exit As Boolean
@@ -17,15 +17,16 @@ Public Class frmMain : Inherits Form
         "<DiagnosisScanTimeout diagnosisScanTimeout=""15000""/><UseDTMMemoryManagement useDTMMemoryManagement=""0""/>" &
         "<UseExternalCatalogScanner useExternalCatalogScanner=""0""/></Parameters></PACTware>"
     Private ReadOnly tv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False}
+    Private ReadOnly pv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False, .Name = "Plant", .AllowDrop = True}
     Private ReadOnly lv As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False}
     Private ReadOnly mb As New MenuStrip, stUser As New ToolStripStatusLabel, mView, mProj, mLang As ToolStripMenuItem
 
     Public Sub New()
-        IsMdiContainer = True : Size = New Size(1000, 700)
-        Dim sp As New SplitContainer With {.Dock = DockStyle.Left, .Width = 300, .Orientation = Orientation.Horizontal}, st As New StatusStrip
-        sp.Panel1.Controls.Add(tv) : sp.Panel2.Controls.Add(lv) : st.Items.Add(stUser)
-        lv.Columns.Add("Device", 170) : lv.Columns.Add("Vendor", 110)
-        Controls.Add(sp) : Controls.Add(st) : Controls.Add(mb) : MainMenuStrip = mb : sp.SplitterDistance = sp.Height \ 2
+        IsMdiContainer = True : Size = New Size(1200, 760)
+        Dim sp As New SplitContainer With {.Dock = DockStyle.Left, .Width = 460, .Orientation = Orientation.Horizontal}, st As New StatusStrip, sp2 As New SplitContainer With {.Dock = DockStyle.Fill}
+        sp2.Panel1.Controls.Add(tv) : sp2.Panel2.Controls.Add(pv) : sp.Panel1.Controls.Add(sp2) : sp.Panel2.Controls.Add(lv) : st.Items.Add(stUser)
+        lv.Columns.Add("Device", 175) : lv.Columns.Add("Vendor", 95) : lv.Columns.Add("Version", 65) : lv.Columns.Add("Protocols", 95)
+        Controls.Add(sp) : Controls.Add(st) : Controls.Add(mb) : MainMenuStrip = mb : sp.SplitterDistance = sp.Height \ 2 : sp2.SplitterDistance = sp.Width \ 2
         Dim f = Top("&File"), d = Top("&Device")
         Itm(f, "&New", Sub() Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
         Itm(f, "&Open...", Sub() Act.OpenProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
@@ -36,27 +37,56 @@ Public Class frmMain : Inherits Form
         Itm(f, "S&can device catalogue", Sub() Act.ScanDeviceCatalogue())
         Itm(f, "E&xit", AddressOf Close)
         Itm(d, "&Add", Sub() If k.SelectedCatalogueNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), "", IdOf(k.SelectedCatalogueNode), NewId()))
+        Dim about As Action = Sub() If k.SelectedCatalogueNode IsNot Nothing Then ShowWindow(CType(k.SelectedCatalogueNode, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
+        Itm(d, "A&bout DTM...", about) : lv.ContextMenuStrip = New ContextMenuStrip : lv.ContextMenuStrip.Items.Add("&About DTM...", Nothing, Sub() about())
         Dv(d, "&Remove", Sub(n) k.Project.RemoveProjectNode(IdOf(n), NewId()))
         Dv(d, "&Connect", Sub(n) k.Project.ConnectNode(IdOf(n), False))
         Dv(d, "&Disconnect", Sub(n) k.Project.DisconnectNode(IdOf(n)))
         Dv(d, "&Upload from device", Sub(n) k.Project.UploadNode(IdOf(n), False))
         Dv(d, "Down&load to device", Sub(n) k.Project.DownloadNode(IdOf(n), False))
-        Dv(d, "&Parameter", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, ""))
+        Dv(d, "&Parameter", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_EDIT, "")) ' the device's editor (its default function)
         Dv(d, "Pr&operties", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, ""))
         Dv(d, "Cop&y", Sub(n) CType(k.Clipboard, IPACTwareProjectInt).AddProjectNode(n))
         Itm(d, "&Paste", Sub() If k.SelectedClipboardNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), IdOf(k.SelectedClipboardNode), "", NewId()))
+        Dv(d, "&Tag...", Sub(n)
+                             Dim t = InputBox("Tag", "Device", n.Tagname)
+                             If t <> "" AndAlso TypeOf n Is IPACTwareProjectNode3 Then CType(n, IPACTwareProjectNode3).SetTagname(t)
+                         End Sub)
+        Dv(d, "E&xchange for the catalogue's device", Sub(n) If k.SelectedCatalogueNode IsNot Nothing Then CType(k.Project, IPACTwareProject4).ExchangeProjectNode(IdOf(n), IdOf(k.SelectedCatalogueNode), NewId()))
+        Dim pl = Top("P&lant")
+        Itm(pl, "&Add node...", Sub() AddPlant(Nothing))
+        Itm(pl, "Add node &linked to the device...", Sub() If k.SelectedProjectNode IsNot Nothing Then AddPlant(k.SelectedProjectNode))
+        Pn(pl, "&Rename...", Sub(n)
+                                 Dim c = InputBox("Caption", "Plant", n.Caption)
+                                 If c <> "" Then n.Caption = c : Upd()
+                             End Sub)
+        Pn(pl, "Move &up", Sub(n) If n.Previous IsNot Nothing Then Plant.MovePlantNode(n.Parent, n.Previous.Previous, n, ""))
+        Pn(pl, "Re&move", Sub(n) Plant.RemovePlantNode(n, ""))
         mView = Top("&View") : mProj = Top("&Project") : mLang = Top("&Language")
         AddHandler mView.DropDownOpening, Sub() AddinMenu(mView.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_VIEW, Nothing)
         AddHandler mProj.DropDownOpening, Sub() AddinMenu(mProj.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_PROJECT, k.SelectedProjectNode)
         AddHandler tv.AfterSelect, Sub(s, e) k.SelectedProjectNode = TryCast(e.Node.Tag, IPACTwareProjectNode)
         AddHandler tv.NodeMouseClick, Sub(s, e) If e.Button = MouseButtons.Right AndAlso e.Node.Tag IsNot Nothing Then tv.SelectedNode = e.Node : ShowDeviceMenu(CType(e.Node.Tag, IPACTwareProjectNode))
+        tv.AllowDrop = True : AddHandler tv.ItemDrag, Sub(s, e) tv.DoDragDrop(e.Item, DragDropEffects.Move)
+        AddHandler tv.DragOver, Sub(s, e) e.Effect = DragDropEffects.Move
+        AddHandler tv.DragDrop, Sub(s, e) ' a device dropped on a node is moved below it; on the project root: top level
+                                    Dim n = TryCast(TryCast(e.Data.GetData(GetType(TreeNode)), TreeNode)?.Tag, IPACTwareProjectNode), t = tv.GetNodeAt(tv.PointToClient(New Point(e.X, e.Y)))
+                                    If n IsNot Nothing AndAlso t IsNot Nothing AndAlso t.Tag IsNot n Then k.Project.MoveProjectNode(IdOf(n), If(t.Tag Is Nothing, "", IdOf(t.Tag)))
+                                End Sub
+        AddHandler pv.AfterSelect, Sub(s, e) CType(k, IPACTwareKernel3).SelectedPlantNode = TryCast(e.Node.Tag, IPACTwarePlantNode3)
+        AddHandler pv.ItemDrag, Sub(s, e) pv.DoDragDrop(e.Item, DragDropEffects.Move)
+        AddHandler pv.DragOver, Sub(s, e) e.Effect = DragDropEffects.Move
+        AddHandler pv.DragDrop, Sub(s, e) ' dropped on a node: its last child; on "Plant": top level
+                                    Dim n = TryCast(TryCast(e.Data.GetData(GetType(TreeNode)), TreeNode)?.Tag, IPACTwarePlantNode3), t = pv.GetNodeAt(pv.PointToClient(New Point(e.X, e.Y)))
+                                    If n IsNot Nothing AndAlso t IsNot Nothing Then Plant.MovePlantNode(TryCast(t.Tag, IPACTwarePlantNode3), LastChild(t), n, "")
+                                End Sub
         AddHandler lv.SelectedIndexChanged, Sub() If lv.SelectedItems.Count > 0 Then k.SelectedCatalogueNode = CType(lv.SelectedItems(0).Tag, IPACTwareCatalogueNode)
     End Sub
 
     ''' <summary>After the kernel's Initialise: event sinks, add-ins, languages, views; /PROJECT=file opens a project.</summary>
     Friend Sub Start()
         Act = CType(k, IPACTwareAction)
-        k.Project.AddEventSink(Me) : Act.AddEventSink(Me)
+        k.Project.AddEventSink(Me) : Act.AddEventSink(Me) : Plant.AddEventSink(Me)
         stUser.Text = k.UserName & " (" & Mid(k.UserRole.ToString(), 9) & ")"
         Dim r = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG & "PWADDIN")
         For Each s In If(r Is Nothing, New String() {}, r.GetSubKeyNames())
@@ -129,6 +159,39 @@ Public Class frmMain : Inherits Form
         Itm(m, t, Sub() If k.SelectedProjectNode IsNot Nothing Then a(k.SelectedProjectNode))
     End Sub
 
+    ''' <summary>A Plant menu command on the selected plant node.</summary>
+    Private Sub Pn(m As ToolStripMenuItem, t As String, a As Action(Of IPACTwarePlantNode3))
+        Itm(m, t, Sub() If CType(k, IPACTwareKernel3).SelectedPlantNode IsNot Nothing Then a(CType(k, IPACTwareKernel3).SelectedPlantNode))
+    End Sub
+
+    Private ReadOnly Property Plant As IPACTwarePlant3
+        Get
+            Return CType(k, IPACTwareKernel3).Plant
+        End Get
+    End Property
+
+    ''' <summary>Adds a plant node, asking its caption, as last child of the selected plant node (or at top level).</summary>
+    Private Sub AddPlant(link As IPACTwareProjectNode)
+        Dim c = InputBox("Caption", "Plant", If(link Is Nothing, "", link.Caption)), t = If(pv.SelectedNode, pv.Nodes(0))
+        If c <> "" Then Plant.AddPlantNode(TryCast(t.Tag, IPACTwarePlantNode3), LastChild(t), c, Nothing, link, "")
+    End Sub
+
+    Private Shared Function LastChild(t As TreeNode) As IPACTwarePlantNode3
+        Return If(t.Nodes.Count = 0, Nothing, CType(t.LastNode.Tag, IPACTwarePlantNode3))
+    End Function
+
+    ''' <summary>The plant nodes under parent in sibling order (each one's Previous is the one before), with their subtrees.</summary>
+    Private Sub FillPlant(ns As TreeNodeCollection, parent As IPACTwarePlantNode3, all As List(Of IPACTwarePlantNode3))
+        Dim n = all.Find(Function(x) x.Parent Is parent AndAlso x.Previous Is Nothing)
+        Do While n IsNot Nothing
+            Dim t = ns.Add(n.Caption & If(n.ProjectNode Is Nothing, "", " [" & n.ProjectNode.Caption & "]")), prev = n
+            t.Tag = n : all.Remove(n)
+            If n Is CType(k, IPACTwareKernel3).SelectedPlantNode Then pv.SelectedNode = t
+            FillPlant(t.Nodes, n, all)
+            n = all.Find(Function(x) x.Parent Is parent AndAlso x.Previous Is prev)
+        Loop
+    End Sub
+
     Private Function SelId() As String
         Return If(k.SelectedProjectNode Is Nothing, "", IdOf(k.SelectedProjectNode))
     End Function
@@ -175,14 +238,18 @@ Public Class frmMain : Inherits Form
         BeginInvoke(New MethodInvoker(AddressOf RefreshTree))
     End Sub
 
+    ''' <summary>Not while an async action (a project load) runs: the kernel looks links up once, on first use.</summary>
     Private Sub RefreshTree()
         m_Dirty = False
+        If m_Run IsNot Nothing Then Return
         Dim p = k.Project(), col = p.Collection, map As New Dictionary(Of String, TreeNode)(StringComparer.OrdinalIgnoreCase), t As TreeNode = Nothing
-        Text = If(p.Name = "", "(new project)", p.Name) & If(p.Changed, " *", "")
+        Text = If(p.Name = "", "(new project)", p.Name) & If(p.Changed OrElse Plant.Changed, " *", "")
         tv.BeginUpdate() : tv.Nodes.Clear()
         Dim root = tv.Nodes.Add(If(p.Name = "", "Project", IO.Path.GetFileName(p.Name)))
         For i = 1 To col.Count
-            map(IdOf(col.Item(i))) = New TreeNode(col.Item(i).Caption) With {.Tag = col.Item(i)}
+            Dim n = col.Item(i), st = n.OnlineState ' online state after the caption; the node tells its changes (OnOnlineState)
+            map(IdOf(n)) = New TreeNode(n.Caption & If(st = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, " (online)", If(st = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE, " (connected)", ""))) With {.Tag = n}
+            n.AddEventSink(Me)
         Next
         For i = 1 To col.Count
             Dim n = col.Item(i), pa = If(n.Parents Is Nothing OrElse n.Parents.Count = 0, Nothing, n.Parents.Item(1))
@@ -190,16 +257,31 @@ Public Class frmMain : Inherits Form
         Next
         tv.ExpandAll() : tv.EndUpdate()
         If k.SelectedProjectNode IsNot Nothing AndAlso map.TryGetValue(IdOf(k.SelectedProjectNode), t) Then tv.SelectedNode = t
+        Dim all As New List(Of IPACTwarePlantNode3)
+        For i = 1 To Plant.Collection.Count
+            all.Add(Plant.Collection.Item(i))
+        Next
+        pv.BeginUpdate() : pv.Nodes.Clear()
+        FillPlant(pv.Nodes.Add("Plant").Nodes, Nothing, all)
+        pv.ExpandAll() : pv.EndUpdate()
     End Sub
 
     Private Sub RefreshCat()
         Dim c = k.Catalogue()
         lv.BeginUpdate() : lv.Items.Clear()
         For i = 1 To If(c Is Nothing, 0, c.Count)
-            If c.Item(i).Visible Then lv.Items.Add(New ListViewItem({c.Item(i).Name, c.Item(i).Vendor}) With {.Tag = c.Item(i)})
+            If c.Item(i).Visible Then lv.Items.Add(New ListViewItem({c.Item(i).Name, c.Item(i).Vendor, TryCast(c.Item(i), IPACTwareCatalogueNodeInfo1)?.DTMVersion, Protocols(c.Item(i))}) With {.Tag = c.Item(i)})
         Next
         lv.EndUpdate()
     End Sub
+
+    ''' <summary>The catalogue view's protocols: the required ones, then the ones the device offers its children.</summary>
+    Private Shared Function Protocols(n As IPACTwareCatalogueNode) As String
+        Dim s As New List(Of String)
+        For i = 1 To n.RequiredProtocols.Count : s.Add(n.RequiredProtocols.Item(i).Name) : Next
+        For i = 1 To n.SupportedProtocols.Count : s.Add("offers " & n.SupportedProtocols.Item(i).Name) : Next
+        Return String.Join(", ", s)
+    End Function
 
     ''' <summary>Makes the control a part names through IPACTwareControlInformation ("[file|][Namespace.]Class").</summary>
     Private Function MakeCtrl(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As IPACTwareControl
@@ -487,7 +569,7 @@ Public Class frmMain : Inherits Form
     End Property
 #End Region
 
-#Region "Project and action events: keep the tree, the title and the catalogue current"
+#Region "Project, plant and action events: keep the trees, the title and the catalogue current"
     Private Function Valid(a As String) As Boolean Implements IPACTwareProjectEvents.DisconnectNodeValid
         Return True
     End Function
@@ -508,7 +590,7 @@ Public Class frmMain : Inherits Form
         Upd()
     End Sub
 
-    Private Sub Upd1(b As Boolean) Implements IPACTwareProjectEvents.OnChanged, IPACTwareActionEvents.OnOpenProject, IPACTwareActionEvents.OnNewProject
+    Private Sub Upd1(b As Boolean) Implements IPACTwareProjectEvents.OnChanged, IPACTwarePlantEvents3.OnChanged, IPACTwareActionEvents.OnOpenProject, IPACTwareActionEvents.OnNewProject
         Upd()
     End Sub
 
@@ -526,6 +608,35 @@ Public Class frmMain : Inherits Form
 
     Private Sub Upd3(a As String, b As String, c As String) Implements IPACTwareProjectEvents.OnMoveProjectNode
         Upd()
+    End Sub
+
+    Private Function Valid(a As String, b As IPACTwarePlantNode3, c As IPACTwarePlantNode3, d As String, e As Icon, f As IPACTwareProjectNode) As Boolean Implements IPACTwarePlantEvents3.AddPlantNodeValid
+        Return True
+    End Function
+
+    Private Function Valid(a As String, b As IPACTwarePlantNode3) As Boolean Implements IPACTwarePlantEvents3.RemovePlantNodeValid
+        Return True
+    End Function
+
+    Private Sub Upd3(a As String, b As IPACTwarePlantNode3, c As Boolean) Implements IPACTwarePlantEvents3.OnAddPlantNode, IPACTwarePlantEvents3.OnMovePlantNode, IPACTwarePlantEvents3.OnRemovePlantNode
+        Upd()
+    End Sub
+
+    Private Sub UpdN(d As IPACTwareDescriptor, s As PACTwareEnumNodeOnlineState) Implements IPACTwareProjectNodeEvents.OnOnlineState
+        Upd()
+    End Sub
+
+    Private Sub UpdN(d As IPACTwareDescriptor, s As String) Implements IPACTwareProjectNodeEvents.OnCaption
+        Upd()
+    End Sub
+
+    Private Sub UpdN(d As IPACTwareDescriptor, s As Boolean) Implements IPACTwareProjectNodeEvents.OnVisible
+    End Sub
+
+    Private Sub UpdN(d As IPACTwareDescriptor, s As Icon) Implements IPACTwareProjectNodeEvents.OnIcon
+    End Sub
+
+    Private Sub UpdN(d As IPACTwareDescriptor, s As PACTwareEnumNodeChangeState) Implements IPACTwareProjectNodeEvents.OnChangeState
     End Sub
 
     Private Sub OnScanDeviceCatalogue(success As Boolean) Implements IPACTwareActionEvents.OnScanDeviceCatalgue

@@ -13,6 +13,12 @@ Module modMain
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
         AddHandler Application.ThreadException, Sub(s, e) MessageBox.Show(e.Exception.ToString(), e.Exception.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Seed()
+        ' Started by the device object's external catalogue scan: scan and report to the window named, then end.
+        Dim a = Environment.GetCommandLineArgs(), scan = a.FirstOrDefault(Function(s) s.StartsWith("-CATALOGSCAN="))
+        If scan IsNot Nothing Then
+            LoadObj("PWDO\{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", GetType(IPACTwareDevice)).CatalogScan(CLng(Mid(scan, 14)), Mid(If(a.FirstOrDefault(Function(s) s.StartsWith("-LASTPROGID=")), "-LASTPROGID="), 13))
+            Return
+        End If
         Dim f As New frmMain, h As IntPtr = f.Handle
         f.k = New PWBO.clsPWBO()
         If Not CType(f.k, IPACTwareKernelInt).Initialise(f) Then
@@ -25,7 +31,7 @@ Module modMain
 
     ''' <summary>Writes the HKLM values the kernel and the parts read, where they are missing.</summary>
     Private Sub Seed()
-        Put("", "PATH", Application.StartupPath & IO.Path.DirectorySeparatorChar)
+        Put("", "PATH", AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & IO.Path.DirectorySeparatorChar)
         For Each s In {"PWDB|PWDB", "PWUA|PWUA", "PWDiagnosisData|PWDiagnosisData", "PWDO\{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}|PWDO_FDT12",
                        "PWADDIN\{D9A8E21A-4043-49a9-86BC-2F14FBB2EA4D}|PWErrorMsg", "PWADDIN\{90466FF6-06FC-4594-A9F2-7031560E49A3}|PWDiagnosisDeviceStateManager",
                        "PWADDIN\{C8AC2041-0BCB-4268-84CE-E226F7734521}|PWDiagnosisStateView"}

@@ -1,8 +1,8 @@
 // Stand-in for vendor DTMs (FDT 1.2 device drivers from device makers, which can't be had here).
 // Shared part: the device types the stand-in DTMs offer, the FDT 1.2 XML they answer in (as the frame's parsers
 // in 014 read it: default namespace = "x", prefixes fdt: and appId: declared on the root), and the DTM base class
-// (IDtm, IDtm2, IDtmInformation(2), IDtmParameter, IDtmActiveXInformation, UCOMIPersistStreamInit) keeping the
-// parameter values of its data set.
+// (IDtm, IDtm2, IDtmInformation(2), IDtmParameter, IDtmActiveXInformation, IDtmApplication, UCOMIPersistStreamInit) keeping
+// the parameter values of its data set.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -136,7 +136,7 @@ namespace StandInDtms
         public string GetChannelPath() => Dtm.SystemTag + "/" + Name;
     }
 
-    public abstract class DtmBase : IDtm, IDtm2, IDtmInformation, IDtmInformation2, IDtmParameter, IDtmActiveXInformation, UCOMIPersistStreamInit
+    public abstract class DtmBase : IDtm, IDtm2, IDtmInformation, IDtmInformation2, IDtmParameter, IDtmActiveXInformation, IDtmApplication, UCOMIPersistStreamInit
     {
         public const string Vendor = "StandIn Devices";
         public readonly DeviceType Type;
@@ -242,7 +242,12 @@ namespace StandInDtms
         }
         protected virtual bool Invoke(string invokeId, int functionId) => false;
         public bool PrepareToDelete() => !Online;
-        public bool PrepareToRelease() { Events(e => e.OnPreparedToRelease(SystemTag)); return true; }
+        public bool PrepareToRelease()
+        {
+            foreach (var id in apps.Keys.ToList()) ExitApplication(id); // its own application windows close with it
+            Events(e => e.OnPreparedToRelease(SystemTag));
+            return true;
+        }
         public virtual bool PrepareToReleaseCommunication() { Events(e => e.OnPreparedToReleaseCommunication(SystemTag)); return true; }
         public bool PrivateDialogEnabled(bool enabled) => true;
         public virtual bool ReleaseCommunication() => true;
@@ -259,7 +264,8 @@ namespace StandInDtms
             bool hart = Type.HartId != 0;
             var sb = new StringBuilder("<Functions>").Append(Std(1, "fdtOfflineParameterize", true));
             if (hart) sb.Append(Std(2, "fdtOnlineParameterize", Online));
-            sb.Append("<Functions label=\"Device functions\" fdt:name=\"deviceFunctions\">").Append(Fn(10, "Reset to defaults", true));
+            sb.Append("<Functions label=\"Device functions\" fdt:name=\"deviceFunctions\">").Append(Fn(10, "Reset to defaults", true))
+                .Append("<Function functionId=\"12\" label=\"Values overview\" hasGUI=\"1\" fdt:name=\"f12\"><Status enabled=\"1\"/></Function>");
             if (hart) sb.Append("<Function label=\"\"><Status separator=\"1\"/></Function>").Append(Fn(11, "Read device status", Online));
             sb.Append("</Functions><Document label=\"Manual\" path=\"" + X.A(DocumentPath) + "\"><MimeType mime-type=\"text/html\"/></Document></Functions>");
             return FunctionsXml(sb.ToString(), 1);
@@ -283,6 +289,28 @@ namespace StandInDtms
             int f = X.FunctionId(functionCall, 1);
             return f == 1 || (f == 2 && Type.HartId != 0) ? ParameterUi.ProgIdName : "";
         }
+
+        // ---- IDtmApplication: function 12 ("Values overview") is a window of the DTM's own, outside the frame
+        readonly Dictionary<string, Form> apps = new Dictionary<string, Form>();
+        public bool StartApplication(string invokeId, string functionCall, string windowTitle)
+        {
+            if (X.FunctionId(functionCall, 0) != 12 || apps.ContainsKey(invokeId)) return false;
+            var f = new Form { Text = windowTitle + " - " + DtmName, Width = 360, Height = 260 };
+            f.Controls.Add(new TextBox { Multiline = true, ReadOnly = true, Dock = DockStyle.Fill,
+                Text = string.Join(System.Environment.NewLine, Values.Select(kv => kv.Key + " = " + kv.Value)) });
+            f.FormClosed += (s, e) => AppClosed(invokeId);
+            apps[invokeId] = f; f.Show();
+            return true;
+        }
+        public bool ExitApplication(string invokeId)
+        {
+            Form f;
+            if (!apps.TryGetValue(invokeId, out f)) return false;
+            AppClosed(invokeId);
+            f.Dispose(); // not Close: Mono ignores Close on a form disabled by a modal window of the frame
+            return true;
+        }
+        void AppClosed(string invokeId) { if (apps.Remove(invokeId)) Events(ev => ev.OnApplicationClosed(invokeId)); }
 
         // ---- IDtmParameter
         public string ParametersXml(string extra = "")

@@ -1,0 +1,168 @@
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
+Imports Microsoft.Win32
+Imports PWID
+Imports Xunit
+
+''' <summary>Online jobs (issue 14) through the real frame, kernel, device object and the stand-in DTMs: HART modem, its loop, a pressure transmitter.</summary>
+<Collection("PWUtil4 globals")>
+Public Class OnlineJobTests
+    Private Const REG As String = "Software\PACTware\PACTware 4.0\"
+    Private ReadOnly Msgs As New List(Of String)
+    Private f As PWPO.frmMain, p As IPACTwareProject, modem, loop1, dev As IPACTwareProjectNode
+
+    ''' <summary>The program's Main on a fresh registry with the stand-ins registered; logs in, runs script (message boxes answered Yes and noted), exits.</summary>
+    Private Sub Run(script As Action)
+        Registry.LocalMachine.DeleteSubKeyTree(REG, False)
+        Reflection.Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInDtms.exe")).GetType("StandInDtms.Installer").GetMethod("Register").Invoke(Nothing, Nothing)
+        Dim failure As Exception = Nothing, started As Boolean, tm As New Timer With {.Interval = 50}
+        AddHandler tm.Tick, Sub()
+                                For Each w In Application.OpenForms.Cast(Of Form).ToArray()
+                                    Dim login = w.Controls.OfType(Of PWUA.ctrlUserLogin).FirstOrDefault
+                                    If login IsNot Nothing Then
+                                        PWUtil4.clsComboBox.SetComboItemData(login.cmbUser, 4, -1)
+                                        login.btOk.PerformClick()
+                                    ElseIf TypeOf w Is PWPO.frmMain AndAlso w.Visible AndAlso Not started Then
+                                        started = True : f = CType(w, PWPO.frmMain) : p = f.PACTwareKernel.Project
+                                        AddHandler CType(f, IPACTwareUIKernel).ShowMessageBoxAllowed, Sub(s, e)
+                                                                                                          Msgs.Add(e.Message) : e.Handled = True : e.MessageReturn = PACTwareEnumMessageReturn.ID_MSGRC_YES
+                                                                                                      End Sub
+                                        f.BeginInvoke(New MethodInvoker(Sub()
+                                                                            Try
+                                                                                script()
+                                                                            Catch ex As Exception
+                                                                                failure = ex
+                                                                            End Try
+                                                                            CType(f.PACTwareKernel, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO)
+                                                                            f.Close()
+                                                                        End Sub))
+                                    End If
+                                Next
+                            End Sub
+        tm.Start()
+        Try
+            Reflection.Assembly.Load("PWPO").EntryPoint.Invoke(Nothing, Nothing)
+        Finally
+            tm.Dispose()
+        End Try
+        If failure IsNot Nothing Then Throw failure
+    End Sub
+
+    Private Shared Function Until(cond As Func(Of Boolean)) As Boolean
+        Dim sw = Stopwatch.StartNew
+        Do Until cond() OrElse sw.ElapsedMilliseconds > 5000
+            Application.DoEvents() : Threading.Thread.Sleep(10)
+        Loop
+        Return cond()
+    End Function
+
+    ''' <summary>The modem at top level and the pressure transmitter below its loop, as the user adds them.</summary>
+    Private Sub AddLoop()
+        Dim k = f.PACTwareKernel, cat = Function(n As String) CType(Enumerable.Range(1, k.Catalogue.Count).Select(Function(i) k.Catalogue.Item(i)).First(Function(c) c.Name.Contains(n)), IPACTwareDescriptor).id
+        Assert.True(p.AddProjectNode("", "", cat("Modem"), "R1"))
+        modem = p.Collection.Item(1) : loop1 = modem.Childs.Item(1)
+        Assert.True(p.AddProjectNode(Id(loop1), "", cat("Pressure"), "R2"))
+        dev = loop1.Childs.Item(1)
+    End Sub
+
+    Private Shared Function Id(n As IPACTwareProjectNode) As String
+        Return CType(n, IPACTwareDescriptor).id
+    End Function
+
+    ''' <summary>The project tree's lines (the first tree view of the main window).</summary>
+    Private Function Tree() As String
+        Application.DoEvents()
+        Dim tv = Descendants(f).OfType(Of TreeView).First(Function(t) t.Name = "")
+        Return String.Join("|", Flat(tv.Nodes).Select(Function(t) t.Text))
+    End Function
+
+    Private Shared Function Descendants(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Descendants(x)))
+    End Function
+
+    Private Shared Function Flat(ns As TreeNodeCollection) As IEnumerable(Of TreeNode)
+        Return ns.Cast(Of TreeNode).SelectMany(Function(t) {t}.Concat(Flat(t.Nodes)))
+    End Function
+
+    ''' <summary>The value of a parameter in the device DTM's data set, and the simulated device on the modem's loop.</summary>
+    Private Function DtmValue(name As String) As String
+        Return Regex.Match(CType(dev.GetObjectPointer(), Jigfdt.Fdt100.IDtmParameter).GetParameters("FDT"), name & """ value=""([^""]*)").Groups(1).Value
+    End Function
+
+    Private Function Device() As Object
+        Return CObj(modem.GetObjectPointer()).Devices(0)
+    End Function
+
+    <Fact>
+    Public Sub ConnectUploadDownloadDisconnectOfADeviceBelowTheLoop()
+        Run(Sub()
+                AddLoop()
+                Assert.True(p.ConnectNode(Id(dev), False))
+                Assert.True(Until(Function() Tree().Contains("Pressure Transmitter (online)")))
+                Assert.Contains("StandIn HART Modem (online)|HART loop (online)", Tree())
+                Device().Values("Damping") = "7"
+                Assert.True(p.UploadNode(Id(dev), False))
+                Assert.True(Until(Function() DtmValue("Damping") = "7"))
+                Dim dtm = CType(dev.GetObjectPointer(), Jigfdt.Fdt100.IDtmParameter)
+                Assert.True(dtm.SetParameters("FDT", dtm.GetParameters("FDT").Replace("Damping"" value=""7", "Damping"" value=""3")))
+                Assert.True(p.DownloadNode(Id(dev), False))
+                Assert.True(Until(Function() Device().Values("Damping") = "3"))
+                Assert.True(p.DisconnectNode(Id(dev)))
+                Assert.True(Until(Function() Tree().EndsWith("Pressure Transmitter")))
+                Assert.Contains("StandIn HART Modem (online)", Tree())
+            End Sub)
+        Assert.Empty(Msgs)
+    End Sub
+
+    <Fact>
+    Public Sub TwoUploadsInARowEachBringTheDevicesValue()
+        Run(Sub()
+                AddLoop()
+                Assert.True(p.ConnectNode(Id(dev), False))
+                For Each v In {"4", "9"}
+                    Device().Values("UpperRange") = v
+                    Assert.True(p.UploadNode(Id(dev), False))
+                    Assert.True(Until(Function() DtmValue("UpperRange") = v))
+                Next
+            End Sub)
+        Assert.Empty(Msgs)
+    End Sub
+
+    <Fact>
+    Public Sub ScanListOfTheModemListsTheDevicesOnItsLoop()
+        Run(Sub()
+                AddLoop()
+                Assert.True(p.ConnectNode(Id(modem), False))
+                Dim menu = CType(modem, IPACTwareProjectNodeInt).GetMenu(PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL)
+                Dim scan = Enumerable.Range(1, menu.Count).Select(Function(i) menu.Item(i)).Single(Function(m) m.UiTypInfo = "##SCANLIST##")
+                Dim w = CType(CType(f, IPACTwareWindowCollection).Item(CType(f, IPACTwareUIKernel).ShowWindow(CType(modem, IPACTwareDescriptor), scan.UiTyp, scan.UiTypInfo)), Form)
+                Dim tv = Descendants(w).OfType(Of TreeView).Single, lv = Descendants(w).OfType(Of ListView).Single
+                Assert.True(Until(Function() tv.Nodes.Count = 2))
+                Dim tags = tv.Nodes.Cast(Of TreeNode).Select(Function(t)
+                                                                 tv.SelectedNode = t
+                                                                 Return String.Join(",", lv.Items.Cast(Of ListViewItem).Where(Function(i) i.Text = "TAG" Or i.Text = "BUSADDRESS").Select(Function(i) i.SubItems(1).Text))
+                                                             End Function).ToArray
+                Assert.Equal({"PT-101,0", "TT-201,1"}, tags)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceWithoutCommunicationParentStaysOfflineAndUploadAsksToConnect()
+        Run(Sub()
+                AddLoop()
+                Dim file = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString & ".PW4"), x As New Xml.XmlDocument, devid = Id(dev)
+                Assert.True(CType(f.PACTwareKernel, IPACTwareAction).SaveProject(file))
+                x.Load(file) ' the transmitter moved to top level by hand
+                CType(x.SelectSingleNode("//ProjectNode[@NodeId='" & devid & "']"), Xml.XmlElement).SetAttribute("ParentNode", x.SelectSingleNode("//ProjectNode[@NodeId='" & Id(modem) & "']/@ParentNode").Value)
+                x.Save(file)
+                Assert.True(CType(f.PACTwareKernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+                dev = p.Collection.Item(devid)
+                Assert.Equal(0, dev.Parents.Count)
+                p.ConnectNode(devid, False)
+                Assert.False(Until(Function() dev.OnlineState <> PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION))
+                p.UploadNode(devid, False)
+                IO.File.Delete(file)
+            End Sub)
+        Assert.Equal({"Das Gerät '<0>[HART loop] StandIn Pressure Transmitter' ist nicht verbunden." & vbCrLf & "Soll die Verbindung aufgebaut werden?"}, Msgs)
+    End Sub
+End Class
