@@ -52,6 +52,8 @@ Public Class PWUtil4Tests
             Using writer As New Resources.PWDataWriter(ms, "NODE", "2")
                 writer.AddData("Name", "Sensor")
                 writer.AddData("Visible", True)
+                writer.AddData("Created", New Date(2020, 5, 17, 8, 30, 0))
+                writer.AddData("Icon", SystemIcons.Information)
                 writer.Close()
             End Using
             Using reader As New Resources.PWDataReader(New IO.MemoryStream(ms.ToArray()), True)
@@ -59,11 +61,41 @@ Public Class PWUtil4Tests
                 Assert.True(reader.IsValid())
                 Assert.True(reader.GetValue("Name", name))
                 reader.GetValue("Visible", visible)
+                Dim created As Object = Nothing, icon As Object = Nothing
+                reader.GetValue("Created", created)
+                reader.GetValue("Icon", icon)
+                Assert.Equal(New Date(2020, 5, 17, 8, 30, 0), created)
+                Assert.Equal(SystemIcons.Information.Size, CType(icon, Icon).Size)
                 Assert.False(reader.GetValue("Comment", missing, "none"))
                 Assert.Equal("Sensor", name)
                 Assert.Equal(True, visible)
                 Assert.Equal("none", missing)
             End Using
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub LanguageHelperTakesTextsFromTheLanguageFile()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()) & "/"
+        IO.Directory.CreateDirectory(dir & "LANGUAGE")
+        IO.File.WriteAllText(dir & "LANGUAGE/TESTLNG.ENG", "[Main]" & vbLf & "Language=English" & vbLf & "File=TESTLNG.ENG" & vbLf & "LCID=409" & vbLf &
+                             "[UserControl]" & vbLf & "lblName=Name" & vbLf & "Title=Device" & vbLf)
+        clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, New clsPACTware().LocalMachineRegistryPath, "", "PATH", dir)
+        Dim lang As New clsLanguage(New clsPACTware(), "TESTLNG", "")
+        Assert.True(lang.SetLanguageLcid(&H409))
+        Dim ctrl As New UserControl(), lbl As New Label With {.Name = "lblName", .Text = "Bezeichnung"}
+        ctrl.Controls.Add(lbl)
+        Dim helper As New clsControlLanguageHelper(lang, ctrl, Nothing)
+        Assert.Equal("Name", lbl.Text)
+        Assert.Equal("Device", helper.GetString("Title", "Gerät"))
+        Assert.Equal("Typ", helper.GetString("Missing", "Typ"))
+    End Sub
+
+    <Fact>
+    Public Sub XmlReadsAnAttributeByItsPath()
+        Dim xml As New clsXml()
+        xml.XmlStream = "<Root xmlns='urn:test'><Device><Info name='PT-101'/></Device></Root>"
+        Assert.Equal("PT-101", xml.GetInformation("x:Root/x:Device/x:Info/name"))
+        Assert.Equal("none", xml.GetInformation("x:Root/x:Device/x:Other/name", Nothing, "none"))
     End Sub
 End Class
