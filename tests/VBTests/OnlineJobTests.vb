@@ -1,83 +1,25 @@
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
-Imports Microsoft.Win32
 Imports PWID
 Imports Xunit
 
 ''' <summary>Online jobs (issue 14) through the real frame, kernel, device object and the stand-in DTMs: HART modem, its loop, a pressure transmitter.</summary>
 <Collection("PWUtil4 globals")>
 Public Class OnlineJobTests
-    Private Const REG As String = "Software\PACTware\PACTware 4.0\"
-    Private ReadOnly Msgs As New List(Of String)
-    Private f As PWPO.frmMain, p As IPACTwareProject, modem, loop1, dev As IPACTwareProjectNode
-
-    ''' <summary>The program's Main on a fresh registry with the stand-ins registered; logs in, runs script (message boxes answered Yes and noted), exits.</summary>
-    Private Sub Run(script As Action)
-        Registry.LocalMachine.DeleteSubKeyTree(REG, False)
-        Reflection.Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInDtms.exe")).GetType("StandInDtms.Installer").GetMethod("Register").Invoke(Nothing, Nothing)
-        Dim failure As Exception = Nothing, started As Boolean, tm As New Timer With {.Interval = 50}
-        AddHandler tm.Tick, Sub()
-                                For Each w In Application.OpenForms.Cast(Of Form).ToArray()
-                                    Dim login = w.Controls.OfType(Of PWUA.ctrlUserLogin).FirstOrDefault
-                                    If login IsNot Nothing Then
-                                        PWUtil4.clsComboBox.SetComboItemData(login.cmbUser, 4, -1)
-                                        login.btOk.PerformClick()
-                                    ElseIf TypeOf w Is PWPO.frmMain AndAlso w.Visible AndAlso Not started Then
-                                        started = True : f = CType(w, PWPO.frmMain) : p = f.PACTwareKernel.Project
-                                        AddHandler CType(f, IPACTwareUIKernel).ShowMessageBoxAllowed, Sub(s, e)
-                                                                                                          Msgs.Add(e.Message) : e.Handled = True : e.MessageReturn = PACTwareEnumMessageReturn.ID_MSGRC_YES
-                                                                                                      End Sub
-                                        f.BeginInvoke(New MethodInvoker(Sub()
-                                                                            Try
-                                                                                script()
-                                                                            Catch ex As Exception
-                                                                                failure = ex
-                                                                            End Try
-                                                                            CType(f.PACTwareKernel, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO)
-                                                                            f.Close()
-                                                                        End Sub))
-                                    End If
-                                Next
-                            End Sub
-        tm.Start()
-        Try
-            Reflection.Assembly.Load("PWPO").EntryPoint.Invoke(Nothing, Nothing)
-        Finally
-            tm.Dispose()
-        End Try
-        If failure IsNot Nothing Then Throw failure
-    End Sub
-
-    Private Shared Function Until(cond As Func(Of Boolean)) As Boolean
-        Dim sw = Stopwatch.StartNew
-        Do Until cond() OrElse sw.ElapsedMilliseconds > 5000
-            Application.DoEvents() : Threading.Thread.Sleep(10)
-        Loop
-        Return cond()
-    End Function
+    Inherits ProgramHarness
+    Private modem, loop1, dev As IPACTwareProjectNode
 
     ''' <summary>The modem at top level and the pressure transmitter below its loop, as the user adds them.</summary>
     Private Sub AddLoop()
-        Dim k = f.PACTwareKernel, cat = Function(n As String) CType(Enumerable.Range(1, k.Catalogue.Count).Select(Function(i) k.Catalogue.Item(i)).First(Function(c) c.Name.Contains(n)), IPACTwareDescriptor).id
-        Assert.True(p.AddProjectNode("", "", cat("Modem"), "R1"))
-        modem = p.Collection.Item(1) : loop1 = modem.Childs.Item(1)
-        Assert.True(p.AddProjectNode(Id(loop1), "", cat("Pressure"), "R2"))
-        dev = loop1.Childs.Item(1)
+        modem = Add(Nothing, "Modem") : loop1 = modem.Childs.Item(1)
+        dev = Add(loop1, "Pressure")
     End Sub
-
-    Private Shared Function Id(n As IPACTwareProjectNode) As String
-        Return CType(n, IPACTwareDescriptor).id
-    End Function
 
     ''' <summary>The project tree's lines (the first tree view of the main window).</summary>
     Private Function Tree() As String
         Application.DoEvents()
-        Dim tv = Descendants(f).OfType(Of TreeView).First(Function(t) t.Name = "")
+        Dim tv = All(f).OfType(Of TreeView).First(Function(t) t.Name = "")
         Return String.Join("|", Flat(tv.Nodes).Select(Function(t) t.Text))
-    End Function
-
-    Private Shared Function Descendants(c As Control) As IEnumerable(Of Control)
-        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Descendants(x)))
     End Function
 
     Private Shared Function Flat(ns As TreeNodeCollection) As IEnumerable(Of TreeNode)
@@ -111,7 +53,6 @@ Public Class OnlineJobTests
                 Assert.True(Until(Function() Tree().EndsWith("Pressure Transmitter")))
                 Assert.Contains("StandIn HART Modem (online)", Tree())
             End Sub)
-        Assert.Empty(Msgs)
     End Sub
 
     <Fact>
@@ -125,7 +66,6 @@ Public Class OnlineJobTests
                     Assert.True(Until(Function() DtmValue("UpperRange") = v))
                 Next
             End Sub)
-        Assert.Empty(Msgs)
     End Sub
 
     <Fact>
@@ -136,7 +76,7 @@ Public Class OnlineJobTests
                 Dim menu = CType(modem, IPACTwareProjectNodeInt).GetMenu(PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL)
                 Dim scan = Enumerable.Range(1, menu.Count).Select(Function(i) menu.Item(i)).Single(Function(m) m.UiTypInfo = "##SCANLIST##")
                 Dim w = CType(CType(f, IPACTwareWindowCollection).Item(CType(f, IPACTwareUIKernel).ShowWindow(CType(modem, IPACTwareDescriptor), scan.UiTyp, scan.UiTypInfo)), Form)
-                Dim tv = Descendants(w).OfType(Of TreeView).Single, lv = Descendants(w).OfType(Of ListView).Single
+                Dim tv = All(w).OfType(Of TreeView).Single, lv = All(w).OfType(Of ListView).Single
                 Assert.True(Until(Function() tv.Nodes.Count = 2))
                 Dim tags = tv.Nodes.Cast(Of TreeNode).Select(Function(t)
                                                                  tv.SelectedNode = t
@@ -159,10 +99,11 @@ Public Class OnlineJobTests
                 dev = p.Collection.Item(devid)
                 Assert.Equal(0, dev.Parents.Count)
                 p.ConnectNode(devid, False)
-                Assert.False(Until(Function() dev.OnlineState <> PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION))
+                Assert.False(Until(Function() dev.OnlineState <> PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION, 5))
                 p.UploadNode(devid, False)
                 IO.File.Delete(file)
-            End Sub)
+            End Sub, True)
+        Assert.Empty(Dialogs)
         Assert.Equal({"Das Gerät '<0>[HART loop] StandIn Pressure Transmitter' ist nicht verbunden." & vbCrLf & "Soll die Verbindung aufgebaut werden?"}, Msgs)
     End Sub
 End Class

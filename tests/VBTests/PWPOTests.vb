@@ -6,55 +6,17 @@ Imports Xunit
 ''' <summary>The frame (PWPO): started through its own Main with the real kernel, or as a bare main form.</summary>
 <Collection("PWUtil4 globals")>
 Public Class PWPOTests
-    Private Const REG As String = "Software\PACTware\PACTware 4.0\"
-    Private ReadOnly Answers As New Queue(Of String), Seen As New List(Of String)
+    Inherits ProgramHarness
 
-    ''' <summary>
-    ''' Runs the program's Main on a registry the frame seeds itself. A timer logs the administrator in, answers
-    ''' "save changes?" from Answers and notes (and closes) any other dialog; once the main window shows, script
-    ''' runs, then the main window is closed (exit). The seeded settings are removed afterwards.
-    ''' </summary>
-    Private Sub Run(script As Action(Of PWPO.frmMain))
-        Registry.LocalMachine.DeleteSubKeyTree(REG, False)
-        Dim failure As Exception = Nothing, started As Boolean, tm As New Timer With {.Interval = 50}
-        AddHandler tm.Tick, Sub()
-                                For Each f In Application.OpenForms.Cast(Of Form).ToArray()
-                                    Dim login = f.Controls.OfType(Of PWUA.ctrlUserLogin).FirstOrDefault, changed = f.Controls.OfType(Of PWBO.ctrlChanged).FirstOrDefault
-                                    If login IsNot Nothing Then
-                                        Seen.Add("login")
-                                        PWUtil4.clsComboBox.SetComboItemData(login.cmbUser, 4, -1)
-                                        login.btOk.PerformClick()
-                                    ElseIf changed IsNot Nothing Then
-                                        Seen.Add("changed")
-                                        Dim a = If(Answers.Count > 0, Answers.Dequeue, "Nein")
-                                        changed.Controls.OfType(Of FlowLayoutPanel).Single.Controls.OfType(Of Button).Single(Function(b) b.Text = a).PerformClick()
-                                    ElseIf TypeOf f Is PWPO.frmMain AndAlso f.Visible AndAlso Not started Then
-                                        started = True
-                                        f.BeginInvoke(New MethodInvoker(Sub()
-                                                                            Try
-                                                                                script(CType(f, PWPO.frmMain))
-                                                                            Catch ex As Exception
-                                                                                failure = ex
-                                                                            End Try
-                                                                            f.Close()
-                                                                        End Sub))
-                                    ElseIf Not TypeOf f Is PWPO.frmMain AndAlso Not TypeOf f Is PWPO.Wnd AndAlso f.Visible Then
-                                        Seen.Add("unexpected " & f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
-                                        f.Close()
-                                    End If
-                                Next
-                            End Sub
-        tm.Start()
-        Try
-            Reflection.Assembly.Load("PWPO").EntryPoint.Invoke(Nothing, Nothing)
-        Finally
-            tm.Dispose()
-            Registry.LocalMachine.DeleteSubKeyTree(REG, False) ' other tests register their own parts
-        End Try
-        If failure IsNot Nothing Then Throw failure
-        Assert.True(started)
-        Assert.Empty(Seen.Where(Function(s) s.StartsWith("unexpected")))
+    ''' <summary>Exit here goes the user's way: a changed project makes it ask to save (answered from Answers).</summary>
+    Public Sub New()
+        ExitUnsaved = False
     End Sub
+
+    ''' <summary>Windows of the frame stay; any other window is unexpected (noted, closed).</summary>
+    Protected Overrides Function Unexpected(w As Form) As Boolean
+        Return Not TypeOf w Is PWPO.Wnd OrElse MyBase.Unexpected(w)
+    End Function
 
     Private Shared Function Dump(nodes As TreeNodeCollection) As String
         Return String.Join(";", nodes.Cast(Of TreeNode).Select(Function(t) t.Text & If(t.Nodes.Count = 0, "", "(" & Dump(t.Nodes) & ")")))
@@ -63,7 +25,7 @@ Public Class PWPOTests
     <Fact>
     Public Sub StartLogsInShowsTheMainWindowWithTheAddinsAndExitEnds()
         Dim kernel As IPACTwareKernel = Nothing, main As Form = Nothing
-        Run(Sub(f)
+        Run(Sub()
                 main = f
                 kernel = CType(f, IPACTwareUIKernel).PACTwareKernel
                 Assert.Equal(PACTwareEnumUserRole.ID_USER_ADMINISTRATOR, kernel.UserRole)
@@ -77,7 +39,7 @@ Public Class PWPOTests
 
     <Fact>
     Public Sub ShowWindowOpensThePartsControlAndItemFindsTheWindowByIdInAnyCase()
-        Run(Sub(f)
+        Run(Sub()
                 Dim ui = CType(f, IPACTwareUIKernel), col = CType(f, IPACTwareWindowCollection)
                 Dim addin = CType(f, IPACTwareAddinCollection).Item("{D9A8E21A-4043-49a9-86BC-2F14FBB2EA4D}")
                 Dim id = ui.ShowWindow(addin, PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
@@ -113,7 +75,7 @@ Public Class PWPOTests
         Assert.Equal(If(secondOk, {"start 1 R1", "start 2 R1", "start 3 R1", "end R1 True"}, {"start 1 R1", "start 2 R1", "end R1 False"}), log)
     End Sub
 
-    Private Shared Function Add(l As List(Of String), s As String) As Object
+    Private Shared Overloads Function Add(l As List(Of String), s As String) As Object
         l.Add(s)
         Return Nothing
     End Function
@@ -136,7 +98,7 @@ Public Class PWPOTests
     Public Sub ExitAsksToSaveAChangedProjectAndCancelKeepsTheProgram()
         Dim stillOpen As Boolean
         Answers.Enqueue("Abbrechen")
-        Run(Sub(f)
+        Run(Sub()
                 CType(f.PACTwareKernel, IPACTwareKernel3).Plant.AddPlantNode(Nothing, Nothing, "A", Nothing, Nothing, "")
                 f.Close()
                 stillOpen = f.Visible AndAlso Not f.IsDisposed
@@ -148,7 +110,7 @@ Public Class PWPOTests
     <Fact>
     Public Sub PlantTreeFollowsThePlantEventsAndComesBackWithTheProject()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
-        Run(Sub(f)
+        Run(Sub()
                 Dim k3 = CType(f.PACTwareKernel, IPACTwareKernel3), pl = k3.Plant, act = CType(f.PACTwareKernel, IPACTwareAction)
                 Dim tree = CType(f.Controls.Find("Plant", True).Single, TreeView)
                 Dim node = Function(parent As IPACTwarePlantNode3, previous As IPACTwarePlantNode3, caption As String) As IPACTwarePlantNode3

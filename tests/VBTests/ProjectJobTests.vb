@@ -1,81 +1,16 @@
 Imports System.Windows.Forms
-Imports Microsoft.Win32
 Imports PWID
 Imports Xunit
 
 ''' <summary>Devices in the project (issue 12) through the real frame, kernel, device object and the stand-in DTMs.</summary>
 <Collection("PWUtil4 globals")>
 Public Class ProjectJobTests
-    Private Const REG As String = "Software\PACTware\PACTware 4.0\"
-    Private ReadOnly Msgs As New List(Of String)
-    Private f As PWPO.frmMain, k As IPACTwareKernel, p As IPACTwareProject
+    Inherits ProgramHarness
 
-    ''' <summary>The program's Main on a fresh registry with the stand-ins registered; logs in, runs script (message boxes answered Yes, they and error reports noted), exits.</summary>
-    Private Sub Run(script As Action)
-        Registry.LocalMachine.DeleteSubKeyTree(REG, False)
-        Reflection.Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInDtms.exe")).GetType("StandInDtms.Installer").GetMethod("Register").Invoke(Nothing, Nothing)
-        Dim failure As Exception = Nothing, started As Boolean, tm As New Timer With {.Interval = 50}
-        AddHandler tm.Tick, Sub()
-                                For Each w In Application.OpenForms.Cast(Of Form).ToArray()
-                                    Dim login = w.Controls.OfType(Of PWUA.ctrlUserLogin).FirstOrDefault
-                                    If login IsNot Nothing Then
-                                        PWUtil4.clsComboBox.SetComboItemData(login.cmbUser, 4, -1)
-                                        login.btOk.PerformClick()
-                                    ElseIf w.Visible AndAlso w.Controls.OfType(Of PWErrorMsg.ctrlErrorMsg).Any Then ' an error report: noted and closed
-                                        Msgs.Add(String.Join(" ", w.Controls(0).Controls.Cast(Of Control).Select(Function(c) c.Text))) : w.Close()
-                                    ElseIf w.Visible AndAlso w.Controls.OfType(Of PWBO.ctrlChanged).Any Then ' exit after a failure: not saved
-                                        w.Controls(0).Controls.OfType(Of FlowLayoutPanel).Single.Controls.OfType(Of Button).Single(Function(b) b.Text = "Nein").PerformClick()
-                                    ElseIf TypeOf w Is PWPO.frmMain AndAlso w.Visible AndAlso Not started Then
-                                        started = True : f = CType(w, PWPO.frmMain) : k = f.PACTwareKernel : p = k.Project
-                                        AddHandler CType(f, IPACTwareUIKernel).ShowMessageBoxAllowed, Sub(s, e)
-                                                                                                          Msgs.Add(e.Message) : e.Handled = True : e.MessageReturn = PACTwareEnumMessageReturn.ID_MSGRC_YES
-                                                                                                      End Sub
-                                        f.BeginInvoke(New MethodInvoker(Sub()
-                                                                            Try
-                                                                                If k.Catalogue.Count < 3 Then Scan()
-                                                                                script()
-                                                                            Catch ex As Exception
-                                                                                failure = ex
-                                                                            End Try
-                                                                            CType(k, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO)
-                                                                            f.Close()
-                                                                        End Sub))
-                                    End If
-                                Next
-                            End Sub
-        tm.Start()
-        Try
-            Reflection.Assembly.Load("PWPO").EntryPoint.Invoke(Nothing, Nothing)
-        Finally
-            tm.Dispose()
-        End Try
-        If failure IsNot Nothing Then Throw failure
-        Assert.Empty(Msgs)
+    ''' <summary>The stand-ins in the catalogue (a catalogue file from before they were registered is rescanned).</summary>
+    Protected Overrides Sub Prepare()
+        If K.Catalogue.Count < 3 Then Scan()
     End Sub
-
-    Private Sub Scan()
-        Dim old = k.Catalogue, t = Date.Now.AddSeconds(30)
-        CType(k, IPACTwareAction).ScanDeviceCatalogue()
-        While k.Catalogue Is old AndAlso Date.Now < t
-            Application.DoEvents()
-        End While
-    End Sub
-
-    Private Shared Function Id(n As Object) As String
-        Return CType(n, IPACTwareDescriptor).id
-    End Function
-
-    ''' <summary>Adds the catalogue's device whose name holds name below parent (as the frame's Device/Add does); returns the new device node.</summary>
-    Private Function Add(parent As IPACTwareProjectNode, name As String) As IPACTwareProjectNode
-        Dim cat = Enumerable.Range(1, k.Catalogue.Count).Select(Function(i) k.Catalogue.Item(i)).First(Function(c) c.Name.Contains(name))
-        Dim before = Nodes().Select(AddressOf Id).ToList
-        Assert.True(p.AddProjectNode(If(parent Is Nothing, "", Id(parent)), "", Id(cat), PWUtil4.clsGuid.GetGuid))
-        Return Nodes().Single(Function(n) Not before.Contains(Id(n)) AndAlso n.CatalogueObject Is cat)
-    End Function
-
-    Private Function Nodes() As IEnumerable(Of IPACTwareProjectNode)
-        Return Enumerable.Range(1, p.Collection.Count).Select(Function(i) p.Collection.Item(i))
-    End Function
 
     ''' <summary>caption(children) of a node's subtree.</summary>
     Private Shared Function Dump(n As IPACTwareProjectNode) As String
@@ -134,12 +69,9 @@ Public Class ProjectJobTests
                 Assert.True(CType(dev, IPACTwareProjectNode3).SetTagname("TT-101"))
                 Assert.True(p.MoveProjectNode(Id(dev), Id(modem2.Childs.Item(1))))
                 Assert.False(p.MoveProjectNode(Id(dev), "")) ' a HART device needs a HART channel
-                Dim pressure = Enumerable.Range(1, k.Catalogue.Count).Select(Function(i) k.Catalogue.Item(i)).First(Function(c) c.Name.Contains("Pressure"))
+                Dim pressure = CatalogueNodes().First(Function(c) c.Name.Contains("Pressure"))
                 Assert.True(CType(p, IPACTwareProject4).ExchangeProjectNode(Id(dev), Id(pressure), "X"))
-                Dim t = Date.Now.AddSeconds(10)
-                While Not Dump(modem2).Contains("Pressure") AndAlso Date.Now < t ' the exchange ends on later events
-                    Application.DoEvents()
-                End While
+                Until(Function() Dump(modem2).Contains("Pressure")) ' the exchange ends on later events
                 Assert.Equal("StandIn HART Modem(HART loop) StandIn HART Modem(HART loop(<1,TT-101>[HART loop] StandIn Pressure Transmitter))", Dump(modem) & " " & Dump(modem2))
             End Sub)
     End Sub
