@@ -112,9 +112,9 @@ namespace StandInDtms
         public static readonly DeviceType Modem = new DeviceType("StandIn HART Modem", "Serial HART modem (primary or secondary master) with one HART loop",
             "dtmSpecific", "supported", 0, 0, "1.0.0.0", new[] { "Port=COM1", "MasterType=Primary|Primary,Secondary", "Retries=3#" }, new[] { "HART loop" });
         public static readonly DeviceType Pressure = new DeviceType("StandIn Pressure Transmitter", "HART pressure transmitter, 4..20 mA",
-            "pressure", "required", 1, 0, "1.1.0.0", new[] { "Unit=bar|bar,mbar,psi,kPa", "LowerRange=0#", "UpperRange=10#", "Damping=1#", "Simulation=Off|Off,On" }, new string[0]);
+            "pressure", "required", 1, 0, "1.1.0.0", new[] { "Unit=bar|bar,mbar,psi,kPa", "LowerRange=0#", "UpperRange=10#", "Damping=1#", "Simulation=Off|Off,On,Failure" }, new string[0]);
         public static readonly DeviceType Temperature = new DeviceType("StandIn Temperature Transmitter", "HART temperature transmitter with two sensor inputs",
-            "temperature", "required", 2, 1, "2.0.0.0", new[] { "Unit=°C|°C,°F,K", "LowerRange=0#", "UpperRange=100#", "Simulation=Off|Off,On" },
+            "temperature", "required", 2, 1, "2.0.0.0", new[] { "Unit=°C|°C,°F,K", "LowerRange=0#", "UpperRange=100#", "Simulation=Off|Off,On,Failure" },
             new[] { "Sensor 1", "Sensor 2" }, new[] { "SensorType=Pt100|Pt100,Pt1000,TC Type K", "Connection=3-wire|2-wire,3-wire,4-wire" });
         public static readonly DeviceType[] All = { Modem, Pressure, Temperature };
     }

@@ -160,8 +160,8 @@ namespace StandInDtms
             Type = type; Address = address; Tag = tag;
             foreach (var p in type.Params) Values[p.Name] = p.Default;
         }
-        /// <summary>HART device status: 0x10 (function check) while the output is simulated.</summary>
-        public int Status => Values.TryGetValue("Simulation", out var s) && s == "On" ? 0x10 : 0;
+        /// <summary>HART device status: 0x10 (function check) while the output is simulated, 0x80 (malfunction) while a failure is.</summary>
+        public int Status => !Values.TryGetValue("Simulation", out var s) ? 0 : s == "On" ? 0x10 : s == "Failure" ? 0x80 : 0;
         /// <summary>Command 0: identity (device type); 128: read "name"; 129: write "name=value".</summary>
         public string Execute(int command, string data, out string error)
         {

@@ -447,7 +447,7 @@ namespace PWDiagnosisStateView.GUI
                 if (!String.IsNullOrEmpty(nodeId) && m_Source != null && m_Source.PWBO != null && m_Source.PWBO.Project() != null)
                 {
                     IPACTwareProjectNode projectNode = m_Source.PWBO.Project().GetProjectNode(nodeId);
-                    if (projectNode != null && projectNode.CatalogueObject != null)
+                    if (projectNode != null && projectNode.CatalogueObject != null && projectNode.CatalogueObject.Icon != null)
                     {
                         // Now draw the tree icon
                         Image image = null;
