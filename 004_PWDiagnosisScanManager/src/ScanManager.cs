@@ -323,6 +323,7 @@ namespace PWDiagnosisScanManager
                             OnDiagnosisUpdateFinished(this, new OnDiagnosisUpdateFinishedEventArgs(mIPACTwareProjectNodeCollection, false));
                         }
                         mIsActive = false;
+                        RestoreAfterError();
                     }
                     modDebug.TraceOut();
                 }
@@ -573,6 +574,16 @@ namespace PWDiagnosisScanManager
             }
         }
 
+        /// <summary>An error ended the run outside Finish: the private dialogs are enabled again and the nodes the scan
+        /// connected are disconnected, without a second finished event.</summary>
+        private void RestoreAfterError()
+        {
+            mIsFinishedCompletely = true;
+            EnablePrivateDialogs();
+            mPrivateDialogValuesBeforeDiagnosisStarted.Clear();
+            Disconnect();
+        }
+
         private void EnablePrivateDialogs()
         {
             foreach (IPACTwareProjectNode projectNode in mPrivateDialogValuesBeforeDiagnosisStarted)
@@ -620,9 +631,8 @@ namespace PWDiagnosisScanManager
                     {
                         OnDiagnosisUpdateFinished(this, new OnDiagnosisUpdateFinishedEventArgs(mIPACTwareProjectNodeCollection, false));
                     }
-                    // A failure here marks the run inactive without restoring private dialogs or
-                    // disconnecting nodes.
                     mIsActive = false;
+                    RestoreAfterError();
                 }
 
                 modDebug.TraceOut();
@@ -1203,6 +1213,7 @@ namespace PWDiagnosisScanManager
                         OnDiagnosisUpdateFinished(this, new OnDiagnosisUpdateFinishedEventArgs(mIPACTwareProjectNodeCollection, false));
                     }
                     mIsActive = false;
+                    RestoreAfterError();
                 }
 
                 modDebug.TraceOut();

@@ -22,10 +22,10 @@ Public Class frmMain : Inherits Form
     Private ReadOnly mb As New MenuStrip, stUser As New ToolStripStatusLabel, mView, mProj, mLang As ToolStripMenuItem
 
     Public Sub New()
-        IsMdiContainer = True : Size = New Size(1200, 760)
-        Dim sp As New SplitContainer With {.Dock = DockStyle.Left, .Width = 460, .Orientation = Orientation.Horizontal}, st As New StatusStrip, sp2 As New SplitContainer With {.Dock = DockStyle.Fill}
+        IsMdiContainer = True : Size = New Size(1270, 800) : StartPosition = FormStartPosition.CenterScreen
+        Dim sp As New SplitContainer With {.Dock = DockStyle.Left, .Width = 440, .Orientation = Orientation.Horizontal}, st As New StatusStrip, sp2 As New SplitContainer With {.Dock = DockStyle.Fill}
         sp2.Panel1.Controls.Add(tv) : sp2.Panel2.Controls.Add(pv) : sp.Panel1.Controls.Add(sp2) : sp.Panel2.Controls.Add(lv) : st.Items.Add(stUser)
-        lv.Columns.Add("Device", 175) : lv.Columns.Add("Vendor", 95) : lv.Columns.Add("Version", 65) : lv.Columns.Add("Protocols", 95)
+        lv.Columns.Add("Device", 165) : lv.Columns.Add("Vendor", 95) : lv.Columns.Add("Version", 65) : lv.Columns.Add("Protocols", 95)
         Controls.Add(sp) : Controls.Add(st) : Controls.Add(mb) : MainMenuStrip = mb : sp.SplitterDistance = sp.Height \ 2 : sp2.SplitterDistance = sp.Width \ 2
         Dim f = Top("&File"), d = Top("&Device")
         Itm(f, "&New", Sub() Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
@@ -96,6 +96,10 @@ Public Class frmMain : Inherits Form
             Catch ex As Exception
                 Console.Error.WriteLine(s & ": " & ex.ToString())
             End Try
+        Next
+        Dim hp = Top("&Help") ' each add-in's About window
+        For Each a In m_Addins.Values
+            Itm(hp, "About " & TryCast(a, IPACTwareInfomation)?.Name & "...", Sub() ShowModalWindow(CType(a, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, ""))
         Next
         Dim lng As New clsLanguage(New clsPACTware, "PWBOLNG", "", "GER", "Deutsch", &H407)
         For i = 0 To lng.LanguageCount - 1
@@ -311,6 +315,8 @@ Public Class frmMain : Inherits Form
         Dim a As New AllowArgs(src, uityp, typinfo)
         If modal Then RaiseEvent ShowModalWindowAllowed(Me, a) Else RaiseEvent ShowWindowAllowed(Me, a)
         If Not a.Allowed Then Return ""
+        Dim ow = If(modal OrElse Not TypeOf src Is IPACTwareAddinKernel, Nothing, m_Wnds.Find(Function(x) x.Source Is src AndAlso x.UiTyp = uityp AndAlso x.UiTypInfo = typinfo AndAlso x.WndTyp = PACTwareEnumWindowTyp.ID_WINDOW_MDI))
+        If ow IsNot Nothing Then CType(ow, IPACTwareWindow).Show() : Return ow.id ' an add-in's window asked for again comes to the front (device windows refuse a second one themselves)
         Dim c = MakeCtrl(src, uityp, typinfo)
         If c Is Nothing Then Return ""
         Dim w = NewWnd(src, If(modal, PACTwareEnumWindowTyp.ID_WINDOW_MODAL, PACTwareEnumWindowTyp.ID_WINDOW_MDI), uityp, typinfo, c, ""), ok As Boolean

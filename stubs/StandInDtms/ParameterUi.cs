@@ -46,7 +46,7 @@ namespace StandInDtms
             string prefix = ch == null ? "" : ch.Name + "/";
             foreach (var p in d.Type.Params.Where(p => ch == null ? !p.Name.Contains("/") : p.Name.StartsWith(prefix)))
             {
-                grid.Controls.Add(new Label { Text = p.Name.Substring(prefix.Length), AutoSize = true, Anchor = AnchorStyles.Left });
+                grid.Controls.Add(new Label { Text = p.Name.Substring(prefix.Length), AutoSize = true, Anchor = AnchorStyles.Left | AnchorStyles.Top, Margin = new Padding(3, 6, 3, 0) });
                 var c = p.Choices == null ? (Control)new TextBox { Width = 220 } : new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList, Width = 220 };
                 (c as ComboBox)?.Items.AddRange(p.Choices);
                 editors[p.Name] = c;

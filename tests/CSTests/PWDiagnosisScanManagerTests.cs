@@ -50,7 +50,7 @@ namespace CSTests
                 foreach (var s in Sinks.Values.ToList()) s.OnConnectNode((string)a[0], true); return true; };
             project.Calls["DisconnectNode"] = a => { Disconnected.Add((string)a[0]); foreach (var s in Sinks.Values.ToList()) s.OnDisconnectNode((string)a[0], true); return true; };
             ui.Calls["BeginInvoke"] = a => { ((Delegate)a[0]).DynamicInvoke((object[])a[1]); return null; };
-            Manager = new ScanManager(kernel.As<IPACTwareKernel>(), ui.As<IPACTwareGUIThreadInvoker>(), null);
+            Manager = new ScanManager(kernel.As<IPACTwareKernel>(), ui.As<IPACTwareGUIThreadInvoker>(), new PWUtil4.clsLanguage(new PWUtil4.clsPACTware(), "PWBOLNG", "", "GER", "Deutsch", 0x407));
             Manager.OnDiagnosisUpdate += (s, e) => { lock (Updates) Updates.Add(((IPACTwareDescriptor)e.Node).id + "=" + e.State); };
             Manager.OnDiagnosisUpdateCycleFinished += (s, e) => { lock (CycleEnds) CycleEnds.Add(DateTime.Now); };
             Manager.OnDiagnosisUpdateCancelled += (s, e) => Cancelled = true;
@@ -98,6 +98,19 @@ namespace CSTests
             Assert.True(CycleEnds[2] - CycleEnds[1] >= TimeSpan.FromMilliseconds(180));
             Assert.Equal(new[] { "A=CHECK_FUNCTION", "B=MAINTENANCE_REQUIRED" }, Updates.Take(4).Distinct());
             Assert.True(Cancelled);
+            Assert.False(Manager.IsActive);
+        }
+
+        [Fact]
+        public void ErrorWhileReportingAStateEnablesTheDialogsAgainAndDisconnects()
+        {
+            Manager.OnDiagnosisUpdate += (s, e) => throw new InvalidOperationException("listener");
+            Assert.True(Manager.StartDiagnosisUpdate(ScanFake.Nodes(Node("A", S.FAILURE, PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)), false, 0));
+            Assert.True(Finished.WaitOne(5000));
+            for (int i = 0; i < 100 && Disconnected.Count == 0; i++) Thread.Sleep(20);
+            Assert.False(FinishedSuccess);
+            Assert.Equal(new[] { "A" }, Disconnected);
+            Assert.True((bool)Nodes["A"].Props["PrivateDialogsEnabled"]);
             Assert.False(Manager.IsActive);
         }
     }
