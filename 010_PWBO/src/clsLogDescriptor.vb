@@ -8,13 +8,18 @@ Public Class clsLogDescriptor
     Inherits clsPWBase
     Implements IPACTwareLogDescriptor, IPACTwareLogDescriptor3
 
-    Private m_Source, m_Destination As IPACTwareDescriptor
+    Private m_Source As IPACTwareDescriptor
+    Private m_Destination As IPACTwareDescriptor
     Private m_Description As String
     Private m_Typ As PACTwareEnumLogTyp
     Private m_TimeStamp As Date
 
     Friend Sub Init(ByVal src As IPACTwareDescriptor, ByVal dest As IPACTwareDescriptor, ByVal desc As String, ByVal typ As PACTwareEnumLogTyp)
-        m_Source = src : m_Destination = dest : m_Description = desc : m_Typ = typ : m_TimeStamp = Now
+        m_Source = src
+        m_Destination = dest
+        m_Description = desc
+        m_Typ = typ
+        m_TimeStamp = Now
     End Sub
 
     Public ReadOnly Property Id As String Implements IPACTwareLogDescriptor.Id, IPACTwareLogDescriptor3.Id

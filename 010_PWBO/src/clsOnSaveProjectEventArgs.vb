@@ -8,7 +8,9 @@ Public Class clsOnSaveProjectEventArgs
     Implements IOnSaveProjectEventArgs
 
     Public Sub New(ByVal name As String, ByVal success As Boolean, ByVal safecopy As Boolean)
-        Me.Name = name : Me.Success = success : Me.SafeCopy = safecopy
+        Me.Name = name
+        Me.Success = success
+        Me.SafeCopy = safecopy
     End Sub
 
     Public ReadOnly Property Name As String Implements IOnSaveProjectEventArgs.Name

@@ -1374,7 +1374,10 @@ Public Class clsPWBO
                 Catch ex As System.Exception
                 End Try
             Next
-            If (PWDBInt IsNot Nothing) Then PWDBInt.Terminate() : PWDBInt = Nothing
+            If (PWDBInt IsNot Nothing) Then
+                PWDBInt.Terminate()
+                PWDBInt = Nothing
+            End If
 
             PACTware = Nothing
             TraceOut()

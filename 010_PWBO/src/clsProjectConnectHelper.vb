@@ -202,7 +202,10 @@ Friend Class clsProjectConnectHelper
     Private Sub AddChildsToConnect(ByVal node As PWID.IPACTwareProjectNode, ByRef erg As Boolean)
         For i As Integer = 1 To node.Childs.Count
             Dim child As PWID.IPACTwareProjectNode = node.Childs.Item(i)
-            If child.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE AndAlso child.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE AndAlso child.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then m_Col.Add(child) : erg = False
+            If child.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE AndAlso child.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE AndAlso child.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
+                m_Col.Add(child)
+                erg = False
+            End If
             AddChildsToConnect(child, erg)
         Next
     End Sub

@@ -26,7 +26,8 @@ Module modGlobalVariables
     ''' the interface). Returns Nothing if anything fails or the object lacks interfacename.
     ''' </summary>
     Public Function LoadObject(ByVal regkey As String, ByVal interfacename As String) As Object
-        Dim hklm = Microsoft.Win32.Registry.LocalMachine, reg = PACTware.LocalMachineRegistryPath
+        Dim hklm As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
+        Dim reg As String = PACTware.LocalMachineRegistryPath
         Try
             Dim asm = Reflection.Assembly.LoadFrom(Replace(CStr(clsRegistry.GetRegValue(hklm, reg, regkey, "PATH", "")), "$(PACTwarePath)", PACTware.Path))
             Dim objname As String = clsRegistry.GetRegValue(hklm, reg, regkey, "OBJECT", "")

@@ -504,7 +504,8 @@ Public Class clsCatalogueNode
                     ' share one Icon instance, cached in m_Icon after the first match.
                     If Not String.IsNullOrEmpty(m_IconPath) Then
                         'search for a bitmap 
-                        For i As Integer = 1 To PWBO.Catalogue().Count : Dim d As PWID.IPACTwareDescriptor = PWBO.Catalogue().Item(i)
+                        For i As Integer = 1 To PWBO.Catalogue().Count
+                            Dim d As PWID.IPACTwareDescriptor = PWBO.Catalogue().Item(i)
                             If TypeOf d Is clsCatalogueNode Then
                                 'strange condition:
                                 'people might change the iconpath to alter the icon on the fly

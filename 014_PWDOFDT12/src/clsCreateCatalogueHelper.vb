@@ -171,12 +171,18 @@ Friend Class clsCreateCatalogueHelper
     End Function
 
     Public Sub ShowError(ByVal text As String)
-        If m_Hwnd <> IntPtr.Zero Then Send("ERROR:" & text) : Return
+        If m_Hwnd <> IntPtr.Zero Then
+            Send("ERROR:" & text)
+            Return
+        End If
         PWBOError.Add(PWDO, text)
     End Sub
 
     Public Sub AddCatalogueNode(ByVal catnode As clsCatalogueNode)
-        If m_Hwnd <> IntPtr.Zero Then Send("CATNODE:" & catnode.GetData()) : Return
+        If m_Hwnd <> IntPtr.Zero Then
+            Send("CATNODE:" & catnode.GetData())
+            Return
+        End If
         m_CatalogCol.Add(catnode)
     End Sub
 
@@ -185,7 +191,10 @@ Friend Class clsCreateCatalogueHelper
     End Sub
 
     Public Sub ScanDone()
-        If m_Hwnd <> IntPtr.Zero Then Send("SCANDONE") : Return
+        If m_Hwnd <> IntPtr.Zero Then
+            Send("SCANDONE")
+            Return
+        End If
         m_Active = False
         m_Progress.PWWindow.Unload()
     End Sub

@@ -78,7 +78,8 @@ Friend Class clsCreateCatalogueIntern
         Dim xml As New PWUtil4.clsXml
         Dim fdtversion As FDT_VERSION = FDT_VERSION.FDT_1_2_0
         Dim vers As System.Xml.XmlElement
-        Dim suppcol, reqcol As PWUtil4.clsProtocolCollection
+        Dim suppcol As PWUtil4.clsProtocolCollection
+        Dim reqcol As PWUtil4.clsProtocolCollection
         Dim prot As PWUtil4.clsProtocol
 
         If info = "" Then Return nodes
@@ -97,7 +98,8 @@ Friend Class clsCreateCatalogueIntern
                 If xml.GetInformation("fdt:CommunicationTypeEntry/communicationType", bus) = "required" Then reqcol.Add(prot) Else suppcol.Add(prot)
             Next
             Dim classification As System.Xml.XmlElement = CType(devtype.SelectSingleNode("descendant-or-self::*[@" & CFDT_DEVICETYPE_CLASSIFICATION & "]"), System.Xml.XmlElement)
-            Dim classcol As New clsClassificationCollection, identcol As New PWUtil4.clsCollection
+            Dim classcol As New clsClassificationCollection
+            Dim identcol As New PWUtil4.clsCollection
             For Each cl As System.Xml.XmlAttribute In devtype.SelectNodes("descendant-or-self::*/@" & CFDT_DEVICETYPE_CLASSIFICATION)
                 classcol.Add(New clsClassification(cl.Value))
             Next

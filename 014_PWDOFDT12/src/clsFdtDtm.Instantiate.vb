@@ -176,7 +176,10 @@ Partial Friend Class clsFdtDtm
     If channelname = "" Then
       For i = 1 To CType(oProjectNode, IPACTwareProjectNode).Childs.Count
         node = CType(oProjectNode, IPACTwareProjectNode).Childs.Item(i)
-        If TypeOf node Is clsProjectNodeChannel Then chcount += 1 : hidden = hidden Or Not node.Visible
+        If TypeOf node Is clsProjectNodeChannel Then
+          chcount += 1
+          hidden = hidden Or Not node.Visible
+        End If
       Next
       If chcount > 0 Then
         menu.Add(New clsMenuItem(If(hidden, ShowChannelsStr, HideChannelsStr), False, True, Nothing, Nothing, _

@@ -75,7 +75,8 @@ Partial Class ctrlDtmUiContainer
         Dim typ As Type = Nothing
         Dim ocx As ctrlPWAxHost = Nothing
 
-        Dim obj As Object = CreateObject(classname) : typ = If(TypeOf obj Is Control, obj.GetType(), Type.GetTypeFromProgID(classname))
+        Dim obj As Object = CreateObject(classname)
+        typ = If(TypeOf obj Is Control, obj.GetType(), Type.GetTypeFromProgID(classname))
         If typ.IsSubclassOf(GetType(System.Windows.Forms.Control)) Then
             'control derived from Control
             ShowData(0, "Class <" + classname + "> instantiated as .Net control!", Nothing, Nothing)

@@ -43,18 +43,21 @@ Namespace Resources
 
         ''' <summary>Typed forms of GetValue for callers with Option Strict On.</summary>
         Public Function GetValue(ByVal name As String, ByRef value As String, Optional ByVal defvalue As String = Nothing) As Boolean
-            Dim v As Object = Nothing
-            GetValue = GetValue(name, v, defvalue) : value = CStr(v)
+            Dim storedValue As Object = Nothing
+            GetValue = GetValue(name, storedValue, defvalue)
+            value = CStr(storedValue)
         End Function
 
         Public Function GetValue(ByVal name As String, ByRef value As Date, Optional ByVal defvalue As Date = Nothing) As Boolean
-            Dim v As Object = Nothing
-            GetValue = GetValue(name, v, defvalue) : value = CDate(v)
+            Dim storedValue As Object = Nothing
+            GetValue = GetValue(name, storedValue, defvalue)
+            value = CDate(storedValue)
         End Function
 
         Public Function GetValue(ByVal name As String, ByRef value As Boolean, Optional ByVal defvalue As Boolean = False) As Boolean
-            Dim v As Object = Nothing
-            GetValue = GetValue(name, v, defvalue) : value = CBool(v)
+            Dim storedValue As Object = Nothing
+            GetValue = GetValue(name, storedValue, defvalue)
+            value = CBool(storedValue)
         End Function
 
         Public Sub Close()
