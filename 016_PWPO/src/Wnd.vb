@@ -26,7 +26,7 @@ Public Class Wnd : Inherits Form
             ClientSize = New Size(400, 100)
             m_Lbl = New Label With {.Bounds = New Rectangle(10, 8, 380, 20), .AutoEllipsis = True}
             m_Bar = New ProgressBar With {.Bounds = New Rectangle(10, 32, 380, 20)}
-            Dim b As New Button With {.Text = "Cancel", .Bounds = New Rectangle(310, 62, 80, 26)}
+            Dim b As New Button With {.Text = main.FrameText("Cancel", "Abbrechen"), .Bounds = New Rectangle(310, 62, 80, 26)}
             AddHandler b.Click, Sub() Close()
             Controls.AddRange({m_Lbl, m_Bar, b})
         End If

@@ -20,49 +20,61 @@ Public Class frmMain : Inherits Form
     Private ReadOnly pv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False, .Name = "Plant", .AllowDrop = True}
     Private ReadOnly lv As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False}
     Private ReadOnly mb As New MenuStrip, stUser As New ToolStripStatusLabel, mView, mProj, mLang As ToolStripMenuItem
+    ''' <summary>The frame's own texts: section frmMain of the language files PWPOLNG.*, German built in.</summary>
+    Private ReadOnly m_FrameLanguage As New clsLanguage(New clsPACTware(), "PWPOLNG", "", "GER", "Deutsch", &H407)
+    ''' <summary>Each sets one text of the frame in the selected language (see KeepText); all run again at a language switch.</summary>
+    Private ReadOnly m_TextSetters As New List(Of Action)
 
     Public Sub New()
         IsMdiContainer = True : Size = New Size(1270, 800) : StartPosition = FormStartPosition.CenterScreen
         Dim sp As New SplitContainer With {.Dock = DockStyle.Left, .Width = 440, .Orientation = Orientation.Horizontal}, st As New StatusStrip, sp2 As New SplitContainer With {.Dock = DockStyle.Fill}
         sp2.Panel1.Controls.Add(tv) : sp2.Panel2.Controls.Add(pv) : sp.Panel1.Controls.Add(sp2) : sp.Panel2.Controls.Add(lv) : st.Items.Add(stUser)
-        lv.Columns.Add("Device", 165) : lv.Columns.Add("Vendor", 95) : lv.Columns.Add("Version", 65) : lv.Columns.Add("Protocols", 95)
+        AddColumn("ColumnDevice", "Gerät", 165)
+        AddColumn("ColumnVendor", "Hersteller", 95)
+        AddColumn("ColumnVersion", "Version", 65)
+        AddColumn("ColumnProtocols", "Protokolle", 95)
         Controls.Add(sp) : Controls.Add(st) : Controls.Add(mb) : MainMenuStrip = mb : sp.SplitterDistance = sp.Height \ 2 : sp2.SplitterDistance = sp.Width \ 2
-        Dim f = Top("&File"), d = Top("&Device")
-        Itm(f, "&New", Sub() Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
-        Itm(f, "&Open...", Sub() Act.OpenProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
-        Itm(f, "&Save", Sub() Act.SaveProject(k.Project.Name))
-        Itm(f, "Save &as...", Sub() Act.SaveProject(""))
-        Itm(f, "Open &template...", Sub() Act.OpenTemplate(PACTwareEnumSaveMode.ID_SAVE_ASK))
-        Itm(f, "Save t&emplate...", Sub() Act.SaveTemplate())
-        Itm(f, "S&can device catalogue", Sub() Act.ScanDeviceCatalogue())
-        Itm(f, "E&xit", AddressOf Close)
-        Itm(d, "&Add", Sub() If k.SelectedCatalogueNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), "", IdOf(k.SelectedCatalogueNode), NewId()))
+        Dim f = Top("File", "&Datei"), d = Top("Device", "&Gerät")
+        Itm(f, "New", "&Neu", Sub() Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
+        Itm(f, "Open", "Ö&ffnen...", Sub() Act.OpenProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
+        Itm(f, "Save", "&Speichern", Sub() Act.SaveProject(k.Project.Name))
+        Itm(f, "SaveAs", "Speichern &unter...", Sub() Act.SaveProject(""))
+        Itm(f, "OpenTemplate", "&Vorlage öffnen...", Sub() Act.OpenTemplate(PACTwareEnumSaveMode.ID_SAVE_ASK))
+        Itm(f, "SaveTemplate", "V&orlage speichern...", Sub() Act.SaveTemplate())
+        Itm(f, "ScanCatalogue", "Geräte&katalog aktualisieren", Sub() Act.ScanDeviceCatalogue())
+        Itm(f, "Exit", "&Beenden", AddressOf Close)
+        Itm(d, "Add", "&Hinzufügen", Sub() If k.SelectedCatalogueNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), "", IdOf(k.SelectedCatalogueNode), NewId()))
         Dim about As Action = Sub() If k.SelectedCatalogueNode IsNot Nothing Then ShowWindow(CType(k.SelectedCatalogueNode, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
-        Itm(d, "A&bout DTM...", about) : lv.ContextMenuStrip = New ContextMenuStrip : lv.ContextMenuStrip.Items.Add("&About DTM...", Nothing, Sub() about())
-        Dv(d, "&Remove", Sub(n) k.Project.RemoveProjectNode(IdOf(n), NewId()))
-        Dv(d, "&Connect", Sub(n) k.Project.ConnectNode(IdOf(n), False))
-        Dv(d, "&Disconnect", Sub(n) k.Project.DisconnectNode(IdOf(n)))
-        Dv(d, "&Upload from device", Sub(n) k.Project.UploadNode(IdOf(n), False))
-        Dv(d, "Down&load to device", Sub(n) k.Project.DownloadNode(IdOf(n), False))
-        Dv(d, "&Parameter", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_EDIT, "")) ' the device's editor (its default function)
-        Dv(d, "Pr&operties", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, ""))
-        Dv(d, "Cop&y", Sub(n) CType(k.Clipboard, IPACTwareProjectInt).AddProjectNode(n))
-        Itm(d, "&Paste", Sub() If k.SelectedClipboardNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), IdOf(k.SelectedClipboardNode), "", NewId()))
-        Dv(d, "&Tag...", Sub(n)
+        Itm(d, "AboutDTM", "Ü&ber DTM...", about)
+        lv.ContextMenuStrip = New ContextMenuStrip()
+        Dim aboutDtmItem As ToolStripItem = lv.ContextMenuStrip.Items.Add("", Nothing, Sub() about())
+        KeepText("AboutDTM", "Ü&ber DTM...", Sub(text) aboutDtmItem.Text = text)
+        Dv(d, "Remove", "&Entfernen", Sub(n) k.Project.RemoveProjectNode(IdOf(n), NewId()))
+        Dv(d, "Connect", "&Verbinden", Sub(n) k.Project.ConnectNode(IdOf(n), False))
+        Dv(d, "Disconnect", "Verbindung &trennen", Sub(n) k.Project.DisconnectNode(IdOf(n)))
+        Dv(d, "Upload", "Laden &aus Gerät", Sub(n) k.Project.UploadNode(IdOf(n), False))
+        Dv(d, "Download", "Laden &in Gerät", Sub(n) k.Project.DownloadNode(IdOf(n), False))
+        Dv(d, "Parameter", "&Parameter", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_EDIT, "")) ' the device's editor (its default function)
+        Dv(d, "Properties", "Eigen&schaften", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, ""))
+        Dv(d, "Copy", "&Kopieren", Sub(n) CType(k.Clipboard, IPACTwareProjectInt).AddProjectNode(n))
+        Itm(d, "Paste", "Ein&fügen", Sub() If k.SelectedClipboardNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), IdOf(k.SelectedClipboardNode), "", NewId()))
+        Dv(d, "Tag", "Ta&g...", Sub(n)
                              Dim t = InputBox("Tag", "Device", n.Tagname)
                              If t <> "" AndAlso TypeOf n Is IPACTwareProjectNode3 Then CType(n, IPACTwareProjectNode3).SetTagname(t)
                          End Sub)
-        Dv(d, "E&xchange for the catalogue's device", Sub(n) If k.SelectedCatalogueNode IsNot Nothing Then CType(k.Project, IPACTwareProject4).ExchangeProjectNode(IdOf(n), IdOf(k.SelectedCatalogueNode), NewId()))
-        Dim pl = Top("P&lant")
-        Itm(pl, "&Add node...", Sub() AddPlant(Nothing))
-        Itm(pl, "Add node &linked to the device...", Sub() If k.SelectedProjectNode IsNot Nothing Then AddPlant(k.SelectedProjectNode))
-        Pn(pl, "&Rename...", Sub(n)
+        Dv(d, "Exchange", "Gegen Katalog-Gerät a&ustauschen", Sub(n) If k.SelectedCatalogueNode IsNot Nothing Then CType(k.Project, IPACTwareProject4).ExchangeProjectNode(IdOf(n), IdOf(k.SelectedCatalogueNode), NewId()))
+        Dim pl = Top("Plant", "An&lage")
+        Itm(pl, "AddPlantNode", "Knoten &hinzufügen...", Sub() AddPlant(Nothing))
+        Itm(pl, "AddLinkedPlantNode", "Knoten mit dem Gerät &verknüpft hinzufügen...", Sub() If k.SelectedProjectNode IsNot Nothing Then AddPlant(k.SelectedProjectNode))
+        Pn(pl, "Rename", "&Umbenennen...", Sub(n)
                                  Dim c = InputBox("Caption", "Plant", n.Caption)
                                  If c <> "" Then n.Caption = c : Upd()
                              End Sub)
-        Pn(pl, "Move &up", Sub(n) If n.Previous IsNot Nothing Then Plant.MovePlantNode(n.Parent, n.Previous.Previous, n, ""))
-        Pn(pl, "Re&move", Sub(n) Plant.RemovePlantNode(n, ""))
-        mView = Top("&View") : mProj = Top("&Project") : mLang = Top("&Language")
+        Pn(pl, "MoveUp", "Nach &oben", Sub(n) If n.Previous IsNot Nothing Then Plant.MovePlantNode(n.Parent, n.Previous.Previous, n, ""))
+        Pn(pl, "RemovePlantNode", "&Entfernen", Sub(n) Plant.RemovePlantNode(n, ""))
+        mView = Top("View", "&Ansicht")
+        mProj = Top("Project", "&Projekt")
+        mLang = Top("Language", "&Sprache")
         AddHandler mView.DropDownOpening, Sub() AddinMenu(mView.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_VIEW, Nothing)
         AddHandler mProj.DropDownOpening, Sub() AddinMenu(mProj.DropDownItems, PACTwareEnumMenuTyp.ID_MENU_PROJECT, k.SelectedProjectNode)
         AddHandler tv.AfterSelect, Sub(s, e) k.SelectedProjectNode = TryCast(e.Node.Tag, IPACTwareProjectNode)
@@ -97,9 +109,11 @@ Public Class frmMain : Inherits Form
                 Console.Error.WriteLine(s & ": " & ex.ToString())
             End Try
         Next
-        Dim hp = Top("&Help") ' each add-in's About window
+        Dim hp = Top("Help", "&Hilfe") ' each add-in's About window
         For Each a In m_Addins.Values
-            Itm(hp, "About " & TryCast(a, IPACTwareInfomation)?.Name & "...", Sub() ShowModalWindow(CType(a, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, ""))
+            Dim addinName As String = TryCast(a, IPACTwareInfomation)?.Name
+            Dim aboutItem As ToolStripMenuItem = Itm(hp, "", Sub() ShowModalWindow(CType(a, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, ""))
+            KeepText("AboutAddin", "Über %s...", Sub(text) aboutItem.Text = clsStringUtil.FillString(text, addinName))
         Next
         Dim lng As New clsLanguage(New clsPACTware, "PWBOLNG", "", "GER", "Deutsch", &H407)
         For i = 0 To lng.LanguageCount - 1
@@ -146,26 +160,61 @@ Public Class frmMain : Inherits Form
         For Each m As ToolStripMenuItem In mLang.DropDownItems
             m.Checked = (m.Tag IsNot Nothing AndAlso CInt(m.Tag) = lcid)
         Next
+        m_FrameLanguage.SetLanguageLcid(lcid, False)
+        For Each textSetter As Action In m_TextSetters
+            textSetter()
+        Next
     End Sub
 
 #Region "Views and menus"
-    Private Function Top(t As String) As ToolStripMenuItem
-        Top = New ToolStripMenuItem(t)
-        mb.Items.Add(Top)
+    ''' <summary>
+    ''' The frame's text of key in the selected language (section frmMain of its language file); germanText, the built-in
+    ''' text, when the file has none.
+    ''' </summary>
+    Friend Function FrameText(ByVal key As String, ByVal germanText As String) As String
+        Return m_FrameLanguage.GetString("frmMain", key, germanText)
+    End Function
+
+    ''' <summary>Sets a text of the frame (through setText) to the text of key in the selected language, now and at each language switch.</summary>
+    Private Sub KeepText(ByVal key As String, ByVal germanText As String, ByVal setText As Action(Of String))
+        Dim textSetter As Action = Sub() setText(FrameText(key, germanText))
+        m_TextSetters.Add(textSetter)
+        textSetter()
+    End Sub
+
+    ''' <summary>A column of the catalogue view, its header text by key.</summary>
+    Private Sub AddColumn(ByVal key As String, ByVal germanText As String, ByVal width As Integer)
+        Dim column As ColumnHeader = lv.Columns.Add("", width)
+        KeepText(key, germanText, Sub(text) column.Text = text)
+    End Sub
+
+    ''' <summary>A top menu, its text by key.</summary>
+    Private Function Top(ByVal key As String, ByVal germanText As String) As ToolStripMenuItem
+        Dim menu As New ToolStripMenuItem()
+        mb.Items.Add(menu)
+        KeepText(key, germanText, Sub(text) menu.Text = text)
+        Return menu
     End Function
 
     Private Function Itm(m As ToolStripMenuItem, t As String, a As Action) As ToolStripMenuItem
         Return CType(m.DropDownItems.Add(t, Nothing, Sub() a()), ToolStripMenuItem)
     End Function
 
-    ''' <summary>A Device menu command on the selected project node.</summary>
-    Private Sub Dv(m As ToolStripMenuItem, t As String, a As Action(Of IPACTwareProjectNode))
-        Itm(m, t, Sub() If k.SelectedProjectNode IsNot Nothing Then a(k.SelectedProjectNode))
+    ''' <summary>A menu command, its text by key.</summary>
+    Private Function Itm(ByVal menu As ToolStripMenuItem, ByVal key As String, ByVal germanText As String, ByVal command As Action) As ToolStripMenuItem
+        Dim item As ToolStripMenuItem = Itm(menu, "", command)
+        KeepText(key, germanText, Sub(text) item.Text = text)
+        Return item
+    End Function
+
+    ''' <summary>A Device menu command on the selected project node, its text by key.</summary>
+    Private Sub Dv(ByVal menu As ToolStripMenuItem, ByVal key As String, ByVal germanText As String, ByVal command As Action(Of IPACTwareProjectNode))
+        Itm(menu, key, germanText, Sub() If k.SelectedProjectNode IsNot Nothing Then command(k.SelectedProjectNode))
     End Sub
 
-    ''' <summary>A Plant menu command on the selected plant node.</summary>
-    Private Sub Pn(m As ToolStripMenuItem, t As String, a As Action(Of IPACTwarePlantNode3))
-        Itm(m, t, Sub() If CType(k, IPACTwareKernel3).SelectedPlantNode IsNot Nothing Then a(CType(k, IPACTwareKernel3).SelectedPlantNode))
+    ''' <summary>A Plant menu command on the selected plant node, its text by key.</summary>
+    Private Sub Pn(ByVal menu As ToolStripMenuItem, ByVal key As String, ByVal germanText As String, ByVal command As Action(Of IPACTwarePlantNode3))
+        Itm(menu, key, germanText, Sub() If CType(k, IPACTwareKernel3).SelectedPlantNode IsNot Nothing Then command(CType(k, IPACTwareKernel3).SelectedPlantNode))
     End Sub
 
     Private ReadOnly Property Plant As IPACTwarePlant3
@@ -228,7 +277,7 @@ Public Class frmMain : Inherits Form
                 Console.Error.WriteLine(ex.ToString())
             End Try
         Next
-        If items.Count = 0 Then items.Add("(none)").Enabled = False
+        If items.Count = 0 Then items.Add(FrameText("None", "(keine)")).Enabled = False
     End Sub
 
     Private Sub RunAddin(a As IPACTwareAddinKernel, it As IPACTwareMenuItem)

@@ -106,7 +106,7 @@ namespace CSTests
             Form w = null;
             Func<bool> open = () => (w = F.MdiChildren.FirstOrDefault(c => All(c).Any(x => x.Name == control))) != null;
             if (open()) return w;
-            var v = All(F).OfType<MenuStrip>().First().Items.OfType<ToolStripMenuItem>().First(m => m.Text == "&View");
+            var v = All(F).OfType<MenuStrip>().First().Items.OfType<ToolStripMenuItem>().First(m => m.Text == "&Ansicht");
             v.ShowDropDown();
             v.DropDownItems.OfType<ToolStripMenuItem>().First(m => m.Text.Replace("&", "").Contains(item)).PerformClick();
             v.HideDropDown();

@@ -108,6 +108,22 @@ Public Class PWPOTests
     End Sub
 
     <Fact>
+    Public Sub LanguageMenuSwitchesTheMenusAndTheSaveQuestionToEnglishAndBack()
+        Answers.Enqueue("No")
+        Run(Sub()
+                Dim menus = f.MainMenuStrip.Items.Cast(Of ToolStripMenuItem), language = menus.Single(Function(m) m.Text = "&Sprache")
+                Dim pick = Sub(name As String) language.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = name).PerformClick()
+                pick("English")
+                Assert.Equal({"&File", "&Language", 1033}, {menus.First.Text, language.Text, CObj(f.PACTwareKernel.Language)})
+                CType(f.PACTwareKernel, IPACTwareKernel3).Plant.AddPlantNode(Nothing, Nothing, "A", Nothing, Nothing, "")
+                Assert.True(CType(f.PACTwareKernel, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK)) ' answered "No"
+                pick("Deutsch")
+                Assert.Equal({"&Datei", "&Sprache", 1031}, {menus.First.Text, language.Text, CObj(f.PACTwareKernel.Language)})
+            End Sub)
+        Assert.Equal({"login", "changed"}, Seen)
+    End Sub
+
+    <Fact>
     Public Sub PlantTreeFollowsThePlantEventsAndComesBackWithTheProject()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
         Run(Sub()
