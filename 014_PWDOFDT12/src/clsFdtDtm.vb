@@ -1211,13 +1211,13 @@ Partial Friend Class clsFdtDtm
                     statechange = PACTwareEnumNodeChangeState.ID_PSTATE_DEFAULTVALUE
                   ElseIf statestr = "allDataLoaded" Then
                     If statusstr = "persistent" Then
-                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
-                    Else
                       statechange = PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTLOADED
+                    Else
+                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
                     End If
                   Else
                     If statusstr = "persistent" Then
-                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
+                      statechange = PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTLOADED
                     Else
                       statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED
                     End If

@@ -98,4 +98,21 @@ Public Class ProjectJobTests
             End Sub)
         IO.File.Delete(file)
     End Sub
+
+    ''' <summary>The DTM's storage state drives the project's changed mark: stored data (open) leaves it, unstored (edit) sets it.</summary>
+    <Fact>
+    Public Sub EditMarksTheProjectChangedOpenDoesNot()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
+        Run(Sub()
+                Dim dev = Add(Add(Nothing, "Modem"), "Temperature")
+                Assert.True(CType(dev, IPACTwareProjectNode3).SetTagname("TT-101"))
+                Assert.True(CType(K, IPACTwareAction).SaveProject(file))
+                Assert.True(CType(K, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+                dev = Nodes().Single(Function(n) n.Tagname = "TT-101")
+                Assert.False(Until(Function() P.Changed, 1))
+                Assert.True(CType(dev, IPACTwareProjectNode3).SetTagname("TT-102"))
+                WaitFor(Function() P.Changed)
+            End Sub)
+        IO.File.Delete(file)
+    End Sub
 End Class
