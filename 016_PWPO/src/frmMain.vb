@@ -13,9 +13,8 @@ Public Class frmMain : Inherits Form
     Private ReadOnly m_Ui As New List(Of IPACTwareUIKernelEvents), m_Ui3 As New List(Of IPACTwareUIKernelEvents3)
     Private ReadOnly m_Par As New List(Of IPACTwareProgramParameterEvents), m_ColS As New List(Of IPACTwareWindowCollectionEvents)
     Private ReadOnly m_Wnds As New List(Of Wnd), m_Addins As New Dictionary(Of String, IPACTwareAddinKernel)(StringComparer.OrdinalIgnoreCase)
-    Private m_Xml As String = "<PACTware xmlns=""urn:pwpo-parameter""><Parameters><ShowDialogOnDeviceError showDialogOnDeviceError=""1""/>" &
-        "<DiagnosisScanTimeout diagnosisScanTimeout=""15000""/><UseDTMMemoryManagement useDTMMemoryManagement=""0""/>" &
-        "<UseExternalCatalogScanner useExternalCatalogScanner=""0""/></Parameters></PACTware>"
+    ''' <summary>The program parameters (XML) the parts read; the frame starts from the registry's (modMain.ReadProgramParameter).</summary>
+    Private m_Xml As String = ReadProgramParameter()
     Private ReadOnly tv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False}
     Private ReadOnly pv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False, .Name = "Plant", .AllowDrop = True}
     Private ReadOnly lv As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False}

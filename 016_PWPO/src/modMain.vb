@@ -7,6 +7,17 @@ Module modMain
     Friend ReadOnly REG As String = New clsPACTware().LocalMachineRegistryPath
     Friend Const PWPATH As String = "$(PACTwarePath)"
 
+    ''' <summary>Name of the value under the program's HKLM key that holds the program parameters (XML).</summary>
+    Friend Const PROGRAM_PARAMETER_VALUE_NAME As String = "ProgramParameter"
+
+    ''' <summary>
+    ''' The program parameters a new installation starts with: error dialogs on, diagnosis scan timeout
+    ''' 15000 ms, no DTM memory management, catalogue scan inside the program.
+    ''' </summary>
+    Private Const DEFAULT_PROGRAM_PARAMETER As String = "<PACTware xmlns=""urn:pwpo-parameter""><Parameters><ShowDialogOnDeviceError showDialogOnDeviceError=""1""/>" &
+        "<DiagnosisScanTimeout diagnosisScanTimeout=""15000""/><UseDTMMemoryManagement useDTMMemoryManagement=""0""/>" &
+        "<UseExternalCatalogScanner useExternalCatalogScanner=""0""/></Parameters></PACTware>"
+
     <STAThread>
     Sub Main()
         Application.EnableVisualStyles()
@@ -47,6 +58,7 @@ Module modMain
             Put(key, "Object", "DiagnosisScanComponent" & v(0))
             Put(key & "\Supported", v(1), v(2))
         Next
+        Put("", PROGRAM_PARAMETER_VALUE_NAME, DEFAULT_PROGRAM_PARAMETER)
     End Sub
 
     Private Sub Put(key As String, name As String, value As String)
@@ -76,6 +88,27 @@ Module modMain
             Console.Error.WriteLine(key & ": " & ex.ToString())
         End Try
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Reads the program parameters (XML) from the program's HKLM key, where the first start seeds them
+    ''' and a user or an installer changes them; the defaults when the value cannot be read.
+    ''' </summary>
+    ''' <returns>The program parameters as the parts read them.</returns>
+    Friend Function ReadProgramParameter() As String
+        Dim RetVal As String = DEFAULT_PROGRAM_PARAMETER
+
+        Try
+            Using ProgramKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG)
+                If Not ProgramKey Is Nothing Then
+                    RetVal = CStr(ProgramKey.GetValue(PROGRAM_PARAMETER_VALUE_NAME, DEFAULT_PROGRAM_PARAMETER))
+                End If
+            End Using
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
+        End Try
+
+        Return RetVal
     End Function
 
     Friend Function AppPath() As String

@@ -22,6 +22,10 @@ Public MustInherit Class ProgramHarness
         Return w.Controls.OfType(Of PWErrorMsg.ctrlErrorMsg).Any OrElse (w.Modal AndAlso Not TypeOf w Is PWPO.Wnd)
     End Function
 
+    ''' <summary>Runs before each start, on the emptied registry with the stand-in DTMs registered: what an installer writes.</summary>
+    Protected Overridable Sub Install()
+    End Sub
+
     ''' <summary>Runs before each script, on the main window's thread.</summary>
     Protected Overridable Sub Prepare()
     End Sub
@@ -31,6 +35,7 @@ Public MustInherit Class ProgramHarness
     Protected Sub Run(script As Action, Optional reportsExpected As Boolean = False)
         Registry.LocalMachine.DeleteSubKeyTree(REG, False) : F = Nothing
         Reflection.Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInDtms.exe")).GetType("StandInDtms.Installer").GetMethod("Register").Invoke(Nothing, Nothing)
+        Install()
         Dim failure As Exception = Nothing, ran As Boolean, tm As New Timer With {.Interval = 50}
         AddHandler tm.Tick, Sub()
                                 For Each w In Application.OpenForms.Cast(Of Form).ToArray()
