@@ -1,6 +1,7 @@
 ''' <summary>
 ''' A window of the frame: holds a part's control as its direct child, or is a progress window
-''' (bar, text, Cancel) when there is no control.
+''' (bar, text, Cancel) when there is no control. A control that is no Control (a one-shot action
+''' such as showing or hiding channels) stays out of the window; it acts in Initialise.
 ''' </summary>
 Public Class Wnd : Inherits Form
     Implements IPACTwareWindow, IPACTwareDescriptor, IPACTwareControlEvents
@@ -20,9 +21,9 @@ Public Class Wnd : Inherits Form
         If typ <> PACTwareEnumWindowTyp.ID_WINDOW_MDI Then
             FormBorderStyle = FormBorderStyle.FixedDialog : MaximizeBox = False : MinimizeBox = False : StartPosition = FormStartPosition.CenterParent
         End If
-        If c IsNot Nothing Then
+        If TypeOf c Is Control Then
             ClientSize = CType(c, Control).Size : Controls.Add(CType(c, Control)) : CType(c, Control).Dock = DockStyle.Fill
-        Else
+        ElseIf c Is Nothing Then
             ClientSize = New Size(400, 100)
             m_Lbl = New Label With {.Bounds = New Rectangle(10, 8, 380, 20), .AutoEllipsis = True}
             m_Bar = New ProgressBar With {.Bounds = New Rectangle(10, 32, 380, 20)}

@@ -257,6 +257,14 @@ Public Class frmMain : Inherits Form
         Next
         For i = 1 To col.Count
             Dim n = col.Item(i), pa = If(n.Parents Is Nothing OrElse n.Parents.Count = 0, Nothing, n.Parents.Item(1))
+            ' A node that is not Visible (a hidden channel) is left out; what is below it shows under its nearest visible parent.
+            Do While pa IsNot Nothing AndAlso Not pa.Visible
+                pa = If(pa.Parents Is Nothing OrElse pa.Parents.Count = 0, Nothing, pa.Parents.Item(1))
+            Loop
+            If Not n.Visible Then
+                map.Remove(IdOf(n))
+                Continue For
+            End If
             If pa IsNot Nothing AndAlso map.TryGetValue(IdOf(pa), t) Then t.Nodes.Add(map(IdOf(n))) Else root.Nodes.Add(map(IdOf(n)))
         Next
         tv.ExpandAll() : tv.EndUpdate()
@@ -637,6 +645,7 @@ Public Class frmMain : Inherits Form
     End Sub
 
     Private Sub UpdN(d As IPACTwareDescriptor, s As Boolean) Implements IPACTwareProjectNodeEvents.OnVisible
+        Upd()
     End Sub
 
     Private Sub UpdN(d As IPACTwareDescriptor, s As Icon) Implements IPACTwareProjectNodeEvents.OnIcon

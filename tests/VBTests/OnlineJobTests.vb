@@ -41,7 +41,7 @@ Public Class OnlineJobTests
                 AddLoop()
                 Assert.True(p.ConnectNode(Id(dev), False))
                 Assert.True(Until(Function() Tree().Contains("Pressure Transmitter (online)")))
-                Assert.Contains("StandIn HART Modem (online)|HART loop (online)", Tree())
+                Assert.Contains("StandIn HART Modem (online)|<0>[HART loop] StandIn Pressure Transmitter (online)", Tree())
                 Device().Values("Damping") = "7"
                 Assert.True(p.UploadNode(Id(dev), False))
                 Assert.True(Until(Function() DtmValue("Damping") = "7"))

@@ -108,6 +108,26 @@ Public Class PWPOTests
     End Sub
 
     <Fact>
+    Public Sub ChannelsStartHiddenInTheProjectTreeAndTheDeviceMenuShowsAndHidesThem()
+        Run(Sub()
+                If f.PACTwareKernel.Catalogue.Count < 3 Then Scan()
+                Dim dev = MyBase.Add(MyBase.Add(Nothing, "Modem"), "Temperature"), tree = All(f).OfType(Of TreeView).First(Function(t) t.Name <> "Plant")
+                Dim pick = Function() As String ' the device menu's show/hide channels item, as a click on it runs it
+                               Dim m = CType(dev, IPACTwareProjectNodeInt).GetMenu(PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN)
+                               Dim it = Enumerable.Range(1, m.Count).Select(Function(i) m.Item(i)).Single(Function(i) i.UiTypInfo.EndsWith("CHANNEL####"))
+                               Assert.Equal("", f.ShowWindow(CType(dev, IPACTwareDescriptor), it.UiTyp, it.UiTypInfo))
+                               Application.DoEvents()
+                               Return Dump(tree.Nodes)
+                           End Function
+                Application.DoEvents()
+                Assert.Equal("Project(StandIn HART Modem(<1>[HART loop] StandIn Temperature Transmitter))", Dump(tree.Nodes))
+                Assert.Equal("Project(StandIn HART Modem(<1>[HART loop] StandIn Temperature Transmitter(Sensor 1;Sensor 2)))", pick())
+                Assert.Equal("Project(StandIn HART Modem(<1>[HART loop] StandIn Temperature Transmitter))", pick())
+                Assert.Equal(0, Col.Count)
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PlantTreeFollowsThePlantEventsAndComesBackWithTheProject()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
         Run(Sub()
