@@ -11,19 +11,32 @@ Module modMessage
         Dim msg = MainLanguage.GetString("Errors", CStr(id), "")
         If msg <> "" Then Return msg
         Select Case id
-            Case 200 : Return "Das Gerät '%s' konnte nicht gelöscht werden.\nSoll es trotzdem aus dem Projekt entfernt werden?"
-            Case 201 : Return "Das Gerät '%s' konnte nicht hinzugefügt werden."
-            Case 203 : Return "Das Gerät konnte nicht aus dem Projekt entfernt werden."
-            Case 204 : Return "Soll der Verbindungsaufbau abgebrochen werden?"
-            Case 205 : Return "Das Gerät '%s' ist nicht verbunden.\nSoll die Verbindung aufgebaut werden?"
-            Case 206 : Return "Soll das Laden in die Geräte abgebrochen werden?"
-            Case 207 : Return "Sollen die übrigen Geräte weiter gelöscht werden?\n(Abbrechen entfernt das aktuelle Gerät sofort.)"
-            Case 208 : Return "Es sind keine Geräteobjekte installiert."
-            Case 214 : Return "Soll das Laden aus den Geräten abgebrochen werden?"
-            Case 215 : Return "Soll der Verbindungsabbau abgebrochen werden?\n(Abbrechen bricht das aktuelle Gerät ab.)"
-            Case 216 : Return "Die Gerätekatalogdatei kann nicht geschrieben werden."
-            Case 217 : Return "Das Fenster '%s' kann nicht geschlossen werden."
-            Case 218 : Return "Das aktuelle Gerät kann nicht abgebrochen werden.\nTrotzdem beenden?"
+            Case 200
+                Return "Das Gerät '%s' konnte nicht gelöscht werden.\nSoll es trotzdem aus dem Projekt entfernt werden?"
+            Case 201
+                Return "Das Gerät '%s' konnte nicht hinzugefügt werden."
+            Case 203
+                Return "Das Gerät konnte nicht aus dem Projekt entfernt werden."
+            Case 204
+                Return "Soll der Verbindungsaufbau abgebrochen werden?"
+            Case 205
+                Return "Das Gerät '%s' ist nicht verbunden.\nSoll die Verbindung aufgebaut werden?"
+            Case 206
+                Return "Soll das Laden in die Geräte abgebrochen werden?"
+            Case 207
+                Return "Sollen die übrigen Geräte weiter gelöscht werden?\n(Abbrechen entfernt das aktuelle Gerät sofort.)"
+            Case 208
+                Return "Es sind keine Geräteobjekte installiert."
+            Case 214
+                Return "Soll das Laden aus den Geräten abgebrochen werden?"
+            Case 215
+                Return "Soll der Verbindungsabbau abgebrochen werden?\n(Abbrechen bricht das aktuelle Gerät ab.)"
+            Case 216
+                Return "Die Gerätekatalogdatei kann nicht geschrieben werden."
+            Case 217
+                Return "Das Fenster '%s' kann nicht geschlossen werden."
+            Case 218
+                Return "Das aktuelle Gerät kann nicht abgebrochen werden.\nTrotzdem beenden?"
         End Select
         Return ""
     End Function
