@@ -344,9 +344,9 @@ Public Class clsPWDB
 
             If SaveData Then
                 fileextend = clsFile.GetExtension(filename)
-                ' Saving a template leaves the last folder alone, so the project dialogs keep
-                ' opening in the project folder.
-                If Not (String.Compare(fileextend, "TPW", True) = 0) Then
+                ' Saving a template or a "~$" safe copy leaves the last folder alone, so the project
+                ' dialogs keep opening in the project folder.
+                If Not (String.Compare(fileextend, "TPW", True) = 0) And Not clsFile.StripPath(filename).StartsWith("~$") Then
                     ' dont save last used path when save templates
                     m_LastDirectory = clsFile.GetPath(filename)
                 End If

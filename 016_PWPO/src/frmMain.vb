@@ -87,6 +87,7 @@ Public Class frmMain : Inherits Form
     Friend Sub Start()
         Act = CType(k, IPACTwareAction)
         k.Project.AddEventSink(Me) : Act.AddEventSink(Me) : Plant.AddEventSink(Me)
+        StartSafeCopyTimer()
         stUser.Text = k.UserName & " (" & Mid(k.UserRole.ToString(), 9) & ")"
         Dim r = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG & "PWADDIN")
         For Each s In If(r Is Nothing, New String() {}, r.GetSubKeyNames())
@@ -120,6 +121,8 @@ Public Class frmMain : Inherits Form
         If Not m_Exit Then
             e.Cancel = True
             If Act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK) Then
+                m_SafeCopyTimer.Stop()
+                RemoveSafeCopy()
                 For Each a In m_Addins.Values.ToArray()
                     a.Unload()
                 Next
@@ -575,6 +578,87 @@ Public Class frmMain : Inherits Form
     End Property
 #End Region
 
+#Region "Safe copy: written at a fixed interval while the project is changed, removed once it is saved, closed or discarded"
+    ''' <summary>The interval, in milliseconds, at which the safe copy of a changed project is written.</summary>
+    Private Const SAFE_COPY_INTERVAL As Integer = 300000
+
+    ''' <summary>Ticks every SAFE_COPY_INTERVAL from Start until the program exits.</summary>
+    Private ReadOnly m_SafeCopyTimer As New System.Windows.Forms.Timer
+
+    ''' <summary>
+    ''' The project name the safe copy on disk was written for (for an unnamed project the file in the common
+    ''' settings folder); "" while there is none.
+    ''' </summary>
+    Private m_SafeCopyProjectName As String = ""
+
+    ''' <summary>Starts the timer of the safe copy.</summary>
+    Private Sub StartSafeCopyTimer()
+        m_SafeCopyTimer.Interval = SAFE_COPY_INTERVAL
+        AddHandler m_SafeCopyTimer.Tick, AddressOf m_SafeCopyTimer_Tick
+        m_SafeCopyTimer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Writes the kernel's safe copy (the hidden "~$" file beside the project) while the project or the plant is
+    ''' changed, and removes it when neither is. Skipped while a project loads or a modal or progress window of the
+    ''' frame is open (a save, the question to save, a device's modal window).
+    ''' </summary>
+    Private Sub m_SafeCopyTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim projectName As String
+
+        Try
+            If m_Run IsNot Nothing Then Exit Sub
+            If IsModalWindowOpen() Then Exit Sub
+            If k.Project.Changed OrElse Plant.Changed Then
+                projectName = GetSafeCopyProjectName()
+                If projectName <> m_SafeCopyProjectName Then RemoveSafeCopy()
+                If Act.SaveProject(projectName, True) Then m_SafeCopyProjectName = projectName
+            Else
+                RemoveSafeCopy()
+            End If
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.ToString())
+        End Try
+    End Sub
+
+    ''' <summary>Whether a modal or progress window of the frame is open.</summary>
+    Private Function IsModalWindowOpen() As Boolean
+        Dim window As Wnd
+
+        IsModalWindowOpen = False
+        For Each window In m_Wnds
+            If window.WndTyp <> PACTwareEnumWindowTyp.ID_WINDOW_MDI Then IsModalWindowOpen = True
+        Next
+    End Function
+
+    ''' <summary>
+    ''' The project's name; for an unnamed project the file in the common settings folder that the kernel takes for
+    ''' it, so that its copy can still be removed once the project has a name.
+    ''' </summary>
+    Private Function GetSafeCopyProjectName() As String
+        GetSafeCopyProjectName = k.Project.Name
+        If GetSafeCopyProjectName = "" Then GetSafeCopyProjectName = New clsPACTware().CommonAppSettingsPath & "SAFECOPY.PW4"
+    End Function
+
+    ''' <summary>Removes the safe copy written last, if there is one.</summary>
+    Private Sub RemoveSafeCopy()
+        If m_SafeCopyProjectName = "" Then Exit Sub
+        If Act.KillSaveCopy(m_SafeCopyProjectName) Then m_SafeCopyProjectName = ""
+    End Sub
+
+    ''' <summary>Removes the safe copy once neither the project nor the plant is changed (saved, new, opened, discarded).</summary>
+    Private Sub RemoveSafeCopyWhenUnchanged()
+        Try
+            If m_SafeCopyProjectName = "" Then Exit Sub
+            If k.Project.Changed Then Exit Sub
+            If Plant.Changed Then Exit Sub
+            RemoveSafeCopy()
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.ToString())
+        End Try
+    End Sub
+#End Region
+
 #Region "Project, plant and action events: keep the trees, the title and the catalogue current"
     Private Function Valid(a As String) As Boolean Implements IPACTwareProjectEvents.DisconnectNodeValid
         Return True
@@ -597,6 +681,7 @@ Public Class frmMain : Inherits Form
     End Sub
 
     Private Sub Upd1(b As Boolean) Implements IPACTwareProjectEvents.OnChanged, IPACTwarePlantEvents3.OnChanged, IPACTwareActionEvents.OnOpenProject, IPACTwareActionEvents.OnNewProject
+        RemoveSafeCopyWhenUnchanged()
         Upd()
     End Sub
 

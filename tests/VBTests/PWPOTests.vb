@@ -133,4 +133,25 @@ Public Class PWPOTests
             End Sub)
         IO.File.Delete(file)
     End Sub
+
+    <Fact>
+    Public Sub AChangedProjectGetsItsSafeCopyOnTheTimerAndSaveAndExitRemoveIt()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N")), file = IO.Path.Combine(folder, "plant.PW4"), copy = IO.Path.Combine(folder, "~$plant.PW4")
+        Dim tick = GetType(PWPO.frmMain).GetMethod("m_SafeCopyTimer_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        IO.Directory.CreateDirectory(folder)
+        Run(Sub()
+                Dim pl = CType(f.PACTwareKernel, IPACTwareKernel3).Plant, act = CType(f.PACTwareKernel, IPACTwareAction)
+                Assert.True(act.SaveProject(file))
+                pl.AddPlantNode(Nothing, Nothing, "A", Nothing, Nothing, "")
+                tick.Invoke(f, {f, EventArgs.Empty})
+                Assert.True(IO.File.Exists(copy) AndAlso pl.Changed AndAlso p.Name = file)
+                Assert.True(act.SaveProject(file))
+                Assert.False(IO.File.Exists(copy))
+                pl.AddPlantNode(Nothing, Nothing, "B", Nothing, Nothing, "")
+                tick.Invoke(f, {f, EventArgs.Empty})
+                Assert.True(IO.File.Exists(copy))
+            End Sub) ' exit asks to save; "Nein" discards the change
+        Assert.False(IO.File.Exists(copy))
+        IO.Directory.Delete(folder, True)
+    End Sub
 End Class
