@@ -51,6 +51,17 @@ Public Class Wnd : Inherits Form
         MyBase.OnFormClosing(e)
     End Sub
 
+    ''' <summary>
+    ''' A modal window that finished while another modal window was shown above it is disabled, and Mono
+    ''' drops the Close of a disabled window: it closes once the window above has ended and enabled it again.
+    ''' </summary>
+    Protected Overrides Sub OnEnabledChanged(ByVal e As EventArgs)
+        MyBase.OnEnabledChanged(e)
+        If m_Done AndAlso Enabled AndAlso Visible Then
+            BeginInvoke(New MethodInvoker(AddressOf Close))
+        End If
+    End Sub
+
     Public Function AddEventSink(sink As IPACTwareWindowEvents) As Boolean Implements IPACTwareWindow.AddEventSink
         Return frmMain.AddTo(m_Sinks, sink)
     End Function

@@ -163,6 +163,24 @@ namespace CSTests
         }
 
         [Fact]
+        public void ReadingTwoDevicesWithTheModemOnlineClosesEveryProgressWindowAndLeavesTheModemOnline()
+        {
+            Run(() =>
+            {
+                Setup();
+                var diag = (IPACTwareDiagnosis)K; var online = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE; var start = DateTime.Now.AddSeconds(-1);
+                Assert.True(K.Project().ConnectNode(Id(Modem), false) && Until(() => Modem.OnlineState == online));
+                Assert.True(diag.StartDiagnosisUpdate(new[] { Pt, Tt }, false, 0)); // each transmitter is disconnected in a progress window of its own
+                Assert.True(Until(() => !diag.IsActive && new[] { Pt, Tt }.All(n => n.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
+                    && !Application.OpenForms.Cast<Form>().Any(w => w.GetType().Name == "Wnd" && w.Visible && w.Modal)));
+                Assert.Equal("FAILURE DIAGNOSIS_ACTIVE", string.Join(" ", new[] { Pt, Tt }.Select(State)));
+                Assert.True(((IPACTwareProjectNodeDiagnosis)Tt).TimeStamp > start);
+                Assert.Equal(online, Modem.OnlineState);
+                Assert.True(K.Project().DisconnectNode(Id(Modem)));
+            });
+        }
+
+        [Fact]
         public void StateViewFiltersTheScannedStatesLoadsSavedOnesClearsAndReopensAtStart()
         {
             string csv = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".csv");

@@ -423,14 +423,13 @@ namespace PWDiagnosisData.PWDiagnosisScan
                             // Parsed in the current culture, so a file written under another
                             // culture can fail here or give wrong dates.
                             newRow["Timestamp status"] = System.Convert.ToDateTime(row[1]);
+                            // Save oldest and newest time stamp from history state (before the next values refresh the grid and its time pickers)
+                            RememberOldestTimeStamp(newRow, ref this.mOldestDiagnosisStateFromCsv);
+                            RememberNewestTimeStamp(newRow, ref this.mNewestDiagnosisStateFromCsv);
                             newRow["Address"] = System.Convert.ToString(row[3]);
                             newRow["Device tag"] = System.Convert.ToString(row[2]);
                             newRow["Device type (DTM)"] = System.Convert.ToString(row[5]);
                             newRow["ProjectNodeId"] = System.Convert.ToString(row[6]);
-
-                            // Save oldest and newest time stamp from history state
-                            RememberOldestTimeStamp(newRow, ref this.mOldestDiagnosisStateFromCsv);
-                            RememberNewestTimeStamp(newRow, ref this.mNewestDiagnosisStateFromCsv);
                         }
                     }
                 }
