@@ -9,10 +9,18 @@ Public Class frmMain : Inherits Form
         IPACTwareProgramParameter, IPACTwareAddinCollection, IPACTwareAsyncActionEvents, IPACTwareDescriptor, IPACTwareProjectEvents, IPACTwareActionEvents, IPACTwarePlantEvents3, IPACTwareProjectNodeEvents
 
     Friend k As IPACTwareKernel, Act As IPACTwareAction
-    Private m_Lang As Integer = &H407, m_Run As AsyncRun, m_Dirty, m_Exit As Boolean
+    Friend Property Kernel() As IPACTwareKernel
+        Get
+            Return k
+        End Get
+        Set(ByVal value As IPACTwareKernel)
+            k = value
+        End Set
+    End Property
+    Private m_Lang As Integer = &H407, m_Run As clsAsyncActionRun, m_Dirty, m_Exit As Boolean
     Private ReadOnly m_Ui As New List(Of IPACTwareUIKernelEvents), m_Ui3 As New List(Of IPACTwareUIKernelEvents3)
     Private ReadOnly m_Par As New List(Of IPACTwareProgramParameterEvents), m_ColS As New List(Of IPACTwareWindowCollectionEvents)
-    Private ReadOnly m_Wnds As New List(Of Wnd), m_Addins As New Dictionary(Of String, IPACTwareAddinKernel)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly m_Wnds As New List(Of frmWindow), m_Addins As New Dictionary(Of String, IPACTwareAddinKernel)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>The program parameters (XML) the parts read; the frame starts from the registry's (modMain.ReadProgramParameter).</summary>
     Private m_Xml As String = ReadProgramParameter()
     Private ReadOnly tv As New TreeView With {.Dock = DockStyle.Fill, .HideSelection = False}
@@ -42,26 +50,26 @@ Public Class frmMain : Inherits Form
         Itm(f, "SaveTemplate", "V&orlage speichern...", Sub() Act.SaveTemplate())
         Itm(f, "ScanCatalogue", "Geräte&katalog aktualisieren", Sub() Act.ScanDeviceCatalogue())
         Itm(f, "Exit", "&Beenden", AddressOf Close)
-        Itm(d, "Add", "&Hinzufügen", Sub() If k.SelectedCatalogueNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), "", IdOf(k.SelectedCatalogueNode), NewId()))
+        Itm(d, "Add", "&Hinzufügen", Sub() If k.SelectedCatalogueNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), "", GetDescriptorId(k.SelectedCatalogueNode), NewDescriptorId()))
         Dim about As Action = Sub() If k.SelectedCatalogueNode IsNot Nothing Then ShowWindow(CType(k.SelectedCatalogueNode, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
         Itm(d, "AboutDTM", "Ü&ber DTM...", about)
         lv.ContextMenuStrip = New ContextMenuStrip()
         Dim aboutDtmItem As ToolStripItem = lv.ContextMenuStrip.Items.Add("", Nothing, Sub() about())
         KeepText("AboutDTM", "Ü&ber DTM...", Sub(text) aboutDtmItem.Text = text)
-        Dv(d, "Remove", "&Entfernen", Sub(n) k.Project.RemoveProjectNode(IdOf(n), NewId()))
-        Dv(d, "Connect", "&Verbinden", Sub(n) k.Project.ConnectNode(IdOf(n), False))
-        Dv(d, "Disconnect", "Verbindung &trennen", Sub(n) k.Project.DisconnectNode(IdOf(n)))
-        Dv(d, "Upload", "Laden &aus Gerät", Sub(n) k.Project.UploadNode(IdOf(n), False))
-        Dv(d, "Download", "Laden &in Gerät", Sub(n) k.Project.DownloadNode(IdOf(n), False))
+        Dv(d, "Remove", "&Entfernen", Sub(n) k.Project.RemoveProjectNode(GetDescriptorId(n), NewDescriptorId()))
+        Dv(d, "Connect", "&Verbinden", Sub(n) k.Project.ConnectNode(GetDescriptorId(n), False))
+        Dv(d, "Disconnect", "Verbindung &trennen", Sub(n) k.Project.DisconnectNode(GetDescriptorId(n)))
+        Dv(d, "Upload", "Laden &aus Gerät", Sub(n) k.Project.UploadNode(GetDescriptorId(n), False))
+        Dv(d, "Download", "Laden &in Gerät", Sub(n) k.Project.DownloadNode(GetDescriptorId(n), False))
         Dv(d, "Parameter", "&Parameter", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_EDIT, "")) ' the device's editor (its default function)
         Dv(d, "Properties", "Eigen&schaften", Sub(n) ShowWindow(CType(n, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, ""))
         Dv(d, "Copy", "&Kopieren", Sub(n) CType(k.Clipboard, IPACTwareProjectInt).AddProjectNode(n))
-        Itm(d, "Paste", "Ein&fügen", Sub() If k.SelectedClipboardNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), IdOf(k.SelectedClipboardNode), "", NewId()))
+        Itm(d, "Paste", "Ein&fügen", Sub() If k.SelectedClipboardNode IsNot Nothing Then k.Project.AddProjectNode(SelId(), GetDescriptorId(k.SelectedClipboardNode), "", NewDescriptorId()))
         Dv(d, "Tag", "Ta&g...", Sub(n)
                              Dim t = InputBox("Tag", "Device", n.Tagname)
                              If t <> "" AndAlso TypeOf n Is IPACTwareProjectNode3 Then CType(n, IPACTwareProjectNode3).SetTagname(t)
                          End Sub)
-        Dv(d, "Exchange", "Gegen Katalog-Gerät a&ustauschen", Sub(n) If k.SelectedCatalogueNode IsNot Nothing Then CType(k.Project, IPACTwareProject4).ExchangeProjectNode(IdOf(n), IdOf(k.SelectedCatalogueNode), NewId()))
+        Dv(d, "Exchange", "Gegen Katalog-Gerät a&ustauschen", Sub(n) If k.SelectedCatalogueNode IsNot Nothing Then CType(k.Project, IPACTwareProject4).ExchangeProjectNode(GetDescriptorId(n), GetDescriptorId(k.SelectedCatalogueNode), NewDescriptorId()))
         Dim pl = Top("Plant", "An&lage")
         Itm(pl, "AddPlantNode", "Knoten &hinzufügen...", Sub() AddPlant(Nothing))
         Itm(pl, "AddLinkedPlantNode", "Knoten mit dem Gerät &verknüpft hinzufügen...", Sub() If k.SelectedProjectNode IsNot Nothing Then AddPlant(k.SelectedProjectNode))
@@ -82,7 +90,7 @@ Public Class frmMain : Inherits Form
         AddHandler tv.DragOver, Sub(s, e) e.Effect = DragDropEffects.Move
         AddHandler tv.DragDrop, Sub(s, e) ' a device dropped on a node is moved below it; on the project root: top level
                                     Dim n = TryCast(TryCast(e.Data.GetData(GetType(TreeNode)), TreeNode)?.Tag, IPACTwareProjectNode), t = tv.GetNodeAt(tv.PointToClient(New Point(e.X, e.Y)))
-                                    If n IsNot Nothing AndAlso t IsNot Nothing AndAlso t.Tag IsNot n Then k.Project.MoveProjectNode(IdOf(n), If(t.Tag Is Nothing, "", IdOf(t.Tag)))
+                                    If n IsNot Nothing AndAlso t IsNot Nothing AndAlso t.Tag IsNot n Then k.Project.MoveProjectNode(GetDescriptorId(n), If(t.Tag Is Nothing, "", GetDescriptorId(t.Tag)))
                                 End Sub
         AddHandler pv.AfterSelect, Sub(s, e) CType(k, IPACTwareKernel3).SelectedPlantNode = TryCast(e.Node.Tag, IPACTwarePlantNode3)
         AddHandler pv.ItemDrag, Sub(s, e) pv.DoDragDrop(e.Item, DragDropEffects.Move)
@@ -103,7 +111,7 @@ Public Class frmMain : Inherits Form
         Dim r = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG & "PWADDIN")
         For Each s In If(r Is Nothing, New String() {}, r.GetSubKeyNames())
             Try
-                Dim a = TryCast(LoadObj("PWADDIN\" & s, GetType(IPACTwareAddinKernel)), IPACTwareAddinKernel)
+                Dim a = TryCast(LoadObject("PWADDIN\" & s, GetType(IPACTwareAddinKernel)), IPACTwareAddinKernel)
                 If a IsNot Nothing AndAlso a.Initialise(Me) Then m_Addins(If(TryCast(a, IPACTwareDescriptor)?.id, s)) = a
             Catch ex As Exception
                 Console.Error.WriteLine(s & ": " & ex.ToString())
@@ -248,7 +256,7 @@ Public Class frmMain : Inherits Form
     End Sub
 
     Private Function SelId() As String
-        Return If(k.SelectedProjectNode Is Nothing, "", IdOf(k.SelectedProjectNode))
+        Return If(k.SelectedProjectNode Is Nothing, "", GetDescriptorId(k.SelectedProjectNode))
     End Function
 
     ''' <summary>Adds a part's menu (Parent = nesting, caption "-" = separator); a click raises OnShowDeviceMenu(seq) and runs the item.</summary>
@@ -303,7 +311,7 @@ Public Class frmMain : Inherits Form
         Dim root = tv.Nodes.Add(If(p.Name = "", "Project", IO.Path.GetFileName(p.Name)))
         For i = 1 To col.Count
             Dim n = col.Item(i), st = n.OnlineState ' online state after the caption; the node tells its changes (OnOnlineState)
-            map(IdOf(n)) = New TreeNode(n.Caption & If(st = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, " (online)", If(st = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE, " (connected)", ""))) With {.Tag = n}
+            map(GetDescriptorId(n)) = New TreeNode(n.Caption & If(st = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, " (online)", If(st = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE, " (connected)", ""))) With {.Tag = n}
             n.AddEventSink(Me)
         Next
         For i = 1 To col.Count
@@ -313,13 +321,13 @@ Public Class frmMain : Inherits Form
                 pa = If(pa.Parents Is Nothing OrElse pa.Parents.Count = 0, Nothing, pa.Parents.Item(1))
             Loop
             If Not n.Visible Then
-                map.Remove(IdOf(n))
+                map.Remove(GetDescriptorId(n))
                 Continue For
             End If
-            If pa IsNot Nothing AndAlso map.TryGetValue(IdOf(pa), t) Then t.Nodes.Add(map(IdOf(n))) Else root.Nodes.Add(map(IdOf(n)))
+            If pa IsNot Nothing AndAlso map.TryGetValue(GetDescriptorId(pa), t) Then t.Nodes.Add(map(GetDescriptorId(n))) Else root.Nodes.Add(map(GetDescriptorId(n)))
         Next
         tv.ExpandAll() : tv.EndUpdate()
-        If k.SelectedProjectNode IsNot Nothing AndAlso map.TryGetValue(IdOf(k.SelectedProjectNode), t) Then tv.SelectedNode = t
+        If k.SelectedProjectNode IsNot Nothing AndAlso map.TryGetValue(GetDescriptorId(k.SelectedProjectNode), t) Then tv.SelectedNode = t
         Dim all As New List(Of IPACTwarePlantNode3)
         For i = 1 To Plant.Collection.Count
             all.Add(Plant.Collection.Item(i))
@@ -350,31 +358,31 @@ Public Class frmMain : Inherits Form
     Private Function MakeCtrl(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As IPACTwareControl
         Dim p As String = CType(src, IPACTwareControlInformation).GetUserInterfaceProgId(uityp, typinfo), asm = src.GetType().Assembly
         If p = "" Then Return Nothing
-        If InStr(p, "|") > 0 Then asm = Assembly.LoadFrom(Replace(Split(p, "|")(0), PWPATH, AppPath())) : p = Split(p, "|")(1)
+        If InStr(p, "|") > 0 Then asm = Assembly.LoadFrom(Replace(Split(p, "|")(0), PWPATH, GetApplicationPath())) : p = Split(p, "|")(1)
         Dim t = If(asm.GetType(If(InStr(p, ".") > 0, p, asm.GetName.Name & "." & p)), Array.Find(asm.GetTypes(), Function(x) x.Name = p))
         Return If(t Is Nothing, Nothing, TryCast(Activator.CreateInstance(t), IPACTwareControl))
     End Function
 #End Region
 
 #Region "Windows"
-    Private Function NewWnd(src As IPACTwareDescriptor, typ As PACTwareEnumWindowTyp, uityp As PACTwareEnumUserinterfaceType, typinfo As String, c As IPACTwareControl, title As String) As Wnd
-        Dim w As New Wnd(Me, src, typ, uityp, typinfo, c) With {.Text = title}
+    Private Function NewWnd(src As IPACTwareDescriptor, typ As PACTwareEnumWindowTyp, uityp As PACTwareEnumUserinterfaceType, typinfo As String, c As IPACTwareControl, title As String) As frmWindow
+        Dim w As New frmWindow(Me, src, typ, uityp, typinfo, c) With {.Text = title}
         m_Wnds.Add(w)
         Raise(m_ColS, Sub(s) s.OnAdd(w.id))
         If TypeOf src Is IPACTwareWindowEvents Then w.AddEventSink(CType(src, IPACTwareWindowEvents))
         Return w
     End Function
 
-    Friend Sub Removed(w As Wnd)
+    Friend Sub RemoveWindow(w As frmWindow)
         If m_Wnds.Remove(w) Then Raise(m_ColS, Sub(s) s.OnRemove(w.id))
     End Sub
 
     ''' <summary>Opens src's control in a window (MDI child, or modal until closed); returns the window id.</summary>
     Private Function Open(src As IPACTwareDescriptor, uityp As PACTwareEnumUserinterfaceType, typinfo As String, modal As Boolean) As String
-        Dim a As New AllowArgs(src, uityp, typinfo)
+        Dim a As New clsAllowedEventArgs(src, uityp, typinfo)
         If modal Then RaiseEvent ShowModalWindowAllowed(Me, a) Else RaiseEvent ShowWindowAllowed(Me, a)
         If Not a.Allowed Then Return ""
-        Dim ow = If(modal OrElse Not TypeOf src Is IPACTwareAddinKernel, Nothing, m_Wnds.Find(Function(x) x.Source Is src AndAlso x.UiTyp = uityp AndAlso x.UiTypInfo = typinfo AndAlso x.WndTyp = PACTwareEnumWindowTyp.ID_WINDOW_MDI))
+        Dim ow = If(modal OrElse Not TypeOf src Is IPACTwareAddinKernel, Nothing, m_Wnds.Find(Function(x) x.Source Is src AndAlso x.UiTyp = uityp AndAlso x.UiTypInfo = typinfo AndAlso x.WindowTyp = PACTwareEnumWindowTyp.ID_WINDOW_MDI))
         If ow IsNot Nothing Then CType(ow, IPACTwareWindow).Show() : Return ow.id ' an add-in's window asked for again comes to the front (device windows refuse a second one themselves)
         Dim c = MakeCtrl(src, uityp, typinfo)
         If c Is Nothing Then Return ""
@@ -382,7 +390,7 @@ Public Class frmMain : Inherits Form
         Try
             ok = c.Initialise(w, src, uityp, typinfo)
         Finally
-            If Not ok Then Removed(w) : w.Dispose()
+            If Not ok Then RemoveWindow(w) : w.Dispose()
         End Try
         If Not ok Then Return ""
         w.Language = m_Lang
@@ -396,9 +404,9 @@ Public Class frmMain : Inherits Form
         Return w.id
     End Function
 
-    Private Sub RunModal(w As Wnd)
+    Private Sub RunModal(w As frmWindow)
         If Visible Then w.ShowDialog(Me) Else w.ShowDialog()
-        Removed(w) : w.Dispose()
+        RemoveWindow(w) : w.Dispose()
     End Sub
 
     Public ReadOnly Property Count As Integer Implements IPACTwareWindowCollection.Count
@@ -415,7 +423,7 @@ Public Class frmMain : Inherits Form
     End Function
 
     Public Function AddEventSink(sink As IPACTwareWindowCollectionEvents) As Boolean Implements IPACTwareWindowCollection.AddEventSink
-        Return AddTo(m_ColS, sink)
+        Return AddEventSinkTo(m_ColS, sink)
     End Function
 
     Public Function RemoveEventSink(sink As IPACTwareWindowCollectionEvents) As Boolean Implements IPACTwareWindowCollection.RemoveEventSink
@@ -430,7 +438,7 @@ Public Class frmMain : Inherits Form
     Public Event ShowMessageBoxAllowed As ShowMessageBoxAllowedEventHandler Implements IPACTwareUIKernel.ShowMessageBoxAllowed
     Public Event OnExchangeProjectNode As OnExchangeProjectNodeEventHandler Implements IPACTwareUIKernelAction.OnExchangeProjectNode
 
-    Friend Shared Function AddTo(Of T)(l As List(Of T), sink As T) As Boolean
+    Friend Shared Function AddEventSinkTo(Of T)(l As List(Of T), sink As T) As Boolean
         If sink Is Nothing OrElse l.Contains(sink) Then Return False
         l.Add(sink)
         Return True
@@ -443,7 +451,7 @@ Public Class frmMain : Inherits Form
     End Sub
 
     Public Function AddEventSink(sink As IPACTwareUIKernelEvents) As Boolean Implements IPACTwareUIKernel.AddEventSink
-        Return AddTo(m_Ui, sink)
+        Return AddEventSinkTo(m_Ui, sink)
     End Function
 
     Public Function RemoveEventSink(sink As IPACTwareUIKernelEvents) As Boolean Implements IPACTwareUIKernel.RemoveEventSink
@@ -451,7 +459,7 @@ Public Class frmMain : Inherits Form
     End Function
 
     Public Function AddEventSink3(sink As IPACTwareUIKernelEvents3) As Boolean Implements IPACTwareUIKernel3.AddEventSink3
-        Return AddTo(m_Ui3, sink)
+        Return AddEventSinkTo(m_Ui3, sink)
     End Function
 
     Public Function RemoveEventSink3(sink As IPACTwareUIKernelEvents3) As Boolean Implements IPACTwareUIKernel3.RemoveEventSink3
@@ -481,7 +489,7 @@ Public Class frmMain : Inherits Form
     ''' <summary>typ: buttons, icon and default button as Win32 MB_ flags; returns the Win32 IDOK..IDNO.</summary>
     Public Function ShowMessageBox(src As IPACTwareDescriptor, message As String, Title As String, typ As PACTwareEnumMessageTypes) As PACTwareEnumMessageReturn Implements IPACTwareUIKernel.ShowMessageBox
         If InvokeRequired Then Return CType(Invoke(New Func(Of PACTwareEnumMessageReturn)(Function() ShowMessageBox(src, message, Title, typ))), PACTwareEnumMessageReturn)
-        Dim a As New AllowArgs(src, msg:=message, ttl:=Title, mt:=typ)
+        Dim a As New clsAllowedEventArgs(src, message:=message, title:=Title, messageTyp:=typ)
         RaiseEvent ShowMessageBoxAllowed(Me, a)
         If a.Handled OrElse Not a.Allowed Then Return a.MessageReturn
         Return CType(MessageBox.Show(If(Visible, Me, Nothing), message, Title, CType(typ And &HF, MessageBoxButtons), CType(typ And &HF0, MessageBoxIcon), CType(typ And &HF00, MessageBoxDefaultButton)), PACTwareEnumMessageReturn)
@@ -490,7 +498,7 @@ Public Class frmMain : Inherits Form
     ''' <summary>Popup of the node's menus and the add-ins' project menus; returns the seqid of OnShowDeviceMenu.</summary>
     Public Function ShowDeviceMenu(node As IPACTwareProjectNode) As String Implements IPACTwareUIKernel.ShowDeviceMenu
         If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowDeviceMenu(node))))
-        Dim seq = NewId(), cm As New ContextMenuStrip
+        Dim seq = NewDescriptorId(), cm As New ContextMenuStrip
         For Each t In {PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN, PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL, PACTwareEnumMenuTyp.ID_MENU_DEVICE_PRINT}
             Try
                 AddMenu(cm.Items, CType(node, IPACTwareProjectNodeInt).GetMenu(t), Sub(it) ShowWindow(CType(node, IPACTwareDescriptor), it.UiTyp, it.UiTypInfo), seq)
@@ -514,7 +522,7 @@ Public Class frmMain : Inherits Form
 
     Public Function ShowNonModalProgressWindow(src As IPACTwareDescriptor, title As String) As String Implements IPACTwareUIKernel.ShowNonModalProgressWindow
         If InvokeRequired Then Return CStr(Invoke(New Func(Of String)(Function() ShowNonModalProgressWindow(src, title))))
-        Dim a As New AllowArgs(src, ttl:=title)
+        Dim a As New clsAllowedEventArgs(src, title:=title)
         RaiseEvent ShowNonModalProgressWindowAllowed(Me, a)
         If Not a.Allowed Then Return ""
         Dim w = NewWnd(src, PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS, 0, "", Nothing, title)
@@ -534,7 +542,7 @@ Public Class frmMain : Inherits Form
     Public Function StartAsyncAction(refid As String, title As String, actioncol As IPACTwareAsyncActionProviderCollection) As Boolean Implements IPACTwareUIKernel3.StartAsyncAction
         If InvokeRequired Then Return CBool(Invoke(New Func(Of Boolean)(Function() StartAsyncAction(refid, title, actioncol))))
         If actioncol Is Nothing OrElse m_Run IsNot Nothing Then Return False
-        m_Run = New AsyncRun(Me, refid, actioncol)
+        m_Run = New clsAsyncActionRun(Me, refid, actioncol)
         Dim run = m_Run, w = NewWnd(Me, PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS, 0, "", Nothing, title)
         w.AddEventSink(run)
         Try
@@ -542,16 +550,16 @@ Public Class frmMain : Inherits Form
         Finally
             m_Run = Nothing
         End Try
-        Raise(m_Ui3, Sub(s) s.OnStartAsyncAction(refid, run.Ok))
+        Raise(m_Ui3, Sub(s) s.OnStartAsyncAction(refid, run.Success))
         Return True
     End Function
 
     Private Sub OnMessage(refid As String, message As String) Implements IPACTwareAsyncActionEvents.OnMessage
-        If m_Run IsNot Nothing AndAlso m_Run.W IsNot Nothing Then m_Run.W.OnProgress(-1, message)
+        If m_Run IsNot Nothing AndAlso m_Run.ProgressWindow IsNot Nothing Then m_Run.ProgressWindow.OnProgress(-1, message)
     End Sub
 
     Private Sub OnEndAction(refid As String, success As Boolean) Implements IPACTwareAsyncActionEvents.OnEndAction
-        If m_Run IsNot Nothing Then m_Run.EndOk = success : m_Run.Ended = True
+        If m_Run IsNot Nothing Then m_Run.EndAction(success)
     End Sub
 
     Public Function DoProjectNodeAction(projectnode As IPACTwareProjectNode, uityp As PACTwareEnumUserinterfaceType, typinfo As String) As String Implements IPACTwareUIKernelAction.DoProjectNodeAction
@@ -584,7 +592,7 @@ Public Class frmMain : Inherits Form
 
 #Region "IPACTwareProgramParameter, IPACTwareAddinCollection, IPACTwareDescriptor"
     Public Function AddEventSink(sink As IPACTwareProgramParameterEvents) As Boolean Implements IPACTwareProgramParameter.AddEventSink
-        If Not AddTo(m_Par, sink) Then Return False
+        If Not AddEventSinkTo(m_Par, sink) Then Return False
         sink.OnSetParameter(m_Xml)
         Return True
     End Function
@@ -679,11 +687,11 @@ Public Class frmMain : Inherits Form
 
     ''' <summary>Whether a modal or progress window of the frame is open.</summary>
     Private Function IsModalWindowOpen() As Boolean
-        Dim window As Wnd
+        Dim window As frmWindow
 
         IsModalWindowOpen = False
         For Each window In m_Wnds
-            If window.WndTyp <> PACTwareEnumWindowTyp.ID_WINDOW_MDI Then IsModalWindowOpen = True
+            If window.WindowTyp <> PACTwareEnumWindowTyp.ID_WINDOW_MDI Then IsModalWindowOpen = True
         Next
     End Function
 

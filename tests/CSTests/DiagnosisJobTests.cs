@@ -64,7 +64,7 @@ namespace CSTests
                             F.Close();
                         }));
                     }
-                    else if (!w.Visible || !(w.Modal && w.GetType().Name != "Wnd" || All(w).Any(c => c.GetType().Name == "ctrlErrorMsg"))) continue;
+                    else if (!w.Visible || !(w.Modal && w.GetType().Name != "frmWindow" || All(w).Any(c => c.GetType().Name == "ctrlErrorMsg"))) continue;
                     else if (yes != null) yes.PerformClick();
                     else { Dialogs.Add(string.Join(" ", All(w).Select(c => c.Text))); w.Close(); }
                 }
@@ -172,7 +172,7 @@ namespace CSTests
                 Assert.True(K.Project().ConnectNode(Id(Modem), false) && Until(() => Modem.OnlineState == online));
                 Assert.True(diag.StartDiagnosisUpdate(new[] { Pt, Tt }, false, 0)); // each transmitter is disconnected in a progress window of its own
                 Assert.True(Until(() => !diag.IsActive && new[] { Pt, Tt }.All(n => n.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
-                    && !Application.OpenForms.Cast<Form>().Any(w => w.GetType().Name == "Wnd" && w.Visible && w.Modal)));
+                    && !Application.OpenForms.Cast<Form>().Any(w => w.GetType().Name == "frmWindow" && w.Visible && w.Modal)));
                 Assert.Equal("FAILURE DIAGNOSIS_ACTIVE", string.Join(" ", new[] { Pt, Tt }.Select(State)));
                 Assert.True(((IPACTwareProjectNodeDiagnosis)Tt).TimeStamp > start);
                 Assert.Equal(online, Modem.OnlineState);

@@ -12,7 +12,7 @@ Public Class CatalogueJobTests
 
     ''' <summary>Any window but a progress window is noted and closed.</summary>
     Protected Overrides Function Unexpected(w As Form) As Boolean
-        Return Not (TypeOf w Is PWPO.Wnd AndAlso CType(w, PWPO.Wnd).WndTyp = PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS)
+        Return Not (TypeOf w Is PWPO.frmWindow AndAlso CType(w, PWPO.frmWindow).WindowTyp = PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS)
     End Function
 
     <Fact>

@@ -15,7 +15,7 @@ Public Class PWPOTests
 
     ''' <summary>Windows of the frame stay; any other window is unexpected (noted, closed).</summary>
     Protected Overrides Function Unexpected(w As Form) As Boolean
-        Return Not TypeOf w Is PWPO.Wnd OrElse MyBase.Unexpected(w)
+        Return Not TypeOf w Is PWPO.frmWindow OrElse MyBase.Unexpected(w)
     End Function
 
     Private Shared Function Dump(nodes As TreeNodeCollection) As String

@@ -19,7 +19,7 @@ Public MustInherit Class ProgramHarness
     ''' <summary>A shown window (not the main window, login or "save changes?") to note in Dialogs and close: an error
     ''' report, or a modal window not of the frame (a message box nobody handled).</summary>
     Protected Overridable Function Unexpected(w As Form) As Boolean
-        Return w.Controls.OfType(Of PWErrorMsg.ctrlErrorMsg).Any OrElse (w.Modal AndAlso Not TypeOf w Is PWPO.Wnd)
+        Return w.Controls.OfType(Of PWErrorMsg.ctrlErrorMsg).Any OrElse (w.Modal AndAlso Not TypeOf w Is PWPO.frmWindow)
     End Function
 
     ''' <summary>Runs before each start, on the emptied registry with the stand-in DTMs registered: what an installer writes.</summary>
