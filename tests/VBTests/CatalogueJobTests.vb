@@ -18,7 +18,9 @@ Public Class CatalogueJobTests
     <Fact>
     Public Sub ScanFindsTheRegisteredDtmsDeviceTypesWithTheirProtocols()
         Run(Sub()
-                Dim cat = Scan(), modem = cat("StandIn HART Modem"), pt = cat("StandIn Pressure Transmitter")
+                Dim cat = Scan()
+                Dim modem = cat("StandIn HART Modem")
+                Dim pt = cat("StandIn Pressure Transmitter")
                 Assert.Equal({"StandIn HART Modem", "StandIn Pressure Transmitter", "StandIn Temperature Transmitter"}, cat.Keys.OrderBy(Function(s) s))
                 Assert.Equal({"StandIn Devices", HART, "HART", "0"}, {modem.Vendor, modem.SupportedProtocols.Item(1).Id, modem.SupportedProtocols.Item(1).Name, CStr(modem.RequiredProtocols.Count)})
                 Assert.Equal({HART, "0"}, {pt.RequiredProtocols.Item(1).Id, CStr(pt.SupportedProtocols.Count)}) ' "required" only among the required
@@ -33,7 +35,8 @@ Public Class CatalogueJobTests
 
     <Fact>
     Public Sub FirstStartScansAndWritesTheCatalogueTheNextLoadsItEqualWithoutScanning()
-        Dim first As String() = Nothing, second As String() = Nothing
+        Dim first As String() = Nothing
+        Dim second As String() = Nothing
         IO.File.Delete(CatFile)
         Run(Sub() first = Data(k.Catalogue))
         Dim written = IO.File.GetLastWriteTimeUtc(CatFile)
@@ -49,7 +52,8 @@ Public Class CatalogueJobTests
 
     <Fact>
     Public Sub DtmClassThatFailsToCreateIsReportedAndSkipped()
-        Dim clsid = "CLSID\" & Guid.NewGuid.ToString("B").ToUpper, count = 0
+        Dim clsid = "CLSID\" & Guid.NewGuid.ToString("B").ToUpper
+        Dim count = 0
         Using k = Registry.ClassesRoot.CreateSubKey(clsid) ' registered under the DTM category, but no class behind its ProgId
             k.CreateSubKey("ProgID").SetValue("", "StandIn.BrokenDtm")
             k.CreateSubKey("Implemented Categories\{036D1490-387B-11D4-86E1-00E0987270B9}").Close()

@@ -33,7 +33,12 @@ Public Class CatalogueScanExternTests
 
     ''' <summary>The device object's GetCatalogueNodes; shown runs while the progress window is open (the receiver's form shown).</summary>
     Private Function Scan(external As Integer, Optional shown As Action(Of Form) = Nothing) As List(Of IPACTwareCatalogueNode)
-        Dim kernel As New PWFake, ui As New PWFake, wnd As New PWFake, sink As New PWFake, nodes As New List(Of IPACTwareCatalogueNode), unloaded As Boolean
+        Dim kernel As New PWFake
+        Dim ui As New PWFake
+        Dim wnd As New PWFake
+        Dim sink As New PWFake
+        Dim nodes As New List(Of IPACTwareCatalogueNode)
+        Dim unloaded As Boolean
         kernel.Calls("UserInterface") = Function(a) ui.Proxy
         kernel.Calls("get_Language") = Function(a) &H409
         kernel.Calls("Add") = Function(a) Log(String.Join("|", a.Skip(1)))
@@ -86,17 +91,23 @@ Public Class CatalogueScanExternTests
     ''' <summary>Each text as the scanner sends it: WM_COPYDATA, UTF-16 with its closing zero. The receiver hands each one on apart (BeginInvoke), so they are spaced.</summary>
     Private Shared Sub Send(frm As Form, ParamArray texts() As String)
         For Each t In texts
-            Dim s = Marshal.StringToHGlobalUni(t), cds = Marshal.AllocHGlobal(3 * IntPtr.Size)
-            Marshal.WriteIntPtr(cds, IntPtr.Zero) : Marshal.WriteInt32(cds, IntPtr.Size, (t.Length + 1) * 2) : Marshal.WriteIntPtr(cds, 2 * IntPtr.Size, s)
+            Dim s = Marshal.StringToHGlobalUni(t)
+            Dim cds = Marshal.AllocHGlobal(3 * IntPtr.Size)
+            Marshal.WriteIntPtr(cds, IntPtr.Zero)
+            Marshal.WriteInt32(cds, IntPtr.Size, (t.Length + 1) * 2)
+            Marshal.WriteIntPtr(cds, 2 * IntPtr.Size, s)
             GetType(PWDO_FDT12.frmProcessCommunication).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, New Object() {Message.Create(frm.Handle, &H4A, IntPtr.Zero, cds)})
-            Marshal.FreeHGlobal(s) : Marshal.FreeHGlobal(cds)
+            Marshal.FreeHGlobal(s)
+            Marshal.FreeHGlobal(cds)
             Threading.Thread.Sleep(150)
         Next
     End Sub
 
     <Fact>
     Public Sub ScannerMessagesGiveTheInProcessCatalogueAndADyingScannerRestartsAfterTheLastDoneProgId()
-        Dim inproc = Scan(0), blob = inproc.Select(Function(n) "CATNODE:" & CType(n, IPACTwarePersistentData).GetData()).ToArray, hwnd = ""
+        Dim inproc = Scan(0)
+        Dim blob = inproc.Select(Function(n) "CATNODE:" & CType(n, IPACTwarePersistentData).GetData()).ToArray
+        Dim hwnd = ""
         Assert.Equal(3, inproc.Count)
         Dim ext = Scan(1, Sub(frm)
                               hwnd = "-CATALOGSCAN=" & frm.Handle.ToInt32

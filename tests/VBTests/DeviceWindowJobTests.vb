@@ -45,7 +45,8 @@ Public Class DeviceWindowJobTests
     <Fact>
     Public Sub DeviceMenuFollowsTheDtmFunctionsNestedWithSeparatorsAndDisabledItems()
         Run(Sub()
-                Dim main = Items(Pt, PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN), more = Items(Pt, PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL)
+                Dim main = Items(Pt, PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN)
+                Dim more = Items(Pt, PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL)
                 Assert.Equal({"Offline &Parametrierung True", "Online &Parametrierung False"}, main.Select(Function(i) i.Caption & " " & i.Enabled))
                 Dim group = more.Single(Function(i) i.Caption = "Device functions")
                 Assert.Equal({"Reset to defaults True", "Values overview True", "- True", "Read device status False"},
@@ -57,7 +58,8 @@ Public Class DeviceWindowJobTests
 
     <Fact>
     Public Sub DetermineUiHostsTheDtmUiStartsItsApplicationOrOpensTheDocument()
-        Dim opener = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N")), opened = IO.Path.Combine(opener, "opened")
+        Dim opener = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N"))
+        Dim opened = IO.Path.Combine(opener, "opened")
         IO.Directory.CreateDirectory(opener)
         IO.File.WriteAllText(IO.Path.Combine(opener, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > " & opened & vbLf)
         Process.Start("chmod", "+x " & IO.Path.Combine(opener, "xdg-open")).WaitForExit()
@@ -102,7 +104,8 @@ Public Class DeviceWindowJobTests
                 Find(Of TextBox)(ui, "10").Text = "25"
                 Find(Of Button)(ui, "Apply").PerformClick()
                 Assert.True(F.PACTwareKernel.Project.Changed)
-                Dim act = CType(F.PACTwareKernel, IPACTwareAction), k = F.PACTwareKernel
+                Dim act = CType(F.PACTwareKernel, IPACTwareAction)
+                Dim k = F.PACTwareKernel
                 Assert.True(act.SaveProject(file))
                 Assert.True(act.OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
                 Pt = Enumerable.Range(1, k.Project.Collection.Count).Select(Function(i) k.Project.Collection.Item(i)).Single(Function(n) n.CatalogueObject.Name = "StandIn Pressure Transmitter")

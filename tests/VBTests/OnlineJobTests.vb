@@ -7,11 +7,14 @@ Imports Xunit
 <Collection("PWUtil4 globals")>
 Public Class OnlineJobTests
     Inherits ProgramHarness
-    Private modem, loop1, dev As IPACTwareProjectNode
+    Private modem As IPACTwareProjectNode
+    Private loop1 As IPACTwareProjectNode
+    Private dev As IPACTwareProjectNode
 
     ''' <summary>The modem at top level and the pressure transmitter below its loop, as the user adds them.</summary>
     Private Sub AddLoop()
-        modem = Add(Nothing, "Modem") : loop1 = modem.Childs.Item(1)
+        modem = Add(Nothing, "Modem")
+        loop1 = modem.Childs.Item(1)
         dev = Add(loop1, "Pressure")
     End Sub
 
@@ -76,7 +79,8 @@ Public Class OnlineJobTests
                 Dim menu = CType(modem, IPACTwareProjectNodeInt).GetMenu(PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL)
                 Dim scan = Enumerable.Range(1, menu.Count).Select(Function(i) menu.Item(i)).Single(Function(m) m.UiTypInfo = "##SCANLIST##")
                 Dim w = CType(CType(f, IPACTwareWindowCollection).Item(CType(f, IPACTwareUIKernel).ShowWindow(CType(modem, IPACTwareDescriptor), scan.UiTyp, scan.UiTypInfo)), Form)
-                Dim tv = All(w).OfType(Of TreeView).Single, lv = All(w).OfType(Of ListView).Single
+                Dim tv = All(w).OfType(Of TreeView).Single
+                Dim lv = All(w).OfType(Of ListView).Single
                 Assert.True(Until(Function() tv.Nodes.Count = 2))
                 Dim tags = tv.Nodes.Cast(Of TreeNode).Select(Function(t)
                                                                  tv.SelectedNode = t
@@ -90,7 +94,9 @@ Public Class OnlineJobTests
     Public Sub DeviceWithoutCommunicationParentStaysOfflineAndUploadAsksToConnect()
         Run(Sub()
                 AddLoop()
-                Dim file = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString & ".PW4"), x As New Xml.XmlDocument, devid = Id(dev)
+                Dim file = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString & ".PW4")
+                Dim x As New Xml.XmlDocument
+                Dim devid = Id(dev)
                 Assert.True(CType(f.PACTwareKernel, IPACTwareAction).SaveProject(file))
                 x.Load(file) ' the transmitter moved to top level by hand
                 CType(x.SelectSingleNode("//ProjectNode[@NodeId='" & devid & "']"), Xml.XmlElement).SetAttribute("ParentNode", x.SelectSingleNode("//ProjectNode[@NodeId='" & Id(modem) & "']/@ParentNode").Value)

@@ -6,8 +6,10 @@ Imports Xunit
 Public Class FakeDevice
     Inherits PWUtil4.clsPWBase
     Implements IPACTwareDevice, IPACTwareDevice2, IPACTwareDeviceInt
-    Public Shared FailScan As Boolean, Log As New List(Of String)
-    Private ReadOnly m_Sinks As New List(Of IPACTwareDeviceEvents), m_Sinks2 As New List(Of IPACTwareDeviceEvents2)
+    Public Shared FailScan As Boolean
+    Public Shared Log As New List(Of String)
+    Private ReadOnly m_Sinks As New List(Of IPACTwareDeviceEvents)
+    Private ReadOnly m_Sinks2 As New List(Of IPACTwareDeviceEvents2)
     Private m_Kernel As IPACTwareKernel
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_id As String
@@ -17,8 +19,11 @@ Public Class FakeDevice
     End Property
 
     Private Function Catalogue(id As String) As IPACTwareCatalogueNode
-        Dim c As New PWFake, none As New PWFake
-        For Each k In {"get_id", "GetData", "get_Name"} : c.Calls(k) = Function(a) id : Next
+        Dim c As New PWFake
+        Dim none As New PWFake
+        For Each k In {"get_id", "GetData", "get_Name"}
+            c.Calls(k) = Function(a) id
+        Next
         c.Calls("get_DeviceObject") = Function(a) Me
         c.Calls("get_RequiredProtocols") = Function(a) none.Proxy
         c.Calls("get_SupportedProtocols") = Function(a) none.Proxy
@@ -27,8 +32,11 @@ Public Class FakeDevice
 
     ''' <summary>A project node saved as its id; it registers with the database like a real device's node.</summary>
     Private Function Node(id As String, parent As IPACTwareProjectNode, cat As IPACTwareCatalogueNode) As Boolean
-        Dim n As New PWFake, none As New PWFake
-        For Each k In {"get_id", "GetData", "get_Caption"} : n.Calls(k) = Function(a) id : Next
+        Dim n As New PWFake
+        Dim none As New PWFake
+        For Each k In {"get_id", "GetData", "get_Caption"}
+            n.Calls(k) = Function(a) id
+        Next
         n.Calls("get_CatalogueObject") = Function(a) cat
         n.Calls("get_DeviceObject") = Function(a) Me
         n.Calls("get_ParentNode") = Function(a) m_Kernel
@@ -42,8 +50,12 @@ Public Class FakeDevice
 
     Public Function GetCatalogueNodes() As Boolean Implements IPACTwareDevice.GetCatalogueNodes
         Log.Add("scan " & IPACTwareDescriptor_id)
-        If FailScan Then FailScan = False : Return False
-        Dim col As New PWFake, cat = Catalogue("C" & IPACTwareDescriptor_id)
+        If FailScan Then
+            FailScan = False
+            Return False
+        End If
+        Dim col As New PWFake
+        Dim cat = Catalogue("C" & IPACTwareDescriptor_id)
         col.Calls("get_Count") = Function(a) 1
         col.Calls("Item") = Function(a) cat
         m_Sinks.ToList.ForEach(Sub(s) s.OnGetCatalogueNodes(CType(col.Proxy, IPACTwareCatalogueNodeCollection)))
@@ -146,8 +158,14 @@ Public Class PWBOTests
     Implements IDisposable
     Private Const REG As String = "Software\PACTware\PACTware 4.0\"
     Private ReadOnly Dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pwbo" & Guid.NewGuid.ToString("N"))).FullName & "/"
-    Private ReadOnly Ui As New PWFake, Wnd As New PWFake, Pending As New Queue(Of Action), Messages As New List(Of String), Errors As New List(Of String)
-    Private UiSink As IPACTwareUIKernelEvents3, Modal As Action(Of Control), Kernel As PWBO.clsPWBO
+    Private ReadOnly Ui As New PWFake
+    Private ReadOnly Wnd As New PWFake
+    Private ReadOnly Pending As New Queue(Of Action)
+    Private ReadOnly Messages As New List(Of String)
+    Private ReadOnly Errors As New List(Of String)
+    Private UiSink As IPACTwareUIKernelEvents3
+    Private Modal As Action(Of Control)
+    Private Kernel As PWBO.clsPWBO
 
     Public Sub New()
         PWUtil4.clsRegistry.SetRegValue(Registry.LocalMachine, REG, "", "PATH", Dir)
@@ -163,7 +181,8 @@ Public Class PWBOTests
         With Ui.Calls
             .Add("get_Language", Function(a) &H407)
             .Add("BeginInvoke", Function(a) As Object
-                                    Dim d = CType(a(0), System.[Delegate]), args = If(a.Length > 1, CType(a(1), Object()), Nothing)
+                                    Dim d = CType(a(0), System.[Delegate])
+                                    Dim args = If(a.Length > 1, CType(a(1), Object()), Nothing)
                                     Pending.Enqueue(Sub() d.DynamicInvoke(args))
                                     Return Threading.Tasks.Task.CompletedTask
                                 End Function)
@@ -179,7 +198,8 @@ Public Class PWBOTests
                                       Return True
                                   End Function)
             .Add("StartAsyncAction", Function(a) As Object ' runs the providers (the database's load) and reports the end
-                                         Dim col = CType(a(2), IPACTwareAsyncActionProviderCollection), ok = True
+                                         Dim col = CType(a(2), IPACTwareAsyncActionProviderCollection)
+                                         Dim ok = True
                                          For i = 1 To col.Count
                                              ok = ok AndAlso col.Item(i).StartAction(CStr(a(0)), CType(New PWFake().Proxy, IPACTwareAsyncActionEvents))
                                          Next
@@ -243,7 +263,8 @@ Public Class PWBOTests
 
     ''' <summary>A project sink recording its events; it allows every add and remove.</summary>
     Private Function ProjectEvents() As List(Of String)
-        Dim events As New List(Of String), sink As New PWFake
+        Dim events As New List(Of String)
+        Dim sink As New PWFake
         sink.Calls("get_id") = Function(a) "{PROJECTSINK}"
         sink.Calls("AddProjectNodeValid") = Function(a) True
         sink.Calls("RemoveProjectNodeValid") = Function(a) True
@@ -324,7 +345,10 @@ Public Class PWBOTests
     <Fact>
     Public Sub LogKeepsEntriesOnlyWhileASinkListensAndErrorsAlways()
         Assert.True(Start())
-        Dim log = CType(Kernel, IPACTwareLog), keys As New List(Of String), sink As New PWFake, src = CType(Kernel, IPACTwareDescriptor)
+        Dim log = CType(Kernel, IPACTwareLog)
+        Dim keys As New List(Of String)
+        Dim sink As New PWFake
+        Dim src = CType(Kernel, IPACTwareDescriptor)
         CType(Kernel, IPACTwareLog3).Add(src, Nothing, PACTwareEnumLogTyp.ID_LOG_WARNING, "unheard")
         Assert.Equal(0, log.LogCount)
         sink.Calls("get_id") = Function(a) "{LOGSINK}"
@@ -345,8 +369,10 @@ Public Class PWBOTests
     Public Sub DeviceNodesReportTheirRefidWhenAddedMovedAndRemoved()
         Assert.True(Start())
         Dim events = ProjectEvents()
-        Dim a = AddDevice("R1"), b = AddDevice("R2")
-        Dim ida = CType(a, IPACTwareDescriptor).id, idb = CType(b, IPACTwareDescriptor).id
+        Dim a = AddDevice("R1")
+        Dim b = AddDevice("R2")
+        Dim ida = CType(a, IPACTwareDescriptor).id
+        Dim idb = CType(b, IPACTwareDescriptor).id
         Assert.False(Project.MoveProjectNode(idb, ida)) ' a offers no protocol b needs
         Assert.True(Project.MoveProjectNode(idb, ""))
         Assert.False(Project.RemoveProjectNode("{UNKNOWN}", "R0"))
@@ -359,8 +385,12 @@ Public Class PWBOTests
     <Fact>
     Public Sub PlantNodesAddMoveAndRemoveKeepingTheSiblingOrder()
         Assert.True(Start())
-        Dim a = AddPlant(Nothing, Nothing, "A"), d = AddPlant(Nothing, a, "D"), b = AddPlant(a, Nothing, "B"), c = AddPlant(b, Nothing, "C")
-        Dim e = AddPlant(a, Nothing, "E"), refid = ""
+        Dim a = AddPlant(Nothing, Nothing, "A")
+        Dim d = AddPlant(Nothing, a, "D")
+        Dim b = AddPlant(a, Nothing, "B")
+        Dim c = AddPlant(b, Nothing, "C")
+        Dim e = AddPlant(a, Nothing, "E")
+        Dim refid = ""
         Assert.Same(e, b.Previous)
         Assert.Same(a, d.Previous)
         Assert.False(Plant.AddPlantNode(b, a, "X", Nothing, Nothing, refid)) ' previous must be a child of parent
@@ -378,8 +408,12 @@ Public Class PWBOTests
     <Fact>
     Public Sub PlantTreeAndDeviceLinkSurviveSaveOpenSaveOpenAndTheLinkGoesWithTheDevice()
         Assert.True(Start())
-        Dim file = Dir & "plant.PW4", device = AddDevice("R1"), id = CType(device, IPACTwareDescriptor).id
-        Dim a = AddPlant(Nothing, Nothing, "A"), b = AddPlant(a, Nothing, "B", device), c = AddPlant(b, Nothing, "C")
+        Dim file = Dir & "plant.PW4"
+        Dim device = AddDevice("R1")
+        Dim id = CType(device, IPACTwareDescriptor).id
+        Dim a = AddPlant(Nothing, Nothing, "A")
+        Dim b = AddPlant(a, Nothing, "B", device)
+        Dim c = AddPlant(b, Nothing, "C")
         AddPlant(a, b, "B2")
         For round = 1 To 2 ' the second save writes nodes whose links were loaded but never looked up
             Assert.True(CType(Kernel, IPACTwareAction).SaveProject(file))
@@ -397,7 +431,8 @@ Public Class PWBOTests
     <Fact>
     Public Sub SafeCopyIsASiblingFileThatKillSaveCopyDeletes()
         Assert.True(Start())
-        Dim act = CType(Kernel, IPACTwareAction), file = Dir & "s.PW4"
+        Dim act = CType(Kernel, IPACTwareAction)
+        Dim file = Dir & "s.PW4"
         Assert.True(act.SaveProject(file))
         Assert.True(act.SaveProject(file, True))
         Assert.True(IO.File.Exists(Dir & "~$s.PW4"))

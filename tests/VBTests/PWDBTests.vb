@@ -21,7 +21,9 @@ Public Class PWDBFake
     End Function
     Public Property TypeName As String Implements IRemotingTypeInfo.TypeName
     Public Overrides Function Invoke(msg As IMessage) As IMessage
-        Dim m = CType(msg, IMethodCallMessage), f As Func(Of Object(), Object) = Nothing, ret As Object = Nothing
+        Dim m = CType(msg, IMethodCallMessage)
+        Dim f As Func(Of Object(), Object) = Nothing
+        Dim ret As Object = Nothing
         Dim rt = CType(m.MethodBase, Reflection.MethodInfo).ReturnType
         If Calls.TryGetValue(m.MethodName, f) Then ret = f(m.Args)
         If rt Is GetType(Void) Then ret = Nothing Else If rt.IsValueType AndAlso Not rt.IsInstanceOfType(ret) Then ret = Activator.CreateInstance(rt)
@@ -34,7 +36,10 @@ Public Class PWDBTests
     Private ReadOnly Db As New PWDB.clsPWDB
     Private ReadOnly Kernel As New PWDBFake(GetType(IPACTwareKernel), GetType(IPACTwareKernel3), GetType(IPACTwareErrorHandler), GetType(IPACTwareLog),
                                             GetType(IPACTwareKernelInt), GetType(IPACTwareLoadAction), GetType(IPACTwareAction), GetType(IPACTwareDescriptor))
-    Private ReadOnly Created As New List(Of String), Messages As New List(Of String), Errors As New List(Of String), Events As New List(Of String)
+    Private ReadOnly Created As New List(Of String)
+    Private ReadOnly Messages As New List(Of String)
+    Private ReadOnly Errors As New List(Of String)
+    Private ReadOnly Events As New List(Of String)
     Private ProjectName As String = ""
 
     Public Sub New()
@@ -76,7 +81,8 @@ Public Class PWDBTests
         n.Calls("get_typ") = Function(a) If(device, PACTwareEnumObjectTyp.ID_PWPROJECTNODE, PACTwareEnumObjectTyp.ID_PLANTVIEWNODE)
         n.Calls("GetData") = Function(a) id & "/caption"
         n.Calls("get_ParentNode") = Function(a) If(parent, Kernel.Obj())
-        Dim dev As New PWDBFake(GetType(IPACTwareDevice), GetType(IPACTwareDescriptor)), cat As New PWDBFake(GetType(IPACTwareCatalogueNode))
+        Dim dev As New PWDBFake(GetType(IPACTwareDevice), GetType(IPACTwareDescriptor))
+        Dim cat As New PWDBFake(GetType(IPACTwareCatalogueNode))
         dev.Calls("get_id") = Function(a) "{DEV}"
         cat.Calls("get_DeviceObject") = Function(a) dev.Obj()
         n.Calls("get_CatalogueObject") = Function(a) cat.Obj()
@@ -84,7 +90,8 @@ Public Class PWDBTests
     End Function
 
     Private Function Open(file As String) As Boolean
-        Dim ended As Boolean? = Nothing, ev As New PWDBFake(GetType(IPACTwareAsyncActionEvents))
+        Dim ended As Boolean? = Nothing
+        Dim ev As New PWDBFake(GetType(IPACTwareAsyncActionEvents))
         ev.Calls("OnEndAction") = Function(a) As Object
                                       ended = CBool(a(1))
                                       Return Nothing
@@ -104,13 +111,16 @@ Public Class PWDBTests
 
     <Theory, InlineData(False), InlineData(True)>
     Public Sub SavedProjectOpensParentsFirst(childFirst As Boolean)
-        Dim root = Node("{R}", Nothing), child = Node("{C}", root), grandchild = Node("{G}", child)
+        Dim root = Node("{R}", Nothing)
+        Dim child = Node("{C}", root)
+        Dim grandchild = Node("{G}", child)
         Dim file = IO.Path.Combine(Dir, "plant.PW4")
         Assert.True(If(childFirst, Save(file, grandchild, child, root), Save(file, root, child, grandchild)))
         Assert.True(Open(file))
         Assert.Equal({"{R}/caption", "{C}/caption", "{G}/caption"}, Created)
         Assert.Equal({"save " & file, "new " & file, "load " & file}, Events)
-        Assert.Empty(Messages) : Assert.Empty(Errors)
+        Assert.Empty(Messages)
+        Assert.Empty(Errors)
     End Sub
 
     <Fact>
@@ -126,10 +136,12 @@ Public Class PWDBTests
     Public Sub SingleNodeIsAddedWithItsParentOrReplaced()
         ProjectName = IO.Path.Combine(Dir, "single.PW4")
         Assert.True(Save(ProjectName))
-        Dim parent = Node("{P}", Nothing, True), child = Node("{C}", parent, True)
+        Dim parent = Node("{P}", Nothing, True)
+        Dim child = Node("{C}", parent, True)
         Assert.True(CType(Db, IPACTwareDatabaseInt).SaveSingleProjectNode(CType(child, IPACTwareProjectNode)))
         Assert.True(CType(Db, IPACTwareDatabaseInt).SaveSingleProjectNode(CType(child, IPACTwareProjectNode)))
-        Dim doc As New Xml.XmlDocument : doc.Load(ProjectName)
+        Dim doc As New Xml.XmlDocument
+        doc.Load(ProjectName)
         Dim nodes = doc.SelectNodes("PACTwareProject/ProjectNodes/ProjectNode")
         Assert.Equal(2, nodes.Count)
         Assert.Equal({"{P}", "{KERNEL}", "{DEV}", "{C}", "{P}"}, {nodes(0).Attributes("NodeId").Value, nodes(0).Attributes("ParentNode").Value,
@@ -152,15 +164,19 @@ Public Class PWDBTests
 
     <Fact>
     Public Sub UnreadableOrForeignFilesAreReportedNotThrown()
-        Dim file = IO.Path.Combine(Dir, "bad.PW4"), access = IO.Path.Combine(Dir, "older.PW"), foreign = IO.Path.Combine(Dir, "foreign.PW4")
+        Dim file = IO.Path.Combine(Dir, "bad.PW4")
+        Dim access = IO.Path.Combine(Dir, "older.PW")
+        Dim foreign = IO.Path.Combine(Dir, "foreign.PW4")
         IO.File.WriteAllText(file, "no xml")
         IO.File.WriteAllText(access, "no database")
         IO.File.WriteAllText(foreign, "<PACTwareProject><PACTware CreatorId=""{OTHER}"" Version=""3""/><ProjectNodes/></PACTwareProject>")
         Assert.False(Open(file))
         Assert.False(Open(access))
         Assert.Equal(2, Messages.Count)
-        Assert.Contains(file, Messages(0)) : Assert.Contains(access, Messages(1))
+        Assert.Contains(file, Messages(0))
+        Assert.Contains(access, Messages(1))
         Assert.False(Open(foreign))
-        Assert.Empty(Events) : Assert.Empty(Errors)
+        Assert.Empty(Events)
+        Assert.Empty(Errors)
     End Sub
 End Class

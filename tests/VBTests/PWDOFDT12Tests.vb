@@ -6,14 +6,22 @@ Imports Xunit
 <Collection("PWUtil4 globals")>
 Public Class PWDOFDT12Tests
     Implements IDisposable
-    Private ReadOnly Kernel As New PWFake, Catalogue As New PWFake, Calls As New List(Of String), Cats As New List(Of IPACTwareCatalogueNode)
+    Private ReadOnly Kernel As New PWFake
+    Private ReadOnly Catalogue As New PWFake
+    Private ReadOnly Calls As New List(Of String)
+    Private ReadOnly Cats As New List(Of IPACTwareCatalogueNode)
     Private ReadOnly Nodes As New Dictionary(Of String, IPACTwareProjectNode)
     Private ReadOnly Pwdo As IPACTwareDeviceInt = New PWDO_FDT12.clsPWDO
-    Private Created As IPACTwareProjectNode, Terminated As Boolean
+    Private Created As IPACTwareProjectNode
+    Private Terminated As Boolean
 
     Public Sub New()
         PWUtil4.clsRegistry.SetRegValue(Registry.LocalMachine, "Software\PACTware\PACTware 4.0\", "", "PATH", AppDomain.CurrentDomain.BaseDirectory)
-        Dim ui As New PWFake, db As New PWFake, sink As New PWFake, project As New PWFake, collection As New PWFake
+        Dim ui As New PWFake
+        Dim db As New PWFake
+        Dim sink As New PWFake
+        Dim project As New PWFake
+        Dim collection As New PWFake
         With Kernel.Calls
             .Add("UserInterface", Function(a) ui.Proxy)
             .Add("Database", Function(a) db.Proxy)
@@ -145,7 +153,8 @@ Public Class PWDOFDT12Tests
 
     <Fact>
     Public Sub SynchronizerRunsWorkInOrderOnItsOwnThreadAndPassesErrorsBack()
-        Dim sync As New PWDO_FDT12.clsSynchronizer("test"), order As New List(Of Integer)
+        Dim sync As New PWDO_FDT12.clsSynchronizer("test")
+        Dim order As New List(Of Integer)
         sync.BeginInvoke(New Action(Of Integer)(AddressOf order.Add), 1)
         Dim ran = sync.Invoke(New Func(Of Integer, Threading.Thread)(Function(i)
                                                                        order.Add(i)

@@ -13,7 +13,8 @@ Public Class PWErrorMsgTests
 
     ''' <summary>Loads the add-in as the frame does; the kernel's error list answers ids "SOURCE-n".</summary>
     Public Sub New()
-        Dim kernel As New PWFake, ui As New PWFake
+        Dim kernel As New PWFake
+        Dim ui As New PWFake
         kernel.Calls("get_ErrorItem") = Function(a) ErrorOf(CStr(a(0)))
         kernel.Calls("Acknowledge") = Function(a)
                                           m_Acknowledged += 1
@@ -35,7 +36,8 @@ Public Class PWErrorMsgTests
     End Sub
 
     Private Shared Function ErrorOf(id As String) As Object
-        Dim err As New PWFake, src As New PWFake
+        Dim err As New PWFake
+        Dim src As New PWFake
         src.Calls("get_id") = Function(a) id.Split("-"c)(0)
         src.Calls("get_Name") = Function(a) "Device " & id.Split("-"c)(0)
         err.Calls("get_Source") = Function(a) src.Proxy

@@ -24,7 +24,8 @@ Public Class PWPOTests
 
     <Fact>
     Public Sub StartLogsInShowsTheMainWindowWithTheAddinsAndExitEnds()
-        Dim kernel As IPACTwareKernel = Nothing, main As Form = Nothing
+        Dim kernel As IPACTwareKernel = Nothing
+        Dim main As Form = Nothing
         Run(Sub()
                 main = f
                 kernel = CType(f, IPACTwareUIKernel).PACTwareKernel
@@ -40,7 +41,8 @@ Public Class PWPOTests
     <Fact>
     Public Sub ShowWindowOpensThePartsControlAndItemFindsTheWindowByIdInAnyCase()
         Run(Sub()
-                Dim ui = CType(f, IPACTwareUIKernel), col = CType(f, IPACTwareWindowCollection)
+                Dim ui = CType(f, IPACTwareUIKernel)
+                Dim col = CType(f, IPACTwareWindowCollection)
                 Dim addin = CType(f, IPACTwareAddinCollection).Item("{D9A8E21A-4043-49a9-86BC-2F14FBB2EA4D}")
                 Dim id = ui.ShowWindow(addin, PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
                 Dim w = col.Item(id.ToLower)
@@ -55,10 +57,14 @@ Public Class PWPOTests
 
     <Theory, InlineData(True), InlineData(False)>
     Public Sub StartAsyncActionRunsTheProvidersUntilOneFailsAndReportsTheEndOnce(secondOk As Boolean)
-        Dim log As New List(Of String), col As New PWFake, sink As New PWFake, providers As New List(Of Object)
+        Dim log As New List(Of String)
+        Dim col As New PWFake
+        Dim sink As New PWFake
+        Dim providers As New List(Of Object)
         Using f As New PWPO.frmMain
             For i = 1 To 3
-                Dim p As New PWFake, n = i
+                Dim p As New PWFake
+                Dim n = i
                 p.Calls("StartAction") = Function(a)
                                              log.Add("start " & n & " " & CStr(a(0)))
                                              CType(a(1), IPACTwareAsyncActionEvents).OnEndAction(CStr(a(0)), n <> 2 OrElse secondOk)
@@ -111,7 +117,8 @@ Public Class PWPOTests
     Public Sub LanguageMenuSwitchesTheMenusAndTheSaveQuestionToEnglishAndBack()
         Answers.Enqueue("No")
         Run(Sub()
-                Dim menus = f.MainMenuStrip.Items.Cast(Of ToolStripMenuItem), language = menus.Single(Function(m) m.Text = "&Sprache")
+                Dim menus = f.MainMenuStrip.Items.Cast(Of ToolStripMenuItem)
+                Dim language = menus.Single(Function(m) m.Text = "&Sprache")
                 Dim pick = Sub(name As String) language.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = name).PerformClick()
                 pick("English")
                 Assert.Equal({"&File", "&Language", 1033}, {menus.First.Text, language.Text, CObj(f.PACTwareKernel.Language)})
@@ -127,7 +134,8 @@ Public Class PWPOTests
     Public Sub ChannelsStartHiddenInTheProjectTreeAndTheDeviceMenuShowsAndHidesThem()
         Run(Sub()
                 If f.PACTwareKernel.Catalogue.Count < 3 Then Scan()
-                Dim dev = MyBase.Add(MyBase.Add(Nothing, "Modem"), "Temperature"), tree = All(f).OfType(Of TreeView).First(Function(t) t.Name <> "Plant")
+                Dim dev = MyBase.Add(MyBase.Add(Nothing, "Modem"), "Temperature")
+                Dim tree = All(f).OfType(Of TreeView).First(Function(t) t.Name <> "Plant")
                 Dim pick = Function() As String ' the device menu's show/hide channels item, as a click on it runs it
                                Dim m = CType(dev, IPACTwareProjectNodeInt).GetMenu(PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN)
                                Dim it = Enumerable.Range(1, m.Count).Select(Function(i) m.Item(i)).Single(Function(i) i.UiTypInfo.EndsWith("CHANNEL####"))
@@ -147,13 +155,18 @@ Public Class PWPOTests
     Public Sub PlantTreeFollowsThePlantEventsAndComesBackWithTheProject()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
         Run(Sub()
-                Dim k3 = CType(f.PACTwareKernel, IPACTwareKernel3), pl = k3.Plant, act = CType(f.PACTwareKernel, IPACTwareAction)
+                Dim k3 = CType(f.PACTwareKernel, IPACTwareKernel3)
+                Dim pl = k3.Plant
+                Dim act = CType(f.PACTwareKernel, IPACTwareAction)
                 Dim tree = CType(f.Controls.Find("Plant", True).Single, TreeView)
                 Dim node = Function(parent As IPACTwarePlantNode3, previous As IPACTwarePlantNode3, caption As String) As IPACTwarePlantNode3
                                Assert.True(pl.AddPlantNode(parent, previous, caption, Nothing, Nothing, ""))
                                Return pl.Collection.Item(pl.Collection.Count)
                            End Function
-                Dim a = node(Nothing, Nothing, "A"), b = node(a, Nothing, "B"), c = node(b, Nothing, "C"), d = node(Nothing, a, "D")
+                Dim a = node(Nothing, Nothing, "A")
+                Dim b = node(a, Nothing, "B")
+                Dim c = node(b, Nothing, "C")
+                Dim d = node(Nothing, a, "D")
                 Assert.True(CBool(pl.MovePlantNode(a, Nothing, d, "")))
                 Application.DoEvents()
                 Assert.Equal("Plant(A(D;B(C)))", Dump(tree.Nodes))
@@ -172,11 +185,14 @@ Public Class PWPOTests
 
     <Fact>
     Public Sub AChangedProjectGetsItsSafeCopyOnTheTimerAndSaveAndExitRemoveIt()
-        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N")), file = IO.Path.Combine(folder, "plant.PW4"), copy = IO.Path.Combine(folder, "~$plant.PW4")
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N"))
+        Dim file = IO.Path.Combine(folder, "plant.PW4")
+        Dim copy = IO.Path.Combine(folder, "~$plant.PW4")
         Dim tick = GetType(PWPO.frmMain).GetMethod("m_SafeCopyTimer_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         IO.Directory.CreateDirectory(folder)
         Run(Sub()
-                Dim pl = CType(f.PACTwareKernel, IPACTwareKernel3).Plant, act = CType(f.PACTwareKernel, IPACTwareAction)
+                Dim pl = CType(f.PACTwareKernel, IPACTwareKernel3).Plant
+                Dim act = CType(f.PACTwareKernel, IPACTwareAction)
                 Assert.True(act.SaveProject(file))
                 pl.AddPlantNode(Nothing, Nothing, "A", Nothing, Nothing, "")
                 tick.Invoke(f, {f, EventArgs.Empty})

@@ -23,7 +23,8 @@ Public Class PWFake
     End Property
 
     Public Overrides Function Invoke(msg As IMessage) As IMessage
-        Dim c = CType(msg, IMethodCallMessage), h As Func(Of Object(), Object) = Nothing
+        Dim c = CType(msg, IMethodCallMessage)
+        Dim h As Func(Of Object(), Object) = Nothing
         Dim rt = CType(c.MethodBase, Reflection.MethodInfo).ReturnType
         Dim r = If(Calls.TryGetValue(c.MethodName, h), h(c.Args), If(rt.IsValueType AndAlso rt IsNot GetType(Void), Activator.CreateInstance(rt), Nothing))
         Return New ReturnMessage(r, Nothing, 0, c.LogicalCallContext, c)
@@ -39,7 +40,8 @@ Public Class PWFake
     Public Shared Function ShowModal(a As Object(), script As Action(Of Control)) As Object
         Dim progid = CType(a(0), IPACTwareControlInformation).GetUserInterfaceProgId(a(1), a(2))
         Dim ctrl = CType(Activator.CreateInstance(a(0).GetType().Assembly.GetType(a(0).GetType().Namespace & "." & progid)), Control)
-        Dim wnd As New PWFake, failure As Exception = Nothing
+        Dim wnd As New PWFake
+        Dim failure As Exception = Nothing
         Using frm As New Form
             frm.Controls.Add(ctrl)
             wnd.Calls("Unload") = Function(x)
@@ -108,7 +110,8 @@ Public Class PWUATests
     Private Function Login(script As Action(Of PWUA.ctrlUserLogin), ByRef name As String) As PACTwareEnumUserRole
         Dim t = Reflection.Assembly.Load("PWUA").GetTypes().First(Function(x) GetType(IPACTwareUserAuthentication).IsAssignableFrom(x))
         Dim ua = CType(Activator.CreateInstance(t), IPACTwareUserAuthentication)
-        Dim kernel As New PWFake, ui As New PWFake
+        Dim kernel As New PWFake
+        Dim ui As New PWFake
         ui.Calls("ShowModalWindow") = Function(a) PWFake.ShowModal(a, Sub(c) script(CType(c, PWUA.ctrlUserLogin)))
         kernel.Calls("UserInterface") = Function(a) ui.Proxy
         Assert.True(ua.Initialise(kernel.Proxy))
@@ -127,9 +130,11 @@ Public Class PWUATests
     <Fact>
     Public Sub RightPasswordGivesEachOfferedRoleAndIsPreselectedNextTime()
         SetPasswords("obs", Nothing, "", "plan", "a-long-administrator-password")
-        Dim pw() As String = {"obs", Nothing, "", "plan", "a-long-administrator-password"}, name As String = ""
+        Dim pw() As String = {"obs", Nothing, "", "plan", "a-long-administrator-password"}
+        Dim name As String = ""
         For i = 0 To 4
-            Dim offered As Integer, ok As Boolean
+            Dim offered As Integer
+            Dim ok As Boolean
             Dim role = Login(Sub(c)
                                  offered = c.cmbUser.Items.Count
                                  ok = Enter(c, i, pw(i))
@@ -151,7 +156,8 @@ Public Class PWUATests
     <Fact>
     Public Sub WrongPasswordKeepsTheDialogAndCancelGivesNoRole()
         SetPasswords(Nothing, "op", Nothing, Nothing, "admin")
-        Dim stillOpen As Boolean, name As String = "x"
+        Dim stillOpen As Boolean
+        Dim name As String = "x"
         Dim role = Login(Sub(c)
                              Assert.True(Enter(c, 1, "admin"))
                              stillOpen = c.ParentForm.Visible

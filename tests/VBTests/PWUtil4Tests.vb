@@ -57,11 +57,14 @@ Public Class PWUtil4Tests
                 writer.Close()
             End Using
             Using reader As New Resources.PWDataReader(New IO.MemoryStream(ms.ToArray()), True)
-                Dim name As Object = Nothing, visible As Object = Nothing, missing As Object = Nothing
+                Dim name As Object = Nothing
+                Dim visible As Object = Nothing
+                Dim missing As Object = Nothing
                 Assert.True(reader.IsValid())
                 Assert.True(reader.GetValue("Name", name))
                 reader.GetValue("Visible", visible)
-                Dim created As Object = Nothing, icon As Object = Nothing
+                Dim created As Object = Nothing
+                Dim icon As Object = Nothing
                 reader.GetValue("Created", created)
                 reader.GetValue("Icon", icon)
                 Assert.Equal(New Date(2020, 5, 17, 8, 30, 0), created)
@@ -83,7 +86,8 @@ Public Class PWUtil4Tests
         clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, New clsPACTware().LocalMachineRegistryPath, "", "PATH", dir)
         Dim lang As New clsLanguage(New clsPACTware(), "TESTLNG", "")
         Assert.True(lang.SetLanguageLcid(&H409))
-        Dim ctrl As New UserControl(), lbl As New Label With {.Name = "lblName", .Text = "Bezeichnung"}
+        Dim ctrl As New UserControl()
+        Dim lbl As New Label With {.Name = "lblName", .Text = "Bezeichnung"}
         ctrl.Controls.Add(lbl)
         Dim helper As New clsControlLanguageHelper(lang, ctrl, Nothing)
         Assert.Equal("Name", lbl.Text)

@@ -9,10 +9,16 @@ Imports Xunit
 ''' </summary>
 Public MustInherit Class ProgramHarness
     Protected Const REG As String = "Software\PACTware\PACTware 4.0\"
-    Protected F As PWPO.frmMain, K As IPACTwareKernel, P As IPACTwareProject, Col As IPACTwareWindowCollection
+    Protected F As PWPO.frmMain
+    Protected K As IPACTwareKernel
+    Protected P As IPACTwareProject
+    Protected Col As IPACTwareWindowCollection
     ''' <summary>Answers to "save changes?" (button texts, then "Nein"); Seen: "login" and "changed" as they came;
     ''' Msgs: message boxes (answered Yes); Dialogs: the texts of windows Unexpected took (closed).</summary>
-    Protected ReadOnly Answers As New Queue(Of String), Seen As New List(Of String), Msgs As New List(Of String), Dialogs As New List(Of String)
+    Protected ReadOnly Answers As New Queue(Of String)
+    Protected ReadOnly Seen As New List(Of String)
+    Protected ReadOnly Msgs As New List(Of String)
+    Protected ReadOnly Dialogs As New List(Of String)
     ''' <summary>Whether the project is closed unsaved before exit (else exit asks to save, answered from Answers).</summary>
     Protected ExitUnsaved As Boolean = True
 
@@ -33,13 +39,17 @@ Public MustInherit Class ProgramHarness
     ''' <summary>Runs Main with a timer that answers the dialogs; script runs (after Prepare) once the main window shows, then
     ''' exit. Fails on the script's exception, and unless reportsExpected (the test checks them) on any message box or dialog.</summary>
     Protected Sub Run(script As Action, Optional reportsExpected As Boolean = False)
-        Registry.LocalMachine.DeleteSubKeyTree(REG, False) : F = Nothing
+        Registry.LocalMachine.DeleteSubKeyTree(REG, False)
+        F = Nothing
         Reflection.Assembly.LoadFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StandInDtms.exe")).GetType("StandInDtms.Installer").GetMethod("Register").Invoke(Nothing, Nothing)
         Install()
-        Dim failure As Exception = Nothing, ran As Boolean, tm As New Timer With {.Interval = 50}
+        Dim failure As Exception = Nothing
+        Dim ran As Boolean
+        Dim tm As New Timer With {.Interval = 50}
         AddHandler tm.Tick, Sub()
                                 For Each w In Application.OpenForms.Cast(Of Form).ToArray()
-                                    Dim login = w.Controls.OfType(Of PWUA.ctrlUserLogin).FirstOrDefault, changed = w.Controls.OfType(Of PWBO.ctrlChanged).FirstOrDefault
+                                    Dim login = w.Controls.OfType(Of PWUA.ctrlUserLogin).FirstOrDefault
+                                    Dim changed = w.Controls.OfType(Of PWBO.ctrlChanged).FirstOrDefault
                                     If login IsNot Nothing Then
                                         Seen.Add("login")
                                         PWUtil4.clsComboBox.SetComboItemData(login.cmbUser, 4, -1)
@@ -49,14 +59,20 @@ Public MustInherit Class ProgramHarness
                                         Dim a = If(Answers.Count > 0, Answers.Dequeue, "Nein")
                                         changed.Controls.OfType(Of FlowLayoutPanel).Single.Controls.OfType(Of Button).Single(Function(b) b.Text = a).PerformClick()
                                     ElseIf TypeOf w Is PWPO.frmMain AndAlso w.Visible AndAlso F Is Nothing Then
-                                        F = CType(w, PWPO.frmMain) : K = F.PACTwareKernel : P = K.Project : Col = F
+                                        F = CType(w, PWPO.frmMain)
+                                        K = F.PACTwareKernel
+                                        P = K.Project
+                                        Col = F
                                         AddHandler F.ShowMessageBoxAllowed, Sub(s, e)
-                                                                               Msgs.Add(e.Message) : e.Handled = True : e.MessageReturn = PACTwareEnumMessageReturn.ID_MSGRC_YES
+                                                                               Msgs.Add(e.Message)
+                                                                               e.Handled = True
+                                                                               e.MessageReturn = PACTwareEnumMessageReturn.ID_MSGRC_YES
                                                                            End Sub
                                         F.BeginInvoke(New MethodInvoker(Sub()
                                                                             Try
                                                                                 Prepare()
-                                                                                script() : ran = True
+                                                                                script()
+                                                                                ran = True
                                                                             Catch ex As Exception
                                                                                 failure = ex
                                                                             End Try
@@ -64,7 +80,8 @@ Public MustInherit Class ProgramHarness
                                                                             F.Close()
                                                                         End Sub))
                                     ElseIf w.Visible AndAlso Not TypeOf w Is PWPO.frmMain AndAlso Unexpected(w) Then
-                                        Dialogs.Add(Texts(w)) : w.Close()
+                                        Dialogs.Add(Texts(w))
+                                        w.Close()
                                     End If
                                 Next
                             End Sub
@@ -86,7 +103,8 @@ Public MustInherit Class ProgramHarness
     Protected Shared Function Until(cond As Func(Of Boolean), Optional seconds As Integer = 10) As Boolean
         Dim sw = Stopwatch.StartNew
         Do Until cond() OrElse sw.ElapsedMilliseconds > seconds * 1000
-            Application.DoEvents() : Threading.Thread.Sleep(10)
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
         Loop
         Return cond()
     End Function
@@ -113,7 +131,8 @@ Public MustInherit Class ProgramHarness
 
     ''' <summary>Adds the catalogue's device whose name holds name below parent (Nothing: top level) as the frame's Device/Add does; returns the new device node.</summary>
     Protected Function Add(parent As IPACTwareProjectNode, name As String) As IPACTwareProjectNode
-        Dim cat = CatalogueNodes().First(Function(c) c.Name.Contains(name)), before = Nodes().Select(AddressOf Id).ToList
+        Dim cat = CatalogueNodes().First(Function(c) c.Name.Contains(name))
+        Dim before = Nodes().Select(AddressOf Id).ToList
         Assert.True(P.AddProjectNode(If(parent Is Nothing, "", Id(parent)), "", Id(cat), PWUtil4.clsGuid.GetGuid))
         Return Nodes().Single(Function(n) Not before.Contains(Id(n)) AndAlso n.CatalogueObject Is cat)
     End Function
@@ -126,7 +145,9 @@ Public MustInherit Class ProgramHarness
     Protected Shared Iterator Function All(c As Control) As IEnumerable(Of Control)
         Yield c
         For Each x As Control In c.Controls
-            For Each y In All(x) : Yield y : Next
+            For Each y In All(x)
+                Yield y
+            Next
         Next
     End Function
 

@@ -30,16 +30,21 @@ Public Class ProjectJobTests
     <Fact>
     Public Sub DeviceAddedOnAModemWithTwoFittingChannelsGoesWhereTheUserChooses()
         Run(Sub()
-                Dim modem = Add(Nothing, "Modem"), loop1 = modem.Childs.Item(1) ' a second HART channel node, as a project holds it
+                ' a second HART channel node, as a project holds it
+                Dim modem = Add(Nothing, "Modem")
+                Dim loop1 = modem.Childs.Item(1)
                 Dim data = CType(loop1, IPACTwarePersistentData).GetData().Replace(Id(loop1), PWUtil4.clsGuid.GetGuid).Replace(">HART loop<", ">HART loop 2<")
                 Assert.True(CType(modem.CatalogueObject.DeviceObject, IPACTwareDeviceInt).CreateNodeFromBlob(CType(modem, IPACTwareDescriptor), data))
-                Dim asked = "", tm As New Timer With {.Interval = 50, .Enabled = True}
+                Dim asked = ""
+                Dim tm As New Timer With {.Interval = 50, .Enabled = True}
                 AddHandler tm.Tick, Sub()
                                         Dim sel = Application.OpenForms.Cast(Of Form).SelectMany(Function(w) w.Controls.OfType(Of PWDO_FDT12.ctrlChannelSelection)).FirstOrDefault
                                         If sel Is Nothing Then Return
                                         Dim lv = sel.Controls.OfType(Of ListView).Single
                                         asked = String.Join(";", lv.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
-                                        tm.Stop() : lv.Items(0).Selected = False : lv.Items(1).Selected = True
+                                        tm.Stop()
+                                        lv.Items(0).Selected = False
+                                        lv.Items(1).Selected = True
                                         sel.Controls.OfType(Of Button).Single(Function(b) b.Text = "&OK").PerformClick()
                                     End Sub
                 Add(modem, "Pressure")
@@ -52,7 +57,9 @@ Public Class ProjectJobTests
     <Fact>
     Public Sub CopyPastedOnTheModemGetsANewIdBelowItsChannel()
         Run(Sub()
-                Dim modem = Add(Nothing, "Modem"), dev = Add(modem, "Temperature"), loop1 = modem.Childs.Item(1)
+                Dim modem = Add(Nothing, "Modem")
+                Dim dev = Add(modem, "Temperature")
+                Dim loop1 = modem.Childs.Item(1)
                 Assert.True(CType(k.Clipboard, IPACTwareProjectInt).AddProjectNode(dev))
                 Assert.True(p.AddProjectNode(Id(modem), Id(k.SelectedClipboardNode), "", "R"))
                 Dim copy = loop1.Childs.Item(2)
@@ -65,7 +72,9 @@ Public Class ProjectJobTests
     <Fact>
     Public Sub TagMoveAndExchangeKeepTheDeviceBelowAChannel()
         Run(Sub()
-                Dim modem = Add(Nothing, "Modem"), modem2 = Add(Nothing, "Modem"), dev = Add(modem, "Temperature")
+                Dim modem = Add(Nothing, "Modem")
+                Dim modem2 = Add(Nothing, "Modem")
+                Dim dev = Add(modem, "Temperature")
                 Assert.True(CType(dev, IPACTwareProjectNode3).SetTagname("TT-101"))
                 Assert.True(p.MoveProjectNode(Id(dev), Id(modem2.Childs.Item(1))))
                 Assert.False(p.MoveProjectNode(Id(dev), "")) ' a HART device needs a HART channel
@@ -78,9 +87,12 @@ Public Class ProjectJobTests
 
     <Fact>
     Public Sub SavedProjectComesBackAfterARestartWithTagsAndTheDtmsData()
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4"), saved = "", upper = "name=""UpperRange"" value="""
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
+        Dim saved = ""
+        Dim upper = "name=""UpperRange"" value="""
         Run(Sub()
-                Dim modem = Add(Nothing, "Modem"), dev = Add(modem, "Temperature")
+                Dim modem = Add(Nothing, "Modem")
+                Dim dev = Add(modem, "Temperature")
                 Assert.True(CType(dev, IPACTwareProjectNode3).SetTagname("TT-101"))
                 Dim dtm = CType(dev.GetObjectPointer(), Jigfdt.Fdt100.IDtmParameter)
                 Assert.True(dtm.SetParameters("FDT", dtm.GetParameters("FDT").Replace(upper & "100""", upper & "250""")))
@@ -90,7 +102,8 @@ Public Class ProjectJobTests
             End Sub)
         Run(Sub()
                 Assert.True(CType(k, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
-                Dim modem = Nodes().Single(Function(n) n.Parents.Count = 0), dev = modem.Childs.Item(1).Childs.Item(1)
+                Dim modem = Nodes().Single(Function(n) n.Parents.Count = 0)
+                Dim dev = modem.Childs.Item(1).Childs.Item(1)
                 Assert.Equal(saved, Dump(modem))
                 Assert.Equal("TT-101", dev.Tagname)
                 Assert.Contains(upper & "250""", CType(dev.GetObjectPointer(), Jigfdt.Fdt100.IDtmParameter).GetParameters("FDT"))
