@@ -1094,10 +1094,10 @@ Public Class clsProject : Inherits clsPWBase
                     ExchangeProjectNode = False
                 End Try
             End If
-            ' A top-level node skips the protocol check entirely. Under a parent, the new
-            ' catalogue node must be a valid child of that parent.
-            If ExchangeProjectNode AndAlso exchangenode.Parents.Count > 0 Then ' Checken ob Tausch an neuer Stelle ok
-                parentexchangenode = exchangenode.Parents.Item(1)
+            ' The new catalogue node must be a valid child of the node's parent, or fit the top
+            ' level when the node has none.
+            If ExchangeProjectNode Then ' Checken ob Tausch an neuer Stelle ok
+                If exchangenode.Parents.Count > 0 Then parentexchangenode = exchangenode.Parents.Item(1)
                 ExchangeProjectNode = IsValidParent(catalognode, parentexchangenode)
             End If
             If ExchangeProjectNode Then

@@ -207,7 +207,7 @@ Partial Friend Class clsFdtDtm
     ' A channel node is replaced by its owning device node, the first parent, before the loaded
     ' check.
     If TypeOf checkparentnode Is clsProjectNodeChannel Then
-      If checkparentnode.Parents.Count > 0 Then checkparentnode = checkparentnode.Parents.Item(1)
+      If checkparentnode.Parents IsNot Nothing AndAlso checkparentnode.Parents.Count > 0 Then checkparentnode = checkparentnode.Parents.Item(1)
     End If
     '**
 
@@ -1664,7 +1664,7 @@ Partial Friend Class clsFdtDtm
     ' A channel node is not a device. It is skipped so the communication comes from the device
     ' that owns the channel.
     If TypeOf parentnode Is clsProjectNodeChannel Then
-      If parentnode.Parents.Count > 0 Then
+      If parentnode.Parents IsNot Nothing AndAlso parentnode.Parents.Count > 0 Then
         parentnode = parentnode.Parents.Item(1)
       Else
         parentnode = Nothing

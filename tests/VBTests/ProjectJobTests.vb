@@ -77,6 +77,17 @@ Public Class ProjectJobTests
     End Sub
 
     <Fact>
+    Public Sub RemovedModemTakesTheDevicesBelowItsChannelAlong()
+        Run(Sub()
+                Dim modem = Add(Nothing, "Modem")
+                Add(modem, "Pressure")
+                Add(modem, "Temperature")
+                Assert.True(p.RemoveProjectNode(Id(modem), "R"))
+                Assert.Empty(Nodes())
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub SavedProjectComesBackAfterARestartWithTagsAndTheDtmsData()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4"), saved = "", upper = "name=""UpperRange"" value="""
         Run(Sub()
