@@ -231,6 +231,9 @@ Public Class frmMain
         For Each textSetter As Action In m_TextSetters
             textSetter()
         Next
+        ' the trees and the catalogue list show texts of the frame too
+        RefreshLater()
+        RefreshCatalogue()
     End Sub
 #End Region
 
@@ -297,7 +300,7 @@ Public Class frmMain
         Dim caption As String
         Dim parentTreeNode As TreeNode
 
-        caption = InputBox("Caption", "Plant", If(linkedProjectNode Is Nothing, "", linkedProjectNode.Caption))
+        caption = InputBox(FrameText("CaptionPrompt", "Bezeichnung"), FrameText("PlantRoot", "Anlage"), If(linkedProjectNode Is Nothing, "", linkedProjectNode.Caption))
         parentTreeNode = If(m_PlantTree.SelectedNode, m_PlantTree.Nodes(0))
         If caption <> "" Then Plant.AddPlantNode(TryCast(parentTreeNode.Tag, IPACTwarePlantNode3), GetLastChildPlantNode(parentTreeNode), caption, Nothing, linkedProjectNode, "")
     End Sub
@@ -410,15 +413,15 @@ Public Class frmMain
         If m_AsyncActionRun IsNot Nothing Then Return
         project = m_Kernel.Project()
         projectNodes = project.Collection
-        Text = If(project.Name = "", "(new project)", project.Name) & If(project.Changed OrElse Plant.Changed, " *", "")
+        Text = If(project.Name = "", FrameText("UnnamedProject", "(neues Projekt)"), project.Name) & If(project.Changed OrElse Plant.Changed, " *", "")
         m_ProjectTree.BeginUpdate()
         m_ProjectTree.Nodes.Clear()
-        rootNode = m_ProjectTree.Nodes.Add(If(project.Name = "", "Project", IO.Path.GetFileName(project.Name)))
+        rootNode = m_ProjectTree.Nodes.Add(If(project.Name = "", FrameText("ProjectRoot", "Projekt"), IO.Path.GetFileName(project.Name)))
         For index = 1 To projectNodes.Count
             projectNode = projectNodes.Item(index)
             ' online state after the caption; the node tells its changes (OnOnlineState)
             onlineState = projectNode.OnlineState
-            treeNodeMap(GetDescriptorId(projectNode)) = New TreeNode(projectNode.Caption & If(onlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, " (online)", If(onlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE, " (connected)", ""))) With {.Tag = projectNode}
+            treeNodeMap(GetDescriptorId(projectNode)) = New TreeNode(projectNode.Caption & If(onlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, " " & FrameText("Online", "(online)"), If(onlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE, " " & FrameText("Connected", "(verbunden)"), ""))) With {.Tag = projectNode}
             projectNode.AddEventSink(Me)
         Next
         For index = 1 To projectNodes.Count
@@ -446,7 +449,7 @@ Public Class frmMain
         Next
         m_PlantTree.BeginUpdate()
         m_PlantTree.Nodes.Clear()
-        FillPlantTree(m_PlantTree.Nodes.Add("Plant").Nodes, Nothing, plantNodes)
+        FillPlantTree(m_PlantTree.Nodes.Add(FrameText("PlantRoot", "Anlage")).Nodes, Nothing, plantNodes)
         m_PlantTree.ExpandAll()
         m_PlantTree.EndUpdate()
     End Sub
@@ -475,7 +478,7 @@ Public Class frmMain
     End Sub
 
     ''' <summary>The catalogue view's protocols: the required ones, then the ones the device offers its children.</summary>
-    Private Shared Function GetProtocols(ByVal catalogueNode As IPACTwareCatalogueNode) As String
+    Private Function GetProtocols(ByVal catalogueNode As IPACTwareCatalogueNode) As String
         Dim protocolNames As New List(Of String)
         Dim index As Integer
 
@@ -483,7 +486,7 @@ Public Class frmMain
             protocolNames.Add(catalogueNode.RequiredProtocols.Item(index).Name)
         Next
         For index = 1 To catalogueNode.SupportedProtocols.Count
-            protocolNames.Add("offers " & catalogueNode.SupportedProtocols.Item(index).Name)
+            protocolNames.Add(clsStringUtil.FillString(FrameText("Offers", "bietet %s"), catalogueNode.SupportedProtocols.Item(index).Name))
         Next
         Return String.Join(", ", protocolNames)
     End Function
@@ -601,7 +604,7 @@ Public Class frmMain
     Private Sub TagCommand(ByVal projectNode As IPACTwareProjectNode)
         Dim tagname As String
 
-        tagname = InputBox("Tag", "Device", projectNode.Tagname)
+        tagname = InputBox(FrameText("TagPrompt", "Tag"), FrameText("ColumnDevice", "Gerät"), projectNode.Tagname)
         If tagname <> "" AndAlso TypeOf projectNode Is IPACTwareProjectNode3 Then CType(projectNode, IPACTwareProjectNode3).SetTagname(tagname)
     End Sub
 
@@ -623,7 +626,7 @@ Public Class frmMain
     Private Sub RenamePlantNodeCommand(ByVal plantNode As IPACTwarePlantNode3)
         Dim caption As String
 
-        caption = InputBox("Caption", "Plant", plantNode.Caption)
+        caption = InputBox(FrameText("CaptionPrompt", "Bezeichnung"), FrameText("PlantRoot", "Anlage"), plantNode.Caption)
         If caption <> "" Then
             plantNode.Caption = caption
             RefreshLater()
