@@ -129,12 +129,12 @@ Public Class frmMain
         AddHandler m_ProjectTree.AfterSelect, AddressOf m_ProjectTree_AfterSelect
         AddHandler m_ProjectTree.NodeMouseClick, AddressOf m_ProjectTree_NodeMouseClick
         m_ProjectTree.AllowDrop = True
-        AddHandler m_ProjectTree.ItemDrag, AddressOf m_ProjectTree_ItemDrag
-        AddHandler m_ProjectTree.DragOver, AddressOf m_ProjectTree_DragOver
+        AddHandler m_ProjectTree.ItemDrag, AddressOf Tree_ItemDrag
+        AddHandler m_ProjectTree.DragOver, AddressOf Tree_DragOver
         AddHandler m_ProjectTree.DragDrop, AddressOf m_ProjectTree_DragDrop
         AddHandler m_PlantTree.AfterSelect, AddressOf m_PlantTree_AfterSelect
-        AddHandler m_PlantTree.ItemDrag, AddressOf m_PlantTree_ItemDrag
-        AddHandler m_PlantTree.DragOver, AddressOf m_PlantTree_DragOver
+        AddHandler m_PlantTree.ItemDrag, AddressOf Tree_ItemDrag
+        AddHandler m_PlantTree.DragOver, AddressOf Tree_DragOver
         AddHandler m_PlantTree.DragDrop, AddressOf m_PlantTree_DragDrop
         AddHandler m_CatalogueList.SelectedIndexChanged, AddressOf m_CatalogueList_SelectedIndexChanged
     End Sub
@@ -671,11 +671,12 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub m_ProjectTree_ItemDrag(ByVal sender As Object, ByVal e As ItemDragEventArgs)
-        m_ProjectTree.DoDragDrop(e.Item, DragDropEffects.Move)
+    ''' <summary>A node of either tree is dragged to be moved.</summary>
+    Private Sub Tree_ItemDrag(ByVal sender As Object, ByVal e As ItemDragEventArgs)
+        CType(sender, TreeView).DoDragDrop(e.Item, DragDropEffects.Move)
     End Sub
 
-    Private Sub m_ProjectTree_DragOver(ByVal sender As Object, ByVal e As DragEventArgs)
+    Private Sub Tree_DragOver(ByVal sender As Object, ByVal e As DragEventArgs)
         e.Effect = DragDropEffects.Move
     End Sub
 
@@ -695,15 +696,7 @@ Public Class frmMain
         CType(m_Kernel, IPACTwareKernel3).SelectedPlantNode = TryCast(e.Node.Tag, IPACTwarePlantNode3)
     End Sub
 
-    Private Sub m_PlantTree_ItemDrag(ByVal sender As Object, ByVal e As ItemDragEventArgs)
-        m_PlantTree.DoDragDrop(e.Item, DragDropEffects.Move)
-    End Sub
-
-    Private Sub m_PlantTree_DragOver(ByVal sender As Object, ByVal e As DragEventArgs)
-        e.Effect = DragDropEffects.Move
-    End Sub
-
-    ''' <summary>A plant node dropped on a node becomes its last child; on "Plant": top level.</summary>
+    ''' <summary>A plant node dropped on a node becomes its last child; on the plant root: top level.</summary>
     Private Sub m_PlantTree_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs)
         Dim draggedNode As IPACTwarePlantNode3
         Dim targetTreeNode As TreeNode
