@@ -145,7 +145,7 @@ Public Class frmMain
         Dim helpMenu As ToolStripMenuItem
         Dim kernelLanguage As clsLanguage
         Dim languageIndex As Integer
-        Dim startProjectArgument As String
+        Dim startProject As String
 
         m_Action = CType(m_Kernel, IPACTwareAction)
         m_Kernel.Project.AddEventSink(Me)
@@ -180,15 +180,9 @@ Public Class frmMain
         RefreshTree()
         RefreshCatalogue()
         Raise(m_UIKernelSinks, Sub(sink) sink.OnInitialisedFinished())
-        startProjectArgument = Nothing
-        For Each argument As String In Environment.GetCommandLineArgs()
-            If argument.StartsWith("/PROJECT=", StringComparison.OrdinalIgnoreCase) Then
-                startProjectArgument = argument
-                Exit For
-            End If
-        Next
-        If startProjectArgument IsNot Nothing Then
-            AddHandler Shown, Sub() m_Action.OpenProject(startProjectArgument.Substring(9), PACTwareEnumSaveMode.ID_SAVE_NO)
+        startProject = GetArgumentValue("/PROJECT=", StringComparison.OrdinalIgnoreCase)
+        If startProject IsNot Nothing Then
+            AddHandler Shown, Sub() m_Action.OpenProject(startProject, PACTwareEnumSaveMode.ID_SAVE_NO)
         End If
     End Sub
 
@@ -851,7 +845,7 @@ Public Class frmMain
     End Function
 
     ''' <summary>Calls each sink (on a copy of the list, so that a sink may remove itself).</summary>
-    Private Shared Sub Raise(Of T)(ByVal sinks As List(Of T), ByVal callSink As Action(Of T))
+    Friend Shared Sub Raise(Of T)(ByVal sinks As List(Of T), ByVal callSink As Action(Of T))
         For Each sink As T In sinks.ToArray()
             callSink(sink)
         Next

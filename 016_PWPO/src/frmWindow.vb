@@ -67,9 +67,7 @@ Public Class frmWindow
     Protected Overrides Sub OnShown(ByVal e As EventArgs)
         MyBase.OnShown(e)
         Refresh()
-        For Each sink As IPACTwareWindowEvents In m_Sinks.ToArray()
-            sink.OnLoad(Me)
-        Next
+        frmMain.Raise(m_Sinks, Sub(sink) sink.OnLoad(Me))
     End Sub
 
     ''' <summary>The close box asks through Unload; progress windows count it as Cancel.</summary>
@@ -191,9 +189,7 @@ Public Class frmWindow
     Private Sub Finish()
         If m_Finished Then Return
         m_Finished = True
-        For Each sink As IPACTwareWindowEvents In m_Sinks.ToArray()
-            sink.OnUnload(Me)
-        Next
+        frmMain.Raise(m_Sinks, Sub(sink) sink.OnUnload(Me))
         m_Main.RemoveWindow(Me)
         Close()
     End Sub

@@ -54,10 +54,10 @@ Module modMain
         MessageBox.Show(e.Exception.ToString(), e.Exception.Message, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
-    ''' <summary>The rest of the program argument that starts with prefix; Nothing when there is none.</summary>
-    Private Function GetArgumentValue(ByVal prefix As String) As String
+    ''' <summary>The rest of the program argument that starts with prefix (compared as comparison says); Nothing when there is none.</summary>
+    Friend Function GetArgumentValue(ByVal prefix As String, Optional ByVal comparison As StringComparison = StringComparison.CurrentCulture) As String
         For Each argument As String In Environment.GetCommandLineArgs()
-            If argument.StartsWith(prefix) Then Return Mid(argument, Len(prefix) + 1)
+            If argument.StartsWith(prefix, comparison) Then Return Mid(argument, Len(prefix) + 1)
         Next
         Return Nothing
     End Function
