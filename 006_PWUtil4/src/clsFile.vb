@@ -13,11 +13,13 @@ Public Class clsFile
 
     ''' <summary>The file name without its folder.</summary>
     Public Shared Function StripPath(ByVal path As String) As String
+        If path Is Nothing Then Return ""
         Return Mid(path, path.LastIndexOfAny(m_Separators) + 2)
     End Function
 
     ''' <summary>The folder with its trailing separator, "" without one.</summary>
     Public Shared Function GetPath(ByVal path As String) As String
+        If path Is Nothing Then Return ""
         Return Left(path, path.LastIndexOfAny(m_Separators) + 1)
     End Function
 

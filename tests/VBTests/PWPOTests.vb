@@ -13,8 +13,17 @@ Public Class PWPOTests
         ExitUnsaved = False
     End Sub
 
-    ''' <summary>Windows of the frame stay; any other window is unexpected (noted, closed).</summary>
+    ''' <summary>The file name the save dialog is answered with (Nothing: the dialog is unexpected).</summary>
+    Private m_SaveAs As String
+
+    ''' <summary>Windows of the frame stay; the save dialog is answered with m_SaveAs; any other window is unexpected (noted, closed).</summary>
     Protected Overrides Function Unexpected(w As Form) As Boolean
+        If m_SaveAs IsNot Nothing AndAlso w.Text = "Save As" Then
+            w.Controls.OfType(Of ComboBox).Single(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = m_SaveAs
+            m_SaveAs = Nothing
+            w.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
+            Return False
+        End If
         Return Not TypeOf w Is PWPO.frmWindow OrElse MyBase.Unexpected(w)
     End Function
 
@@ -186,6 +195,29 @@ Public Class PWPOTests
         IO.File.Delete(file)
     End Sub
 
+    <Fact>
+    Public Sub SaveOnAnUnnamedProjectAsksForTheFileNameAndTheProjectComesBackFromIt()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N"))
+        Run(Sub()
+                If f.PACTwareKernel.Catalogue.Count < 3 Then Scan()
+                MyBase.Add(MyBase.Add(Nothing, "Modem"), "Pressure")
+                Application.DoEvents()
+                Dim tree = All(f).OfType(Of TreeView).First(Function(t) t.Name <> "Plant")
+                Dim saved = Dump(tree.Nodes(0).Nodes)
+                Dim fileMenu = f.MainMenuStrip.Items.Cast(Of ToolStripMenuItem).First
+                m_SaveAs = file
+                fileMenu.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "&Speichern").PerformClick()
+                Application.DoEvents()
+                Assert.Equal(file & ".PW4", f.Text)
+                Dim act = CType(f.PACTwareKernel, IPACTwareAction)
+                Assert.True(act.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
+                Assert.True(act.OpenProject(file & ".PW4", PACTwareEnumSaveMode.ID_SAVE_NO))
+                Application.DoEvents()
+                Assert.Equal(saved, Dump(tree.Nodes(0).Nodes))
+            End Sub)
+        Assert.Equal({"login"}, Seen)
+        IO.File.Delete(file & ".PW4")
+    End Sub
     <Fact>
     Public Sub AChangedProjectGetsItsSafeCopyOnTheTimerAndSaveAndExitRemoveIt()
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N"))
