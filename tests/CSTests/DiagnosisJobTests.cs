@@ -26,6 +26,11 @@ namespace CSTests
         private Form F; private IPACTwareKernel K; private IPACTwareProjectNode Modem, Pt, Tt;
         private readonly List<string> Dialogs = new List<string>();
 
+        /// <summary>Mono saves a changed registry key on a timer 3 s later. A timer busy just as the runner unloads the test domain makes
+        /// Mono's timer thread fail while it is aborted, and the runner's exit then waits on the unload for ever: the unload first waits
+        /// out the saves the program's last runs started.</summary>
+        static DiagnosisJobTests() => AppDomain.CurrentDomain.DomainUnload += (s, e) => System.Threading.Thread.Sleep(3500);
+
         private static IEnumerable<Control> All(Control c) => new[] { c }.Concat(c.Controls.Cast<Control>().SelectMany(All));
         private static Control Find(Control root, string name) => All(root).First(c => c.Name == name);
         private static void Click(Control root, string name) => ((Button)Find(root, name)).PerformClick();

@@ -28,6 +28,13 @@ Public MustInherit Class ProgramHarness
         Return w.Controls.OfType(Of PWErrorMsg.ctrlErrorMsg).Any OrElse (w.Modal AndAlso Not TypeOf w Is PWPO.frmWindow)
     End Function
 
+    ''' <summary>Mono saves a changed registry key on a timer 3 s later. A timer busy just as the runner unloads the test domain
+    ''' makes Mono's timer thread fail while it is aborted, and the runner's exit then waits on the unload for ever: the unload
+    ''' first waits out the saves the program's last runs started.</summary>
+    Shared Sub New()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Threading.Thread.Sleep(3500)
+    End Sub
+
     ''' <summary>Runs before each start, on the emptied registry with the stand-in DTMs registered: what an installer writes.</summary>
     Protected Overridable Sub Install()
     End Sub
