@@ -190,6 +190,10 @@ namespace PWDiagnosisScanManager
                         // is not refused.
                         if (!success)
                         {
+                            if (!mIsFinishedCompletely)
+                            {
+                                RestoreAfterError();
+                            }
                             mIsActive = false;
                         }
                     }
@@ -393,6 +397,16 @@ namespace PWDiagnosisScanManager
                                                string.Format(
                                                    "The diagnosis scan component for '{0}' does not implement System.ICloneable. Implementing this interface is recomended to improve performance (no redundant registry access and avoid reflection overhead) and to ensure a safely working scan component.",
                                                    ((IPACTwareProjectNode)deviceNode).Caption));
+                        scanComponent = mLoadedScanComponents[deviceNode] as IPACTwareDiagnosisKernel;
+                        if (scanComponent != null)
+                        {
+                            scanComponentIsInitialized = scanComponent.Initialize(deviceNode as IPACTwareProjectNode, mPWBO);
+                            if (scanComponentIsInitialized)
+                            {
+                                scanComponent.OnUpdateDeviceDiagnosisState -= OnDiagnosisUpdateOfScanComponent;
+                                scanComponent.OnUpdateDeviceDiagnosisState += OnDiagnosisUpdateOfScanComponent;
+                            }
+                        }
                     }
                 }
                 else
@@ -1236,6 +1250,7 @@ namespace PWDiagnosisScanManager
 
         private void InitializeAndStartResponseWaitTimer()
         {
+            ResetResponseWaitTimer();
             mResponseWaitTimer = new Timer();
             // The timer is single-shot, so each node gets exactly one timeout.
             mResponseWaitTimer.AutoReset = false;

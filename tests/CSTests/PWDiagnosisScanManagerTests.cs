@@ -113,5 +113,29 @@ namespace CSTests
             Assert.True((bool)Nodes["A"].Props["PrivateDialogsEnabled"]);
             Assert.False(Manager.IsActive);
         }
+
+        [Fact]
+        public void CyclicStartThatFindsNoScanComponentEnablesTheDialogsAgainAndDisconnects()
+        {
+            var node = Node("A", null, PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION);
+            Nodes["A"].Calls["GetDiagnosisKernel"] = a => null;
+            Assert.False(Manager.StartDiagnosisUpdate(ScanFake.Nodes(node), true, 200));
+            Assert.Equal(new[] { "A" }, Disconnected);
+            Assert.True((bool)Nodes["A"].Props["PrivateDialogsEnabled"]);
+            Assert.False(Manager.IsActive);
+        }
+
+        [Fact]
+        public void TimeoutOfACancelledScanDoesNotCutTheNextScanShort()
+        {
+            Assert.True(Manager.StartDiagnosisUpdate(ScanFake.Nodes(Node("A", null)), false, 0));
+            Assert.True(Manager.CancelDiagnosisUpdate());
+            Thread.Sleep(150);
+            Finished.Reset();
+            var secondStart = DateTime.Now;
+            Assert.True(Manager.StartDiagnosisUpdate(ScanFake.Nodes(Node("B", null)), false, 0));
+            Assert.True(Finished.WaitOne(5000));
+            Assert.True(DateTime.Now - secondStart >= TimeSpan.FromMilliseconds(250));   // B's own 300 ms timeout, not A's
+        }
     }
 }
