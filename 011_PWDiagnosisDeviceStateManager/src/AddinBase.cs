@@ -815,9 +815,9 @@ namespace PWDiagnosisDeviceStateManager
 
         void IPACTwareTransactionEvents.OnTransactionEnd(string invokeid, bool success)
         {
-            // Counts only while the window is open and the count is above zero. An end whose start
+            // Counts down whenever the count is above zero. An end whose start
             // was not counted is ignored, so the count cannot fall below zero.
-            if (this.GetDeviceStateManagerControl() != null && this.mTransactionCount > 0)
+            if (this.mTransactionCount > 0)
             {
                 this.mTransactionCount--;
                 // The grid rebuild that each node event skipped during the transaction is done
