@@ -25,7 +25,7 @@ namespace StandInDtms
         {
             if (communication == null) return false;
             comm = communication; connectId = X.NewId();
-            if (comm.ConnectRequest(this, connectId, X.Hart, X.HartRoot("<ConnectRequest fdt:tag=\"" + X.A(Tag) + "\"><ShortAddress shortAddress=\"" +
+            if (comm.ConnectRequest(this, connectId, X.Hart, X.HartRoot("<ConnectRequest fdt:tag=\"" + X.Escape(Tag) + "\"><ShortAddress shortAddress=\"" +
                 Address + "\"/></ConnectRequest>"))) return true;
             comm = null;
             return false;
@@ -166,7 +166,7 @@ namespace StandInDtms
             {
                 if (cancelled.Remove(invokeId)) return;
                 string xml = X.Root("DTMItemListSchema.xml", "<DtmItemList><DtmItem fdt:id=\"DeviceState\">" + (ok ? "<fdt:Variant><fdt:NumberData number=\"" +
-                    DiagnosisState(status) + "\"/></fdt:Variant>" : "<ItemError><fdt:CommunicationError communicationError=\"" + X.A(v) + "\"/></ItemError>") +
+                    DiagnosisState(status) + "\"/></fdt:Variant>" : "<ItemError><fdt:CommunicationError communicationError=\"" + X.Escape(v) + "\"/></ItemError>") +
                     "<TimeStamp fdt:time=\"" + DateTime.Now.ToString("s") + "\"/></DtmItem></DtmItemList>");
                 X.Post(() => ev.OnReadResponse(invokeId, xml));
             });

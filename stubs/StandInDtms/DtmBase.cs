@@ -25,7 +25,7 @@ namespace StandInDtms
     {
         public const string Hart = "036D1498-387B-11D4-86E1-00E0987270B9";
         public const string Fdt = "xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"";
-        public static string A(string s) => SecurityElement.Escape(s ?? "");
+        public static string Escape(string s) => SecurityElement.Escape(s ?? "");
         public static string Root(string schema, string body, string attrs = "") =>
             "<?xml version=\"1.0\"?><FDT xmlns=\"x-schema:" + schema + "\" " + Fdt + attrs + ">" + body + "</FDT>";
         public static string HartRoot(string body) => Root("FDTHARTCommunicationSchema.xml", body);
@@ -101,8 +101,8 @@ namespace StandInDtms
         }
         public ParamDef Def(string name) => Params.FirstOrDefault(p => p.Name == name);
         /// <summary>The fdt:DtmDeviceType element (DTMInformation, parameters).</summary>
-        public string Xml() => "<fdt:DtmDeviceType deviceTypeInformation=\"" + X.A(Info) + "\" classificationId=\"" + Classification + "\">" +
-            "<fdt:VersionInformation name=\"" + X.A(Name) + "\" vendor=\"" + DtmBase.Vendor + "\" version=\"" + Version + "\" date=\"" + Date + "\"/>" +
+        public string Xml() => "<fdt:DtmDeviceType deviceTypeInformation=\"" + X.Escape(Info) + "\" classificationId=\"" + Classification + "\">" +
+            "<fdt:VersionInformation name=\"" + X.Escape(Name) + "\" vendor=\"" + DtmBase.Vendor + "\" version=\"" + Version + "\" date=\"" + Date + "\"/>" +
             "<fdt:BusCategories><fdt:BusCategory busCategory=\"" + X.Hart + "\" busCategoryName=\"HART\">" +
             "<fdt:CommunicationTypeEntry communicationType=\"" + CommunicationType + "\"/></fdt:BusCategory></fdt:BusCategories></fdt:DtmDeviceType>";
     }
@@ -208,8 +208,8 @@ namespace StandInDtms
         {
             var d = Container as IFdtDialog;
             if (d == null) return def;
-            string r = d.UserDialog(SystemTag, X.Root("DTMUserMessageSchema.xml", "<FDTUserMessage title=\"" + X.A(DtmName) + "\" messageType=\"" + type +
-                "\" messageButtons=\"" + buttons + "\" messageDefault=\"" + def + "\"><TextLine fdt:string=\"" + X.A(text) + "\"/></FDTUserMessage>"));
+            string r = d.UserDialog(SystemTag, X.Root("DTMUserMessageSchema.xml", "<FDTUserMessage title=\"" + X.Escape(DtmName) + "\" messageType=\"" + type +
+                "\" messageButtons=\"" + buttons + "\" messageDefault=\"" + def + "\"><TextLine fdt:string=\"" + X.Escape(text) + "\"/></FDTUserMessage>"));
             return X.At(X.El(X.TryDoc(r), "FDTUserMessage"), "resultMessage") ?? def;
         }
 
@@ -267,7 +267,7 @@ namespace StandInDtms
             sb.Append("<Functions label=\"Device functions\" fdt:name=\"deviceFunctions\">").Append(Fn(10, "Reset to defaults", true))
                 .Append("<Function functionId=\"12\" label=\"Values overview\" hasGUI=\"1\" fdt:name=\"f12\"><Status enabled=\"1\"/></Function>");
             if (hart) sb.Append("<Function label=\"\"><Status separator=\"1\"/></Function>").Append(Fn(11, "Read device status", Online));
-            sb.Append("</Functions><Document label=\"Manual\" path=\"" + X.A(DocumentPath) + "\"><MimeType mime-type=\"text/html\"/></Document></Functions>");
+            sb.Append("</Functions><Document label=\"Manual\" path=\"" + X.Escape(DocumentPath) + "\"><MimeType mime-type=\"text/html\"/></Document></Functions>");
             return FunctionsXml(sb.ToString(), 1);
         }
         public static string FunctionsXml(string functions, int defaultId) => X.Root("DTMFunctionsSchema.xml", functions,
@@ -278,12 +278,12 @@ namespace StandInDtms
             "\"><Status enabled=\"" + (enabled ? 1 : 0) + "\"/></Function>";
 
         // ---- IDtmInformation(2), IDtmActiveXInformation
-        public string GetInformation() => X.Root("DTMInformationSchema.xml", "<DtmInfo><fdt:VersionInformation name=\"" + X.A(DtmName) + "\" vendor=\"" + Vendor +
+        public string GetInformation() => X.Root("DTMInformationSchema.xml", "<DtmInfo><fdt:VersionInformation name=\"" + X.Escape(DtmName) + "\" vendor=\"" + Vendor +
             "\" version=\"" + DtmVersion + "\" date=\"" + Type.Date + "\"/><FDTVersion major=\"1\" minor=\"2\" release=\"1\" build=\"0\"/><DtmDeviceTypes>" +
             Type.Xml() + "</DtmDeviceTypes></DtmInfo>");
         public string GetDeviceIdentificationInformation(string request, string protocolId) => Type.HartId == 0 || !X.IsHart(protocolId) ? "" :
             X.Root("DTMDeviceTypeIdentSchema.xml", "<DeviceTypeIdentification busCategory=\"" + X.Hart + "\" manufacturerId=\"0x60\" deviceType=\"0x" +
-            Type.HartId.ToString("X2") + "\" deviceTypeName=\"" + X.A(Type.Name) + "\"/>");
+            Type.HartId.ToString("X2") + "\" deviceTypeName=\"" + X.Escape(Type.Name) + "\"/>");
         public string GetActiveXProgId(string functionCall)
         {
             int f = X.FunctionId(functionCall, 1);
@@ -315,10 +315,10 @@ namespace StandInDtms
         // ---- IDtmParameter
         public string ParametersXml(string extra = "")
         {
-            var sb = new StringBuilder("<DtmDevice fdt:tag=\"" + X.A(Tag) + "\">");
+            var sb = new StringBuilder("<DtmDevice fdt:tag=\"" + X.Escape(Tag) + "\">");
             if (Type.HartId != 0) sb.Append("<BusInformation><SlaveAddress slaveAddress=\"" + Address + "\"/></BusInformation>");
             sb.Append("<Parameters>");
-            foreach (var p in Type.Params) sb.Append("<Parameter name=\"" + X.A(p.Name) + "\" value=\"" + X.A(Values[p.Name]) + "\"/>");
+            foreach (var p in Type.Params) sb.Append("<Parameter name=\"" + X.Escape(p.Name) + "\" value=\"" + X.Escape(Values[p.Name]) + "\"/>");
             sb.Append("</Parameters></DtmDevice>").Append(Type.Xml()).Append(extra);
             return X.Root("DTMParameterSchema.xml", sb.ToString(), " fdt:dataSetState=\"" + DataSetState + "\" fdt:storageState=\"" +
                 (Unsaved ? "transient" : "persistent") + "\"" + (DeviceDiffers ? " fdt:modifiedInDevice=\"1\"" : ""));

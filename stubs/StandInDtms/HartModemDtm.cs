@@ -69,12 +69,12 @@ namespace StandInDtms
             if (!Modem.Open || callback == null || !X.IsHart(protocolId)) return false;
             string a = X.At(X.El(X.TryDoc(request), "ShortAddress"), "shortAddress"), body;
             var dev = Modem.Devices.FirstOrDefault(d => d.Address.ToString() == a);
-            if (dev == null) body = "<ConnectResponse><fdt:CommunicationError communicationError=\"No device answers at address " + X.A(a) + "\"/></ConnectResponse>";
+            if (dev == null) body = "<ConnectResponse><fdt:CommunicationError communicationError=\"No device answers at address " + X.Escape(a) + "\"/></ConnectResponse>";
             else
             {
                 string r = X.NewId();
                 connections[r] = new Connection { Device = dev, Callback = callback };
-                body = "<ConnectResponse communicationReference=\"" + r + "\" fdt:tag=\"" + X.A(dev.Tag) + "\"/>";
+                body = "<ConnectResponse communicationReference=\"" + r + "\" fdt:tag=\"" + X.Escape(dev.Tag) + "\"/>";
             }
             X.Post(() => callback.OnConnectResponse(invokeId, X.HartRoot(body)));
             return true;
@@ -86,7 +86,7 @@ namespace StandInDtms
             if (!connections.TryGetValue(r, out c) || !int.TryParse(X.At(rq, "commandNumber"), out cmd)) return false;
             string data = c.Device.Execute(cmd, X.Unhex(X.At(X.El(rq, "CommunicationData"), "byteArray")), out error);
             string body = "<DataExchangeResponse commandNumber=\"" + cmd + "\" communicationReference=\"" + r + "\">" + (error != null
-                ? "<fdt:CommunicationError communicationError=\"" + X.A(error) + "\"/>"
+                ? "<fdt:CommunicationError communicationError=\"" + X.Escape(error) + "\"/>"
                 : "<Status deviceStatus=\"" + c.Device.Status + "\" communicationStatus=\"0\"/><CommunicationData byteArray=\"" + X.Hex(data) + "\"/>") +
                 "</DataExchangeResponse>";
             X.Post(() => c.Callback.OnTransactionResponse(invokeId, X.HartRoot(body)));
@@ -125,8 +125,8 @@ namespace StandInDtms
             var ev = Dtm.Container as IDtmEvents;
             if (ev == null) return false;
             string xml = "<?xml version=\"1.0\"?><TopologyScan xmlns=\"x-schema:DTMTopologyScanSchema.xml\" " + X.Fdt + " channelPath=\"" +
-                X.A(GetChannelPath()) + "\">" + string.Concat(Modem.Devices.OrderBy(d => d.Address).Select(d => "<Device fdt:tag=\"" + X.A(d.Tag) +
-                "\" busAddress=\"" + d.Address + "\" deviceTypeName=\"" + X.A(d.Type.Name) + "\" manufacturerId=\"0x60\" deviceTypeId=\"0x" +
+                X.Escape(GetChannelPath()) + "\">" + string.Concat(Modem.Devices.OrderBy(d => d.Address).Select(d => "<Device fdt:tag=\"" + X.Escape(d.Tag) +
+                "\" busAddress=\"" + d.Address + "\" deviceTypeName=\"" + X.Escape(d.Type.Name) + "\" manufacturerId=\"0x60\" deviceTypeId=\"0x" +
                 d.Type.HartId.ToString("X2") + "\" deviceStatus=\"0x" + d.Status.ToString("X2") + "\"/>")) + "</TopologyScan>";
             X.Post(() => ev.OnScanResponse(invokeId, xml));
             return true;
@@ -143,8 +143,8 @@ namespace StandInDtms
                 if (sa != null && addr != null) { sa.SetAttribute("slaveAddress", addr); ok = p.SetParameters("FDT", d.OuterXml); }
                 if (dtm != null) topo.ReleaseDtmForSystemTag(tag);
                 all &= ok;
-                sb.Append("<Device fdt:systemTag=\"" + X.A(tag) + "\" errorInfo=\"" + (ok ? "ok" : "failed") + "\"><BusAddressList><BusAddress fdt:busAddress=\"" +
-                    X.A(addr) + "\"/></BusAddressList></Device>");
+                sb.Append("<Device fdt:systemTag=\"" + X.Escape(tag) + "\" errorInfo=\"" + (ok ? "ok" : "failed") + "\"><BusAddressList><BusAddress fdt:busAddress=\"" +
+                    X.Escape(addr) + "\"/></BusAddressList></Device>");
             }
             return X.Root("DTMDeviceListSchema.xml", "<DeviceList errorInfo=\"" + (all ? "ok" : "failed") + "\">" + sb + "</DeviceList>");
         }
@@ -172,8 +172,8 @@ namespace StandInDtms
             error = "Command " + command + " not accepted (" + data + ")";
             return "";
         }
-        public string Xml() => "<SimulatedDevice type=\"" + X.A(Type.Name) + "\" address=\"" + Address + "\" tag=\"" + X.A(Tag) + "\">" +
-            string.Concat(Values.Select(kv => "<Parameter name=\"" + X.A(kv.Key) + "\" value=\"" + X.A(kv.Value) + "\"/>")) + "</SimulatedDevice>";
+        public string Xml() => "<SimulatedDevice type=\"" + X.Escape(Type.Name) + "\" address=\"" + Address + "\" tag=\"" + X.Escape(Tag) + "\">" +
+            string.Concat(Values.Select(kv => "<Parameter name=\"" + X.Escape(kv.Key) + "\" value=\"" + X.Escape(kv.Value) + "\"/>")) + "</SimulatedDevice>";
         public static SimDevice From(XmlElement e)
         {
             var d = new SimDevice(DeviceTypes.All.First(t => t.Name == X.At(e, "type")), int.Parse(X.At(e, "address")), X.At(e, "tag"));

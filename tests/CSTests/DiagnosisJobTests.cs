@@ -16,7 +16,7 @@ using S = PWID.PACTwareEnumProjectNodeDiagnosisState;
 
 namespace CSTests
 {
-    /// <summary>The diagnosis jobs (issues on 011 and 013) through the real program: its Main on a fresh registry, the administrator
+    /// <summary>The diagnosis add-ins (device state manager, state view) through the real program: its Main on a fresh registry, the administrator
     /// logged in, the stand-in DTMs in the project (modem MODEM-1 with PT-101 set to a failure and TT-201 on its loop), the add-ins'
     /// windows opened from the View menu, the scans through the kernel's diagnosis.</summary>
     public class DiagnosisJobTests

@@ -3,7 +3,7 @@ Imports Microsoft.Win32
 Imports PWID
 Imports Xunit
 
-''' <summary>The device catalogue job (issue 11) through the real frame, kernel, device object and stand-in DTMs.</summary>
+''' <summary>The device catalogue through the real frame, kernel, device object and stand-in DTMs.</summary>
 <Collection("PWUtil4 globals")>
 Public Class CatalogueJobTests
     Inherits ProgramHarness
@@ -54,9 +54,9 @@ Public Class CatalogueJobTests
     Public Sub DtmClassThatFailsToCreateIsReportedAndSkipped()
         Dim clsid = "CLSID\" & Guid.NewGuid.ToString("B").ToUpper
         Dim count = 0
-        Using k = Registry.ClassesRoot.CreateSubKey(clsid) ' registered under the DTM category, but no class behind its ProgId
-            k.CreateSubKey("ProgID").SetValue("", "StandIn.BrokenDtm")
-            k.CreateSubKey("Implemented Categories\{036D1490-387B-11D4-86E1-00E0987270B9}").Close()
+        Using key = Registry.ClassesRoot.CreateSubKey(clsid) ' registered under the DTM category, but no class behind its ProgId
+            key.CreateSubKey("ProgID").SetValue("", "StandIn.BrokenDtm")
+            key.CreateSubKey("Implemented Categories\{036D1490-387B-11D4-86E1-00E0987270B9}").Close()
         End Using
         Try
             Run(Sub() count = Scan().Count, True)

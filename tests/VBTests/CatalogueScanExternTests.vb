@@ -13,7 +13,7 @@ Imports Xunit
 Public Class CatalogueScanExternTests
     Implements IDisposable
     Private Const REG As String = "Software\PACTware\PACTware 4.0\"
-    Private Shared ReadOnly P() As String = {"StandIn.HartModemDtm", "StandIn.PressureTransmitterDtm", "StandIn.TemperatureTransmitterDtm"}
+    Private Shared ReadOnly ProgIds() As String = {"StandIn.HartModemDtm", "StandIn.PressureTransmitterDtm", "StandIn.TemperatureTransmitterDtm"}
     Private ReadOnly Scanner As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName, "PWPO.exe")
     Private ReadOnly OldPath As String = PWUtil4.clsRegistry.GetRegValue(Registry.LocalMachine, REG, "", "PATH", AppDomain.CurrentDomain.BaseDirectory)
     Private ReadOnly Logged As New List(Of String)
@@ -112,22 +112,22 @@ Public Class CatalogueScanExternTests
         Dim ext = Scan(1, Sub(frm)
                               hwnd = "-CATALOGSCAN=" & frm.Handle.ToInt32
                               Wait(Function() Started().Length = 1)
-                              Send(frm, "PROGRESSMAX:3", "PROGRESSSTATE:0|" & P(0), blob(0), "PROGIDDONE:" & P(0), "TRACE:ID_LOG_WARNING|note", "PROGRESSSTATE:1|" & P(1), blob(1))
+                              Send(frm, "PROGRESSMAX:3", "PROGRESSSTATE:0|" & ProgIds(0), blob(0), "PROGIDDONE:" & ProgIds(0), "TRACE:ID_LOG_WARNING|note", "PROGRESSSTATE:1|" & ProgIds(1), blob(1))
                               IO.File.WriteAllText(Scanner & ".die", "") ' dies within the second ProgId: its node is dropped
                               Wait(Function() Started().Length = 2)
-                              Send(frm, "PROGRESSMAX:2", "PROGRESSSTATE:0|" & P(1), blob(1), "PROGIDDONE:" & P(1), "PROGRESSSTATE:1|" & P(2), "ERROR:" & P(2) & ": failed",
-                                   blob(2), "PROGIDDONE:" & P(2), "SCANDONE")
+                              Send(frm, "PROGRESSMAX:2", "PROGRESSSTATE:0|" & ProgIds(1), blob(1), "PROGIDDONE:" & ProgIds(1), "PROGRESSSTATE:1|" & ProgIds(2), "ERROR:" & ProgIds(2) & ": failed",
+                                   blob(2), "PROGIDDONE:" & ProgIds(2), "SCANDONE")
                           End Sub)
-        Assert.Equal({hwnd, hwnd & " -LASTPROGID=" & P(0)}, Started())
+        Assert.Equal({hwnd, hwnd & " -LASTPROGID=" & ProgIds(0)}, Started())
         Assert.Equal(blob, ext.Select(Function(n) "CATNODE:" & CType(n, IPACTwarePersistentData).GetData()))
-        Assert.Equal({"ID_LOG_WARNING|note", P(2) & ": failed"}, Logged)
+        Assert.Equal({"ID_LOG_WARNING|note", ProgIds(2) & ": failed"}, Logged)
     End Sub
 
     <Fact>
     Public Sub ScannerDyingBeforeItsFirstProgIdEndsTheScanWithAWarning()
         Assert.Empty(Scan(1, Sub(frm)
                                  Wait(Function() Started().Length = 1)
-                                 Send(frm, "PROGRESSMAX:3", "PROGRESSSTATE:0|" & P(0))
+                                 Send(frm, "PROGRESSMAX:3", "PROGRESSSTATE:0|" & ProgIds(0))
                                  IO.File.WriteAllText(Scanner & ".die", "")
                              End Sub))
         Assert.Single(Started()) ' not started again

@@ -105,10 +105,9 @@ Public Class DeviceWindowJobTests
                 Find(Of Button)(ui, "Apply").PerformClick()
                 Assert.True(F.PACTwareKernel.Project.Changed)
                 Dim act = CType(F.PACTwareKernel, IPACTwareAction)
-                Dim k = F.PACTwareKernel
                 Assert.True(act.SaveProject(file))
                 Assert.True(act.OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
-                Pt = Enumerable.Range(1, k.Project.Collection.Count).Select(Function(i) k.Project.Collection.Item(i)).Single(Function(n) n.CatalogueObject.Name = "StandIn Pressure Transmitter")
+                Pt = Enumerable.Range(1, K.Project.Collection.Count).Select(Function(i) K.Project.Collection.Item(i)).Single(Function(n) n.CatalogueObject.Name = "StandIn Pressure Transmitter")
                 ui = DtmUi(F.ShowWindow(CType(Pt, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_EDIT, ""))
                 Assert.NotNull(Find(Of TextBox)(ui, "25"))
             End Sub)

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports PWID
 Imports Xunit
 
-''' <summary>Online jobs (issue 14) through the real frame, kernel, device object and the stand-in DTMs: HART modem, its loop, a pressure transmitter.</summary>
+''' <summary>Online operations through the real frame, kernel, device object and the stand-in DTMs: HART modem, its loop, a pressure transmitter.</summary>
 <Collection("PWUtil4 globals")>
 Public Class OnlineJobTests
     Inherits ProgramHarness
@@ -35,7 +35,7 @@ Public Class OnlineJobTests
     End Function
 
     Private Function Device() As Object
-        Return CObj(modem.GetObjectPointer()).Devices(0)
+        Return modem.GetObjectPointer().Devices(0)
     End Function
 
     <Fact>

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports PWID
 Imports Xunit
 
-''' <summary>Devices in the project (issue 12) through the real frame, kernel, device object and the stand-in DTMs.</summary>
+''' <summary>Devices in the project through the real frame, kernel, device object and the stand-in DTMs.</summary>
 <Collection("PWUtil4 globals")>
 Public Class ProjectJobTests
     Inherits ProgramHarness
