@@ -67,7 +67,7 @@ Partial Friend Class clsLoadProjectPW2
         Dim treelevel As Short
         Dim maxbytes As Integer
         Dim i As Integer
-        Dim logo As Short
+        Dim msgid As Short
         Dim sn As String
         Dim channelnr As Integer
         Dim idx As Integer
@@ -84,12 +84,12 @@ Partial Friend Class clsLoadProjectPW2
         Dim firstrow As Boolean
         Dim parentid As String
         Dim prgmsg As String
-        Dim hdl As Single
+        Dim progval As Single
         Dim rt As Boolean = False
         Dim br As System.IO.BinaryReader
         Dim lrow As DataRow
         Dim parname As String
-        Dim errcode As Short
+        Dim intvalue As Short
         Dim lngvalue As Integer
         Dim dblvalue As Double
         Dim bytvalue As Byte
@@ -104,7 +104,7 @@ Partial Friend Class clsLoadProjectPW2
         Dim dhh2 As OleDbDataAdapter
         Dim tmp As String
         Dim xml As New PWUtil4.clsXml
-        Dim h As IPACTwareCatalogueNodeCollection
+        Dim catalogue As IPACTwareCatalogueNodeCollection
         Dim data As IPACTwareDatabaseEvents
         Dim n As Collection = New Collection
         Dim cnode As IPACTwareCatalogueNode
@@ -115,8 +115,8 @@ Partial Friend Class clsLoadProjectPW2
 
         cid = New PWUtil4.clsCollection
 
-        hdl = 1
-        OnProgress(hdl, prgmsg)
+        progval = 1
+        OnProgress(progval, prgmsg)
 
         ' The file name goes straight into the connection string. The Jet 4.0 provider only loads
         ' in a 32-bit process.
@@ -130,8 +130,8 @@ Partial Friend Class clsLoadProjectPW2
 
         'Datenbank ?ffnen
         db.Open()
-        hdl = hdl + 1
-        OnProgress(hdl, prgmsg)
+        progval = progval + 1
+        OnProgress(progval, prgmsg)
 
         'Daten aus Datenbank ?bernehmen
         ds = New DataSet
@@ -143,16 +143,16 @@ Partial Friend Class clsLoadProjectPW2
         dhdata = ds.Tables("DATA")
         dhead = ds.Tables("PARAMETER")
         ' There is one progress step per parameter row, one for the step below and one per
-        ' callback. prepost spreads the remaining percent over them. With hdl 2, 48 rows and 1
+        ' callback. prepost spreads the remaining percent over them. With progval 2, 48 rows and 1
         ' callback, headc is 50 and prepost is 1.96, so the last callback ends at 100.
         headc = dhead.Rows.Count + 1 + PWDB.CallbackCol.Count
-        prepost = (100 - hdl) / headc
-        hdl = hdl + prepost
-        OnProgress(hdl, prgmsg)
+        prepost = (100 - progval) / headc
+        progval = progval + prepost
+        OnProgress(progval, prgmsg)
 
         ' rt starts as the NewProject result and is set True for every row turned into a node.
         rt = CType(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.ID_SAVE_NO)
-        h = PWBO.Catalogue
+        catalogue = PWBO.Catalogue
         firstrow = True
         For Each row In dhead.Rows
             ' Only the first row is checked for a readable DEVICENAME. A missing column or a null
@@ -163,20 +163,20 @@ Partial Friend Class clsLoadProjectPW2
                     descid = row.Item("DEVICENAME")
                 Catch
                     'Fehler bei Devicenamen
-                    logo = 701
-                    modMessage.ShowMessage(logo, PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, "")
+                    msgid = MSG_INV_PW24_FILE
+                    modMessage.ShowMessage(msgid, PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, "")
                     Exit For
                 End Try
             End If
-            hdl = hdl + prepost
-            OnProgress(hdl, prgmsg)
+            progval = progval + prepost
+            OnProgress(progval, prgmsg)
             ' Rows at TREELEVEL 1 or below create no node and get no cid entry.
             If row.Item("TREELEVEL") > 1 Then
                 found = False
                 ' The catalogue is indexed from 1. Vendor and type id are tried first, then the
                 ' device name, both case-insensitive. The first match wins.
-                For i = 1 To h.Count
-                    cnode = h.Item(i)
+                For i = 1 To catalogue.Count
+                    cnode = catalogue.Item(i)
                     devicename = UCase(row.Item("DEVICENAME"))
                     devicevendor = UCase(row.Item("DEVICEVENDOR"))
                     devicetypeid = UCase(row.Item("NAME"))
@@ -221,8 +221,8 @@ Partial Friend Class clsLoadProjectPW2
                                                 Next
                                                 m = New IO.MemoryStream(b)
                                                 br = New IO.BinaryReader(m)
-                                                errcode = br.ReadInt16
-                                                xmlw.AddResource(CNODE_PAR_DATA & lrow.Item("NAME"), errcode)
+                                                intvalue = br.ReadInt16
+                                                xmlw.AddResource(CNODE_PAR_DATA & lrow.Item("NAME"), intvalue)
                                                 m = Nothing
                                                 br = Nothing
 
@@ -425,8 +425,8 @@ Partial Friend Class clsLoadProjectPW2
                 ' next row.
                 If found = False Then
                     'Fehler in der Projekt-Datei
-                    logo = 705
-                    modMessage.ShowMessage(logo, PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, devicename)
+                    msgid = ERR_FILE_LOAD_DTM
+                    modMessage.ShowMessage(msgid, PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, devicename)
                 End If
             End If
         Next
@@ -436,8 +436,8 @@ Partial Friend Class clsLoadProjectPW2
 
         'Load Data from Callbacks 
         For i = 1 To PWDB.CallbackCol.Count
-            hdl = hdl + prepost
-            OnProgress(hdl, prgmsg)
+            progval = progval + prepost
+            OnProgress(progval, prgmsg)
             data = PWDB.CallbackCol.Item(i, Nothing)
             data.OnLoadData("")
         Next i

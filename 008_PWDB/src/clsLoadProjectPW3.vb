@@ -83,7 +83,7 @@ Friend Class clsLoadProjectPW3
       xml.Load(filename)
       result = True
     Catch ex As Exception
-      ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, filename & "|" & ex.Message)
+      ShowMessage(MSG_FILE_LOADERR, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, filename & "|" & ex.Message)
       result = False
     End Try
 
@@ -99,7 +99,7 @@ Friend Class clsLoadProjectPW3
                                   Nothing, _
                                   "")
       ' A file from another creator is rejected without a message, unlike a version mismatch.
-      result = CBool(tmpstr = CType(PWDB, IPACTwareDescriptor).id)
+      result = (tmpstr = CType(PWDB, IPACTwareDescriptor).id)
     End If
 
     ' ---------------------------------------
@@ -113,9 +113,9 @@ Friend Class clsLoadProjectPW3
                                   CPROJ_MAIN & "/" & CPROJ_VERSION, _
                                   Nothing, _
                                   "")
-      result = CBool(tmpstr = CPW3PROJECTVERSION)
+      result = (tmpstr = CPW3PROJECTVERSION)
       If Not result Then
-        ShowMessage(700, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
+        ShowMessage(MSG_INV_FILE_VERSION, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
       End If
     End If
 
@@ -129,7 +129,7 @@ Friend Class clsLoadProjectPW3
       ' listener, shared over what remains up to 100. Example: curstat 3 with 10 nodes and 2
       ' listeners gives 13 steps of 97/13, about 7.46 each.
       scnt = CLng(nodeelement.ChildNodes.Count + 1 + PWDB.CallbackCol.Count)
-      hsum = CSng((100 - curstat)) / scnt
+      hsum = (100 - curstat) / scnt
       curstat = curstat + hsum
       result = OnProgress(curstat, caption)
       If result Then
@@ -195,22 +195,22 @@ Friend Class clsLoadProjectPW3
                            ByVal failcol As clsCollection) As Boolean
     Dim pers As IPACTwarePersistentData
     Dim state As Boolean = True
-    Dim nodeid As Boolean
+    Dim ok As Boolean
     Dim nodetype As Long
-    Dim nodename, info1 As String, nodeelement As XmlElement
+    Dim nodeid, info1 As String, nodeelement As XmlElement
     Dim nodestr As String
     Dim parent As IPACTwareProjectNode
     Dim cnode As IPACTwarePlantNode3
     Dim descr As IPACTwareDeviceInt
 
     ' Eredmény
-    nodename = xml.GetInformation(CPROJ_NODEID, element, "")
+    nodeid = xml.GetInformation(CPROJ_NODEID, element, "")
     ' A node that is already loaded, for example as the parent of an earlier node, is skipped
     ' and counts as success.
-    nodeid = CBool(loadcol.Item(nodename, False))
+    ok = CBool(loadcol.Item(nodeid, False))
 
     ' Verhalten feststellen
-    If Not nodeid Then
+    If Not ok Then
       ' Szülelement laden
       info1 = xml.GetInformation(CPROJ_PARENTNODE, element, "")
       ' A node without a ParentNode value is neither created nor recorded.
@@ -219,8 +219,8 @@ Friend Class clsLoadProjectPW3
         state = CBool(Not failcol.Item(info1, False))
         If state Then
 
-          nodeid = CBool(loadcol.Item(info1, False))
-          If Not nodeid Then
+          ok = CBool(loadcol.Item(info1, False))
+          If Not ok Then
             nodeelement = xml.GetFirstElement(CPROJ_HEAD & "/" & _
                                             CPROJ_NODES & "/" & _
                                             CPROJ_NODE & _
@@ -240,15 +240,15 @@ Friend Class clsLoadProjectPW3
           nodetype = CLng(Val(xml.GetInformation(CPROJ_NODETYPE, element, "")))
           Select Case nodetype
             Case PACTwareEnumObjectTyp.ID_PLANTVIEWNODE
-              nodeid = True
+              ok = True
               If info1 <> "" Then
                 cnode = PWBO3.Plant.GetPlantNode(info1)
-                nodeid = Not (cnode Is Nothing)
+                ok = Not (cnode Is Nothing)
               End If
               info1 = xml.GetInformation(CPROJ_DATAELEMENT & "/" & _
                                          CPROJ_DATAATTRIBUTE, element, "")
               CType(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(info1)
-              loadcol.Add(CObj(True), nodename, Nothing, Nothing)
+              loadcol.Add(CObj(True), nodeid, Nothing, Nothing)
 
             Case PACTwareEnumObjectTyp.ID_PWPROJECTNODE
               nodestr = xml.GetInformation(CPROJ_NODEBASETYPE, element, "")
@@ -262,13 +262,13 @@ Friend Class clsLoadProjectPW3
               ' Handlung
               If Not descr Is Nothing Then
                 parent = Nothing
-                nodeid = True
+                ok = True
                 If info1 <> "" Then
                   parent = PWBO.Project.GetProjectNode(info1)
                   ' A device node whose parent is not in the project is not created.
-                  nodeid = Not (parent Is Nothing)
+                  ok = Not (parent Is Nothing)
                 End If
-                If nodeid Then
+                If ok Then
                   info1 = xml.GetInformation(CPROJ_DATAELEMENT & "/" & _
                                              CPROJ_DATAATTRIBUTE, element, "")
                   state = descr.CreateNodeFromBlob(parent, info1)
@@ -280,11 +280,11 @@ Friend Class clsLoadProjectPW3
                     End If
                     ' Uses the caption, or "<UNKNOWN>" when it is empty. The failcol entry makes
                     ' this node's children fail as well.
-                    ShowMessage(705, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, _
+                    ShowMessage(ERR_FILE_LOAD_DTM, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, _
                                 0, nodestr)
-                    failcol.Add(CObj(True), nodename, Nothing, Nothing)
+                    failcol.Add(CObj(True), nodeid, Nothing, Nothing)
                   Else
-                    loadcol.Add(CObj(True), nodename, Nothing, Nothing)
+                    loadcol.Add(CObj(True), nodeid, Nothing, Nothing)
                   End If
                 End If
               End If
@@ -293,7 +293,7 @@ Friend Class clsLoadProjectPW3
               Try
                 ' Other node types hand their data to the persistent object registered under the
                 ' same NodeId. The node is recorded as loaded even when no such object exists.
-                pers = CType(PWDB.PersistentCol.Item(nodename, Nothing), IPACTwarePersistentData)
+                pers = CType(PWDB.PersistentCol.Item(nodeid, Nothing), IPACTwarePersistentData)
               Catch
                 pers = Nothing
               End Try
@@ -302,11 +302,11 @@ Friend Class clsLoadProjectPW3
                                            CPROJ_DATAATTRIBUTE, element, "")
                 pers.SetData(info1)
               End If
-              loadcol.Add(CObj(True), nodename, Nothing, Nothing)
+              loadcol.Add(CObj(True), nodeid, Nothing, Nothing)
 
           End Select
         Else
-          failcol.Add(CObj(True), nodename, Nothing, Nothing)
+          failcol.Add(CObj(True), nodeid, Nothing, Nothing)
         End If
       End If
     End If

@@ -62,7 +62,7 @@ Public Class clsPWDB
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
-            Return "{6F92D6C2-94CF-4fd9-A51C-2C99219CE706}"
+            Return CCLASSID_PWDB
         End Get
     End Property
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
@@ -331,7 +331,7 @@ Public Class clsPWDB
                         ' lower roles. It applies only to names chosen in the dialog.
                         If PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_OPERATOR Then
                             If clsFile.FileExist(filename) Then
-                                ShowMessage(704, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
+                                ShowMessage(MSG_OVERWRITE_EXISTING_NOT_ALLOWED, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                                 SaveData = False
                             End If
                         End If
@@ -389,13 +389,13 @@ Public Class clsPWDB
                     SaveSingleProjectNode = clsFile.FileExist(file)
                 End If
                 If Not SaveSingleProjectNode Then
-                    ShowMessage(703, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
+                    ShowMessage(MSG_PROJECT_NOT_SAVED, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                 Else
                     'load project file
                     Try
                         pwDocXml.Load(file)
                     Catch x As Exception
-                        ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, file & "|" & x.Message)
+                        ShowMessage(MSG_FILE_LOADERR, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, file & "|" & x.Message)
                         SaveSingleProjectNode = False
                     End Try
                 End If
@@ -406,12 +406,12 @@ Public Class clsPWDB
 
                         ' Only files whose PACTware/Version header reads "3" take single-node
                         ' writes. A missing header gives "" and is rejected like any other value.
-                        SaveSingleProjectNode = (pwVersion = "3")
+                        SaveSingleProjectNode = (pwVersion = CPROJECTVERSION)
                     End If
 
                     'valide quanevel version
                     If Not SaveSingleProjectNode Then
-                        ShowMessage(700, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
+                        ShowMessage(MSG_INV_FILE_VERSION, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                     End If
                 End If
 
@@ -455,7 +455,7 @@ Public Class clsPWDB
                             End If
                         End If
                     Catch x As Exception
-                        ShowMessage(706, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, x.Message)
+                        ShowMessage(MSG_FILESAVE_ERR, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, x.Message)
                         SaveSingleProjectNode = False
                         Try
                             writer.Close()
@@ -514,7 +514,7 @@ Public Class clsPWDB
                         pwDocXml.Save(writer)
                         writer.Close()
                     Catch x As Exception
-                        ShowMessage(706, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, x.Message)
+                        ShowMessage(MSG_FILESAVE_ERR, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, x.Message)
                         SaveSingleProjectNode = False
                         Try
                             writer.Close()
@@ -579,7 +579,7 @@ Public Class clsPWDB
                     ' template.
                     If PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_OPERATOR Then
                         If clsFile.FileExist(filename) Then
-                            ShowMessage(704, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
+                            ShowMessage(MSG_OVERWRITE_EXISTING_NOT_ALLOWED, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                             SaveTemplate = False
                         End If
                     End If
@@ -636,7 +636,7 @@ Public Class clsPWDB
         Try
             result = m_LoadProject.LoadProject(m_Filename, events, refid)
         Catch ex As Exception
-            ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, m_Filename & "|" & ex.Message)
+            ShowMessage(MSG_FILE_LOADERR, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, m_Filename & "|" & ex.Message)
         End Try
         m_LoadProject = Nothing
         ' The caller is always told the load ended, whatever the result.

@@ -67,7 +67,7 @@ Friend Class clsSaveProject
 		Dim progmax As Long
 		Dim progstep As Single
 
-		Dim calllist As IPACTwareDatabaseEvents
+		Dim callback As IPACTwareDatabaseEvents
 
 		Dim success As Boolean
 
@@ -108,8 +108,7 @@ Friend Class clsSaveProject
 				project = xml.AddElement(xmlRoot, CPROJ_MAIN)
 				xml.AddAttribute(project, CPROJ_CREATORID, CType(m_PWDB, IPACTwareDescriptor).ID)
 				xml.AddAttribute(project, CPROJ_CREATORVERSION, CType(m_PWDB, IPACTwareDescriptor).Version)
-				' Same value as CPROJECTVERSION in modGlobalConsts.
-				xml.AddAttribute(project, CPROJ_VERSION, "3")
+				xml.AddAttribute(project, CPROJ_VERSION, CPROJECTVERSION)
 
 				'insert now node
 				project = xml.AddElement(xmlRoot, CPROJ_NODES)
@@ -203,11 +202,11 @@ Friend Class clsSaveProject
 			' Callbacks run in collection order from index 1 and do not advance the progress bar.
 			For index = 1 To m_PWDB.CallbackCol.Count
 
-				calllist = m_PWDB.CallbackCol.Item(index)
+				callback = m_PWDB.CallbackCol.Item(index)
 
 
 				'we only save the project here
-				calllist.OnSaveData(filename)
+				callback.OnSaveData(filename)
 
 			Next
 

@@ -52,29 +52,29 @@ Module modDebug
 	''' swallowed.
 	''' </summary>
 	Public Sub ShowExeption(ByVal exp As System.Exception)
-		Dim trobj As System.Diagnostics.StackFrame
-		Dim stackframe As System.Reflection.MethodBase
-		Dim hasPDB As Boolean
+		Dim frame As System.Diagnostics.StackFrame
+		Dim method As System.Reflection.MethodBase
+		Dim isPWBOSet As Boolean
 		Try
-			trobj = New System.Diagnostics.StackFrame((1))
-			hasPDB = True
-			stackframe = trobj.GetMethod
-			Call ShowData(1, Space(m_StackDepth) & "ERROR: " & exp.Message)
+			frame = New System.Diagnostics.StackFrame((1))
+			isPWBOSet = True
+			method = frame.GetMethod
+			Call ShowData(PROT_ERROR, Space(m_StackDepth) & "ERROR: " & exp.Message)
 			If Not (PWBOError Is Nothing) Then
 				Try
 					PWBOError.Add(m_DebugClass, "!!!!! Unhandled PACTware Exception !!!!" & vbNewLine & vbNewLine & _
-					"METHOD: " & stackframe.ReflectedType.Name & "->" & stackframe.Name & vbNewLine & _
+					"METHOD: " & method.ReflectedType.Name & "->" & method.Name & vbNewLine & _
 					"ERROR : " & exp.ToString())
 
 				Catch
-					hasPDB = False
+					isPWBOSet = False
 				End Try
 			Else
-				hasPDB = False
+				isPWBOSet = False
 			End If
-			If Not hasPDB Then
+			If Not isPWBOSet Then
 				MsgBox("!!!!! Unhandled PACTware Exception !!!!" & vbNewLine & vbNewLine & _
-				"METHOD: " & stackframe.ReflectedType.Name & "->" & stackframe.Name & vbNewLine & _
+				"METHOD: " & method.ReflectedType.Name & "->" & method.Name & vbNewLine & _
 				"ERROR : " & exp.ToString(), MsgBoxStyle.Information)
 			End If
 		Catch
@@ -136,13 +136,13 @@ Module modDebug
 	'
 	' Outputs  :
 	Public Sub TraceIn()
-		Dim trobj As System.Diagnostics.StackFrame
-		Dim stackframe As System.Reflection.MethodBase
+		Dim frame As System.Diagnostics.StackFrame
+		Dim method As System.Reflection.MethodBase
 		Try
 			' Frame 1 is the method that called TraceIn.
-			trobj = New System.Diagnostics.StackFrame((1))
-			stackframe = trobj.GetMethod
-			Call ShowData(PROT_TRACE, "+" & stackframe.ReflectedType.Name & "->" & stackframe.Name)
+			frame = New System.Diagnostics.StackFrame((1))
+			method = frame.GetMethod
+			Call ShowData(PROT_TRACE, "+" & method.ReflectedType.Name & "->" & method.Name)
 			m_StackDepth = m_StackDepth + 1
 		Catch
 		End Try
@@ -155,19 +155,19 @@ Module modDebug
 	'
 	' Outputs  :
 	Public Sub TraceOut(Optional ByVal debugtime As PWUtil4.clsTimeMeasure = Nothing)
-		Dim trobj As System.Diagnostics.StackFrame
-		Dim stackframe As System.Reflection.MethodBase
+		Dim frame As System.Diagnostics.StackFrame
+		Dim method As System.Reflection.MethodBase
 
 		Dim methodname As String
 
 		Try
-			trobj = New System.Diagnostics.StackFrame((1))
+			frame = New System.Diagnostics.StackFrame((1))
 			' Lowered before writing so the "-" line lines up with its "+" line. Clamped at 0 for
 			' unmatched TraceOut calls.
 			m_StackDepth = m_StackDepth - 1
 			If m_StackDepth < 0 Then m_StackDepth = 0
-			stackframe = trobj.GetMethod
-			methodname = stackframe.ReflectedType.Name & "->" & stackframe.Name
+			method = frame.GetMethod
+			methodname = method.ReflectedType.Name & "->" & method.Name
 			If Not (debugtime Is Nothing) Then
 				methodname = methodname & " (" & debugtime.ToString() & ")"
 			End If

@@ -243,7 +243,6 @@ Public Class clsCatalogueNodeCollection
         ' the file.
         xmlDoc.Save(xtw)
         xtw.Close()
-        '65792 Neu hinzugefügt
         If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Exit Sub ' the ACL calls exist on Windows only
         sid = New Security.Principal.SecurityIdentifier _
                 (Security.Principal.WellKnownSidType.BuiltinUsersSid, Nothing)
@@ -255,7 +254,6 @@ Public Class clsCatalogueNodeCollection
                           Security.AccessControl.FileSystemRights.FullControl, _
                           Security.AccessControl.AccessControlType.Allow))
         System.IO.File.SetAccessControl(PACTware.CommonAppSettingsPath & "PACTWARE.CAT", fseq)
-        'Bis hierher
     End Sub
 
     ''' <summary>

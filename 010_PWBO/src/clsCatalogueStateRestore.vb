@@ -155,7 +155,6 @@ Public Class clsCatalogueStateRestore
                 End If
             Next
             sw.Close()
-            '65792 Neu hinzugefügt
             If Environment.OSVersion.Platform = PlatformID.Win32NT Then ' the ACL calls exist on Windows only
             Dim sid As Security.Principal.SecurityIdentifier = _
                 New Security.Principal.SecurityIdentifier _
@@ -171,7 +170,6 @@ Public Class clsCatalogueStateRestore
             ' state file. Any error in this method is shown, not rethrown.
             System.IO.File.SetAccessControl(PACTware.CommonAppSettingsPath & CCAT_STATE_FILE, fseq)
             End If
-            'Bis hierher
 
             TraceOut()
         Catch ex As Exception

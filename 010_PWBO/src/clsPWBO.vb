@@ -179,7 +179,7 @@ Public Class clsPWBO
 
                 If ((PWBO.Project.Changed) Or (PWBO3.Plant.Changed)) And (mode = PACTwareEnumSaveMode.ID_SAVE_ASK) Then
                     m_AskChangeState = 0
-                    PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "######SAVEDIALOG#######")
+                    PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, PACTWareConstants.SAVEDIALOG)
                     Select Case m_AskChangeState
                         'Abbrechen
                         Case 0
@@ -271,7 +271,7 @@ Public Class clsPWBO
                 AddEventSink = m_CallbackCol.Add(sink, key.id)
                 If Not AddEventSink Then
 
-                    ShowData(1, "Eventsink already defined! (" & key.id & ")")
+                    ShowData(PROT_ERROR, "Eventsink already defined! (" & key.id & ")")
                 End If
             End If
             TraceOut()
@@ -699,9 +699,9 @@ Public Class clsPWBO
             Select Case typ
                 Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     Select Case typinfo
-                        Case "######SAVEDIALOG#######"
+                        Case PACTWareConstants.SAVEDIALOG
                             GetUserInterfaceProgId = "ctrlChanged"
-                        Case "######PROGRESSDIALOG#######"
+                        Case PACTWareConstants.PROGRESSDIALOG
                             GetUserInterfaceProgId = "ctrlProgress"
                     End Select
             End Select
@@ -778,7 +778,7 @@ Public Class clsPWBO
 
                     End If
                 Else
-                    ShowData(1, "Eventsink already defined! (" & key.id & ")")
+                    ShowData(PROT_ERROR, "Eventsink already defined! (" & key.id & ")")
                 End If
             End If
             TraceOut()
@@ -841,8 +841,7 @@ Public Class clsPWBO
 
     Public ReadOnly Property LogCount() As Integer Implements PWID.IPACTwareLog.LogCount
         Get
-            Dim intCount1 As Integer = m_LogCol.Count
-            Return intCount1
+            Return m_LogCol.Count
         End Get
     End Property
 
@@ -892,7 +891,7 @@ Public Class clsPWBO
                 AddEventSink3 = m_LogCallbackCol3.Add(sink, key.id)
                 If Not AddEventSink3 Then
 
-                    ShowData(1, "Eventsink already defined! (" & key.id & ")")
+                    ShowData(PROT_ERROR, "Eventsink already defined! (" & key.id & ")")
                 End If
             End If
             TraceOut()
@@ -945,7 +944,7 @@ Public Class clsPWBO
             IPACTwareKernel_AddEventSink = m_KernelCallbackCol.Add(sink, key.id)
             If Not IPACTwareKernel_AddEventSink Then
 
-                ShowData(1, "Eventsink already defined! (" & key.id & ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" & key.id & ")")
             End If
 
             TraceOut()
@@ -1147,7 +1146,7 @@ Public Class clsPWBO
             IPACTwareKernel3_AddEventSink3 = m_KernelCallbackCol3.Add(sink, key.id)
             If Not IPACTwareKernel3_AddEventSink3 Then
 
-                ShowData(1, "Eventsink already defined! (" & key.id & ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" & key.id & ")")
             End If
 
             TraceOut()
@@ -1484,7 +1483,7 @@ Public Class clsPWBO
             IPACTwareErrorHandler_AddEventSink = m_ErrorCallbackCol.Add(sink, key.id)
             If Not IPACTwareErrorHandler_AddEventSink Then
 
-                ShowData(1, "Eventsink already defined! (" & key.id & ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" & key.id & ")")
             End If
 
             TraceOut()

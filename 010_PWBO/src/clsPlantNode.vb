@@ -71,7 +71,7 @@ Public Class clsPlantNode
             Try
                 sink.OnChanged(Me, m_Changed)
             Catch ex As Exception
-                ShowData(1, "Error in callback IPACTwarePlantNodeEvents3->OnChange. Error: " & ex.Message)
+                ShowData(PROT_ERROR, "Error in callback IPACTwarePlantNodeEvents3->OnChange. Error: " & ex.Message)
             End Try
         Next i
         ' Only setting the flag marks the whole plant as changed. Clearing it here leaves the
@@ -180,7 +180,7 @@ Public Class clsPlantNode
                 ret = False
             End Try
             If ret = False Then
-                ShowData(1, "Eventsink already defined! (" + desc.ID + ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" + desc.ID + ")")
             End If
             TraceOut()
         Catch ex As Exception
@@ -534,7 +534,7 @@ Public Class clsPlantNode
             Using ms As New MemoryStream(Text.Encoding.UTF8.GetBytes(data))
                 Using reader As New PWDataReader(ms, True)
                     Dim datafield As String
-                    Dim datapel As String = ""
+                    Dim dataid As String = ""
                     datafield = ""
 
                     ' Missing fields fall back to the given defaults. An empty version is
@@ -552,12 +552,12 @@ Public Class clsPlantNode
                     Do While True
                         ' The default Nothing marks the end of the numbered list. A gap in the
                         ' numbering stops reading there.
-                        reader.GetValue(CNODE_DATAID & Trim(Str(i)), datapel, Nothing)
-                        If datapel Is Nothing Then
+                        reader.GetValue(CNODE_DATAID & Trim(Str(i)), dataid, Nothing)
+                        If dataid Is Nothing Then
                             Exit Do
                         End If
                         reader.GetValue(CNODE_DATA & Trim(Str(i)), datafield, "")
-                        m_PersDataCol.Add(New clsDataSet(datapel, datafield), datapel)
+                        m_PersDataCol.Add(New clsDataSet(dataid, datafield), dataid)
                         i = i + 1
                     Loop
                     'Deletes itself from PWDB

@@ -131,22 +131,22 @@ Public Class clsProject : Inherits clsPWBase
         Dim clipcol As clsCollection
         Dim i As Integer
         Dim node As IPACTwareProjectNode
-        Dim nodeid As String
+        Dim refid As String
 
 
         RemoveAllNodes = False
         clipcol = New clsCollection
         ' All nodes share one generated refid, so every removal notification from this call
         ' carries the same refid.
-        nodeid = clsGuid.GetGuid
+        refid = clsGuid.GetGuid
         ' The list is walked from last to first, so the removal helper receives the nodes in
         ' reverse collection order.
         For i = PWBO.Project.Collection.Count To 1 Step -1
             node = PWBO.Project.Collection.Item(i)
-            m_DelRefIdCol.Add(nodeid, CType(node, IPACTwareDescriptor).id)
+            m_DelRefIdCol.Add(refid, CType(node, IPACTwareDescriptor).id)
             clipcol.Add(node)
         Next
-        RemoveAllNodes = clsProjectRemoveNodeHelper.Start(clipcol, nodeid, False)
+        RemoveAllNodes = clsProjectRemoveNodeHelper.Start(clipcol, refid, False)
 
     End Function
 
@@ -533,7 +533,7 @@ Public Class clsProject : Inherits clsPWBase
 
             End Try
             If Not AddEventSink Then
-                ShowData(1, "Eventsink already defined! (" & sourceid.id & ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" & sourceid.id & ")")
             End If
             TraceOut()
         Catch e As Exception
@@ -571,14 +571,14 @@ Public Class clsProject : Inherits clsPWBase
         Dim callback As IPACTwareProjectEvents
         Dim callback3 As IPACTwareProjectEvents3
         Try
-            Dim catognod As IPACTwareCatalogueNode
+            Dim cataloguenode As IPACTwareCatalogueNode
             Dim catalognodeid As String
             Dim projecttreenode As IPACTwareProjectNode
             Dim projectnodeid As String
             Dim projectnode As IPACTwareProjectNode
             Dim projectparentnode As IPACTwareProjectNode
-            Dim projectnodeids As clsCollection
-            Dim projectnodes As clsCollection
+            Dim clipnodes As clsCollection
+            Dim copiedids As clsCollection
             Dim errid As Short
             Dim errtyp As PACTwareEnumMessageTypes
             Dim errcode As Long
@@ -587,7 +587,7 @@ Public Class clsProject : Inherits clsPWBase
             TraceIn()
             projecttreenode = Nothing
             projectparentnode = Nothing
-            catognod = Nothing
+            cataloguenode = Nothing
             projectnodeid = ""
             Dim requ As IPACTwareProtocolCollection = Nothing
             Dim supp As IPACTwareProtocolCollection = Nothing
@@ -607,7 +607,7 @@ Public Class clsProject : Inherits clsPWBase
                 ' A catalogue id takes precedence over a clipboard id when both are given.
                 If catalogueid <> "" Then          ' Catnode Vorgabe
                     Try
-                        catognod = PWBO.Catalogue.Item(catalogueid)
+                        cataloguenode = PWBO.Catalogue.Item(catalogueid)
                     Catch ex1 As Exception
                         AddProjectNode = False
                     End Try
@@ -626,7 +626,7 @@ Public Class clsProject : Inherits clsPWBase
                             If AddProjectNode Then i += 1
                             ' gefunden ?
                             If AddProjectNode Then
-                                AddProjectNode = IsValidParent(catognod, projectparentnode)
+                                AddProjectNode = IsValidParent(cataloguenode, projectparentnode)
                                 If AddProjectNode Then Exit Do
                             End If
                             ' aufsteigen 
@@ -646,15 +646,15 @@ Public Class clsProject : Inherits clsPWBase
                         Catch ex1 As Exception
                             AddProjectNode = False
                         End Try
-                        catognod = projecttreenode?.CatalogueObject
+                        cataloguenode = projecttreenode?.CatalogueObject
                         ' This is the same protocol rule as IsValidParent. It is applied once
                         ' to the given parent, without climbing to ancestors.
-                        If catognod Is Nothing Then
+                        If cataloguenode Is Nothing Then
                             AddProjectNode = False
                         ElseIf parentid = "" Then
-                            AddProjectNode = (catognod.RequiredProtocols.Count = 0)
+                            AddProjectNode = (cataloguenode.RequiredProtocols.Count = 0)
                         Else
-                            requ = catognod.RequiredProtocols
+                            requ = cataloguenode.RequiredProtocols
                             supp = projectparentnode.CatalogueObject.SupportedProtocols
                             AddProjectNode = False
                             For i = 1 To supp.Count
@@ -673,7 +673,7 @@ Public Class clsProject : Inherits clsPWBase
 
             If AddProjectNode Then
                 ' vorbereitende Callbacks für das project initiieren
-                catalognodeid = CType(catognod, IPACTwareDescriptor).id
+                catalognodeid = CType(cataloguenode, IPACTwareDescriptor).id
                 For i = 1 To m_CallbackCol.Count
                     callback = m_CallbackCol.Item(i)
                     If callback IsNot Nothing Then
@@ -707,7 +707,7 @@ Public Class clsProject : Inherits clsPWBase
                     ' projectparentnode may now be an ancestor of parentid rather than
                     ' parentid's own node. The pending entry and the AddProjectNodeValid calls
                     ' still use the original parentid.
-                    AddProjectNode = catognod.DeviceObject.CreateNode(projectparentnode, projecttreenode, catognod)
+                    AddProjectNode = cataloguenode.DeviceObject.CreateNode(projectparentnode, projecttreenode, cataloguenode)
                     If Not AddProjectNode Then
                         i = m_AddRefIdCol.Count
                         ' If creation fails, the newest pending entry whose first two parts
@@ -732,22 +732,22 @@ Public Class clsProject : Inherits clsPWBase
                 Else
 
                     ' Clipboardprojectnote nach meinem Entwurf in die Devicespezifische Projectnode umwandeln
-                    projectnodes = New clsCollection
+                    copiedids = New clsCollection
                     ' The top clipboard node goes first and AddToClipCol appends the
                     ' descendants. Every node therefore comes after its parent, so the lookup
-                    ' in projectnodes below always finds the parent's new copy.
-                    projectnodeids = New clsCollection
-                    projectnodeids.Add(projecttreenode) ' den übergeordneten projectnodeeinsetzen
-                    AddToClipCol(projectnodeids, projecttreenode) ' die Subnodes nach einsetzen
-                    For i = 1 To projectnodeids.Count
-                        projecttreenode = projectnodeids.Item(i)
+                    ' in copiedids below always finds the parent's new copy.
+                    clipnodes = New clsCollection
+                    clipnodes.Add(projecttreenode) ' den übergeordneten projectnodeeinsetzen
+                    AddToClipCol(clipnodes, projecttreenode) ' die Subnodes nach einsetzen
+                    For i = 1 To clipnodes.Count
+                        projecttreenode = clipnodes.Item(i)
                         If i = 1 Then ' das oberste parent knotemn umkopieren
                             projectnodeid = CType(projecttreenode.CatalogueObject.DeviceObject, IPACTwareDeviceInt).CreateNodeFromClipboardBlob(CType(projectparentnode, IPACTwareDescriptor), CType(projecttreenode, IPACTwarePersistentData).GetData)
                         Else ' die childs kopieren
-                            ' projectnodes maps a clipboard node id to the id of its new
+                            ' copiedids maps a clipboard node id to the id of its new
                             ' project copy. The child is created under the copy of its
                             ' clipboard parent.
-                            projectparentnode = PWBO.Project.GetProjectNode(projectnodes.Item(CType(projecttreenode.Parents.Item(1), IPACTwareDescriptor).id))
+                            projectparentnode = PWBO.Project.GetProjectNode(copiedids.Item(CType(projecttreenode.Parents.Item(1), IPACTwareDescriptor).id))
                             ' Children use IPACTwareDeviceInt2 when the device offers it. The
                             ' top node always goes through IPACTwareDeviceInt.
                             If TypeOf projecttreenode.CatalogueObject.DeviceObject Is IPACTwareDeviceInt2 Then
@@ -758,9 +758,9 @@ Public Class clsProject : Inherits clsPWBase
                         End If
                         ' An empty id means the copy was not created. The error is shown with
                         ' the catalogue name and copying stops. Copies made so far stay in
-                        ' projectnodes.
+                        ' copiedids.
                         If projectnodeid <> "" Then
-                            projectnodes.Add(projectnodeid, CType(projecttreenode, IPACTwareDescriptor).id)
+                            copiedids.Add(projectnodeid, CType(projecttreenode, IPACTwareDescriptor).id)
                         Else
                             errid = 201
                             errtyp = PACTwareEnumMessageTypes.ID_MSG_CRITICAL
@@ -772,8 +772,8 @@ Public Class clsProject : Inherits clsPWBase
                     Next
 
                     ' Prebuild all devices
-                    For i = 1 To projectnodes.Count
-                        projectnode = PWBO.Project.GetProjectNode(projectnodes.Item(i))
+                    For i = 1 To copiedids.Count
+                        projectnode = PWBO.Project.GetProjectNode(copiedids.Item(i))
                         If projectnode IsNot Nothing Then
                             AddProjectNode = projectnode.ForceLoad
                             If Not AddProjectNode Then Exit For
@@ -785,18 +785,18 @@ Public Class clsProject : Inherits clsPWBase
                         ' Removal runs in reverse creation order, so children are removed
                         ' before their parents. Each removal runs its own transaction and its
                         ' own change notification.
-                        For i = projectnodes.Count To 1 Step -1
-                            RemoveProjectNode(projectnodes.Item(i), refid)
+                        For i = copiedids.Count To 1 Step -1
+                            RemoveProjectNode(copiedids.Item(i), refid)
                         Next
                     End If
 
                 End If
             Else
                 Dim catalogname As String
-                If catognod Is Nothing Then
+                If cataloguenode Is Nothing Then
                     catalogname = "<UNKOWN>"
                 Else
-                    catalogname = catognod.Name
+                    catalogname = cataloguenode.Name
                 End If
                 errid = 201
                 errtyp = PACTwareEnumMessageTypes.ID_MSG_CRITICAL
@@ -1149,7 +1149,7 @@ Public Class clsProject : Inherits clsPWBase
                 sourceid = CType(sink, IPACTwareDescriptor)
                 AddEventSink3 = m_CallbackCol3.Add(sink, sourceid.id)
                 If Not AddEventSink3 Then
-                    ShowData(1, "Eventsink already defined! (" & sourceid.id & ")")
+                    ShowData(PROT_ERROR, "Eventsink already defined! (" & sourceid.id & ")")
                 End If
             End If
             TraceOut()
@@ -1208,12 +1208,12 @@ Public Class clsProject : Inherits clsPWBase
         Try
             TraceIn()
 
-            Dim nodename As String
+            Dim nodecatalogueid As String
             Dim found As Boolean
             Dim i As Integer
             Dim refid As String
             Dim projectid As String
-            Dim catalogueid As String
+            Dim entryparentid As String
             Dim catalogitem As String
             Dim item As String
             Dim parentitem As String
@@ -1222,10 +1222,10 @@ Public Class clsProject : Inherits clsPWBase
             parentitem = ""
             If parent IsNot Nothing Then parentitem = CType(parent, IPACTwareDescriptor).id
             If node IsNot Nothing And success Then
-                nodename = CType(node.CatalogueObject, IPACTwareDescriptor).id
+                nodecatalogueid = CType(node.CatalogueObject, IPACTwareDescriptor).id
                 projectid = CType(node, IPACTwareDescriptor).id
             Else
-                nodename = ""
+                nodecatalogueid = ""
                 projectid = ""
                 success = False
             End If
@@ -1234,26 +1234,26 @@ Public Class clsProject : Inherits clsPWBase
             ' This finds the pending add that produced the created node. An entry matches when
             ' its first part equals the reported parent's id, or, when that fails, the first
             ' parent of the reported parent. Its catalogue part must also equal the node's
-            ' catalogue id. A failed or missing node has an empty nodename and accepts any
+            ' catalogue id. A failed or missing node has an empty nodecatalogueid and accepts any
             ' catalogue part. A matched entry is removed, so each pending add is consumed
             ' once.
             For i = 1 To m_AddRefIdCol.Count
                 item = m_AddRefIdCol.Item(i)
-                catalogueid = clsStringUtil.NextString(item)
-                found = (parentitem = catalogueid)
+                entryparentid = clsStringUtil.NextString(item)
+                found = (parentitem = entryparentid)
                 If Not (parentitem = "") And Not found Then
                     parentnode = CType(Me, IPACTwareProject).GetProjectNode(parentitem)
                     If parentnode IsNot Nothing Then
                         If parentnode.Parents IsNot Nothing Then
                             If parentnode.Parents.Count > 0 Then
-                                found = (catalogueid = CType(parentnode.Parents.Item(1), IPACTwareDescriptor).id)
+                                found = (entryparentid = CType(parentnode.Parents.Item(1), IPACTwareDescriptor).id)
                             End If
                         End If
                     End If
                 End If
                 If found Then
                     catalogitem = clsStringUtil.NextString(item)
-                    If nodename = "" Or nodename = catalogitem Then
+                    If nodecatalogueid = "" Or nodecatalogueid = catalogitem Then
                         refid = clsStringUtil.NextString(item)
                         m_AddRefIdCol.Remove(i)
                         Exit For

@@ -84,13 +84,11 @@ Public Class clsProjectClipboard
             Call sink.OnAddProjectNode(refid, id)
         Next c1
 
-        'FT252
         For c1 = 1 To m_CallbackCol3.Count
             sink3 = m_CallbackCol3.Item(c1)
             Call sink3.OnAddProjectNode(refid, id, True)
         Next c1
 
-        'FT320
         For c1 = 1 To node.Childs.Count
             AddClipboardNode(node.Childs.Item(c1), pnode)
         Next c1
@@ -420,7 +418,6 @@ Public Class clsProjectClipboard
                     Call sink.OnRemoveProjectNode(clsGuid.GetGuid, CType(m_ProjectCollection.Item(c2), PWID.IPACTwareDescriptor).id)
                 Next c1
 
-                'FT252
                 For c1 = 1 To m_CallbackCol3.Count
                     sink3 = m_CallbackCol3.Item(c1)
                     Call sink3.OnRemoveProjectNode(clsGuid.GetGuid, CType(m_ProjectCollection.Item(c2), PWID.IPACTwareDescriptor).id, True)

@@ -220,7 +220,7 @@ Friend Class clsProjectConnectHelper
 		' stops it and marks the run cancelled.
 		If (m_Active) Then
 			
-            resp = modMessage.ShowMessage(204, CType(292, PACTwareEnumMessageTypes), 0, "")
+            resp = modMessage.ShowMessage(204, PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, 0, "")
 			If resp = PACTwareEnumMessageReturn.ID_MSGRC_YES Then erg = True
 			
 			
@@ -239,8 +239,6 @@ Friend Class clsProjectConnectHelper
 	
 	Private Function ConnectCallbackStart() As Boolean
         Dim erg As Boolean
-        Dim tag As Long
-        Dim state As String
 
 		erg = False
 		
@@ -253,9 +251,7 @@ Friend Class clsProjectConnectHelper
 			' and each started connect adds 1.
 			m_Progress.Max = (m_Col.Count + 2)
 			
-            tag = 1
-            state = ""
-            m_Progress.SetState(tag, state)
+            m_Progress.SetState(1, "")
 			
 			' Passing True starts the chain. Later steps come from OnConnect.
 			Call ConnectNextNode(True)

@@ -34,10 +34,10 @@ Friend Class clsProjectUploadHelper
     ''' </summary>
     Friend Shared Function Start(ByVal nodeid As String, ByVal childflag As Boolean, ByVal verbose As Boolean) As Boolean
         Start = False
-        Dim a As clsProjectUploadHelper = Nothing
+        Dim helper As clsProjectUploadHelper = Nothing
         'Create and start instance
-        a = New clsProjectUploadHelper(nodeid, childflag, verbose)
-        Return a.Upload()
+        helper = New clsProjectUploadHelper(nodeid, childflag, verbose)
+        Return helper.Upload()
     End Function
 
 #End Region
@@ -192,7 +192,6 @@ Friend Class clsProjectUploadHelper
 #Region "Callback start with first node"
 
     Private Function UploadCallbackStart() As Boolean
-        Dim a As Long
         Dim success As Boolean = False
         m_Active = True
         m_UploadNextNodeDlgt = AddressOf UploadNextNode
@@ -201,8 +200,7 @@ Friend Class clsProjectUploadHelper
             ' One extra step for the start and one for the end. With 3 queued nodes Max is 5,
             ' the bar starts at 1 and reaches 4 when the last node begins.
             m_Progress.Max = m_Col.Count + 2
-            a = 1
-            m_Progress.SetState(a, "")
+            m_Progress.SetState(1, "")
             Call UploadNextNode(True)
             success = True
         Else
