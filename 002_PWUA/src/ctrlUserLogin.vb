@@ -149,7 +149,7 @@ Public Class ctrlUserLogin
 
             Dim regstr As String
             Dim entryText As String
-            Dim value As String
+            Dim settingName As String
 
             regstr = CStr(clsRegistry.GetRegValue(Registry.CurrentUser, "Software\PACTware\PACTware 4.0\", "Settings", "ExtendedSettings", ""))
             ' The loop ends only once NextString has consumed regstr, so each pass must shorten
@@ -158,11 +158,11 @@ Public Class ctrlUserLogin
                 entryText = clsStringUtil.NextString(regstr, ";", "", False)
 
                 If entryText <> "" Then
-                    value = clsStringUtil.NextString(entryText, "=", "", True)
+                    settingName = clsStringUtil.NextString(entryText, "=", "", True)
 
                     ' Unknown keys are ignored, and Val yields 0 for text that is not numeric,
                     ' which leaves the flag cleared.
-                    Select Case value
+                    Select Case settingName
                         Case COEMSERVICE : clsCheckbox.SetCheckbox(chkOEMService, CShort(Val(entryText)))
                         Case CADMINISTRATOR : clsCheckbox.SetCheckbox(chkAdministrator, CShort(Val(entryText)))
                     End Select

@@ -23,7 +23,6 @@ Public Class clsAddin
     Private m_PACTware As clsPACTware
 
     Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-        Dim returnValue As Boolean
         Dim result As Boolean = False
 
         If disposing Then
@@ -53,8 +52,7 @@ Public Class clsAddin
             m_IgnoreSourceCol = Nothing
             m_FrmGuiThreadAction = Nothing
         End If
-        returnValue = result
-        Return returnValue
+        Return result
     End Function
 
     Private Delegate Sub ShowErrorMessageDelegate(ByVal id As String)
@@ -115,14 +113,14 @@ Public Class clsAddin
     End Property
     Public Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareControlInformation.GetUserInterfaceProgId
         Dim returnvalue As String = ""
-        Dim str1 As String
+        Dim marker As String
         Try
             TraceIn()
             Select Case typ
                 Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
-                    str1 = typinfo
-                    str1 = clsStringUtil.NextString(str1, "|")
-                    Select Case str1
+                    marker = typinfo
+                    marker = clsStringUtil.NextString(marker, "|")
+                    Select Case marker
                         ' This must be the same marker that ShowErrorMessage writes before the
                         ' "|". Any other prefix returns an empty ProgId.
                         Case "####ERRORMESSAGE####"

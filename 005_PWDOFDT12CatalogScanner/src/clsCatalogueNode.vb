@@ -418,16 +418,13 @@ Public Class clsCatalogueNode
 	''' </summary>
 	Public ReadOnly Property Group() As String Implements PWID.IPACTwareCatalogueNodeInfo.Group
 		Get
-			Dim str As String = ""
-			Return str
+			Return ""
 		End Get
 	End Property
 
 	Public ReadOnly Property Icon() As System.Drawing.Icon Implements PWID.IPACTwareCatalogueNodeInfo.Icon
 		Get
-			Dim ico As System.Drawing.Icon
-			ico = Me.m_Icon
-			Return ico
+			Return Me.m_Icon
 		End Get
 	End Property
 
@@ -537,7 +534,7 @@ Public Class clsCatalogueNode
 		Dim DatasetFormatData As PWID.IPACTwareDatasetFormat
 		Dim i As Integer
 		Dim identificationinformationdata As clsDeviceIdentification
-		Dim id As PWID.IPACTwareProtocol
+		Dim protocol As PWID.IPACTwareProtocol
 		Dim variantdata As PWID.IPACTwareDeviceVariant
 
 		GetData = ""
@@ -562,19 +559,19 @@ Public Class clsCatalogueNode
 					writer.AddData(CCAT_NAME, Me.m_Name)
 					writer.AddData(CCAT_UPLOADDOWNLOAD, Me.m_UploadDownloadFlag)
 					For i = 1 To Me.m_RequiredProtocols.Count
-						id = Me.m_RequiredProtocols.Item(i)
+						protocol = Me.m_RequiredProtocols.Item(i)
 						' A list entry's key is the constant with its 1-based index appended.
 						' Str(3) gives " 3", and Trim turns that into "3", so the keys are
 						' "RequiredProtocol3" and "RequiredProtocolName3". SetData rebuilds each
 						' list by counting up from 1 and stops at the first missing index. The
 						' numbering must therefore stay unbroken and keep this format.
-						writer.AddData(CCAT_REQPROTOCOL & Trim(Str(i)), id.Id)
-						writer.AddData(CCAT_REQPROTOCOLNAME & Trim(Str(i)), id.Name)
+						writer.AddData(CCAT_REQPROTOCOL & Trim(Str(i)), protocol.Id)
+						writer.AddData(CCAT_REQPROTOCOLNAME & Trim(Str(i)), protocol.Name)
 					Next
 					For i = 1 To Me.m_SupportedProtocols.Count
-						id = Me.m_SupportedProtocols.Item(i)
-						writer.AddData(CCAT_SUPPPROTOCOL & Trim(Str(i)), id.Id)
-						writer.AddData(CCAT_SUPPPROTOCOLNAME & Trim(Str(i)), id.Name)
+						protocol = Me.m_SupportedProtocols.Item(i)
+						writer.AddData(CCAT_SUPPPROTOCOL & Trim(Str(i)), protocol.Id)
+						writer.AddData(CCAT_SUPPPROTOCOLNAME & Trim(Str(i)), protocol.Name)
 					Next
 					For i = 1 To Me.m_Documents.Count
 						DocumentData = Me.m_Documents.Item(i)

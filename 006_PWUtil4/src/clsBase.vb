@@ -9,11 +9,7 @@ Public MustInherit Class clsBase
     End Sub
 
     Protected Overridable Overloads Function Dispose(ByVal disposing As Boolean) As Boolean
-        Dim ret As Boolean = False
-
-        ret = True
-
-        Return ret
+        Return True
     End Function
 
 #Region "IDisposable Support"

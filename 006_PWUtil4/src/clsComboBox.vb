@@ -9,13 +9,13 @@ Public Class clsComboBox
     End Sub
 
     Public Shared Function SetComboItemData(ByVal cmb As System.Windows.Forms.ComboBox, ByVal value As Long, Optional ByVal defindex As Long = 0, Optional ByVal setflag As Boolean = True) As Long
-        Dim chk As clsDataItem
+        Dim ItemData As clsDataItem
 
         ' Returned and selected when no Id matches; -1 clears the selection.
         SetComboItemData = defindex
         For c As Long = 0 To cmb.Items.Count - 1
-            chk = CType(cmb.Items(c), clsDataItem)
-            If chk.Id = value Then
+            ItemData = CType(cmb.Items(c), clsDataItem)
+            If ItemData.Id = value Then
                 SetComboItemData = c
                 Exit For
             End If
@@ -29,12 +29,12 @@ Public Class clsComboBox
     End Function
 
     Public Shared Function GetComboItemData(ByVal cmb As System.Windows.Forms.ComboBox) As Integer
-        Dim chk As clsDataItem
+        Dim ItemData As clsDataItem
 
 
         Try
-            chk = CType(cmb.SelectedItem, clsDataItem)
-            GetComboItemData = chk.Id
+            ItemData = CType(cmb.SelectedItem, clsDataItem)
+            GetComboItemData = ItemData.Id
         Catch ex As Exception
             GetComboItemData = -1
         End Try

@@ -36,7 +36,7 @@ Public Class clsLanguage : Inherits clsBase
             ByVal defname As String, _
             ByVal lcid As Integer)
 
-        Dim Count As Short
+        Dim DefaultLangIndex As Short
         Dim SortIndex As Short
         Dim LangExt As String
         Dim LangDesc As LANGUAGE_DESC
@@ -99,7 +99,7 @@ Public Class clsLanguage : Inherits clsBase
                     m_LangCol.Add(LangDesc, LangDesc.extension, Nothing, Nothing)
 
                     ' Test ob aktuelle Sprache gefunden wurde
-                    If LangDesc.extension = defext Then Count = SortIndex
+                    If LangDesc.extension = defext Then DefaultLangIndex = SortIndex
                 End If
 
                 File = Dir
@@ -107,7 +107,7 @@ Public Class clsLanguage : Inherits clsBase
         End If
 
         ' Test ob Sprache gefunden wurde
-        If Count = 0 Then
+        If DefaultLangIndex = 0 Then
             ' Standardsprache nachtragen
             SortIndex = SortIndex + 1
             LangDesc.name = defname

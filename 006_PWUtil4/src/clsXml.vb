@@ -263,8 +263,7 @@ Public Class clsXml
     ''' <returns>Attributwert</returns>
     ''' <remarks></remarks>
     Public Function GetInformation(ByVal Item As String, Optional ByVal rootnode As XmlElement = Nothing, Optional ByVal defval As String = "") As String
-        Dim userid As String
-        Dim itemstr As String
+        Dim attributeName As String
         Dim path As String
         Dim retval As String
 
@@ -275,8 +274,7 @@ Public Class clsXml
         If Microsoft.VisualBasic.Right(path, 1) = "/" Then
             path = Left(path, Len(path) - 1)
         End If
-        userid = clsFile.StripPath(Item)
-        itemstr = userid
+        attributeName = clsFile.StripPath(Item)
         Dim element As XmlElement
         element = Nothing
         ' Without a path, the attribute is read from rootnode or else from the document element.
@@ -300,7 +298,7 @@ Public Class clsXml
         End If
         ' A missing element gives defval.
         If element IsNot Nothing Then
-            retval = GetInformationByElement(element, itemstr, defval)
+            retval = GetInformationByElement(element, attributeName, defval)
         Else
             retval = defval
         End If
@@ -323,7 +321,7 @@ Public Class clsXml
             att = CType(element.Attributes.GetNamedItem(Item), XmlAttribute)
             If Not att Is Nothing Then
                 Try
-                    rval = CStr(att.Value)
+                    rval = att.Value
                 Catch
                 End Try
             End If
@@ -347,7 +345,7 @@ Public Class clsXml
         element = GetFirstElement(Path, rootnode)
         If Not element Is Nothing Then
             Try
-                rval = CStr(element.InnerText)
+                rval = element.InnerText
             Catch
             End Try
         End If
