@@ -437,7 +437,7 @@ Public Class clsCatalogueNode
 
             End Try
 
-            Dim central As PWID.IPACTwareCatalogueNodeEvents
+            Dim sink As PWID.IPACTwareCatalogueNodeEvents
             Dim ds As New clsDataSet(Descriptor.id, data)
             m_PersDataCol.Add(ds, Descriptor.id)
 
@@ -445,8 +445,8 @@ Public Class clsCatalogueNode
             ' inside OnChange. If a listener throws, the rest are skipped, m_Changed stays unset
             ' and the result is False.
             For i As Long = 1 To m_CallbackCol.Count
-                central = m_CallbackCol.Item(i)
-                central.OnChange(Me)
+                sink = m_CallbackCol.Item(i)
+                sink.OnChange(Me)
             Next i
             m_Changed = True
 
@@ -570,7 +570,7 @@ Public Class clsCatalogueNode
             Return Me.m_Visible
         End Get
         Set(ByVal Value As Boolean)
-            Dim central As PWID.IPACTwareCatalogueNodeEvents
+            Dim sink As PWID.IPACTwareCatalogueNodeEvents
             Try
                 TraceIn()
 
@@ -580,9 +580,9 @@ Public Class clsCatalogueNode
                 ' Each listener gets OnChange and then OnVisible before the next listener is
                 ' called.
                 For i As Long = 1 To m_CallbackCol.Count
-                    central = m_CallbackCol.Item(i)
-                    central.OnChange(Me)
-                    central.OnVisible(Me, Value)
+                    sink = m_CallbackCol.Item(i)
+                    sink.OnChange(Me)
+                    sink.OnVisible(Me, Value)
                 Next i
 
 
@@ -648,7 +648,7 @@ Public Class clsCatalogueNode
         Try
             TraceIn()
             Using ms As New IO.MemoryStream
-                ' The record version goes into the header and again as the "Version" value at 583.
+                ' The record version goes into the header and again as the "Version" value.
                 ' SetData reads only the value, treating a record without it as version "1".
                 Using sw As New PWUtil4.Resources.PWDataWriter(ms, "CATALOGUENODE", CAKTVERSION)
 
@@ -778,7 +778,7 @@ Public Class clsCatalogueNode
                 Using sr As New PWUtil4.Resources.PWDataReader(ms, True)
 
                     Dim vers As String = ""
-                    Dim protocollid As String = ""
+                    Dim protocolid As String = ""
                     Dim cat As Integer
                     Dim key As String = ""
                     Dim itemdata As String = ""
@@ -794,7 +794,7 @@ Public Class clsCatalogueNode
 
                     Dim datasetformatid As String = ""
                     Dim datasetformatdescription As String = ""
-                    Dim datasetformatfullysupporetd As Boolean = Nothing
+                    Dim datasetformatfullysupported As Boolean = Nothing
 
                     'local vars for catalogue data 
                     Dim cat_fdtversion As String = ""
@@ -891,14 +891,14 @@ Public Class clsCatalogueNode
                         Do
                             Dim dv As clsDeviceVariant
                             Dim name$
-                            Dim intfc$
+                            Dim info$
 
                             .GetValue(CCAT_DEVICEVARIANT_NAME & Trim(Str(i)), name, Nothing)
                             If name Is Nothing Then Exit Do
-                            .GetValue(CCAT_DEVICEVARIANT_INFO & Trim(Str(i)), intfc, "")
+                            .GetValue(CCAT_DEVICEVARIANT_INFO & Trim(Str(i)), info, "")
                             .GetValue(CCAT_DEVICEVARIANT_ORDERCODE & Trim(Str(i)), devicevariantordercode, "")
 
-                            dv = New clsDeviceVariant(name, intfc, devicevariantordercode)
+                            dv = New clsDeviceVariant(name, info, devicevariantordercode)
                             dvc.Add(dv)
 
                             i = i + 1
@@ -911,8 +911,8 @@ Public Class clsCatalogueNode
                         .GetValue(CCAT_DATASETFORMAT_ID, datasetformatid, Nothing)
                         If datasetformatid IsNot Nothing Then
                             .GetValue(CCAT_DATASETFORMAT_DESCRIPTION, datasetformatdescription, "")
-                            .GetValue(CCAT_DATASETFORMAT_FULLYSUPPORTED, datasetformatfullysupporetd, False)
-                            m_CurrentDatasetFormat = New clsDatasetFormat(datasetformatfullysupporetd, datasetformatid, datasetformatdescription)
+                            .GetValue(CCAT_DATASETFORMAT_FULLYSUPPORTED, datasetformatfullysupported, False)
+                            m_CurrentDatasetFormat = New clsDatasetFormat(datasetformatfullysupported, datasetformatid, datasetformatdescription)
                         End If
 
                         i = 1
@@ -923,9 +923,9 @@ Public Class clsCatalogueNode
                             .GetValue(CCAT_DATASETFORMAT_ID & Trim(Str(i)), datasetformatid, Nothing)
                             If datasetformatid Is Nothing Then Exit Do
                             .GetValue(CCAT_DATASETFORMAT_DESCRIPTION & Trim(Str(i)), datasetformatdescription, "")
-                            .GetValue(CCAT_DATASETFORMAT_FULLYSUPPORTED & Trim(Str(i)), datasetformatfullysupporetd, False)
+                            .GetValue(CCAT_DATASETFORMAT_FULLYSUPPORTED & Trim(Str(i)), datasetformatfullysupported, False)
 
-                            df = New clsDatasetFormat(datasetformatfullysupporetd, datasetformatid, datasetformatdescription)
+                            df = New clsDatasetFormat(datasetformatfullysupported, datasetformatid, datasetformatdescription)
                             dfc.Add(df)
 
                             i = i + 1
@@ -953,13 +953,13 @@ Public Class clsCatalogueNode
                         m_IdentInfoCol = New PWUtil4.clsCollection
                         Do
                             Dim di As clsDeviceIdentification
-                            .GetValue(CCAT_IDENTIFICATIONINFORMATION_PROTID & Trim(Str(i)), protocollid, Nothing)
-                            If protocollid Is Nothing Then Exit Do
+                            .GetValue(CCAT_IDENTIFICATIONINFORMATION_PROTID & Trim(Str(i)), protocolid, Nothing)
+                            If protocolid Is Nothing Then Exit Do
 
                             .GetValue(CCAT_IDENTIFICATIONINFORMATION & Trim(Str(i)), itemdata, "")
 
-                            di = New clsDeviceIdentification(protocollid, itemdata)
-                            m_IdentInfoCol.Add(di, protocollid)
+                            di = New clsDeviceIdentification(protocolid, itemdata)
+                            m_IdentInfoCol.Add(di, protocolid)
 
                             i = i + 1
                         Loop

@@ -622,7 +622,7 @@ Public Class clsComStream
 
     Sub AddError(ByVal pszPropName As String, ByVal pExcepInfo As System.Runtime.InteropServices.EXCEPINFO) _
         Implements Jigfdt.COMInterop.UCOMIErrorLog.AddError
-        ShowData(1, "PropertyBag Reader Error: " & pszPropName & " - " & pExcepInfo.bstrDescription)
+        ShowData(PROT_ERROR, "PropertyBag Reader Error: " & pszPropName & " - " & pExcepInfo.bstrDescription)
     End Sub
 
 #End Region

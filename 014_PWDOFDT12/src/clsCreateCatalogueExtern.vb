@@ -102,7 +102,7 @@ Friend Class clsCreateCatalogueExtern
                 If m_LastProgId <> m_StartProgId Then
                     CreateCatalogue(m_Helper)
                 Else
-                    warning = GetMessage(1409).Replace("%s", m_LastProgId)
+                    warning = GetMessage(MSG_EXTERNAL_SCANNER_UNRECOVERABLE_ERROR).Replace("%s", m_LastProgId)
                     PWBOError.Add(PWDO, warning)
                     m_Helper.ScanDone()
                 End If
@@ -122,9 +122,9 @@ Friend Class clsCreateCatalogueExtern
             TraceIn()
             Dim prgmax As Long = 0
             Dim prglvl As PWID.PACTwareEnumLogTyp = 0
-            Dim tstr As String = ":"
+            Dim separator As String = ":"
             Dim temp As String = ""
-            Dim cmd As String = clsStringUtil.NextString(data, tstr, temp, False)
+            Dim cmd As String = clsStringUtil.NextString(data, separator, temp, False)
             If cmd = "CATNODE" Then
                 SyncLock m_CatalogScanLock
                     Dim cn As New clsCatalogueNode
@@ -142,11 +142,11 @@ Friend Class clsCreateCatalogueExtern
                 End SyncLock
             ElseIf cmd = "PROGRESSSTATE" Then
                 Try
-                    tstr = "|"
+                    separator = "|"
                     temp = ""
                     ' The payload is "value|text". The value falls back to 0 if it cannot be
                     ' parsed, and the text goes on to the helper.
-                    prgmax = Convert.ToInt64(clsStringUtil.NextString(data, tstr, temp, False))
+                    prgmax = Convert.ToInt64(clsStringUtil.NextString(data, separator, temp, False))
                 Catch ex As Exception
                 End Try
                 SyncLock m_CatalogScanLock
@@ -177,11 +177,11 @@ Friend Class clsCreateCatalogueExtern
             ElseIf cmd = "TRACE" Then
                 SyncLock Me
                     Try
-                        tstr = "|"
+                        separator = "|"
                         temp = ""
                         ' The payload is "level|text". A level name that does not parse leaves the
                         ' level as 0.
-                        prglvl = CType([Enum].Parse(GetType(PWID.PACTwareEnumLogTyp), clsStringUtil.NextString(data, tstr, temp, False)), PWID.PACTwareEnumLogTyp)
+                        prglvl = CType([Enum].Parse(GetType(PWID.PACTwareEnumLogTyp), clsStringUtil.NextString(data, separator, temp, False)), PWID.PACTwareEnumLogTyp)
                     Catch ex As Exception
                     End Try
                     PWBOLog.Add(PWDO, prglvl, data)

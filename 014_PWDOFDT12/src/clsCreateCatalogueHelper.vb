@@ -14,11 +14,11 @@ Friend Class clsCreateCatalogueHelper
     Private m_Cancel As Boolean = False
     Private m_CatalogCol As clsCatalogueNodeCollection = Nothing
     Private m_CatalogScanner As IDisposable = Nothing
-    Private m_UserExternalCatalogScanner As Boolean = False
+    Private m_UseExternalCatalogScanner As Boolean = False
 
     Public Sub New(ByVal useexternalcatalogscanner As Boolean)
         m_Cancel = False
-        m_UserExternalCatalogScanner = useexternalcatalogscanner
+        m_UseExternalCatalogScanner = useexternalcatalogscanner
     End Sub
 
     ''' <summary>
@@ -58,7 +58,7 @@ Friend Class clsCreateCatalogueHelper
                     ' A running scan is stopped only after the user confirms. Disposing the
                     ' scanner ends it, and returning True lets the window close.
                     If m_Active Then
-                        If (ShowMessage(1400, PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO, 0, "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES) Then
+                        If (ShowMessage(MSG_CANCEL_SCANDTMS, PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION Or PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO, 0, "") = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES) Then
                             m_Cancel = True
                             If (m_CatalogScanner IsNot Nothing) Then
                                 m_CatalogScanner.Dispose()
@@ -73,13 +73,13 @@ Friend Class clsCreateCatalogueHelper
                         retval = True
                     End If
                 Case clsProgressAction.CALLBACK_TYPE.START
-                    Dim internalcatalogscanning As Boolean = True
+                    Dim useexternalscanner As Boolean = True
                     Dim catalogscannerpath As String = ""
                     ' A requested external scan needs the program's exe (PWPO.exe, started with
                     ' -CATALOGSCAN) in the program folder. If that file
                     ' is missing, a warning is shown and the scan runs in-process instead.
-                    internalcatalogscanning = m_UserExternalCatalogScanner
-                    If (internalcatalogscanning) Then
+                    useexternalscanner = m_UseExternalCatalogScanner
+                    If (useexternalscanner) Then
                         catalogscannerpath = IO.Path.Combine(PACTware.Path, _
                                                                 "PWPO.exe")
                         ' File.Exists does not take a "file:\" URI form, so such a prefix is
@@ -88,15 +88,15 @@ Friend Class clsCreateCatalogueHelper
                             NextString(catalogscannerpath, "file:\", "", False)
                         End If
                         If (Not (IO.File.Exists(catalogscannerpath))) Then
-                            ShowMessage(1408, PWID.PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, catalogscannerpath)
-                            internalcatalogscanning = False
+                            ShowMessage(MSG_EXTERNAL_SCANNER_NOT_FOUND, PWID.PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, catalogscannerpath)
+                            useexternalscanner = False
                         End If
                     End If
                     ' This is set before the scan starts, so a stop request during the scan
                     ' asks for confirmation.
                     m_Active = True
                     Try
-                        If (internalcatalogscanning) Then
+                        If (useexternalscanner) Then
                             Dim curscanner As New clsCreateCatalogueExtern(catalogscannerpath)
                             m_CatalogScanner = curscanner
                             retval = curscanner.CreateCatalogue(Me)
@@ -129,12 +129,12 @@ Friend Class clsCreateCatalogueHelper
     Public Function CreateCatalogue() As Boolean
         Dim retval As Boolean = False
         m_CatalogCol = New clsCatalogueNodeCollection
-        Dim bwork As String = MainLanguage.GetString("clsPWDO", _
+        Dim title As String = MainLanguage.GetString("clsPWDO", _
                                                 "Search", _
                                                 "Suche FDT 1.2 DTMs ...")
         m_Progress = New clsProgressAction(AddressOf CreateCatalogueCallback, _
                                            Me, _
-                                           bwork)
+                                           title)
         If (m_Progress.Start()) Then
             retval = True
         End If

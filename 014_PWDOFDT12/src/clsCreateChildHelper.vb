@@ -63,16 +63,16 @@ Friend Class clsCreateChildHelper
     Private Function CreateChildCallback(ByVal state As clsProgressAction.CALLBACK_TYPE, ByVal dataobject As Object) As Boolean
 
         Dim success As Boolean = False
-        Dim onlinehelper As clsCreateChildHelper = DirectCast(dataobject, clsCreateChildHelper)
+        Dim childhelper As clsCreateChildHelper = DirectCast(dataobject, clsCreateChildHelper)
 
         If state = clsProgressAction.CALLBACK_TYPE.STOPVALID Then
             success = True
             Return success
         End If
 
-        onlinehelper.Active = True 'Ok knotenupload angesteuert
-        onlinehelper.Progress.Max = 2 'Fortschrittanzeige initialisieren (Max 2)
-        success = onlinehelper.Progress.SetState(1) 'Fortschrittsanzeige Stufe 1  Knotenupload angesteuerst
+        childhelper.Active = True 'Ok knotenupload angesteuert
+        childhelper.Progress.Max = 2 'Fortschrittanzeige initialisieren (Max 2)
+        success = childhelper.Progress.SetState(1) 'Fortschrittsanzeige Stufe 1  Knotenupload angesteuerst
 
         If success = True Then
             ' A new GUID for each call. OnAddProjectNode compares refid with it to pick out the

@@ -18,8 +18,7 @@ Public Class clsDeviceVariantCollection
   ''' </summary>
   Friend Sub Add(ByVal var As PWID.IPACTwareDeviceVariant)
 
-    Dim v2 As PWID.IPACTwareDescriptor = DirectCast(var, PWID.IPACTwareDescriptor)
-    m_VariantCol.Add(var, v2.id)
+    m_VariantCol.Add(var, DirectCast(var, PWID.IPACTwareDescriptor).id)
 
   End Sub
 

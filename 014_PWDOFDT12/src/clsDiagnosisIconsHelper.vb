@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports System.Reflection
 
 ''' <summary>
 ''' Each status icon is loaded from an embedded resource on first access and then cached in a shared
@@ -20,7 +19,6 @@ Friend Class clsDiagnosisIconsHelper
         Get
             ' Loaded only once. Later calls return the cached instance.
             If mFailure Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 ' Icon(Type, String) looks the resource up in that type's assembly, qualified by
                 ' the type's namespace, so the .ico file must be embedded under that namespace.
                 mFailure = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_critic.ico")
@@ -32,7 +30,6 @@ Friend Class clsDiagnosisIconsHelper
     Friend Shared ReadOnly Property CheckFunction() As Icon
         Get
             If mCheckFunction Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 mCheckFunction = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_funct.ico")
             End If
             Return mCheckFunction
@@ -42,7 +39,6 @@ Friend Class clsDiagnosisIconsHelper
     Friend Shared ReadOnly Property MaintenanceRequired() As Icon
         Get
             If mMaintenanceRequired Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 mMaintenanceRequired = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_maint.ico")
             End If
             Return mMaintenanceRequired
@@ -52,7 +48,6 @@ Friend Class clsDiagnosisIconsHelper
     Friend Shared ReadOnly Property NotSupported() As Icon
         Get
             If mNotSupported Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 mNotSupported = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_none.ico")
             End If
             Return mNotSupported
@@ -62,7 +57,6 @@ Friend Class clsDiagnosisIconsHelper
     Friend Shared ReadOnly Property DiagnosisActive() As Icon
         Get
             If mDiagnosisActive Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 mDiagnosisActive = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_ok.ico")
             End If
             Return mDiagnosisActive
@@ -72,7 +66,6 @@ Friend Class clsDiagnosisIconsHelper
     Friend Shared ReadOnly Property OutOfSpecification() As Icon
         Get
             If mOutOfSpecification Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 mOutOfSpecification = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_out_of_spec.ico")
             End If
             Return mOutOfSpecification
@@ -81,7 +74,6 @@ Friend Class clsDiagnosisIconsHelper
     Friend Shared ReadOnly Property DiagnosisPassive() As Icon
         Get
             If mDiagnosisPassive Is Nothing Then
-                Dim myAssembly As [Assembly] = [Assembly].GetExecutingAssembly
                 mDiagnosisPassive = New Icon(System.Type.GetType("PWDO_FDT12.clsDiagnosisIconsHelper"), "status_passiv.ico")
             End If
             Return mDiagnosisPassive

@@ -122,7 +122,7 @@ Public Class clsDtmBehavior
   Public ReadOnly Property FrameCommunication() As Boolean
     Get
       Dim version, fcminversion As String
-      Dim u As Long
+      Dim dtmversionnumber As Long
       Dim fcminv As Long
       Dim i As Integer
 
@@ -185,12 +185,12 @@ Public Class clsDtmBehavior
               '------------------------------------
               'convert version to long string with 4 digits per number e.g.
               '1.2.3.4 --> 1002003004
-              u = 0
+              dtmversionnumber = 0
               For i = 0 To 3
                 Try
-                  u = CLng(u * 1000 + Val(clsStringUtil.NextString(version, ".", "", False)))
+                  dtmversionnumber = CLng(dtmversionnumber * 1000 + Val(clsStringUtil.NextString(version, ".", "", False)))
                 Catch
-                  u = -1
+                  dtmversionnumber = -1
                   Exit For
                 End Try
               Next i
@@ -198,10 +198,10 @@ Public Class clsDtmBehavior
               ' Text still left after four parts marks the version invalid.
               If version <> "" Then
                 'wrong conversion
-                u = -1
+                dtmversionnumber = -1
               End If
 
-              If u > 0 Then
+              If dtmversionnumber > 0 Then
                 'Get the minimal version number as a integer value
                 '--------------------------------------
                 fcminv = 0
@@ -221,7 +221,7 @@ Public Class clsDtmBehavior
 
                 'only do the rest, if version conversion is correct
                 If fcminv > 0 Then
-                  If u >= fcminv Then
+                  If dtmversionnumber >= fcminv Then
                     'Dtm version is valid
                     m_FrameCommunication = enumYesNo.Yes
                   End If

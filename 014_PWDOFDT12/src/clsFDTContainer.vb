@@ -139,7 +139,7 @@ Public Class clsFDTContainer
 
             Dim desc As PWID.IPACTwareDescriptor = CType(PWBO.Project.Collection.Item(systemtag), PWID.IPACTwareDescriptor)
             If Not desc Is Nothing Then
-                If PWPOUiKernel.ShowWindow(desc, CType(2, PWID.PACTwareEnumUserinterfaceType), functionCall) <> "" Then
+                If PWPOUiKernel.ShowWindow(desc, PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, functionCall) <> "" Then
                 End If
 
             End If
@@ -413,20 +413,20 @@ Public Class clsFDTContainer
         Dim Observer As clsObserver
         Dim count As Integer
         If Not m_colObjectObservers Is Nothing Then
-            Dim oClBo As New Collection
+            Dim observersToCall As New Collection
             SyncLock m_colObjectObservers.SyncRoot
                 For count = 1 To m_colObjectObservers.Count
                     Observer = CType(m_colObjectObservers.Item(count, Nothing), clsObserver)
                     'Check if we would call the observer
                     If (systemtag = "") Or (systemtag = Observer.Id) Then
                         'Add observer to collection
-                        oClBo.Add(Observer)
+                        observersToCall.Add(Observer)
                     End If
                 Next
             End SyncLock
 
-            For count = 1 To oClBo.Count
-                Observer = CType(oClBo.Item(count), clsObserver)
+            For count = 1 To observersToCall.Count
+                Observer = CType(observersToCall.Item(count), clsObserver)
                 If CallObserverFunction(interfacetype, callbacktype, Observer.Observer, arg1, arg2, arg3, arg4) Then
                     result = True
                 End If
@@ -1724,13 +1724,13 @@ Public Class clsFDTContainer
 
                 Dim channel As PWID.IPACTwareProjectNode = Nothing
 
-                Dim chenode As PWID.IPACTwareProjectNode = desc
+                Dim devicenode As PWID.IPACTwareProjectNode = desc
 
                 channel = Nothing
                 ' Only clsProjectNodeChannel children with exactly this caption are accepted.
                 ' Without a match nothing is opened and the result stays False.
-                For i As Integer = 1 To chenode.Childs.Count
-                    Dim ch As PWID.IPACTwareProjectNode = chenode.Childs.Item(i)
+                For i As Integer = 1 To devicenode.Childs.Count
+                    Dim ch As PWID.IPACTwareProjectNode = devicenode.Childs.Item(i)
                     If TypeOf ch Is clsProjectNodeChannel AndAlso ch.Caption = channelname Then
                         channel = ch
                         Exit For
@@ -1839,12 +1839,12 @@ Public Class clsFDTContainer
                 ' returns without throwing.
                 If System.Threading.Thread.CurrentThread.ManagedThreadId = m_ManagedThreadId Then
                     'Ui- Thread
-                    If PWPOUiKernel.ShowModalWindow(desc, CType(2, PWID.PACTwareEnumUserinterfaceType), functionCall) <> "" Then
+                    If PWPOUiKernel.ShowModalWindow(desc, PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, functionCall) <> "" Then
                         result = True
                     End If
                 Else
                     'Other thread (thread-save method)
-                    Call PWDOInt.GuiThreadInvoke(New AsyncShowModalWindowDelegate(AddressOf PWPOUiKernel.ShowModalWindow), New Object() {desc, CType(2, PWID.PACTwareEnumUserinterfaceType), functionCall})
+                    Call PWDOInt.GuiThreadInvoke(New AsyncShowModalWindowDelegate(AddressOf PWPOUiKernel.ShowModalWindow), New Object() {desc, PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, functionCall})
                     result = True
                 End If
             End If
@@ -1893,11 +1893,11 @@ Public Class clsFDTContainer
 
             If Not desc Is Nothing Then
 
-                Dim chenode As PWID.IPACTwareProjectNode = desc
+                Dim devicenode As PWID.IPACTwareProjectNode = desc
 
                 Dim channel As PWID.IPACTwareProjectNode = Nothing
-                For i As Integer = 1 To chenode.Childs.Count
-                    Dim ch As PWID.IPACTwareProjectNode = chenode.Childs.Item(i)
+                For i As Integer = 1 To devicenode.Childs.Count
+                    Dim ch As PWID.IPACTwareProjectNode = devicenode.Childs.Item(i)
                     If TypeOf ch Is clsProjectNodeChannel AndAlso ch.Caption = channelname Then
                         channel = ch
                         Exit For
@@ -1911,12 +1911,12 @@ Public Class clsFDTContainer
                     ' once the invoke returns.
                     If System.Threading.Thread.CurrentThread.ManagedThreadId = m_ManagedThreadId Then
                         'Ui- Thread
-                        If PWPOUiKernel.ShowModalWindow(CType(channel, PWID.IPACTwareDescriptor), CType(2, PWID.PACTwareEnumUserinterfaceType), functionCall) <> "" Then
+                        If PWPOUiKernel.ShowModalWindow(CType(channel, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, functionCall) <> "" Then
                             result = True
                         End If
                     Else
                         'Other thread (thread-save method)
-                        Call PWDOInt.GuiThreadInvoke(New AsyncShowModalWindowDelegate(AddressOf PWPOUiKernel.ShowModalWindow), New Object() {CType(channel, PWID.IPACTwareDescriptor), CType(2, PWID.PACTwareEnumUserinterfaceType), functionCall})
+                        Call PWDOInt.GuiThreadInvoke(New AsyncShowModalWindowDelegate(AddressOf PWPOUiKernel.ShowModalWindow), New Object() {CType(channel, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, functionCall})
                         result = True
                     End If
                 End If
@@ -1996,7 +1996,7 @@ Public Class clsFDTContainer
             TraceCallbackFDTIn("IFdtContainer->SaveRequest", desc)
             ' User roles up to 2 are refused with a logged error and False; above that, the
             ' node decides.
-            If CInt(PWBO.UserRole) > 2 Then
+            If PWBO.UserRole > PWID.PACTwareEnumUserRole.ID_USER_OPERATOR Then
                 If Not desc Is Nothing Then
                     result = desc.CallbackIFdtContainer_SaveRequest()
                 End If
@@ -2087,34 +2087,34 @@ Public Class clsFDTContainer
             'Default button and result if no dialog is shown
             Select Case xml.GetInformation("messageDefault", messageNode, "")
                 Case "buttonAbort"
-                    defaultResult = 3
-                    defaultButton = 0
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_ABORT
+                    defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON1
                 Case "buttonRetry"
-                    defaultResult = 4
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_RETRY
                     If buttonCount = 3 Then
-                        defaultButton = 256
+                        defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2
                     Else
-                        defaultButton = 0
+                        defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON1
                     End If
                 Case "buttonIgnore"
-                    defaultResult = 5
-                    defaultButton = 512
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_IGNORE
+                    defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON3
                 Case "buttonOk"
-                    defaultResult = 1
-                    defaultButton = 0
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_OK
+                    defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON1
                 Case "buttonCancel"
-                    defaultResult = 2
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_CANCEL
                     If buttonCount = 3 Then
-                        defaultButton = 512
+                        defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON3
                     Else
-                        defaultButton = 256
+                        defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2
                     End If
                 Case "buttonYes"
-                    defaultResult = 6
-                    defaultButton = 0
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES
+                    defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON1
                 Case "buttonNo"
-                    defaultResult = 7
-                    defaultButton = 256
+                    defaultResult = PWID.PACTwareEnumMessageReturn.ID_MSGRC_NO
+                    defaultButton = PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2
             End Select
 
             ' dialogResult takes defaultResult whenever no box is shown. A missing or unknown
@@ -2126,13 +2126,13 @@ Public Class clsFDTContainer
                 ' An unknown messageType leaves icon at 0, so no icon is added.
                 Select Case xml.GetInformation("messageType", messageNode, "")
                     Case "messageExclamation"
-                        icon = 48
+                        icon = PWID.PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION
                     Case "messageInformation"
-                        icon = 64
+                        icon = PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION
                     Case "messageQuestion"
-                        icon = 32
+                        icon = PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION
                     Case "messageStop"
-                        icon = 16
+                        icon = PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL
                 End Select
 
                 Dim helpFile As String = xml.GetElementValue("@helpFile", messageNode, "")
@@ -2144,22 +2144,22 @@ Public Class clsFDTContainer
                 ' pure error message below.
                 Select Case xml.GetInformation("messageButtons", messageNode, "")
                     Case "buttonsAbortRetryIgnore"
-                        buttons = 2
+                        buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_ABORTRETRYIGNORE
                         buttonCount = 3
                     Case "buttonsOk"
-                        buttons = 0
+                        buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_OKONLY
                         buttonCount = 1
                     Case "buttonsOkCancel"
-                        buttons = 1
+                        buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_OKCANCEL
                         buttonCount = 2
                     Case "buttonsRetryCancel"
-                        buttons = 5
+                        buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_RETRYCANCEL
                         buttonCount = 2
                     Case "buttonsYesNo"
-                        buttons = 4
+                        buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO
                         buttonCount = 2
                     Case "buttonsYesNoCancel"
-                        buttons = 3
+                        buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_YESNOCANCEL
                         buttonCount = 3
                 End Select
 
@@ -2182,7 +2182,7 @@ Public Class clsFDTContainer
 
                     ' Only a stop icon with button value 0 takes this path. The plugin then
                     ' receives the default result as if the user had answered.
-                    If icon = 16 And buttons = 0 Then
+                    If icon = PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL And buttons = PWID.PACTwareEnumMessageTypes.ID_MSG_OKONLY Then
                         'Pure error message: log it instead of showing a dialog
                         dialogResult = defaultResult
                         If Not desc Is Nothing Then
@@ -2222,19 +2222,19 @@ Public Class clsFDTContainer
             ' The codes map to the same names used for messageDefault above. Any other value,
             ' 0 included, becomes "nobutton".
             Select Case dialogResult
-                Case 3
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_ABORT
                     resultAttribute.Value = "buttonAbort"
-                Case 4
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_RETRY
                     resultAttribute.Value = "buttonRetry"
-                Case 5
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_IGNORE
                     resultAttribute.Value = "buttonIgnore"
-                Case 1
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_OK
                     resultAttribute.Value = "buttonOk"
-                Case 2
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_CANCEL
                     resultAttribute.Value = "buttonCancel"
-                Case 6
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES
                     resultAttribute.Value = "buttonYes"
-                Case 7
+                Case PWID.PACTwareEnumMessageReturn.ID_MSGRC_NO
                     resultAttribute.Value = "buttonNo"
                 Case Else
                     resultAttribute.Value = "nobutton"
@@ -2444,8 +2444,8 @@ Public Class clsFDTContainer
     ''' empty tag list.
     ''' </summary>
     Private Function GetChildNodes(ByVal systemtag As String, ByVal channelPath As String) As String Implements Jigfdt.Fdt100.IFdtTopology.GetChildNodes
-        Static CbooChildNodes As String
-        Static CbooSystemTag As String
+        Static s_ChildNodesTemplate As String
+        Static s_SystemTagTemplate As String
         Dim result As String = ""
         Try
             Dim _desc As clsProjectNode = Nothing
@@ -2457,11 +2457,11 @@ Public Class clsFDTContainer
             ' Static locals of an instance method belong to the instance, so each container
             ' loads these templates once. A file that loads as empty is read again on every
             ' call.
-            If CbooChildNodes = "" Then
-                CbooChildNodes = LoadXmlFile("PWChildNodes.xml", False, True)
+            If s_ChildNodesTemplate = "" Then
+                s_ChildNodesTemplate = LoadXmlFile("PWChildNodes.xml", False, True)
             End If
-            If CbooSystemTag = "" Then
-                CbooSystemTag = LoadXmlFile("PWSystemTag.xml", False, True)
+            If s_SystemTagTemplate = "" Then
+                s_SystemTagTemplate = LoadXmlFile("PWSystemTag.xml", False, True)
             End If
 
             Dim col_child As New clsCollection
@@ -2575,13 +2575,13 @@ Public Class clsFDTContainer
             For Count As Integer = 1 To col_child.Count
                 ' A tag counts as deleted from AddDeletedNode until RemoveDeletedNode.
                 If Me.m_DeletedNodes.Item(col_child.Item(Count, Nothing), Nothing) Is Nothing Then
-                    strTmp += clsStringUtil.ResolveString(CbooSystemTag, "$(SYSTEMTAG)", CStr(col_child.Item(Count, Nothing)))
+                    strTmp += clsStringUtil.ResolveString(s_SystemTagTemplate, "$(SYSTEMTAG)", CStr(col_child.Item(Count, Nothing)))
                 End If
             Next
 
             ' Each kept tag is written through the SYSTEMTAG template, and the concatenation
             ' fills $(SYSTEMTAGS).
-            result = clsStringUtil.ResolveString(CbooChildNodes, "$(SYSTEMTAGS)", strTmp)
+            result = clsStringUtil.ResolveString(s_ChildNodesTemplate, "$(SYSTEMTAGS)", strTmp)
 
             TraceCallbackFDTOut("IFdtTopology->GetChildNodes", _desc)
 
@@ -2621,7 +2621,7 @@ Public Class clsFDTContainer
     End Function
 
     Private Function GetDtmInfoList() As String Implements Jigfdt.Fdt100.IFdtTopology.GetDtmInfoList
-        Static CbooDTMInfoList As String
+        Static s_DtmInfoListTemplate As String
         Dim result As String = ""
         Try
 
@@ -2633,11 +2633,11 @@ Public Class clsFDTContainer
             ' building, returns m_EmptyXml.
             result = Me.m_EmptyXml
 
-            If CbooDTMInfoList = "" Then
-                CbooDTMInfoList = LoadXmlFile("PWDTMInfoList.xml", False, True)
+            If s_DtmInfoListTemplate = "" Then
+                s_DtmInfoListTemplate = LoadXmlFile("PWDTMInfoList.xml", False, True)
             End If
 
-            Dim eV As clsXml = New clsXml
+            Dim xml As clsXml = New clsXml
             Dim dtminfo As String = ""
 
             Dim catalogue As PWID.IPACTwareCatalogueNodeCollection = PWBO.Catalogue
@@ -2645,20 +2645,20 @@ Public Class clsFDTContainer
                 If TypeOf catalogue.Item(ncount) Is clsCatalogueNode Then
                     Dim catitem As clsCatalogueNode = CType(catalogue.Item(ncount), clsCatalogueNode)
                     If catitem.FullDTMInformation <> "" Then
-                        eV.XmlStream = catitem.FullDTMInformation
-                        Dim dtmnode As XmlElement = eV.GetFirstElement("x:FDT/x:DtmInfo", Nothing)
+                        xml.XmlStream = catitem.FullDTMInformation
+                        Dim dtmnode As XmlElement = xml.GetFirstElement("x:FDT/x:DtmInfo", Nothing)
                         If Not dtmnode Is Nothing Then
                             ' The DtmInfo element and its FDTVersion and DtmDeviceTypes
                             ' children get the prefix "dtmInfo" before their XML is collected;
                             ' other children keep theirs.
                             dtmnode.Prefix = "dtmInfo"
-                            Dim chlditm As XmlElement = eV.GetFirstChildElement(dtmnode)
+                            Dim chlditm As XmlElement = xml.GetFirstChildElement(dtmnode)
                             While Not chlditm Is Nothing
                                 Select Case chlditm.Name
                                     Case "FDTVersion", "DtmDeviceTypes"
                                         chlditm.Prefix = "dtmInfo"
                                 End Select
-                                chlditm = eV.GetNextElement(chlditm)
+                                chlditm = xml.GetNextElement(chlditm)
                             End While
                             dtminfo &= dtmnode.OuterXml
                         End If
@@ -2674,8 +2674,8 @@ Public Class clsFDTContainer
                     ' m_EmptyXml as the answer.
                     Using XMLWriter As New System.Xml.XmlTextWriter(memstream, Nothing)
                         XMLWriter.Formatting = System.Xml.Formatting.None
-                        eV.XmlStream = clsStringUtil.ResolveString(CbooDTMInfoList, "$(DTMINFO)", dtminfo)
-                        eV.Save(XMLWriter)
+                        xml.XmlStream = clsStringUtil.ResolveString(s_DtmInfoListTemplate, "$(DTMINFO)", dtminfo)
+                        xml.Save(XMLWriter)
 
                         result = System.Text.Encoding.UTF8.GetString(memstream.ToArray)
                     End Using
@@ -2697,8 +2697,8 @@ Public Class clsFDTContainer
     ''' no tag.
     ''' </summary>
     Private Function GetParentNodes(ByVal systemtag As String) As String Implements Jigfdt.Fdt100.IFdtTopology.GetParentNodes
-        Static CbooParentNodes As String
-        Static CbooPrimaryParent As String
+        Static s_ParentNodesTemplate As String
+        Static s_PrimaryParentTemplate As String
         Dim result As String = ""
 
         Try
@@ -2711,11 +2711,11 @@ Public Class clsFDTContainer
             strSection = ""
 
             'Templates
-            If CbooParentNodes = "" Then
-                CbooParentNodes = LoadXmlFile("PWParentNodes.xml", False, True)
+            If s_ParentNodesTemplate = "" Then
+                s_ParentNodesTemplate = LoadXmlFile("PWParentNodes.xml", False, True)
             End If
-            If CbooPrimaryParent = "" Then
-                CbooPrimaryParent = LoadXmlFile("PWPrimaryParent.xml", False, True)
+            If s_PrimaryParentTemplate = "" Then
+                s_PrimaryParentTemplate = LoadXmlFile("PWPrimaryParent.xml", False, True)
             End If
 
             If Not IsDummyTag(systemtag) Then
@@ -2739,8 +2739,8 @@ Public Class clsFDTContainer
             If strSection <> "" Then
                 ' The tag fills the primary-parent template, and that result fills
                 ' $(PRIMARYPARENT) in the parent-list template.
-                strSection = clsStringUtil.ResolveString(CbooPrimaryParent, "$(SYSTEMTAG)", strSection)
-                result = clsStringUtil.ResolveString(CbooParentNodes, "$(PRIMARYPARENT)", strSection)
+                strSection = clsStringUtil.ResolveString(s_PrimaryParentTemplate, "$(SYSTEMTAG)", strSection)
+                result = clsStringUtil.ResolveString(s_ParentNodesTemplate, "$(PRIMARYPARENT)", strSection)
             Else
                 result = "<?xml version=""1.0""?><FDT xmlns=""x-schema:DTMSystemTagListSchema.xml""/>"
             End If
@@ -2774,7 +2774,7 @@ Public Class clsFDTContainer
                 Dim strSection As String = ""
                 Dim desc_new As PWID.IPACTwareProjectNode = Nothing
                 Dim strChannelPath As String = ""
-                Dim tmpnewsytemtag As String
+                Dim newparenttag As String
 
                 Dim desc_old As PWID.IPACTwareProjectNode = Me.GetProjectNodeBySystemtag(systemtag)
 
@@ -2806,11 +2806,11 @@ Public Class clsFDTContainer
                         End If
                     End If
                     If Not desc_new Is Nothing Then
-                        tmpnewsytemtag = CType(desc_new, PWID.IPACTwareDescriptor).id
+                        newparenttag = CType(desc_new, PWID.IPACTwareDescriptor).id
                     Else
-                        tmpnewsytemtag = ""
+                        newparenttag = ""
                     End If
-                    result = PWBO.Project.MoveProjectNode(CType(desc_old, PWID.IPACTwareDescriptor).id, tmpnewsytemtag)
+                    result = PWBO.Project.MoveProjectNode(CType(desc_old, PWID.IPACTwareDescriptor).id, newparenttag)
                 End If
             End If
 

@@ -162,7 +162,7 @@ Partial Friend Class clsFdtDtm
 
     If funcxml <> "" Then
       xml.XmlStream = funcxml
-      oElement = xml.GetFirstElement("x:FDT/x:Functions")
+      oElement = xml.GetFirstElement(CFDT_FUNCTIONS)
       If Not oElement Is Nothing Then oElement = xml.GetFirstChildElement(oElement)
       Do Until oElement Is Nothing
         If channelname <> "" OrElse ((oElement.Name = "StandardFunction" Or oElement.Name = "StandardFunctions") AndAlso _
@@ -183,7 +183,7 @@ Partial Friend Class clsFdtDtm
       Next
       If chcount > 0 Then
         menu.Add(New clsMenuItem(If(hidden, ShowChannelsStr, HideChannelsStr), False, True, Nothing, Nothing, _
-                                 PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, If(hidden, "####SHOWCHANNEL####", "####HIDECHANNEL####")))
+                                 PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, If(hidden, CCHANNEL_SHOW, CCHANNEL_HIDE)))
       End If
     End If
     Return menu

@@ -49,7 +49,6 @@ Partial Friend Class clsFdtDtm
   Private m_Connected As Boolean
   Private m_Online As Boolean
 
-  ' A591001
   Private m_FdtFunctionsXml As String
   Private m_DisplayChannelFlag As Boolean
   Private m_SubTopologySupportedFlag As Boolean
@@ -246,7 +245,6 @@ Partial Friend Class clsFdtDtm
   Friend Function SetTagname(ByVal tagname As String, ByRef oldtagname As String) As Boolean
     Dim xml As PWUtil4.clsXml
     Dim newstream As String
-    Dim doccolxml As System.Xml.XmlElement
     Dim deviceelement As System.Xml.XmlElement
     Dim tagelement As System.Xml.XmlAttribute
     Dim gototyp As String
@@ -254,7 +252,6 @@ Partial Friend Class clsFdtDtm
 
     newstream = ""
     xml = Nothing
-    doccolxml = Nothing
     deviceelement = Nothing
     tagelement = Nothing
 
@@ -279,11 +276,11 @@ Partial Friend Class clsFdtDtm
         newstream = ""
 
         'Set data
-        doccolxml = .GetFirstElement("x:FDT/x:DtmDevice")
+        deviceelement = .GetFirstElement("x:FDT/x:DtmDevice")
         ' A parameter set without DtmDevice or without a fdt:tag attribute leaves the tag
         ' unchanged.
-        If doccolxml Is Nothing Then Exit Function
-        tagelement = doccolxml.GetAttributeNode("fdt:tag")
+        If deviceelement Is Nothing Then Exit Function
+        tagelement = deviceelement.GetAttributeNode("fdt:tag")
         If tagelement Is Nothing Then Exit Function
 
         oldtagname = tagelement.Value
@@ -318,17 +315,13 @@ Partial Friend Class clsFdtDtm
 
         ' The DTM's default function wins. When its id is not found in the function list, a bare
         ' FunctionCall document is built from the id alone.
-        funcid = xml.GetInformation("x:FDT/defaultFunctionId")
+        funcid = xml.GetInformation(CFDT_DEFAULTFUNCTION)
         If funcid <> "" Then
           doc = xml.GetFirstElement("//*[@functionId='" + funcid + "']")
           If Not doc Is Nothing Then
             GetEditUi = doc.OuterXml
           Else
-            GetEditUi = ("<?xml version=""1.0""?>" & vbCrLf & _
-                         "<FDT xmlns=""x-schema:DTMFunctionCallSchema.xml"" xmlns:func=""x-schema:DTMFunctionsSchema.xml""" & vbCrLf & _
-                         "xmlns:appId=""x-schema:FDTApplicationIdSchema.xml"" xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"">" & vbCrLf & _
-                         "<FDTFunctionCall func:functionId=""$(FUNCID)""/>" & vbCrLf & _
-                         "</FDT>").Replace("$(FUNCID)", funcid)
+            GetEditUi = CFDT_FUNCTIONCALL_INSTANCE.Replace(CFTD_FUNCID_PLACEHOLDER, funcid)
           End If
         End If
 
@@ -354,7 +347,7 @@ Partial Friend Class clsFdtDtm
             ' The marker is added only when exactly one of the three parameter interfaces is
             ' listed (enabled or not), so callers know there is no choice to offer.
             If index = 1 Then
-              GetEditUi = "##PW_PARAMETER_ONLY##" & GetEditUi
+              GetEditUi = CPARAMETERONLY & GetEditUi
             End If
           End If
         End If
@@ -373,21 +366,21 @@ Partial Friend Class clsFdtDtm
     Dim appid As String
     Dim uityp As PACTwareEnumUserinterfaceType
     Dim oCatNode As IPACTwareCatalogueNode
-    Dim supportflag As Boolean
+    Dim checkedflag As Boolean
     Dim enflag As Boolean
-    Dim typeuibitflag As Boolean
+    Dim hiddenflag As Boolean
     Dim brc As Boolean
     Dim i As Integer
     Dim oPWFDTConnector As PWFDTCONNECTOR.IPWFDTConnector
     Dim parentmenu As IPACTwareMenu
     Dim parentmi As IPACTwareMenuItem
     Dim parentnode As IPACTwareProjectNode
-    Dim enflagig As Boolean
+    Dim printableflag As Boolean
 
 
     'Scan list
-    Dim slf As Boolean
-    Dim ui As Boolean
+    Dim showscanlist As Boolean
+    Dim separatoradded As Boolean
     '*
 
     oProjectNode = m_oProjectNode
@@ -418,7 +411,7 @@ Partial Friend Class clsFdtDtm
             menuitem = New clsMenuItem("-", False, True, Nothing, Nothing, Nothing, "")
             menu.Add(menuitem)
           Else
-            oElement = xml.GetFirstElement("x:FDT/x:Functions")
+            oElement = xml.GetFirstElement(CFDT_FUNCTIONS)
             If Not oElement Is Nothing Then
               menuitem = Nothing
               oElement = xml.GetFirstChildElement(oElement)
@@ -428,10 +421,10 @@ Partial Friend Class clsFdtDtm
                   If appid = addedfunc(index) Then
                     'unavoidable cast of option to boolean
                     brc = False
-                    GetStatusFlags(xml, oElement, brc, oElement.Name, sFunctionId, enflag, supportflag, enflagig, typeuibitflag)
+                    GetStatusFlags(xml, oElement, brc, oElement.Name, sFunctionId, enflag, checkedflag, printableflag, hiddenflag)
                     ' A function flagged by GetStatusFlags is left out completely, with no
                     ' placeholder.
-                    If typeuibitflag Then
+                    If hiddenflag Then
                       '*** added function not enabled (for what reason ever)
                       Exit Do
                     End If
@@ -439,7 +432,7 @@ Partial Friend Class clsFdtDtm
                     uityp = GetUserInterfaceType(appid)
 
                     menuitem = New clsMenuItem(GetStdAppLabel(addedfunc(index)), _
-                                               supportflag, enflag, _
+                                               checkedflag, enflag, _
                                                Nothing, Nothing, uityp, _
                                                oElement.OuterXml)
                     menu.Add(menuitem)
@@ -464,32 +457,32 @@ Partial Friend Class clsFdtDtm
         ' scan list
         '//////////////
         If CType(oCatNode, clsCatalogueNode).DtmBehavior.ScanList Then
-          slf = True
-          If slf Then slf = m_SubTopologySupportedFlag
-          If slf Then
+          showscanlist = True
+          If showscanlist Then showscanlist = m_SubTopologySupportedFlag
+          If showscanlist Then
             menuitem = New clsMenuItem(ScanMenueStr, False, True, _
                                        Nothing, Nothing, Nothing, _
-                                       "##SCANLIST##")
+                                       CSCANLIST)
             menu.Add(menuitem)
           End If
         End If
         '******
 
         'Create functions to be interpreted
-        ui = False
-        oElement = xml.GetFirstElement("x:FDT/x:Functions")
+        separatoradded = False
+        oElement = xml.GetFirstElement(CFDT_FUNCTIONS)
         If Not oElement Is Nothing Then
           oElement = xml.GetFirstChildElement(oElement)
           Do Until oElement Is Nothing
             If oElement.Name <> "StandardFunction" And oElement.Name <> "StandardFunctions" Then
               ' A single separator goes before the first non-standard function and is added only
               ' if such a function exists.
-              If Not ui Then
+              If Not separatoradded Then
                 menuitem = New clsMenuItem("-", False, True, _
                                            Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, _
                                            "")
                 menu.Add(menuitem)
-                ui = True
+                separatoradded = True
               End If
               Call InterpretFunction(xml, menu, oElement, Nothing, False, False, "", True)
             End If
@@ -540,7 +533,7 @@ Partial Friend Class clsFdtDtm
     oProjectNode = m_oProjectNode
     If m_ShutDownActive Then
       oProjectNode = Nothing
-    ElseIf Not TypeOf m_FdtDtm Is fdt.IDtmDocumentation Then 'A591001
+    ElseIf Not TypeOf m_FdtDtm Is fdt.IDtmDocumentation Then
       oProjectNode = Nothing
     ElseIf FdtFunctionsXml = "" Then
       oProjectNode = Nothing
@@ -550,13 +543,12 @@ Partial Friend Class clsFdtDtm
 
     menu = New PWUtil4.clsMenu()
 
-    'A591001 Begin
     '--> Printable Functions are translated in printable Contexts
     xml = New PWUtil4.clsXml
     xml.XmlStream = FdtFunctionsXml
 
     xmlmenu = New PWUtil4.clsMenu
-    oElement = xml.GetFirstElement("x:FDT/x:Functions")
+    oElement = xml.GetFirstElement(CFDT_FUNCTIONS)
     Call InterpretFunction(xml, xmlmenu, oElement, Nothing, False, True)
 
     For index = 1 To xmlmenu.Count
@@ -565,7 +557,6 @@ Partial Friend Class clsFdtDtm
       ' enabled too, so the hierarchy stays intact.
       If xmlenu.Enabled Then menu.Add(xmlenu)
     Next
-    'A591001 End
 
     xml = Nothing
     xmlmenu = Nothing
@@ -834,7 +825,7 @@ Partial Friend Class clsFdtDtm
               brc = True
             Else
               If PWDOInt.ProjectShutdownActive Then
-                ok = ShowMessage(CInt(1407), PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES
+                ok = ShowMessage(MSG_FORCE_DISCONNECT, PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES
                 If ok Then
                   brc = True
                   errorstr = ""
@@ -845,7 +836,7 @@ Partial Friend Class clsFdtDtm
 
               If errorstr <> "" Then
                 Call PWBOError.Add(oProjectNode, errorstr)
-                Call ShowData(1, errorstr, oProjectNode)
+                Call ShowData(PROT_ERROR, errorstr, oProjectNode)
               End If
             End If
           End If
@@ -932,7 +923,6 @@ Partial Friend Class clsFdtDtm
               m_CommunicationState = CCOM_SET
             End If
           Else
-            'A591001
             'Case: Menu item GatewayCommunication
             ok = True
           End If
@@ -1011,7 +1001,7 @@ Partial Friend Class clsFdtDtm
                 ok = True
               Else
                 If PWDOInt.ProjectShutdownActive Then
-                  If ShowMessage(CInt(1407), PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
+                  If ShowMessage(MSG_FORCE_DISCONNECT, PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                     inputok = False
                     ok = True
                     showstr = ""
@@ -1027,7 +1017,7 @@ Partial Friend Class clsFdtDtm
             End If
           End If
 
-          If showstr <> "" Then Call ShowData(1, showstr, oProjectNode)
+          If showstr <> "" Then Call ShowData(PROT_ERROR, showstr, oProjectNode)
 
         End If
         ' This call also runs when the node was already disconnected, because inputok keeps its
@@ -1281,16 +1271,13 @@ Partial Friend Class clsFdtDtm
                 PACTwareEnumProjectNodeState.STATE_ONLINE, _
                 PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
 
-                  pofxml = "<?xml version=""1.0""?>" & vbCrLf & _
-                           "<FDT xmlns=""x-schema:DTMSystemGuiLabelSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" & vbCrLf & _
-                           "<SystemGuiLabel fdt:systemGuiLabel=""$(SYSTEMGUILABEL)""/>" & vbCrLf & _
-                           "</FDT>"
+                  pofxml = CFDT_SYSTEMGUILABEL_INSTANCE
 
                   ' The caption is encoded before it goes into the XML attribute, because tags and
                   ' captions may contain characters that are not valid there.
-                  pofxml = pofxml.Replace("$(SYSTEMGUILABEL)", PWUtil4.clsStringUtil.AnsiToHtml(newcaption))
+                  pofxml = pofxml.Replace(CFDT_SYSTEMGUILABEL_PLACEHOLDER, PWUtil4.clsStringUtil.AnsiToHtml(newcaption))
                   If Not SetSystemGuiLabel(oProjectNode, CType(m_FdtDtm, fdt.IDtm2), pofxml) Then
-                    Call ShowData(1, "IDtm2.SetSystemGuiLabel returned false!", oProjectNode)
+                    Call ShowData(PROT_ERROR, "IDtm2.SetSystemGuiLabel returned false!", oProjectNode)
                   End If
 
                 Case Else
@@ -1349,7 +1336,7 @@ Partial Friend Class clsFdtDtm
 
       Call SetOperationState(PACTwareEnumProjectNodeState.STATE_DESTROYED)
 
-      ShowData(2, "Shutdown Dtm: " & Me.m_SystemTag & " (" & Me.m_sClassName & ")", oProjectNode)
+      ShowData(PROT_TRACE, "Shutdown Dtm: " & Me.m_SystemTag & " (" & Me.m_sClassName & ")", oProjectNode)
 
       ' Garbage collection unloads only this wrapper and keeps the project node. A user delete
       ' releases and disposes the project node itself.
@@ -1400,7 +1387,7 @@ Partial Friend Class clsFdtDtm
           If errorstr = "" Then
             showstr = "Dtm.PrepareToRelease returned FALSE!"
             If m_DeletePermanent = False Then
-              If ShowMessage(CInt(1406), PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
+              If ShowMessage(MSG_KILL_DTM, PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_QUESTION, , oProjectNode.Caption) = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                 ok = True
                 calldtm = True
               End If
@@ -1416,7 +1403,7 @@ Partial Friend Class clsFdtDtm
           showstr = errorstr
         End If
 
-        If showstr <> "" Then Call ShowData(1, showstr, oProjectNode)
+        If showstr <> "" Then Call ShowData(PROT_ERROR, showstr, oProjectNode)
       Else
         ok = True
         calldtm = True
@@ -1506,7 +1493,7 @@ Partial Friend Class clsFdtDtm
           showstr = errorstr
         End If
 
-        If showstr <> "" Then Call ShowData(1, showstr, oProjectNode)
+        If showstr <> "" Then Call ShowData(PROT_ERROR, showstr, oProjectNode)
       End If
     End If
 
@@ -1527,7 +1514,7 @@ Partial Friend Class clsFdtDtm
       m_GarbageCollectionFlag = garbagecollectionflag
       m_DeletePermanent = deletepermanent
 
-      Call ShowData(2, "DTMLOADER UNLOAD" & IIf(garbagecollectionflag, " DYN", " USER") & " " & m_SystemTag)
+      Call ShowData(PROT_TRACE, "DTMLOADER UNLOAD" & IIf(garbagecollectionflag, " DYN", " USER") & " " & m_SystemTag)
 
       ' A connected DTM is disconnected first. ReleaseCommunication then continues with
       ' PrepareToDeleteDisconnectedDtm once m_ShutDownActive is set.
@@ -1615,7 +1602,7 @@ Partial Friend Class clsFdtDtm
           Call PWBOError.Add(oProjectNode, errorstr)
           showstr = errorstr
         End If
-        If showstr <> "" Then Call ShowData(1, showstr, oProjectNode)
+        If showstr <> "" Then Call ShowData(PROT_ERROR, showstr, oProjectNode)
 
         If brc = True Then
           Call SetOperationState(PACTwareEnumProjectNodeState.STATE_ZOMBIE)
@@ -1726,7 +1713,7 @@ Partial Friend Class clsFdtDtm
 
     TryInterface = ""
     With xml
-      oElement = .GetFirstElement("x:FDT/x:Functions")
+      oElement = .GetFirstElement(CFDT_FUNCTIONS)
       If Not oElement Is Nothing Then
         oElement = .GetFirstChildElement(oElement)
         Do Until oElement Is Nothing
@@ -1784,7 +1771,7 @@ Partial Friend Class clsFdtDtm
 
     InterfaceVisible = False
     With xml
-      oElement = .GetFirstElement("x:FDT/x:Functions")
+      oElement = .GetFirstElement(CFDT_FUNCTIONS)
       If Not oElement Is Nothing Then
         oElement = .GetFirstChildElement(oElement)
         Do Until oElement Is Nothing
@@ -1815,17 +1802,17 @@ Partial Friend Class clsFdtDtm
     Dim iteminfo As String
 
     Dim evaluatefunction As Boolean
-    Dim supportflag As Boolean
+    Dim checkedflag As Boolean
     Dim menuitem As clsMenuItem = Nothing
 
     Dim functionid As String
     Dim label As String
     Dim uicontext As PACTwareEnumUserinterfaceType
-    Dim typeuibitflag As Boolean
+    Dim hiddenflag As Boolean
     Dim enflag As Boolean
     Dim brc As Boolean
     Dim oParentMenuItem As clsMenuItem
-    Dim enflagig As Boolean
+    Dim printableflag As Boolean
     Dim fdtuiinfo As String
 
     evaluatefunction = True
@@ -1834,7 +1821,7 @@ Partial Friend Class clsFdtDtm
     ' With interpretchilds the element itself gets no item, and only its children are added under
     ' oParent.
     If interpretchilds = False Then
-      enflagig = False
+      printableflag = False
       label = element.Name
       Select Case label
         Case "StandardFunction", "StandardFunctions"
@@ -1853,9 +1840,9 @@ Partial Friend Class clsFdtDtm
             If iteminfo <> "" Then
 
               'unavoidable cast of option to boolean
-              GetStatusFlags(xml, element, showonlyprintables, label, iteminfo, enflag, supportflag, enflagig, typeuibitflag)
+              GetStatusFlags(xml, element, showonlyprintables, label, iteminfo, enflag, checkedflag, printableflag, hiddenflag)
 
-              If typeuibitflag = False Then
+              If hiddenflag = False Then
 
                 If oParent Is Nothing Then
                   uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
@@ -1870,7 +1857,7 @@ Partial Friend Class clsFdtDtm
                 If channelname <> "" Then fdtuiinfo = channelname & "##||##" & fdtuiinfo
 
                 menuitem = New clsMenuItem(iteminfo, _
-                                   supportflag, _
+                                   checkedflag, _
                                    enflag, _
                                    Nothing, _
                                    oParent, _
@@ -1916,9 +1903,9 @@ Partial Friend Class clsFdtDtm
         Case "Function"
           iteminfo = xml.GetInformation("label", element)
 
-          GetStatusFlags(xml, element, showonlyprintables, label, iteminfo, enflag, supportflag, enflagig, typeuibitflag)
+          GetStatusFlags(xml, element, showonlyprintables, label, iteminfo, enflag, checkedflag, printableflag, hiddenflag)
 
-          If typeuibitflag = False Then
+          If hiddenflag = False Then
 
             functionid = xml.GetInformation("fdt:name", element)
 
@@ -1933,7 +1920,7 @@ Partial Friend Class clsFdtDtm
             If channelname <> "" Then fdtuiinfo = channelname & "##||##" & fdtuiinfo
 
             menuitem = New clsMenuItem(iteminfo, _
-                             supportflag, _
+                             checkedflag, _
                              enflag, _
                              Nothing, _
                              oParent, _
@@ -1952,9 +1939,9 @@ Partial Friend Class clsFdtDtm
 
             iteminfo = xml.GetInformation("label", element)
 
-            GetStatusFlags(xml, element, showonlyprintables, label, iteminfo, enflag, supportflag, enflagig, typeuibitflag)
+            GetStatusFlags(xml, element, showonlyprintables, label, iteminfo, enflag, checkedflag, printableflag, hiddenflag)
 
-            If typeuibitflag = False Then
+            If hiddenflag = False Then
 
               functionid = xml.GetInformation("fdt:name", element)
 
@@ -1969,7 +1956,7 @@ Partial Friend Class clsFdtDtm
               If channelname <> "" Then fdtuiinfo = channelname & "##||##" & fdtuiinfo
 
               menuitem = New clsMenuItem(iteminfo, _
-                               supportflag, _
+                               checkedflag, _
                                enflag, _
                                Nothing, _
                                oParent, _
@@ -1988,10 +1975,10 @@ Partial Friend Class clsFdtDtm
 
       'Just for printing() set enabled
       If Not menuitem Is Nothing And showonlyprintables = True Then
-        menuitem.SetEnabled(enflagig)
+        menuitem.SetEnabled(printableflag)
 
         ' A printable item enables every ancestor, so the print menu can reach it.
-        If enflagig And Not menuitem.Parent Is Nothing Then
+        If printableflag And Not menuitem.Parent Is Nothing Then
           Dim xmlenu As clsMenuItem
           xmlenu = pmenus.Item(CType(menuitem.Parent, IPACTwareDescriptor).id)
           Do
@@ -2034,15 +2021,15 @@ Partial Friend Class clsFdtDtm
     ElseIf oElement.Name = "Document" Then
       isuicontext = False
       functionid = CMENUITEM_DASHBOARD
-      Dim ressource As String
-      ressource = oXml.GetInformationByElement(oElement, "path")
+      Dim resource As String
+      resource = oXml.GetInformationByElement(oElement, "path")
 
       viewcontext = oXml.GetInformation("OpenWith/programName", oElement)
       If viewcontext = "" Then mimetype = oXml.GetInformation("MimeType/mime-type", oElement)
 
       ' Example: a Document opened with program "viewer" and path "a.pdf" gives "+viewer??a.pdf?".
       ' The MIME type is read only when no program is given.
-      functionid = functionid & viewcontext & "?" & mimetype & "?" & ressource & "?"
+      functionid = functionid & viewcontext & "?" & mimetype & "?" & resource & "?"
     Else
       isuicontext = (oXml.GetInformationByElement(oElement, "hasGUI", "0") = "1")
       If isuicontext Then
@@ -2113,7 +2100,7 @@ Partial Friend Class clsFdtDtm
 
   Private Sub InitiateMembers()
 
-    m_CommunicationState = 0
+    m_CommunicationState = CCOM_NOTHING
     Call SetOperationState(PACTwareEnumProjectNodeState.STATE_NOTLOADED)
 
     m_DeviceTypeXml = ""
@@ -2221,10 +2208,10 @@ Partial Friend Class clsFdtDtm
 #End Region
 #Region "Printing"
   Friend Function GetPrintStream(ByVal type As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String
-    Static m_XmlStreamPatternDocument As String
+    Static s_FunctionCallTemplate As String
 
     Dim docstr As String = ""
-    Dim doccol As fdt.IDtmDocumentation
+    Dim dtmdocumentation As fdt.IDtmDocumentation
     Dim oElement As System.Xml.XmlElement
     Dim functionid As String
     Dim xml As PWUtil4.clsXml
@@ -2243,16 +2230,16 @@ Partial Friend Class clsFdtDtm
     End If
 
     ' The call template is loaded once and cached across calls.
-    If m_XmlStreamPatternDocument = "" Then
-      m_XmlStreamPatternDocument = LoadXmlFile("PWFunctionCall.xml", False, True)
+    If s_FunctionCallTemplate = "" Then
+      s_FunctionCallTemplate = LoadXmlFile("PWFunctionCall.xml", False, True)
     End If
 
-    xmlstreameditable = m_XmlStreamPatternDocument
+    xmlstreameditable = s_FunctionCallTemplate
 
     xmlstreameditable = PWUtil4.clsStringUtil.ResolveString(xmlstreameditable, "$(FUNCID)", functionid)
 
-    doccol = CType(m_FdtDtm, fdt.IDtmDocumentation)
-    docstr = doccol.GetDocumentation(xmlstreameditable)
+    dtmdocumentation = CType(m_FdtDtm, fdt.IDtmDocumentation)
+    docstr = dtmdocumentation.GetDocumentation(xmlstreameditable)
 
     Return docstr
 
