@@ -19,7 +19,7 @@ namespace PWDiagnosisScanManager
     {
         #region "Class variables"
 
-        private int mMaxResponseWaitTime = 15000;
+        private int mMaxResponseWaitTime = GlobalConstants.MAX_RESPONSE_WAIT_TIME_DEFAULT;
 
         private IPACTwareProgramParameter mProgramParameter; //refence to the parameter pool
         private bool mIsResponseWaitTimeElapsed;
@@ -218,7 +218,7 @@ namespace PWDiagnosisScanManager
             // disabled.
             if (projectNode.Parents.Count > 0)
             {
-                IPACTwareProjectNode parentNode = projectNode.Parents.Item(1);
+                IPACTwareProjectNode parentNode = projectNode.Parents.Item(GlobalConstants.ONE_BASED_INDEX);
                 if (parentNode != null)
                 {
                     DisablePrivateDialogs(parentNode);
@@ -974,7 +974,7 @@ namespace PWDiagnosisScanManager
                 {
                     if (projectNode.Parents.Count > 0)
                     {
-                        IPACTwareProjectNode parentNode = projectNode.Parents.Item(1);
+                        IPACTwareProjectNode parentNode = projectNode.Parents.Item(GlobalConstants.ONE_BASED_INDEX);
                         if (parentNode != null)
                         {
                             // The climb stops at the first connected ancestor, so the node just
@@ -1054,7 +1054,7 @@ namespace PWDiagnosisScanManager
             // An empty parent collection returns null, meaning no communication DTM was found.
             if (parentNodeCollection.Count > 0)
             {
-                IPACTwareProjectNode parentNode = parentNodeCollection.Item(1);
+                IPACTwareProjectNode parentNode = parentNodeCollection.Item(GlobalConstants.ONE_BASED_INDEX);
                 if (parentNode != null)
                 {
                     IDtmChannel connection = parentNode.GetObjectPointer() as IDtmChannel;
@@ -1282,7 +1282,7 @@ namespace PWDiagnosisScanManager
                 }
                 else
                 {
-                    mMaxResponseWaitTime = 15000;
+                    mMaxResponseWaitTime = GlobalConstants.MAX_RESPONSE_WAIT_TIME_DEFAULT;
                 }
             }
             catch (Exception ex)
@@ -1372,7 +1372,7 @@ namespace PWDiagnosisScanManager
             bool isParentNodeIdOfCurrentConnectingNode = false;
             if (projectNode.Parents.Count > 0)
             {
-                IPACTwareProjectNode parentNode = projectNode.Parents.Item(1);
+                IPACTwareProjectNode parentNode = projectNode.Parents.Item(GlobalConstants.ONE_BASED_INDEX);
                 if (parentNode != null)
                 {
                     string parentNodeId = ((IPACTwareDescriptor)parentNode).id;
@@ -1399,24 +1399,24 @@ namespace PWDiagnosisScanManager
             {
                 try
                 {
-                    bool isCurrentConnectingNode = ((IPACTwareDescriptor)mCurrentDisconnectingNode).id.Equals(id);
+                    bool isCurrentDisconnectingNode = ((IPACTwareDescriptor)mCurrentDisconnectingNode).id.Equals(id);
 
                     // Only the disconnect event of the node this class started is handled; others
                     // are ignored.
-                    if (isCurrentConnectingNode)
+                    if (isCurrentDisconnectingNode)
                     {
                         currentDisconnectingNode = mCurrentDisconnectingNode;
                         mCurrentDisconnectingNode = null;
 
-                        bool success2 = false;
+                        bool isNextDisconnectStarted = false;
                         if (mNodesToDisconnect.Count > 0)
                         {
-                            success2 = Disconnect(mNodesToDisconnect[0] as IPACTwareProjectNode);
+                            isNextDisconnectStarted = Disconnect(mNodesToDisconnect[0] as IPACTwareProjectNode);
                         }
 
                         // When the chain of disconnects cannot go on, the scan is finished.
                         // mIsFinishedCompletely keeps it from being reported twice.
-                        if (!success2)
+                        if (!isNextDisconnectStarted)
                         {
                             FinishDiagnosisScan(false);
                         }
@@ -1603,9 +1603,9 @@ namespace PWDiagnosisScanManager
         private void ShowAndLogUnknownError(Exception ex, string details)
         {
             GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR,
-                                       modMessage.GetMessage(mMainLanguage, 1000) + Environment.NewLine + details + Environment.NewLine + ex.ToString());
+                                       modMessage.GetMessage(mMainLanguage, modMessage.MSG_UNKNOWN_ERROR) + Environment.NewLine + details + Environment.NewLine + ex.ToString());
             // The user always sees the same generic message 1000; the details only go to the log.
-            modMessage.ShowMessage(mMainLanguage, mPWPO, 1000, PACTwareEnumMessageTypes.ID_MSG_OKONLY | PACTwareEnumMessageTypes.ID_MSG_CRITICAL, "");
+            modMessage.ShowMessage(mMainLanguage, mPWPO, modMessage.MSG_UNKNOWN_ERROR, PACTwareEnumMessageTypes.ID_MSG_OKONLY | PACTwareEnumMessageTypes.ID_MSG_CRITICAL, "");
         }
 
         #endregion

@@ -8,12 +8,12 @@ namespace PWDiagnosisScanManager
     class modMessage
     {
         internal const int MSG_UNKNOWN_ERROR = 1000;
-        public static string GetMessage(clsLanguage mlanuguage, int id)
+        public static string GetMessage(clsLanguage language, int id)
         {
             string mTmp = "";
             // An empty result means no translation was found, so the built-in English text is
             // used.
-            mTmp = mlanuguage.GetString("PWDiagnosisScanManager", id.ToString(), "");
+            mTmp = language.GetString("PWDiagnosisScanManager", id.ToString(), "");
 
             if (mTmp == "")
             {

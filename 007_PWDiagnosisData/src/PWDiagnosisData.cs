@@ -54,8 +54,8 @@ namespace PWDiagnosisData
         {
             // A non-control argument becomes null, which has the same effect as disabling GUI
             // thread access.
-            System.Windows.Forms.Control ControlToAccessGuiThreadA = control as System.Windows.Forms.Control;
-            mDiagnosisDataManager.ControlToAccessGuiThread = ControlToAccessGuiThreadA;
+            System.Windows.Forms.Control controlToAccessGuiThread = control as System.Windows.Forms.Control;
+            mDiagnosisDataManager.ControlToAccessGuiThread = controlToAccessGuiThread;
         }
 
         void IPACTwareDiagnosisData.DisableGuiThreadAccess()

@@ -359,13 +359,13 @@ namespace PWDiagnosisScanComponent
             }
 
             // default error message before getting string resource
-            string errorString = "An error occurred during diagnosis scan for a device! The device state for this device is regarded as not supported.";
+            string errorString = GlobalConstants.DiagnosisScanErrorMessage;
             // The caption is only used when it is non-empty, so a blank caption gives the generic
             // text instead of a message with empty quotes.
             if (mAssociatedProjectNode != null && !string.IsNullOrEmpty(mAssociatedProjectNode.Caption))
             {
                 // default error message before getting string resource
-                errorString = string.Format("An error occurred during diagnosis scan of DTM '{0}'! The device state for this DTM is regarded as not supported.", mAssociatedProjectNode.Caption);
+                errorString = string.Format(GlobalConstants.DiagnosisScanErrorMessageDTM, mAssociatedProjectNode.Caption);
             }
 
             if (mMainLanguage != null)

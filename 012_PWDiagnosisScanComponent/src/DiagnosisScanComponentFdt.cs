@@ -134,7 +134,7 @@ namespace PWDiagnosisScanComponent
                                 else
                                 {
                                     errorMessage = string.Format("Error in IDtmSingleDeviceDataAccessEvents.OnItemListResponse. Could not create ItemSelectionListXml for DTM '{0}'!", this.mAssociatedProjectNode.Caption);
-                                    Log.Error(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, errorMessage, "Check response xml in above RESPONSE log entry.", this);
+                                    Log.Error(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, errorMessage, GlobalConstants.MESSAGE_CheckResponseLog, this);
                                     throw new Exception(errorMessage);
                                 }
                             }
@@ -145,14 +145,14 @@ namespace PWDiagnosisScanComponent
                                         "INFO: IDtmSingleDeviceDataAccessEvents.OnItemListResponse. DtmItemInfoNode or semanticId or applicationDomain info not found in response xml of DTM '{0}'.\nResponse xml:\n{1}",
                                         this.mAssociatedProjectNode.Caption, response);
 
-                                Log.Info(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, errorMessage, "Check response xml in above RESPONSE log entry.", this);
+                                Log.Info(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, errorMessage, GlobalConstants.MESSAGE_CheckResponseLog, this);
                                 throw new Exception(errorMessage);
                             }
                         }
                     }
                     else
                     {
-                        Log.Info(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, "The communication has been already cancelled! This response will not be processed any further!", response, this);
+                        Log.Info(this.mAssociatedProjectNode, FDTCALL_OnItemListResponse, GlobalConstants.MESSAGE_CommunicationAlreadyCancelled, response, this);
                     }
                 }
                 catch (Exception ex)
@@ -255,7 +255,7 @@ namespace PWDiagnosisScanComponent
                     }
                     else
                     {
-                        Log.Info(this.mAssociatedProjectNode, FDTCALL_OnReadResponse, "The communication has been already cancelled! This response will not be processed any further!", response, this);
+                        Log.Info(this.mAssociatedProjectNode, FDTCALL_OnReadResponse, GlobalConstants.MESSAGE_CommunicationAlreadyCancelled, response, this);
                     }
                 }
                 catch (Exception ex)
@@ -598,7 +598,7 @@ namespace PWDiagnosisScanComponent
 
         public override string IPACTwareDescriptor_id
         {
-            get { return "{000B4E73-6DAD-463d-83C2-5E9F886A113E}"; }
+            get { return GlobalConstants.FDT_OBJECT_ID; }
         }
 
         #endregion

@@ -25,7 +25,7 @@ namespace PWDiagnosisScanComponent
 
         public override string IPACTwareDescriptor_id
         {
-            get { return "{AE54421D-842D-4d50-9DF6-E1CBA1AA5D8C}"; }
+            get { return GlobalConstants.HART_OBJECT_ID; }
         }
 
         #endregion
@@ -43,7 +43,7 @@ namespace PWDiagnosisScanComponent
         /// </summary>
         protected override string ProtocolId
         {
-            get { return "036D1498-387B-11D4-86E1-00E0987270B9"; }
+            get { return GlobalConstants.HART_PROTOCOL_ID; }
         }
 
         #region Protocol specific request emitters
@@ -136,8 +136,8 @@ namespace PWDiagnosisScanComponent
 
             clsXml pactwareXmlDoc = new clsXml();
             pactwareXmlDoc.XmlStream = connectResponseXml;
-            XmlNode communicationInfoNode = pactwareXmlDoc.SelectSingleNode("x:FDT/x:ConnectResponse");
-            communicationReference = XmlUtil.GetAttributeValue(communicationInfoNode, "communicationReference");
+            XmlNode communicationInfoNode = pactwareXmlDoc.SelectSingleNode(GlobalConstants.COMMUNICATION_REF_XPATH);
+            communicationReference = XmlUtil.GetAttributeValue(communicationInfoNode, GlobalConstants.COMMUNICATION_REF_ATTRIBUTE_NAME);
 
             return communicationReference;
         }
@@ -150,11 +150,11 @@ namespace PWDiagnosisScanComponent
         {
             clsXml pactwareXmlDoc = new clsXml();
             pactwareXmlDoc.XmlStream = diagnosisTransactionResponseXml;
-            XmlNode statusNode = pactwareXmlDoc.SelectSingleNode("x:FDT/x:DataExchangeResponse/x:Status");
+            XmlNode statusNode = pactwareXmlDoc.SelectSingleNode(GlobalConstants.HART_STATUS_XPATH);
 
             if (statusNode != null)
             {
-                int statusValue = XmlUtil.GetAttributeValueAsInt32(statusNode, "deviceStatus");
+                int statusValue = XmlUtil.GetAttributeValueAsInt32(statusNode, GlobalConstants.DEVICE_STATUS_ATTRIBUTE_NAME);
 
                 // Int32.MinValue is the missing-value marker of GetAttributeValueAsInt32, so an
                 // absent or unreadable attribute becomes an XmlException.
@@ -210,7 +210,7 @@ namespace PWDiagnosisScanComponent
                 string exMessage =
                     string.Format("Error occured on creating transaction request xml in IFdtCommunicationEvents.OnConnectResponse of '{0}' of DTM '{1}'!",
                                     this.GetType().FullName, this.mAssociatedProjectNode.Caption);
-                Log.Error(this.mAssociatedProjectNode, FDTCALL_OnConnectResponse, exMessage, "Check response xml in above RESPONSE log entry.", this);
+                Log.Error(this.mAssociatedProjectNode, FDTCALL_OnConnectResponse, exMessage, GlobalConstants.MESSAGE_CheckResponseLog, this);
                 throw new Exception(exMessage);
             }
         }
@@ -252,22 +252,22 @@ namespace PWDiagnosisScanComponent
 
             // Only bits 0x01, 0x10 and 0x80 are evaluated; for example status 0x14 gives
             // CheckFunction, and 0x91 gives Failure, because bit 0x80 is tested first.
-            if (((statusValue & 1) == 0) && ((statusValue & 16) == 0) && ((statusValue & 128) == 0))
+            if (((statusValue & (int)HartStatusBits.OutOfSpecification) == 0) && ((statusValue & (int)HartStatusBits.CheckFunction) == 0) && ((statusValue & (int)HartStatusBits.Failure) == 0))
             {
                 return PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_ACTIVE;
             }
 
-            if ((statusValue & 128) != 0)
+            if ((statusValue & (int)HartStatusBits.Failure) != 0)
             {
                 return PACTwareEnumProjectNodeDiagnosisState.FAILURE;
             }
 
-            if ((statusValue & 1) != 0)
+            if ((statusValue & (int)HartStatusBits.OutOfSpecification) != 0)
             {
                 return PACTwareEnumProjectNodeDiagnosisState.OUT_OF_SPECIFICATION;
             }
 
-            if ((statusValue & 16) != 0)
+            if ((statusValue & (int)HartStatusBits.CheckFunction) != 0)
             {
                 return PACTwareEnumProjectNodeDiagnosisState.CHECK_FUNCTION;
             }

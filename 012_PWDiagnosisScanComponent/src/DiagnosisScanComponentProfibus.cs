@@ -33,7 +33,7 @@ namespace PWDiagnosisScanComponent
         private const string mSLOT_ATTRIBUTE_NAME = "slot";
         private const string mINDEX_ATTRIBUTE_NAME = "index";
 
-        private const int mMINIUMUM_PRFOFILE_NUMBER = 3;
+        private const int mMINIMUM_PROFILE_NUMBER = 3;
 
         private const int mINDEX_255 = 255;
         private const int mBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY = 4;
@@ -53,7 +53,7 @@ namespace PWDiagnosisScanComponent
         /// <summary>
         /// Holds the block offset
         /// </summary>
-        private int mBlockOffest;
+        private int mBlockOffset;
 
         private int mCurrentDirectoryIndex = 1;
         private int mLastDirectoryEntryIndex = 1;
@@ -83,19 +83,18 @@ namespace PWDiagnosisScanComponent
 
         #endregion Constructors
 
-        #region PR QC0915, QC0931, QC2683
+        #region Protocol specific members
 
         /// <summary>
         /// IPACTwareDescriptor id of the DTM.
         /// </summary>
         /// <remarks>
-        /// QC2683, CPMPROFIBUS-313
         /// You can use Visual Studio 2010 Tools > Create Guid and generate a GUID with registry format
         /// For example, 97BCB731-801D-4062-8FC9-F039EEDC9070 => {97BCB731-801D-4062-8FC9-F039EEDC9070}
         /// </remarks>
         public override string IPACTwareDescriptor_id
         {
-            get { return "{508EA11E-D921-48c9-8B96-C71921E88A18}"; }
+            get { return GlobalConstants.PROFIBUS_OBJECT_ID; }
         }
 
         /// <summary>
@@ -106,17 +105,16 @@ namespace PWDiagnosisScanComponent
         /// if a provider component for the DTM
         /// is already installed, so it should not
         /// be changed!
-        /// See QC1620, QC1748
         /// </remarks>
         protected override string ProtocolId
         {
             // Used to check whether a provider component for the DTM is already installed, so this
             // value must stay as it is.
-            get { return "036D1499-387B-11D4-86E1-00E0987270B9"; }
+            get { return GlobalConstants.PROFIBUS_PROTOCOL_ID; }
         }
 
         /// <summary>
-        /// PR QC1748: Creation of the PROFIBUS spectific XML during Abort()
+        /// Creation of the PROFIBUS spectific XML during Abort()
         /// </summary>
         /// <param name="communicationReference"> Gives the appropriate communication reference that"PROXY"
         /// received in the response during the connection.</param>
@@ -160,8 +158,8 @@ namespace PWDiagnosisScanComponent
             string communicationReference = null;
             clsXml responseXmlDoc = new clsXml();
             responseXmlDoc.XmlStream = connectResponseXml;
-            XmlNode connectResponseNode = responseXmlDoc.SelectSingleNode("x:FDT/x:ConnectResponse");
-            communicationReference = XmlUtil.GetAttributeValue(connectResponseNode, "communicationReference");
+            XmlNode connectResponseNode = responseXmlDoc.SelectSingleNode(GlobalConstants.COMMUNICATION_REF_XPATH);
+            communicationReference = XmlUtil.GetAttributeValue(connectResponseNode, GlobalConstants.COMMUNICATION_REF_ATTRIBUTE_NAME);
             return communicationReference;
         }
 
@@ -175,7 +173,7 @@ namespace PWDiagnosisScanComponent
             return disconnectXml.ToString();
         }
 
-        #endregion PR QC0915, QC0931, QC2683 (QC2740)
+        #endregion Protocol specific members
 
         #region Transaction handling
 
@@ -193,11 +191,11 @@ namespace PWDiagnosisScanComponent
                 string invokeId = String.Format("Request invokeId = {0}", mCurrentRequestId);
                 Log.FdtRequest(mAssociatedProjectNode, FDTCALL_TransactionRequest + " (Trying to write PA Profile bytes '0800FDE8')",
                                invokeId, writeXml, this);
-                bool transactionRequestSucceded = mParentChannel.TransactionRequest(mCurrentRequestId, writeXml);
+                bool transactionRequestSucceeded = mParentChannel.TransactionRequest(mCurrentRequestId, writeXml);
 
                 // A failed start is ignored when the scan was canceled, so cancellation does not
                 // raise an error.
-                if (!transactionRequestSucceded && !IsCanceled)
+                if (!transactionRequestSucceeded && !IsCanceled)
                 {
                     string errorMsg = string.Format("Error: TransactionRequest for DTM '{0}'could not be started.",
                                                     mAssociatedProjectNode.Caption);
@@ -231,15 +229,15 @@ namespace PWDiagnosisScanComponent
             writeRequest.Append("<FDT xmlns=\"x-schema:FDTProfibusDPV1CommunicationSchema.xml\" xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\">");
             writeRequest.Append(String.Format("<WriteRequest slot=\"{0}\" index=\"{1}\" communicationReference=\"{2}\">", slot, index, communicationReference));
 
-            StringBuilder readDataToWrite = new StringBuilder();
+            StringBuilder hexDataToWrite = new StringBuilder();
             foreach (byte singleByte in dataToWrite)
             {
                 // Lowercase two-digit hex per byte. Example: {0x08,0x00,0xFD,0xE8} becomes
                 // "0800fde8".
-                readDataToWrite.Append(singleByte.ToString("x2"));
+                hexDataToWrite.Append(singleByte.ToString("x2"));
             }
 
-            writeRequest.AppendFormat("<fdt:CommunicationData byteArray=\"{0}\"/>", readDataToWrite);
+            writeRequest.AppendFormat("<fdt:CommunicationData byteArray=\"{0}\"/>", hexDataToWrite);
             writeRequest.Append("</WriteRequest>");
             writeRequest.Append("</FDT>");
 
@@ -265,9 +263,9 @@ namespace PWDiagnosisScanComponent
                 string invokeId = String.Format("Request invokeId = {0}", mCurrentRequestId);
                 Log.FdtRequest(mAssociatedProjectNode, FDTCALL_TransactionRequest + " (Trying to read Block Object from Physical Block)",
                                invokeId, readXml, this);
-                bool transactionRequestSucceded = mParentChannel.TransactionRequest(mCurrentRequestId, readXml);
+                bool transactionRequestSucceeded = mParentChannel.TransactionRequest(mCurrentRequestId, readXml);
 
-                if (!transactionRequestSucceded && !IsCanceled)
+                if (!transactionRequestSucceeded && !IsCanceled)
                 {
                     string errorMsg =
                         string.Format("Error: TransactionRequest for DTM '{0}'could not be started.",
@@ -298,7 +296,7 @@ namespace PWDiagnosisScanComponent
             // Each composite list directory entry takes 4 bytes, and byte 0 of an entry holds the
             // slot while byte 1 holds the index. Example: block offset 2 gives byte 8 for the slot
             // and byte 9 for the index.
-            int byteIndex = (mBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY * mBlockOffest + 1 /* nr of index */);
+            int byteIndex = (mBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY * mBlockOffset + 1 /* nr of index */);
             return GetValueFromDirectoryEntries(byteIndex);
         }
 
@@ -308,7 +306,7 @@ namespace PWDiagnosisScanComponent
         /// <returns></returns>
         private int GetPhysicalBlockSlot()
         {
-            int byteIndex = (mBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY * mBlockOffest);
+            int byteIndex = (mBYTES_PER_COMPOSITE_LIST_DIRECTORY_ENTRY * mBlockOffset);
             return GetValueFromDirectoryEntries(byteIndex);
         }
 
@@ -409,7 +407,7 @@ namespace PWDiagnosisScanComponent
                     // (bytes 10-11). The counters and the buffer are reset here so a repeated
                     // header response starts a clean walk.
                     mLastDirectoryEntryIndex = GetLastDirectoryEntry(communicationDataNode);
-                    mBlockOffest = GetBlockOffset(communicationDataNode);
+                    mBlockOffset = GetBlockOffset(communicationDataNode);
                     // Must be reset before the entries request, because
                     // IsDirectoryEntriesReadResponse compares the response index against this
                     // value.
@@ -420,8 +418,8 @@ namespace PWDiagnosisScanComponent
                 }
                 else if (IsDirectoryEntriesReadResponse(slot, index))
                 {
-                    string directoryEntiresString = XmlUtil.GetAttributeValue(communicationDataNode, mBYTE_ARRAY_ATTRIBUTE_NAME);
-                    mDirectoryEntriesResponses.Append(directoryEntiresString);
+                    string directoryEntriesString = XmlUtil.GetAttributeValue(communicationDataNode, mBYTE_ARRAY_ATTRIBUTE_NAME);
+                    mDirectoryEntriesResponses.Append(directoryEntriesString);
 
                     // Entries are read one index at a time, starting at 1, until the index from
                     // the directory header is reached. Each byteArray is appended in order, so
@@ -476,9 +474,9 @@ namespace PWDiagnosisScanComponent
                 mCurrentRequestId = Guid.NewGuid().ToString().ToUpper();
                 string invokeId = String.Format("Request invokeId = {0}", mCurrentRequestId);
                 Log.FdtRequest(mAssociatedProjectNode, FDTCALL_TransactionRequest + " (Trying to read entry from directory)", invokeId, directoryEntriesRequestXml, this);
-                bool transactionRequestSucceded = mParentChannel.TransactionRequest(mCurrentRequestId, directoryEntriesRequestXml);
+                bool transactionRequestSucceeded = mParentChannel.TransactionRequest(mCurrentRequestId, directoryEntriesRequestXml);
 
-                if (!transactionRequestSucceded && !IsCanceled)
+                if (!transactionRequestSucceeded && !IsCanceled)
                 {
                     string errorMsg = string.Format("Error: TransactionRequest for DTM '{0}'could not be started.",
                                   mAssociatedProjectNode.Caption);
@@ -493,7 +491,7 @@ namespace PWDiagnosisScanComponent
                     string.Format(
                         "Error occured on creating transaction request xml in DirectoryEntriesReadRequest for DTM '{0}'!",
                         mAssociatedProjectNode.Caption);
-                Log.Error(mAssociatedProjectNode, FDTCALL_OnConnectResponse, errorMsg, "Check response xml in above RESPONSE log entry.", this);
+                Log.Error(mAssociatedProjectNode, FDTCALL_OnConnectResponse, errorMsg, GlobalConstants.MESSAGE_CheckResponseLog, this);
 
                 throw new Exception(errorMsg);
             }
@@ -565,9 +563,9 @@ namespace PWDiagnosisScanComponent
                 mCurrentRequestId = Guid.NewGuid().ToString().ToUpper();
                 string invokeId = String.Format("Request invokeId = {0}", mCurrentRequestId);
                 Log.FdtRequest(mAssociatedProjectNode, FDTCALL_TransactionRequest + " (Trying to read directory)", invokeId, directoryHeaderRequestXml, this);
-                bool transactionRequestSucceded = mParentChannel.TransactionRequest(mCurrentRequestId, directoryHeaderRequestXml);
+                bool transactionRequestSucceeded = mParentChannel.TransactionRequest(mCurrentRequestId, directoryHeaderRequestXml);
 
-                if (!transactionRequestSucceded && !IsCanceled)
+                if (!transactionRequestSucceeded && !IsCanceled)
                 {
                     string errorMsg = string.Format("Error: TransactionRequest for DTM '{0}'could not be started.",
                                   mAssociatedProjectNode.Caption);
@@ -582,7 +580,7 @@ namespace PWDiagnosisScanComponent
                     string.Format(
                         "Error occured on creating transaction request xml in DirectoryHeaderReadRequest for DTM '{0}'!",
                         mAssociatedProjectNode.Caption);
-                Log.Error(mAssociatedProjectNode, FDTCALL_OnConnectResponse, errorMsg, "Check response xml in above RESPONSE log entry.", this);
+                Log.Error(mAssociatedProjectNode, FDTCALL_OnConnectResponse, errorMsg, GlobalConstants.MESSAGE_CheckResponseLog, this);
 
                 throw new Exception(errorMsg);
             }
@@ -601,7 +599,7 @@ namespace PWDiagnosisScanComponent
 
             string dataString = XmlUtil.GetAttributeValue(communicationDataNode, mBYTE_ARRAY_ATTRIBUTE_NAME);
 
-            if (!String.IsNullOrEmpty(dataString)) // QC2374 (CPMPROFIBUS-273)
+            if (!String.IsNullOrEmpty(dataString))
             {
                 byte[] dataBytes = GetByteArray(dataString);
 
@@ -628,7 +626,7 @@ namespace PWDiagnosisScanComponent
         {
             byte[] byteArray = new byte[0];
             // An odd length is rejected, because the last character would have no partner digit.
-            if (data.Length % 2 == 0) // QC2374 (CPMPROFIBUS-273)
+            if (data.Length % 2 == 0)
             {
                 byteArray = new byte[data.Length/2];
 
@@ -700,8 +698,8 @@ namespace PWDiagnosisScanComponent
                     string errorMsg =
                         string.Format(
                             "The device of DTM '{0}' seems to have no supported PA profile device. There is no diagnosis scan possible for PA profiles < 3.02",
-                            mAssociatedProjectNode.Caption, mMINIUMUM_PRFOFILE_NUMBER);
-                    // The format argument mMINIUMUM_PRFOFILE_NUMBER has no placeholder in the
+                            mAssociatedProjectNode.Caption, mMINIMUM_PROFILE_NUMBER);
+                    // The format argument mMINIMUM_PROFILE_NUMBER has no placeholder in the
                     // message, so it is not shown.
                     Log.Info(mAssociatedProjectNode, FDTCALL_OnTransactionResponse, errorMsg, response, this); // Info instead of Error (was a fatal error before)
                     throw new ProfibusProfileNotSupportedException(errorMsg);
@@ -723,9 +721,9 @@ namespace PWDiagnosisScanComponent
                 Log.FdtRequest(mAssociatedProjectNode, FDTCALL_TransactionRequest +
                                 string.Format(" (Trying to read PA device info from Physical Block (slot={0}, index={1} )", mPHYSICAL_BLOCK_SLOT, mINDEX_255),
                                 invokeId, readXml, this);
-                bool transactionRequestSucceded = mParentChannel.TransactionRequest(mCurrentRequestId, readXml);
+                bool transactionRequestSucceeded = mParentChannel.TransactionRequest(mCurrentRequestId, readXml);
 
-                if (!transactionRequestSucceded && !IsCanceled)
+                if (!transactionRequestSucceeded && !IsCanceled)
                 {
                     string errorMsg =
                         string.Format("Error on trying to read PA device info from Physical Block (slot={0}, index={1}) of DTM '{2}'. The according transaction request could not be started.",
@@ -773,7 +771,7 @@ namespace PWDiagnosisScanComponent
 
         private void DiagnosisTransactionReadRequest(string response, XmlNode communicationDataNode)
         {
-            bool transactionRequestSucceded;
+            bool transactionRequestSucceeded;
 
             string dataString = XmlUtil.GetAttributeValue(communicationDataNode, mBYTE_ARRAY_ATTRIBUTE_NAME);
 
@@ -782,7 +780,7 @@ namespace PWDiagnosisScanComponent
 				// GetProfileNumber wraps every failure, including the short-data case, in a new
 				// Exception carrying the raw data.
 				int profileNumber = GetProfileNumber(dataString);
-                if (profileNumber >= mMINIUMUM_PRFOFILE_NUMBER){
+                if (profileNumber >= mMINIMUM_PROFILE_NUMBER){
                     // Get Device-Diagnostics of the Physical Block (send read request)
                     string diagnosisReadXml = CreateReadRequest(mPhysicalBlockSlot, 
                                                 mFirstParamIndexInPhysicalBlock+mDIAGNOSIS_RELATIVE_INDEX, 
@@ -792,9 +790,9 @@ namespace PWDiagnosisScanComponent
                     string invokeId = String.Format("Request invokeId = {0}", mCurrentRequestId);
                     Log.FdtRequest(mAssociatedProjectNode, FDTCALL_TransactionRequest + " (Trying to read Diagnosis from Physical Block)", 
                                     invokeId, diagnosisReadXml, this);
-                    transactionRequestSucceded = mParentChannel.TransactionRequest(mCurrentRequestId, diagnosisReadXml);
+                    transactionRequestSucceeded = mParentChannel.TransactionRequest(mCurrentRequestId, diagnosisReadXml);
 
-                    if(!transactionRequestSucceded && !IsCanceled){
+                    if(!transactionRequestSucceeded && !IsCanceled){
                         string errorMsg = 
                             string.Format("Error occured in OnTransactionResponse of DTM '{0}'. The according transaction request could not be started.", 
                                 mAssociatedProjectNode.Caption);
@@ -807,7 +805,7 @@ namespace PWDiagnosisScanComponent
                 }else{
                     string errorMsg = 
                         string.Format("The profile number of the underlying profibus device is less than '{0}'. There is no diagnosis scan possible for such devices.", 
-                            mMINIUMUM_PRFOFILE_NUMBER);
+                            mMINIMUM_PROFILE_NUMBER);
 
                     Log.Info(mAssociatedProjectNode, FDTCALL_OnTransactionResponse, errorMsg, response, this); // Info instead of Error (was a fatal error before)
                     throw new ProfibusProfileNotSupportedException(errorMsg);
@@ -827,7 +825,7 @@ namespace PWDiagnosisScanComponent
 
         private void DisconnectRequest()
         {
-            bool transactionRequestSucceded;
+            bool disconnectRequestSucceeded;
 
             // Build xml for DisconnectRequest
             string disconnectXml = CreateProtocolSpecificDisconnectRequest(mCommunicationReference);
@@ -835,9 +833,9 @@ namespace PWDiagnosisScanComponent
             mCurrentRequestId = Guid.NewGuid().ToString().ToUpper();
             string invokeId = String.Format("Request invokeId = {0}", mCurrentRequestId);
             Log.FdtRequest(mAssociatedProjectNode, FDTCALL_DisconnectRequest, invokeId, disconnectXml, this);
-            transactionRequestSucceded = mParentChannel.DisconnectRequest(mCurrentRequestId, disconnectXml);
+            disconnectRequestSucceeded = mParentChannel.DisconnectRequest(mCurrentRequestId, disconnectXml);
 
-            if(!transactionRequestSucceded && !IsCanceled){
+            if(!disconnectRequestSucceeded && !IsCanceled){
                 string errorMsg = 
                     string.Format("Error occured in OnTransactionResponse of DTM '{0}'. The according disconnect request could not be started.", 
                         mAssociatedProjectNode.Caption);

@@ -356,9 +356,9 @@ namespace PWDiagnosisScanComponent
             {
                 // Item is one-based, so this is the first parent. A node whose first parent is not
                 // a Channel node throws instead of being searched further.
-                if (mAssociatedProjectNode.Parents.Item(1).Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL)
+                if (mAssociatedProjectNode.Parents.Item(GlobalConstants.ONE_BASED_INDEX).Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                 {
-                    projectNode = mAssociatedProjectNode.Parents.Item(1);
+                    projectNode = mAssociatedProjectNode.Parents.Item(GlobalConstants.ONE_BASED_INDEX);
                 }
                 else
                 {
@@ -379,20 +379,20 @@ namespace PWDiagnosisScanComponent
             IPACTwareProjectNode commDTMNode = null;
             if (parentNodeCollection.Count > 0)
             {
-                IPACTwareProjectNode node = parentNodeCollection.Item(1);
+                IPACTwareProjectNode node = parentNodeCollection.Item(GlobalConstants.ONE_BASED_INDEX);
                 if (node != null)
                 {
                     // The search walks up the first-parent chain. The first node whose object is
                     // an IDtmChannel with a non-null channel collection is returned. An
                     // IDtmChannel without channels returns null, and the search does not go
                     // higher.
-                    IDtmChannel iFdtChannel = node.GetObjectPointer() as IDtmChannel;
-                    if (iFdtChannel != null)
+                    IDtmChannel iDtmChannel = node.GetObjectPointer() as IDtmChannel;
+                    if (iDtmChannel != null)
                     {
                         //NOTE:Every DtmChannel has always 1 (or more) subchannels.
                         //     The number of subchannels rather than the object type should be checked, 
                         //     because sometimes the object of the commDTm was null when IIP has been used.
-                        if (iFdtChannel.GetChannels() != null)
+                        if (iDtmChannel.GetChannels() != null)
                         {
                             commDTMNode = node;
                         }
@@ -428,10 +428,10 @@ namespace PWDiagnosisScanComponent
             string tag = null;
             clsXml tempXml = new clsXml();
             tempXml.XmlStream = parametersXml;
-            XmlNode node = tempXml.SelectSingleNode("x:FDT/x:DtmDevice");
+            XmlNode node = tempXml.SelectSingleNode(GlobalConstants.FDT_TAG_XPATH);
             if (node != null)
             {
-                tag = XmlUtil.GetAttributeValue(node, "fdt:tag");
+                tag = XmlUtil.GetAttributeValue(node, GlobalConstants.FDT_TAG_ATTRIBUTE_NAME);
             }
             return tag;
         }
@@ -448,17 +448,17 @@ namespace PWDiagnosisScanComponent
             XmlNode node = null;
             // SlaveAddress/@slaveAddress is preferred. MasterSlaveBus/@busAddress is read only
             // when no SlaveAddress element exists.
-            node = tempXml.SelectSingleNode("x:FDT/x:DtmDevice/x:BusInformation/x:SlaveAddress");
+            node = tempXml.SelectSingleNode(GlobalConstants.SLAVE_ADDRESS_XPATH);
             if (node != null)
             {
-                address = XmlUtil.GetAttributeValueAsInt32(node, "slaveAddress");
+                address = XmlUtil.GetAttributeValueAsInt32(node, GlobalConstants.SLAVE_ADDRESS_ATTRIBUTE_NAME);
             }
             else
             {
-                node = tempXml.SelectSingleNode("x:FDT/x:DtmDevice/x:BusInformation/x:MasterSlaveBus");
+                node = tempXml.SelectSingleNode(GlobalConstants.SLAVE_ADDRESS_MASTERSLAVEBUS_XPATH);
                 if (node != null)
                 {
-                    address = XmlUtil.GetAttributeValueAsInt32(node, "busAddress");
+                    address = XmlUtil.GetAttributeValueAsInt32(node, GlobalConstants.SLAVE_ADDRESS_MASTERSLAVEBUS_ATTR_NAME);
                 }
 
             }
@@ -552,7 +552,7 @@ namespace PWDiagnosisScanComponent
                 else
                 {
                     Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnConnectResponse, 
-                        "The communication has been already cancelled! This response will not be processed any further!", response, this);
+                        GlobalConstants.MESSAGE_CommunicationAlreadyCancelled, response, this);
                 }
             }
             catch (Exception ex)
@@ -592,7 +592,7 @@ namespace PWDiagnosisScanComponent
                 }
                 else
                 {
-                    Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnDisconnectResponse, "The communication has been already cancelled! This response will not be processed any further!", response, this);
+                    Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnDisconnectResponse, GlobalConstants.MESSAGE_CommunicationAlreadyCancelled, response, this);
                 }
             }
             catch (Exception ex)
@@ -640,7 +640,7 @@ namespace PWDiagnosisScanComponent
                 else
                 {
                     Logging.Log.Info(mAssociatedProjectNode, FDTCALL_OnTransactionResponse,
-                        "The communication has been already cancelled! This response will not be processed any further!", response, this);
+                        GlobalConstants.MESSAGE_CommunicationAlreadyCancelled, response, this);
                 }
                 modDebug.TraceOut();
             }

@@ -228,12 +228,12 @@ namespace PWDiagnosisData.PWDiagnosisScan
         /// <summary>
         /// Update current row filter with last used filter string.
         /// </summary>
-        private void UpdateRowFilter(string tableName, FilterSettings mLastFilterSettings)
+        private void UpdateRowFilter(string tableName, FilterSettings lastFilterSettings)
         {
             // Nothing is applied until the user has set a filter once.
-            if (mLastFilterSettings != null)
+            if (lastFilterSettings != null)
             {
-                SetRowFilter(tableName, mLastFilterSettings.ConditionText, mLastFilterSettings.ShowOnlyLastState);
+                SetRowFilter(tableName, lastFilterSettings.ConditionText, lastFilterSettings.ShowOnlyLastState);
             }
         }
 
@@ -426,10 +426,10 @@ namespace PWDiagnosisData.PWDiagnosisScan
                             // Save oldest and newest time stamp from history state (before the next values refresh the grid and its time pickers)
                             RememberOldestTimeStamp(newRow, ref this.mOldestDiagnosisStateFromCsv);
                             RememberNewestTimeStamp(newRow, ref this.mNewestDiagnosisStateFromCsv);
-                            newRow["Address"] = System.Convert.ToString(row[3]);
-                            newRow["Device tag"] = System.Convert.ToString(row[2]);
-                            newRow["Device type (DTM)"] = System.Convert.ToString(row[5]);
-                            newRow["ProjectNodeId"] = System.Convert.ToString(row[6]);
+                            newRow["Address"] = row[3];
+                            newRow["Device tag"] = row[2];
+                            newRow["Device type (DTM)"] = row[5];
+                            newRow["ProjectNodeId"] = row[6];
                         }
                     }
                 }
@@ -675,12 +675,12 @@ namespace PWDiagnosisData.PWDiagnosisScan
                 try
                 {
                     // Get IPACTwareDescriptor and node class:
-                    IPACTwareDescriptor tagV2 = diagnosisNode as IPACTwareDescriptor;
-                    if (tagV2 != null)
+                    IPACTwareDescriptor descriptor = diagnosisNode as IPACTwareDescriptor;
+                    if (descriptor != null)
                     {
                         // Repeated reports of the same state for a node add no new row; only
                         // changes are recorded.
-                        bool statusHasChanged = CheckIfStatusHasChanged(tagV2.id, diagnosisNode.State);
+                        bool statusHasChanged = CheckIfStatusHasChanged(descriptor.id, diagnosisNode.State);
 
                         if (statusHasChanged)
                         {
@@ -688,9 +688,9 @@ namespace PWDiagnosisData.PWDiagnosisScan
                             IPACTwareProjectNode3 node3 = diagnosisNode as IPACTwareProjectNode3;
                             // Recast from the project node interface so the id written below comes
                             // from the same object as the tag and name.
-                            tagV2 = node as IPACTwareDescriptor;
+                            descriptor = node as IPACTwareDescriptor;
 
-                            if (node != null && node3 != null && tagV2 != null)
+                            if (node != null && node3 != null && descriptor != null)
                             {
                                 IPACTwareCatalogueNode template = node.CatalogueObject;
 
@@ -711,7 +711,7 @@ namespace PWDiagnosisData.PWDiagnosisScan
                                     row["Address"] = node3.Address;
                                     row["Device tag"] = node.Tagname;
                                     row["Device type (DTM)"] = node.DeviceName;
-                                    row["ProjectNodeId"] = tagV2.id;
+                                    row["ProjectNodeId"] = descriptor.id;
 
                                     // Remember the oldest and newest diagnosisState for TimeFilter
                                     RememberOldestTimeStamp(row, ref this.mOldestDiagnosisState);

@@ -133,7 +133,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
 
             foreach (Traversable childNode in parent.Childs)
             {
-                SetAllNodesIsCurrentlyScannedPropertyToFalse((Traversable)childNode);
+                SetAllNodesIsCurrentlyScannedPropertyToFalse(childNode);
             }
         }
         
@@ -232,7 +232,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             {
                 for (int i = 0; i < t.Childs.Length; i++)
                 {
-                    Node result = GetNodeForID(id, (Traversable)t.Childs[i]);
+                    Node result = GetNodeForID(id, t.Childs[i]);
                     if (result != null)
                         return result;
                 }
@@ -720,7 +720,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             // Check if pn is device dtm
             if (pn != null)
             {
-                if (IsProjectNodeAlive((Node)pn))
+                if (IsProjectNodeAlive(pn))
                 {
                     if (pn.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                     {

@@ -43,7 +43,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         private const int mOnlineState = 4;
         private const int DUMMY_ROOT_NODE_ROW_INDEX = 1;
         private const int FIRST_NODE_ROW_INDEX = 2;
-        private const int TITEL_BAR_ROW_INDEX = 0;
+        private const int TITLE_BAR_ROW_INDEX = 0;
         private System.Windows.Forms.Panel panelStatusBar;
         private System.Windows.Forms.StatusStrip statusStrip;
         private System.Windows.Forms.Panel panelMain;
@@ -107,7 +107,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         }
         private string mSortColumnName = string.Empty;
         private SortFlags mSortOrder = SortFlags.Ascending;
-        private string mOnlinStateColumnName = "Online state";
+        private string mOnlineStateColumnName = "Online state";
         private List<PWDiagnosisDeviceStateManager.BusinessObjects.Traversable> mNodesToScanSorted = new List<PWDiagnosisDeviceStateManager.BusinessObjects.Traversable>();
 
         private object mProtectUpdateOfConnectState = new object();
@@ -125,7 +125,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
 
                 this.fgTree.Styles[CSTYLE_NORMAL].Font = new Font("Tahoma", this.fgTree.Styles[CSTYLE_NORMAL].Font.Size);
                 this.SetOnlineStylesToFlexGrid();
-                this.fgTree.SetCellImage(0, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, mImageList.Images[mOnlineState]);
+                this.fgTree.SetCellImage(TITLE_BAR_ROW_INDEX, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, mImageList.Images[mOnlineState]);
             } catch(Exception) {}
 
             //Use your own Highlight style
@@ -143,7 +143,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             this.mAddinBase.DeviceStateManagerWndId = ((IPACTwareDescriptor)eventsink).id;
             // This marker string from the host means the add-in was opened from the View menu.
             // That changes the initial selection rules.
-            if(typinfo == "###PWDIAGNOSTICSCANPLUGINLOADVIAVIEMENU###") {
+            if(typinfo == AddinBase.CUIPWDIAGNOSTICSCANPLUGINLOAD_VIA_VIEW_MENU) {
                 this.mIsStartedViaMenuView = true;
             }
             (this.mAddinBase.PWBO as IPACTwareDiagnosis).OnDiagnosisUpdateFinished += new OnDiagnosisUpdateFinishedEventHandler(this.OnDiagnosisUpdateFinished);
@@ -161,7 +161,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             this.m_UserFlags[2] = (int)this.mAddinBase.PWBO.UserRole >= 3;
             this.m_UserFlags[3] = (int)this.mAddinBase.PWBO.UserRole >= 4;
             this.m_UserFlags[4] = (int)this.mAddinBase.PWBO.UserRole >= 5;
-            this.numericUpDown.Value = this.ReadCyleTimeFromRegistry();
+            this.numericUpDown.Value = this.ReadCycleTimeFromRegistry();
             this.fgTree.BeforeDoubleClick += new BeforeMouseDownEventHandler(fgTree_BeforeDoubleClick);
             this.fgTree.BeforeSort += new SortColEventHandler(fgTree_BeforeSort);
             this.fgTree.AfterSort += new SortColEventHandler(fgTree_AfterSort);
@@ -212,7 +212,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             this.ChangeHighlightStyle(false);
         }
 
-        private decimal ReadCyleTimeFromRegistry() {
+        private decimal ReadCycleTimeFromRegistry() {
             // The default is a scale-1 decimal, that is 1.0 second. It is returned when no
             // registry value exists.
             decimal cycleTimeValue = new decimal(10, 0, 0, false, 1);
@@ -907,7 +907,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     }
                     // The sort glyph is drawn as a header-cell image, so it is cleared in
                     // fgTree_BeforeSort before another column is sorted.
-                    this.fgTree.SetCellImage(0, this.fgTree.Cols[this.mSortColumnName].Index, this.fgTree.Glyphs[glyph]);
+                    this.fgTree.SetCellImage(TITLE_BAR_ROW_INDEX, this.fgTree.Cols[this.mSortColumnName].Index, this.fgTree.Glyphs[glyph]);
                 }
             } catch(Exception ex) {
                 (GlobalVariables.PWErrorHandler as IPACTwareLog).Add(this, PACTwareEnumLogTyp.ID_LOG_ERROR, "Error occurred while trying to load sort settings for Diagnosis state view!" + Environment.NewLine + ex.ToString());
@@ -1117,7 +1117,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             CheckEnum status;
             foreach(Row r in this.fgTree.Rows) {
                 // Row 0 holds the captions, so it has no checkbox.
-                if(r.Index != TITEL_BAR_ROW_INDEX) {
+                if(r.Index != TITLE_BAR_ROW_INDEX) {
                     status = this.fgTree.GetCellCheck(r.Index, (int)Columns.SELECTED);
                     switch(status) {
                         case CheckEnum.Checked:
@@ -1172,7 +1172,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
 
             item = "OnlineStateColumn";
             def = "Online state";
-            mOnlinStateColumnName = this.mAddinBase.MainLanguage.GetString(section, item, def);
+            mOnlineStateColumnName = this.mAddinBase.MainLanguage.GetString(section, item, def);
 
             item = "StatusColumn";
             def = "Status";
@@ -1285,9 +1285,9 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 for(int i = 0; i < t.Childs.Length; i++) {
                     if(n != null && 
                        n.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
-                        this.ShowTree((Traversable)t.Childs[i], this.fgTree.Rows.Count, level + 1);
+                        this.ShowTree(t.Childs[i], this.fgTree.Rows.Count, level + 1);
                     } else {
-                        this.ShowTree((Traversable)t.Childs[i], this.fgTree.Rows.Count, level);
+                        this.ShowTree(t.Childs[i], this.fgTree.Rows.Count, level);
                     }
                 }
             }
@@ -1421,13 +1421,13 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 if(node != null) {
                     for(int i = FIRST_NODE_ROW_INDEX; i < this.fgTree.Rows.Count; i++) {
                         Row tblRow = this.fgTree.Rows[i];
-                        PWDiagnosisDeviceStateManager.BusinessObjects.Node row = tblRow.UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node;
-                        if(row != null) {
+                        PWDiagnosisDeviceStateManager.BusinessObjects.Node outerDsmNode = tblRow.UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node;
+                        if(outerDsmNode != null) {
                             for(int j = i + 1; j < this.fgTree.Rows.Count; j++) {
                                 Row r = this.fgTree.Rows[j];
                                 PWDiagnosisDeviceStateManager.BusinessObjects.Node n = r.UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node;
                                 if(n != null &&
-                                   PWDiagnosisDeviceStateManager.BusinessObjects.Manager.GetDiagnosisStatePriority(n.DiagnosisState) > row.DiagnosisStatePriority &&
+                                   PWDiagnosisDeviceStateManager.BusinessObjects.Manager.GetDiagnosisStatePriority(n.DiagnosisState) > outerDsmNode.DiagnosisStatePriority &&
                                    n.DiagnosisStatePriority > PWDiagnosisDeviceStateManager.BusinessObjects.Manager.GetDiagnosisStatePriority(node.DiagnosisState)) {
                                     node = n;
                                 }
@@ -1746,7 +1746,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 string toolTip;
                 // Row 0 shows the column caption as its tooltip. Content rows show the node
                 // caption, except that the status column shows the state and its timestamp.
-                if(hitTestInfo.Row == 0 &&
+                if(hitTestInfo.Row == TITLE_BAR_ROW_INDEX &&
                    hitTestInfo.Column > -1) { // Mouse in captions row
                     toolTip = this.fgTree.Cols[hitTestInfo.Column].Caption;
                 } else if(hitTestInfo.Row > 0) { // Mouse in grid content
@@ -1793,7 +1793,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 HitTestInfo hitTestInfo = this.fgTree.HitTest(new Point(e.X, e.Y));
 
                 if(e.Button == MouseButtons.Right) {
-                    if(hitTestInfo.Row == 0) { //Right Mouse in captions row
+                    if(hitTestInfo.Row == TITLE_BAR_ROW_INDEX) { //Right Mouse in captions row
                         this.ShowTitleBarContextMenu(e);
                     } else if(hitTestInfo.Row > 0) { // Right Mouse in grid content
                         this.ShowProjectNodeDeviceContextMenu(hitTestInfo);
@@ -1853,9 +1853,9 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                         continue;
                 }
                 // ONLINESTATE's header shows an icon rather than a caption, so the menu uses the
-                // translated name kept in mOnlinStateColumnName.
+                // translated name kept in mOnlineStateColumnName.
                 if(item == Columns.ONLINESTATE) {
-                    cap = this.mOnlinStateColumnName;
+                    cap = this.mOnlineStateColumnName;
                 } else {
                     cap = this.fgTree.Cols[item.ToString()].Caption;
                 }
@@ -2133,11 +2133,11 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 // Removes the glyph from the previously sorted header. ONLINESTATE normally shows
                 // an icon in its header, so that icon is put back instead of leaving the header
                 // blank.
-                if((this.fgTree.GetCellImage(0, this.fgTree.Cols[mSortColumnName].Index)) != null) {
-                    this.fgTree.SetCellImage(0, this.fgTree.Cols[mSortColumnName].Index, null);
+                if((this.fgTree.GetCellImage(TITLE_BAR_ROW_INDEX, this.fgTree.Cols[mSortColumnName].Index)) != null) {
+                    this.fgTree.SetCellImage(TITLE_BAR_ROW_INDEX, this.fgTree.Cols[mSortColumnName].Index, null);
                 }
                 if(mSortColumnName == Columns.ONLINESTATE.ToString()) {
-                    this.fgTree.SetCellImage(0, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, mImageList.Images[mOnlineState]);
+                    this.fgTree.SetCellImage(TITLE_BAR_ROW_INDEX, this.fgTree.Cols[Columns.ONLINESTATE.ToString()].Index, mImageList.Images[mOnlineState]);
                 }
             }
             string colName = this.fgTree.Cols[e.Col].Name;
@@ -2213,9 +2213,9 @@ namespace PWDiagnosisDeviceStateManager.GUI {
 
         private void fgTree_DoubleClick(object sender, EventArgs e) {
             if(this.mLastClickedRowIndex > 0) {
-                PWDiagnosisDeviceStateManager.BusinessObjects.Node nodeToProces = (fgTree.Rows[this.mLastClickedRowIndex].UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node);
-                if(nodeToProces != null) {
-                    (this.mAddinBase.PwuiKernel as IPACTwareUIKernelAction).DoProjectNodeAction(nodeToProces.ProjectNode, PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, "");
+                PWDiagnosisDeviceStateManager.BusinessObjects.Node nodeToProcess = (fgTree.Rows[this.mLastClickedRowIndex].UserData as PWDiagnosisDeviceStateManager.BusinessObjects.Node);
+                if(nodeToProcess != null) {
+                    (this.mAddinBase.PwuiKernel as IPACTwareUIKernelAction).DoProjectNodeAction(nodeToProcess.ProjectNode, PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, "");
                 }
             }
         }

@@ -185,7 +185,7 @@ namespace PWDiagnosisStateView.GUI
             this.mPictureBoxOutOfSpec.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage;
             this.mPictureBoxOutOfSpec.TabIndex = 34;
             this.mPictureBoxOutOfSpec.TabStop = false;
-            this.mPictureBoxOutOfSpec.Click += new System.EventHandler(this.pictureBox3_Click);
+            this.mPictureBoxOutOfSpec.Click += new System.EventHandler(this.mPictureBoxOutOfSpec_Click);
             this.mPictureBoxOutOfSpec.MouseHover += new System.EventHandler(this.OnStatePictureBoxesMouseHover);
             // 
             // mPictureBoxFailure

@@ -450,11 +450,9 @@ namespace PWDiagnosisStateView.GUI
                     if (projectNode != null && projectNode.CatalogueObject != null && projectNode.CatalogueObject.Icon != null)
                     {
                         // Now draw the tree icon
-                        Image image = null;
                         ImageList imageList = new ImageList();
                         imageList.Images.Add(projectNode.CatalogueObject.Icon);
-                        image = imageList.Images[0];
-                        e.Image = image;
+                        e.Image = imageList.Images[0];
                     }
                 }
             }
@@ -738,9 +736,9 @@ namespace PWDiagnosisStateView.GUI
 
         private void PerformFiltering()
         {
-            string strFilterName       = mGridDiagnosisState.DataMember;
+            string tableName           = mGridDiagnosisState.DataMember;
             string filterConditions    = CollectFilterConditions();
-            m_Source.Manager.DiagnosisData.SetRowFilter(strFilterName, filterConditions, mCheckBoxShowLastState.Checked);
+            m_Source.Manager.DiagnosisData.SetRowFilter(tableName, filterConditions, mCheckBoxShowLastState.Checked);
         }
 
         /// <summary>
@@ -1098,9 +1096,9 @@ namespace PWDiagnosisStateView.GUI
         /// </summary>
         public void ResetFilter()
         {
-            foreach (CheckBox stateChecKBox in mStateCheckBoxes.Values)
+            foreach (CheckBox stateCheckBox in mStateCheckBoxes.Values)
             {
-                stateChecKBox.Checked = true;
+                stateCheckBox.Checked = true;
             }
             mTextBoxEnterDeviceName.Clear();
             mCheckBoxShowLastState.Checked = false;
@@ -1135,7 +1133,7 @@ namespace PWDiagnosisStateView.GUI
             
         }
 
-        private void pictureBox3_Click(object sender, EventArgs e)
+        private void mPictureBoxOutOfSpec_Click(object sender, EventArgs e)
         {
 
         }

@@ -35,7 +35,7 @@ namespace PWDiagnosisStateView.GUI
 
         private string mFileDialogFilter = "Comma separated files (*.csv)|*.csv";
         private string mFileDialogDefaultExt = "csv";
-        private String mFileDialogLastSelecetedDirectory;
+        private String mFileDialogLastSelectedDirectory;
 
         private IPACTwareWindow m_PWWindow;
         private IPACTwareControlEvents m_PWEvent;
@@ -274,11 +274,11 @@ namespace PWDiagnosisStateView.GUI
                     {
                         // An unknown column name leaves _col null here, so the sort falls back to
                         // Serial No.
-                        _col = (Column)grid.FlexGrid.Cols[_column_name];
+                        _col = grid.FlexGrid.Cols[_column_name];
                     }
                     else
                     {
-                        _col = (Column)grid.FlexGrid.Cols[c_Grid_Col_Name_Serial_No];
+                        _col = grid.FlexGrid.Cols[c_Grid_Col_Name_Serial_No];
                     }
 
                     // If the column exists, set it as the sort column
@@ -384,11 +384,11 @@ namespace PWDiagnosisStateView.GUI
                 fg = mGridHistory.FlexGrid;
             }
 
-            C1FlexGrid fgCurrentState = destinationGrid.FlexGrid;
+            C1FlexGrid fgDestination = destinationGrid.FlexGrid;
             Column col;
             foreach (Column colSrc in fg.Cols)
             {
-                col = fgCurrentState.Cols[colSrc.Name];
+                col = fgDestination.Cols[colSrc.Name];
                 col.Width = colSrc.Width;
                 col.Visible = colSrc.Visible;
                 // Columns are visited in source order and each is moved to its source index.
@@ -403,7 +403,7 @@ namespace PWDiagnosisStateView.GUI
                 destinationGrid.IsSorted = currentlyDisplayedGrid.IsSorted;
                 destinationGrid.CurrentSortColumnName = currentlyDisplayedGrid.CurrentSortColumnName;
                 destinationGrid.CurrentSortOrder = currentlyDisplayedGrid.CurrentSortOrder;
-                fgCurrentState.Sort(currentlyDisplayedGrid.CurrentSortOrder, currentlyDisplayedGrid.CurrentSortColumnIndex);
+                fgDestination.Sort(currentlyDisplayedGrid.CurrentSortOrder, currentlyDisplayedGrid.CurrentSortColumnIndex);
             }
         }
 
@@ -504,16 +504,14 @@ namespace PWDiagnosisStateView.GUI
 
             m_Language = new clsControlLanguageHelper(m_Source.MainLanguage, this, null);
 
-            // These ids are the values of c_Grid_UUID_CurrentStatus and c_Grid_UUID_History. They
-            // must stay equal to the constants, because SaveGridLayout writes under the constants.
-            LoadGridLayout(mGridCurrentState.FlexGrid, "{020AE088-141E-4666-99BB-D9084C239A0E}");
-            LoadGridLayout(mGridHistory.FlexGrid, "{05369BD2-7B9A-42ee-A0E8-FDB473F4E5C8}");
+            LoadGridLayout(mGridCurrentState.FlexGrid, c_Grid_UUID_CurrentStatus);
+            LoadGridLayout(mGridHistory.FlexGrid, c_Grid_UUID_History);
 
             tabControl1.TabPages.Remove(mTabPageHistory);
             mTabPageHistory.ToolTipText = m_HistoryFileNameCurrentlyDisplayed;
 
-            LoadSortSettings(mGridCurrentState, "{020AE088-141E-4666-99BB-D9084C239A0E}");
-            LoadSortSettings(mGridHistory, "{05369BD2-7B9A-42ee-A0E8-FDB473F4E5C8}");
+            LoadSortSettings(mGridCurrentState, c_Grid_UUID_CurrentStatus);
+            LoadSortSettings(mGridHistory, c_Grid_UUID_History);
 
             mGridHistory.Load += new System.EventHandler(mGridHistory_Load);
             mGridCurrentState.Load += new System.EventHandler(mGridCurrentState_Load);
@@ -783,9 +781,9 @@ namespace PWDiagnosisStateView.GUI
 
             oDialog.Filter = mFileDialogFilter;
             oDialog.DefaultExt = mFileDialogDefaultExt;
-            if (!String.IsNullOrEmpty(mFileDialogLastSelecetedDirectory))
+            if (!String.IsNullOrEmpty(mFileDialogLastSelectedDirectory))
             {
-                oDialog.InitialDirectory = mFileDialogLastSelecetedDirectory;
+                oDialog.InitialDirectory = mFileDialogLastSelectedDirectory;
             }
 
             DialogResult result = oDialog.ShowDialog();
@@ -796,7 +794,7 @@ namespace PWDiagnosisStateView.GUI
                 Boolean isClearSuccessful = ClearDisplayedData(true);
                 if (isClearSuccessful)
                 {
-                    mFileDialogLastSelecetedDirectory = Path.GetDirectoryName(oDialog.FileName);
+                    mFileDialogLastSelectedDirectory = Path.GetDirectoryName(oDialog.FileName);
 
                     m_HistoryFileNameCurrentlyDisplayed = oDialog.FileName;
                     // The tab title is set before the import, so it names the file even while the
@@ -832,9 +830,9 @@ namespace PWDiagnosisStateView.GUI
             SaveFileDialog sDialog = new SaveFileDialog();
             sDialog.Filter = mFileDialogFilter;
             sDialog.DefaultExt = mFileDialogDefaultExt;
-            if (!String.IsNullOrEmpty(mFileDialogLastSelecetedDirectory))
+            if (!String.IsNullOrEmpty(mFileDialogLastSelectedDirectory))
             {
-                sDialog.InitialDirectory = mFileDialogLastSelecetedDirectory;
+                sDialog.InitialDirectory = mFileDialogLastSelectedDirectory;
             }
 
             result = sDialog.ShowDialog();
@@ -842,7 +840,7 @@ namespace PWDiagnosisStateView.GUI
             {
                 // Load and save share one remembered directory, so each dialog opens where the
                 // other one was last used.
-                mFileDialogLastSelecetedDirectory = Path.GetDirectoryName(sDialog.FileName);
+                mFileDialogLastSelectedDirectory = Path.GetDirectoryName(sDialog.FileName);
 
                 Boolean writeHeader = true;
                 mManager.DiagnosisData.ExportToCsv(sDialog.FileName, writeHeader);
