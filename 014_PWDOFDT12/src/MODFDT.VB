@@ -275,7 +275,7 @@ Public Class clsActionExchangeDevice
                 Dim ChannelColl As IFdtChannelCollection
                 Dim ChannelChannel As IFdtChannel
                 Dim subtopoChannel As IFdtChannelSubTopology2
-                Dim ChannelPath, IntReturn As String
+                Dim ChannelPath, returnedDeviceList As String
                 Dim ChannelParentPath, ChannelRetPath As String
                 Dim objTemp As Object
                 Dim dtm As IDtmChannel
@@ -318,11 +318,11 @@ Public Class clsActionExchangeDevice
 
                             'set parameter
                             'get the new brain xml
-                            IntReturn = modFdtCall.SetChildrenAddresses(m_DeviceParentNode, subtopoChannel, brainStr, "")
+                            returnedDeviceList = modFdtCall.SetChildrenAddresses(m_DeviceParentNode, subtopoChannel, brainStr, "")
                             'reset the address
-                            If IntReturn <> "" Then
+                            If returnedDeviceList <> "" Then
                                 Dim xmlutil As New clsXml("devList", "x-schema:DTMDeviceListSchema.xml")
-                                xmlutil.XmlStream = IntReturn
+                                xmlutil.XmlStream = returnedDeviceList
                                 brainXml = xmlutil.GetFirstElement("devList:FDT/devList:DeviceList", Nothing)
                                 If Not brainXml Is Nothing Then
                                     'if errorInfo attribute exists, use it as sucess flag
@@ -396,11 +396,11 @@ Public Class clsActionExchangeDevice
     End Sub
 
     Private Sub OnStateChanged(ByVal sender As Object, ByVal newstate As enumPWActionState)
-        Dim vendchannelaction As clsPWBaseAction = TryCast(sender, clsPWBaseAction)
+        Dim subaction As clsPWBaseAction = TryCast(sender, clsPWBaseAction)
         Select Case newstate
             Case enumPWActionState.DONESUCCESS
                 Dim nextState As enumAddState = CType(m_State + 1, enumAddState)
-                RemoveHandler vendchannelaction.StateChanged, AddressOf OnStateChanged
+                RemoveHandler subaction.StateChanged, AddressOf OnStateChanged
                 Select Case nextState
                     Case enumAddState.Add
                         m_State = nextState
@@ -411,19 +411,19 @@ Public Class clsActionExchangeDevice
                             modFdtCall.PrivateDialogEnabled(m_DeviceParentNode, m_DeviceParentNode.GetObjectPointer, True, "")
                             m_DeviceParentNode.ReleaseObjectPointer()
                         End If
-                        m_NewProjectNode = CType(vendchannelaction, clsActionAddDevice).NewDevice
+                        m_NewProjectNode = CType(subaction, clsActionAddDevice).NewDevice
                         m_State = nextState
                         StateMachine()
 
                     Case enumAddState.Done
                         SetState(enumPWActionState.DONESUCCESS)
                 End Select
-                vendchannelaction.Dispose()
+                subaction.Dispose()
 
             Case enumPWActionState.DONECANCEL, enumPWActionState.DONEERROR
-                RemoveHandler vendchannelaction.StateChanged, AddressOf OnStateChanged
-                SetErrorText(vendchannelaction.ErrorText)
-                vendchannelaction.Dispose()
+                RemoveHandler subaction.StateChanged, AddressOf OnStateChanged
+                SetErrorText(subaction.ErrorText)
+                subaction.Dispose()
                 SetState(enumPWActionState.DONEERROR)
 
         End Select

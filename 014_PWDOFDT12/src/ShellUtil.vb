@@ -19,7 +19,7 @@ Module ShellUtil
         On Error GoTo ErrorHandler
 
         If app <> "" Then
-            Call Shell(app & " " & file, 1)
+            Call Shell(app & " " & file, SW_SHOWNORMAL)
         ElseIf System.Environment.OSVersion.Platform = PlatformID.Unix Then
             ' Here the desktop's opener picks the program for the file.
             Call Process.Start("xdg-open", """" & file & """")
@@ -29,9 +29,9 @@ Module ShellUtil
         Exit Sub
 
 ErrorHandler:
-        ' 1404 is MSG_FDT_DOCOPEN_ERR. Its two %s receive the file and the error, joined with "|",
+        ' Its two %s receive the file and the error, joined with "|",
         ' e.g. "a.pdf|53 - File not found".
-        Call modMessage.ShowMessage(1404, , , file & "|" & Trim(Str(Err.Number)) & " - " & Err.Description)
+        Call modMessage.ShowMessage(MSG_FDT_DOCOPEN_ERR, , , file & "|" & Trim(Str(Err.Number)) & " - " & Err.Description)
     End Sub
 
     Public Sub RunShellExecute(ByRef sFile As Object, Optional ByRef sTopic As String = "Open", Optional ByRef sParams As Object = 0, Optional ByRef sDirectory As Object = 0, Optional ByRef nShowCmd As Integer = SW_SHOWMAXIMIZED)

@@ -105,7 +105,7 @@ Friend Class clsCreateCatalogueIntern
             Next
             For i As Integer = 1 To If(TypeOf dtm Is fdt.IDtmInformation2, suppcol.Count + reqcol.Count, 0)
                 Dim p As PWID.IPACTwareProtocol = If(i <= suppcol.Count, suppcol.Item(i), reqcol.Item(i - suppcol.Count))
-                Dim ident As String = modFdtCall.GetDeviceIdentificiationInformation(Nothing, dtm, devtype.OuterXml, p.Id)
+                Dim ident As String = modFdtCall.GetDeviceIdentificationInformation(Nothing, dtm, devtype.OuterXml, p.Id)
                 If ident <> "" Then identcol.Add(New clsDeviceIdentification(p.Id, ident), p.Id)
             Next
             nodes.Add(New clsCatalogueNode(progid, xml.GetInformation(CFDT_VERSIONINFO_DEVICE, devtype), _

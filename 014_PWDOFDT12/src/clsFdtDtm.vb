@@ -321,7 +321,7 @@ Partial Friend Class clsFdtDtm
           If Not doc Is Nothing Then
             GetEditUi = doc.OuterXml
           Else
-            GetEditUi = CFDT_FUNCTIONCALL_INSTANCE.Replace(CFTD_FUNCID_PLACEHOLDER, funcid)
+            GetEditUi = CFDT_FUNCTIONCALL_INSTANCE.Replace(CFDT_FUNCID_PLACEHOLDER, funcid)
           End If
         End If
 

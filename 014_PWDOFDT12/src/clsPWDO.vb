@@ -180,7 +180,7 @@ Partial Public Class clsPWDO
     ''' stays in m_SynchronizerCol until Terminate disposes it.
     ''' </summary>
     Friend Sub MarkSynchronizerAsDisposable(ByVal cls As clsSynchronizer)
-        If m_ThreadMode <> 2 Then Exit Sub
+        If m_ThreadMode <> CTHREAD_MULTI Then Exit Sub
         If Not cls Is Nothing Then
             m_DelSynchronizerCol.Add(cls)
         End If
@@ -456,13 +456,13 @@ Partial Public Class clsPWDO
         End Get
     End Property
 
-    Friend ReadOnly Property Synchonizer() As clsSynchronizer
+    Friend ReadOnly Property Synchronizer() As clsSynchronizer
         Get
             Return m_Synchronizer
         End Get
     End Property
 
-    Friend ReadOnly Property CreateDTMSynchonizer() As clsSynchronizer
+    Friend ReadOnly Property CreateDTMSynchronizer() As clsSynchronizer
         Get
             ' Created on first use. After disposal this returns the stored value, which
             ' Dispose has set to Nothing.
@@ -698,7 +698,7 @@ Partial Public Class clsPWDO
                     m_SelectChannelDeviceNameCol.Add(parentnode.Caption)
                 Next
                 m_SelectedChannel = -1
-                PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "##SELECTCHANNEL##")
+                PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, CSELECTCHANNEL)
                 If m_SelectedChannel < 1 Then Return False
                 parentnode = chlist(m_SelectedChannel - 1)
             ElseIf chlist.Count = 1 Then
@@ -888,7 +888,7 @@ Partial Public Class clsPWDO
         Try
             TraceIn()
             ' The flag comes from OnSetParameter and stays False until it runs.
-            cat = New clsCreateCatalogueHelper(CBool(m_UseExternalCatalogScanner))
+            cat = New clsCreateCatalogueHelper(m_UseExternalCatalogScanner)
             res = cat.CreateCatalogue()
 
             TraceOut()
@@ -1000,14 +1000,14 @@ Partial Public Class clsPWDO
             ' hand the creation to the main synchronizer.
             Select Case objstring
                 Case "SINGLE"
-                    m_ThreadMode = 1
+                    m_ThreadMode = CTHREAD_SINGLE
                 Case "MULTI"
-                    m_ThreadMode = 2
+                    m_ThreadMode = CTHREAD_MULTI
                 Case Else
-                    m_ThreadMode = 0
+                    m_ThreadMode = CTHREAD_NONE
             End Select
 
-            If m_ThreadMode = 0 Then
+            If m_ThreadMode = CTHREAD_NONE Then
                 CreateFDTContainer()
             Else
                 m_Synchronizer = NewSynchronizer("PWDO_FDT12 MainThread")
@@ -1183,13 +1183,13 @@ Partial Public Class clsPWDO
         Dim catnode As clsCatalogueNode
         Dim catnodecoll As IPACTwareCatalogueNodeCollection
         Dim ix As Long
-        Dim sprotocolId As String = ""
+        Dim schannel As String = ""
 
         Dim svendor As String
         Dim sname As String
-        Dim scalid As String
+        Dim ssystemtag As String
         Dim sclass As String = ""
-        Dim sparam As String
+        Dim snodetype As String
 
         Try
             TraceIn()
@@ -1199,19 +1199,19 @@ Partial Public Class clsPWDO
                     sname = ""
                     sclass = ""
                     svendor = ""
-                    scalid = ""
-                    sparam = ""
-                    sprotocolId = ""
+                    ssystemtag = ""
+                    snodetype = ""
+                    schannel = ""
 
                     PWReader.GetValue("Vendor", svendor)
                     PWReader.GetValue("Name", sname)
                     PWReader.GetValue("Classname", sclass)
-                    PWReader.GetValue("Id", scalid)
-                    PWReader.GetValue("NodeType", sparam, "NODE")
+                    PWReader.GetValue("Id", ssystemtag)
+                    PWReader.GetValue("NodeType", snodetype, "NODE")
 
                     ' Any NodeType other than "NODE" makes a channel node that uses the stored
                     ' Id as its system tag.
-                    If sparam = "NODE" Then
+                    If snodetype = "NODE" Then
                         catnodecoll = PWBO.Catalogue
                         For ix = 1 To catnodecoll.Count
                             If TypeOf catnodecoll.Item(ix) Is clsCatalogueNode Then
@@ -1221,15 +1221,15 @@ Partial Public Class clsPWDO
                                 ' and name (with case) match is used, and the vendor is not
                                 ' compared. When nothing matches, the result is False.
                                 If String.Compare(catnode.Classname, sclass, True) = 0 AndAlso CType(catnode, IPACTwareCatalogueNode).Name = sname Then
-                                    PWReader.GetValue("Channel", sprotocolId, "")
+                                    PWReader.GetValue("Channel", schannel, "")
 
-                                    res = CreateNode(parentnode, catnode, scalid, sprotocolId, data, CLIPBOARDFLAG.NONE, False)
+                                    res = CreateNode(parentnode, catnode, ssystemtag, schannel, data, CLIPBOARDFLAG.NONE, False)
                                     Exit For
                                 End If
                             End If
                         Next
                     Else
-                        res = CreateChannel(parentnode, scalid, data)
+                        res = CreateChannel(parentnode, ssystemtag, data)
                     End If
 
                     PWReader.Close()
@@ -1277,30 +1277,30 @@ Partial Public Class clsPWDO
             Dim svendor As String
             Dim sname As String
             Dim sclass As String = ""
-            Dim scalid As String
+            Dim schannel As String
             Dim ix As Long
             Dim catnode As clsCatalogueNode
-            Dim sparam As String
+            Dim snodetype As String
 
             Using ms As New MemoryStream(System.Text.Encoding.UTF8.GetBytes(data))
                 Using PWReader As New PWDataReader(ms)
                     sname = ""
                     sclass = ""
                     svendor = ""
-                    scalid = ""
-                    sparam = ""
+                    schannel = ""
+                    snodetype = ""
                     PWReader.GetValue("Vendor", svendor)
                     PWReader.GetValue("Name", sname)
                     PWReader.GetValue("Classname", sclass)
-                    PWReader.GetValue("Channel", scalid)
-                    PWReader.GetValue("NodeType", sparam, "NODE")
+                    PWReader.GetValue("Channel", schannel)
+                    PWReader.GetValue("NodeType", snodetype, "NODE")
 
                     ' Every paste gets a fresh GUID as its id, so a pasted node never shares
                     ' an id with the node it was copied from. On a failed creation the
                     ' returned id is emptied.
                     sid = clsGuid.GetGuid()
 
-                    If sparam = "NODE" Then
+                    If snodetype = "NODE" Then
                         catnodecoll = PWBO.Catalogue
                         For ix = 1 To catnodecoll.Count
                             If TypeOf catnodecoll.Item(ix) Is clsCatalogueNode Then
@@ -1319,7 +1319,7 @@ Partial Public Class clsPWDO
                                 Else
                                     flg = CLIPBOARDFLAG.CHILDNODE
                                 End If
-                                If CreateNode(parentnode, catnode, sid, scalid, data, flg, False) Then
+                                If CreateNode(parentnode, catnode, sid, schannel, data, flg, False) Then
                                     Exit For
                                 Else
                                     sid = ""
@@ -1361,7 +1361,7 @@ Partial Public Class clsPWDO
             Select Case typ
                 Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     Select Case typinfo
-                        Case "##SELECTCHANNEL##"
+                        Case CSELECTCHANNEL
                             res = CCTRL_CHANNELSELECT
                     End Select
             End Select
@@ -1393,7 +1393,7 @@ Partial Public Class clsPWDO
         Dim cnt As Integer
         Dim msgstr As String
         Dim prjnodecol As IPACTwareProjectNodeCollection
-        Dim curnode As Integer
+        Dim nodecount As Integer
         Dim res As Boolean
         Dim strpercent As String
         Dim displstr As String
@@ -1407,11 +1407,11 @@ Partial Public Class clsPWDO
             SetDebugState(CType(PWBO, IPACTwareLog3).LogActive)
             events.OnMessage(refid, "...")
 
-            curnode = 0
+            nodecount = 0
             prjnodecol = PWBO.Project.Collection
             For ix = 1 To prjnodecol.Count
                 If TypeOf prjnodecol.Item(ix) Is clsProjectNode Then
-                    curnode += 1
+                    nodecount += 1
                 End If
             Next
 
@@ -1420,16 +1420,16 @@ Partial Public Class clsPWDO
             ' when there is no minimum (-1), or when memory management was switched off for
             ' this one load. In every other case nothing is loaded, yet the action still
             ' reports success.
-            If (curnode <= m_MinNodes) Or (m_MinNodes < 0) Or m_DisableMemoryManagementForLoad Then
+            If (nodecount <= m_MinNodes) Or (m_MinNodes < 0) Or m_DisableMemoryManagementForLoad Then
                 cnt = 0
                 For ix = 1 To prjnodecol.Count
                     If TypeOf prjnodecol.Item(ix) Is clsProjectNode Then
                         cnt += 1
                         ' Integer progress with the percentage truncated. For example, 3 of 8
-                        ' nodes shows "3/8 37%", since 300 \ 8 = 37. curnode is at least 1
+                        ' nodes shows "3/8 37%", since 300 \ 8 = 37. nodecount is at least 1
                         ' here because this line runs only for counted nodes.
-                        strpercent = cnt.ToString & "/" & curnode.ToString & _
-                                                    " " & CInt((100 * cnt) \ curnode).ToString("0") & "%"
+                        strpercent = cnt.ToString & "/" & nodecount.ToString & _
+                                                    " " & ((100 * cnt) \ nodecount).ToString("0") & "%"
                         displstr = New Text.RegularExpressions.Regex("%s").Replace(msgstr, prjnodecol.Item(ix).Caption, 1)
                         displstr = displstr.Replace("%s", strpercent)
                         events.OnMessage(refid, displstr)

@@ -298,17 +298,17 @@ Public Class clsProjectNode
 
                 ' The wrapper is read under the lock and blocked from unloading for the duration
                 ' of the DTM save call.
-                Dim dtmwrapper_ = CType(Nothing, clsFdtDtm)
+                Dim tmpDtmWrapper As clsFdtDtm = Nothing
                 SyncLock m_DtmWrapperLock
                     m_GarbageCollectionBlockedCount += 1
-                    dtmwrapper_ = m_DtmWrapper
+                    tmpDtmWrapper = m_DtmWrapper
                 End SyncLock
                 Try
-                    If Not dtmwrapper_ Is Nothing AndAlso Not dtmwrapper_.FdtDtmFactory Is Nothing Then
+                    If Not tmpDtmWrapper Is Nothing AndAlso Not tmpDtmWrapper.FdtDtmFactory Is Nothing Then
                         Dim dtmData As Byte() = Nothing
                         ' The DTM data is added only when the save request returns something, so a
                         ' dataset can exist without DtmDataStream.
-                        dtmData = modFdtCall.SaveRequest(Me, dtmwrapper_, "") 'Dtm Security Problem
+                        dtmData = modFdtCall.SaveRequest(Me, tmpDtmWrapper, "") 'Dtm Security Problem
 
                         If Not dtmData Is Nothing Then
                             tmpwriter.AddData("DtmDataStream", dtmData)
@@ -734,7 +734,7 @@ Public Class clsProjectNode
         Try
             ' Without a ProgId the device lookup is skipped.
             If (Not catalogueInfo Is Nothing AndAlso Not String.IsNullOrEmpty(catalogueInfo.ProgId)) Then
-                returnValue = GetScanComponentByRegistryEntry(catalogueInfo.ProgId, "DEVICE")
+                returnValue = GetScanComponentByRegistryEntry(catalogueInfo.ProgId, CREG_VALUENAME_DEVICE)
             End If
             If (returnValue Is Nothing) Then
                 ShowData(PROT_TRACE, String.Format("INFO: There exists no device specific scan component for DTM '{0}'.", Caption), Me)
@@ -759,7 +759,7 @@ Public Class clsProjectNode
                 Dim scanComponentRegKey As Microsoft.Win32.RegistryKey = modGlobalConsts.CREGKEY_DIAGNOSIS_SCAN.OpenSubKey(scanComponentRegKeyName)
                 ' Every subkey must have a "Supported" subkey. Otherwise the exception ends the
                 ' whole search and Nothing is returned.
-                Dim supportedRegKey As Microsoft.Win32.RegistryKey = scanComponentRegKey.OpenSubKey("Supported")
+                Dim supportedRegKey As Microsoft.Win32.RegistryKey = scanComponentRegKey.OpenSubKey(CREG_KEYNAME_SUPPORTED)
                 Dim supportedEntryNames As String() = supportedRegKey.GetValueNames()
                 For Each supportedEntryName As String In supportedEntryNames
                     If (supportedEntryName = componentType) Then
@@ -797,7 +797,7 @@ Public Class clsProjectNode
                 ' Only DTMs offering single device data access are looked up under the fixed FDT
                 ' identifier.
                 If (TypeOf dtmInterface Is Jigfdt.Fdt100.IDtmSingleDeviceDataAccess) Then
-                    returnValue = GetScanComponentByRegistryEntry("FDT_1_2_1", "FDTTYPE")
+                    returnValue = GetScanComponentByRegistryEntry(CREG_VALUENAME_FDTVERSION_121, CREG_VALUENAME_FDTTYPE)
                 End If
                 If (returnValue Is Nothing) Then
                     ShowData(PROT_TRACE, String.Format("INFO: There exists no FDT specific scan component for DTM '{0}'.", Caption), Me)
@@ -851,7 +851,7 @@ Public Class clsProjectNode
                             If (cleanedProtocolId.ToUpper() = supportedCleanedProtocolId.ToUpper()) Then
                                 ' The registry lookup uses the braceless id in the DTM's own
                                 ' spelling.
-                                returnValue = GetScanComponentByRegistryEntry(cleanedProtocolId, "PROT")
+                                returnValue = GetScanComponentByRegistryEntry(cleanedProtocolId, CREG_VALUENAME_PROT)
                                 If (Not returnValue Is Nothing) Then
                                     Exit For
                                 End If
@@ -885,17 +885,17 @@ Public Class clsProjectNode
     Private Function LoadScanComponent(ByVal scanComponentRegKey As Microsoft.Win32.RegistryKey) As PWID.IPACTwareDiagnosisKernel
         Dim scanComponentAssembly As System.Reflection.Assembly
         Dim scanComponent As PWID.IPACTwareDiagnosisKernel = Nothing
-        Dim scanComponentFileNameXX As String
+        Dim rawScanComponentFileName As String
         Dim scanComponentFileName As String
         Dim scanComponentObjectName As String
         Try
-            scanComponentFileNameXX = scanComponentRegKey.GetValue("Path").ToString()
+            rawScanComponentFileName = scanComponentRegKey.GetValue(CREG_VALUENAME_PATH).ToString()
             ' "$(PACTwarePath)" in the stored path is replaced with the install path.
-            scanComponentFileName = scanComponentFileNameXX.Replace("$(PACTwarePath)", PACTware.Path)
+            scanComponentFileName = rawScanComponentFileName.Replace(CPACTWARE_PATH_PLACEHOLDER, PACTware.Path)
             scanComponentAssembly = System.Reflection.Assembly.LoadFrom(scanComponentFileName)
             ' "Object" is relative to the assembly's simple name. For example, assembly "Scan" and
             ' object "Kernel" give "Scan.Kernel".
-            scanComponentObjectName = scanComponentAssembly.GetName().Name & "." & scanComponentRegKey.GetValue("Object").ToString()
+            scanComponentObjectName = scanComponentAssembly.GetName().Name & "." & scanComponentRegKey.GetValue(CREG_VALUENAME_OBJECT).ToString()
             ' An object that is not an IPACTwareDiagnosisKernel yields Nothing.
             scanComponent = TryCast(scanComponentAssembly.CreateInstance(scanComponentObjectName, False, System.Reflection.BindingFlags.CreateInstance, Nothing, New Object() {MainLanguage}, Nothing, Nothing), PWID.IPACTwareDiagnosisKernel)
         Catch ex As Exception
@@ -941,12 +941,12 @@ Public Class clsProjectNode
             Dim xmlClass As New PWUtil4.clsXml()
             xmlClass.XmlStream = parametersXml
             ' One id is taken per BusCategory element. A document without any returns Nothing.
-            Dim protocolNodes As System.Xml.XmlNodeList = xmlClass.SelectNodes("x:FDT/fdt:DtmDeviceType/fdt:BusCategories/fdt:BusCategory", xmlClass.NamespaceManager)
+            Dim protocolNodes As System.Xml.XmlNodeList = xmlClass.SelectNodes(DTM_PARAMETER_XML_BUS_CATEGORY_XPATH, xmlClass.NamespaceManager)
             If (Not protocolNodes Is Nothing AndAlso protocolNodes.Count > 0) Then
                 Dim protocolIds As New System.Collections.ArrayList()
                 For Each protocolNode As System.Xml.XmlNode In protocolNodes
                     ' A BusCategory element without busCategory adds "" to the list.
-                    Dim protocolId As String = GetAttributeValue(protocolNode, "busCategory")
+                    Dim protocolId As String = GetAttributeValue(protocolNode, BUS_CATEGORY_ATTRIBUTE_NAME)
                     protocolIds.Add(protocolId)
                 Next
                 returnValue = TryCast(protocolIds.ToArray(GetType(String)), String())
@@ -1287,7 +1287,7 @@ Public Class clsProjectNode
                     ' A validation error is copied into newsystemtag so that it also appears in
                     ' the log entry below.
                     newsystemtag = tmperr
-                    PWBOError.Add(PWDO, FormatString(FillString(GetMessage(&H57D), m_DtmWrapper.Caption & "|" & tmperr)))
+                    PWBOError.Add(PWDO, FormatString(FillString(GetMessage(MSG_FDT_DTMLOADERROR), m_DtmWrapper.Caption & "|" & tmperr)))
                 End If
                 If newsystemtag <> "" Then
                     ShowData(PROT_ERROR, "Error creating dtm: " + m_DtmWrapper.Caption + " Error: " + newsystemtag)
@@ -1364,7 +1364,7 @@ Public Class clsProjectNode
             If m_Synchronizer Is Nothing Then
                 ' A node gets its own synchronizer thread only in thread mode 2. It is created on
                 ' first use.
-                If PWDOInt.ThreadMode = 2 Then
+                If PWDOInt.ThreadMode = CTHREAD_MULTI Then
                     'Character safe
                     'Security problem this call is not allowed need 
                     'Need Safe Synchronization Stack or Queue or direct from thread variable
@@ -1376,7 +1376,7 @@ Public Class clsProjectNode
             Synchronizer = m_Synchronizer
             If Synchronizer Is Nothing Then
                 If Not PWDOInt Is Nothing Then
-                    Synchronizer = PWDOInt.Synchonizer
+                    Synchronizer = PWDOInt.Synchronizer
                 End If
             End If
         End Get
@@ -1417,7 +1417,7 @@ Public Class clsProjectNode
     ''' collection.
     ''' </summary>
     Friend Function GarbageCollectDeleteNodeDtm(ByVal sourcedtm As clsProjectNode) As Boolean
-        Dim tmpHasparents As Boolean = False
+        Dim tmpUnloadAllowed As Boolean = False
 
         GarbageCollectDeleteNodeDtm = False
 
@@ -1448,7 +1448,7 @@ Public Class clsProjectNode
             'initial project load.
             Dim childnode As PWID.IPACTwareProjectNode
 
-            tmpHasparents = True
+            tmpUnloadAllowed = True
 
             ' This node is unloaded only when no DTM below it is loaded, whether a direct child or
             ' a child of one of its channel nodes. A direct child that is sourcedtm also keeps it
@@ -1457,7 +1457,7 @@ Public Class clsProjectNode
                 childnode = m_ChildCol.Item(cnt)
                 If TypeOf childnode Is clsProjectNode Then
                     If childnode.Loaded Or childnode Is sourcedtm Then
-                        tmpHasparents = False
+                        tmpUnloadAllowed = False
                         Exit For
                     End If
                 Else
@@ -1467,19 +1467,19 @@ Public Class clsProjectNode
                             subchildnode = childnode.Childs.Item(cnt1)
                             If TypeOf subchildnode Is clsProjectNode Or subchildnode Is sourcedtm Then
                                 If subchildnode.Loaded Then
-                                    tmpHasparents = False
+                                    tmpUnloadAllowed = False
                                     Exit For
                                 End If
                             End If
                         Next cnt1
                     End If
-                    If tmpHasparents = False Then
+                    If tmpUnloadAllowed = False Then
                         Exit For
                     End If
                 End If
             Next cnt
 
-            If Not tmpHasparents Then
+            If Not tmpUnloadAllowed Then
                 Exit Function
             End If
         End If
@@ -2435,7 +2435,7 @@ Public Class clsProjectNode
     End Function
 
     Public Function SetTagname(ByVal tagname As String) As Boolean Implements PWID.IPACTwareProjectNode3.SetTagname
-        Dim oldcomment As String
+        Dim oldtagname As String
 
         SetTagname = False
         Try
@@ -2446,15 +2446,15 @@ Public Class clsProjectNode
             End SyncLock
 
             Try
-                oldcomment = ""
+                oldtagname = ""
                 ' Changing the tag name loads the DTM.
                 If CType(Me, PWID.IPACTwareProjectNode).ForceLoad Then
-                    SetTagname = m_DtmWrapper.SetTagname(tagname, oldcomment)
+                    SetTagname = m_DtmWrapper.SetTagname(tagname, oldtagname)
                 End If
 
                 ' Sinks are told even when loading or renaming failed. In that case success is
                 ' False and the old tag name is "".
-                Me.DoOnSetTagname(oldcomment, tagname, SetTagname)
+                Me.DoOnSetTagname(oldtagname, tagname, SetTagname)
 
             Catch ex As Exception
                 Throw ex
@@ -2594,7 +2594,7 @@ Public Class clsProjectNode
         End Set
     End Property
 
-    Private ReadOnly Property DtmFdtProperty() As System.Drawing.Icon Implements PWID.IPACTwareProjectNodeDiagnosis.Icon
+    Private ReadOnly Property DiagnosisIcon() As System.Drawing.Icon Implements PWID.IPACTwareProjectNodeDiagnosis.Icon
         Get
             ' States without their own icon show the NotSupported icon.
             Select Case m_DiagnosisState
@@ -3128,7 +3128,6 @@ Public Class clsProjectNode
 #End Region
 
     Public Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareControlInformation.GetUserInterfaceProgId
-        Dim tmptyp As String
         GetUserInterfaceProgId = ""
         Try
             TraceIn()
@@ -3138,10 +3137,9 @@ Public Class clsProjectNode
             End SyncLock
 
             Try
-                tmptyp = typinfo
                 ' A typinfo containing "##||##" always selects the channel parameter control,
                 ' whatever typ is.
-                If InStr(tmptyp, "##||##") > 0 Then
+                If InStr(typinfo, "##||##") > 0 Then
                     GetUserInterfaceProgId = CCTRL_CHANNELPARAMETER
                 Else
                     'Security problem do not accept other object interfaces like PW.PACTwareEnumUserinterfaceTyp.DtmInstance
@@ -3168,10 +3166,10 @@ Public Class clsProjectNode
 
                         Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                             Select Case typinfo
-                                Case "##SCANLIST##"
+                                Case CSCANLIST
                                     GetUserInterfaceProgId = CCTRL_SCANLIST
 
-                                Case "####HIDECHANNEL####", "####SHOWCHANNEL####"
+                                Case CCHANNEL_HIDE, CCHANNEL_SHOW
                                     GetUserInterfaceProgId = CCTRL_SHOWHIDECHANNEL
                                 Case Else
                                     ' Other user interface requests go to the first parent, which
@@ -3616,14 +3614,13 @@ Public Class clsProjectNode
                         If m_ChildConnectedWithParent Then
                             'Call Childparameterchanged of a modal channeldtm to refresh channelstate
                             Dim tmpParentNodeFdtCommunication As Object
-                            Dim tmpParentNode As clsProjectNode = Me
                             Dim prParentNode As PWID.IPACTwareProjectNode = Nothing
 
                             '2 times If with seperate Then Structure is meant so (and NO ELSEIF)!
-                            If tmpParentNode.Parents.Count > 0 Then
+                            If Me.Parents.Count > 0 Then
                                 ' The parent to notify is the owning device node. A channel in
                                 ' between is skipped.
-                                prParentNode = tmpParentNode.Parents.Item(1)
+                                prParentNode = Me.Parents.Item(1)
 
                                 If TypeOf prParentNode Is clsProjectNodeChannel Then
                                     If prParentNode.Parents.Count > 0 Then
@@ -3691,7 +3688,7 @@ Public Class clsProjectNode
 
         If Not m_DtmWrapper Is Nothing Then
             ' The print window receives the fixed id, 0 and functionCall, joined with "|".
-            PWPOUiKernel.ShowWindow(CType(Me, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.PW_FRM_DEVICEDEFINED, "{71A9A3FC-C869-4fa9-BA90-02184542424D}|" & 0 & "|" & functionCall)
+            PWPOUiKernel.ShowWindow(CType(Me, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.PW_FRM_DEVICEDEFINED, CCLASSID_WND_PRINTDEVICE & "|" & 0 & "|" & functionCall)
         End If
 
     End Sub
@@ -3906,7 +3903,6 @@ Public Class clsProjectNode
     ''' </summary>
     ''' <remarks></remarks>
     Friend Function CallbackIFdtTopology_ReleaseDtmForSystemTag() As Boolean
-        Dim returnValue As Boolean = False
         Dim tmpDtmWrapper As clsFdtDtm = m_DtmWrapper
         If Not tmpDtmWrapper Is Nothing Then
             ' When the last reference is released, a garbage collection pass runs.
@@ -3915,8 +3911,7 @@ Public Class clsProjectNode
             End If
         End If
         ' Always reports success, even without a loaded wrapper.
-        returnValue = True
-        Return returnValue
+        Return True
     End Function
 
 

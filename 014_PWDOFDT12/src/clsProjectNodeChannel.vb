@@ -490,18 +490,18 @@ Public Class clsProjectNodeChannel
    'Returns the Persistent data of an specified PWDescriptor
    Public Function GetPersistentData(ByVal Descriptor As IPACTwareDescriptor) As String Implements IPACTwareProjectNode.GetPersistentData
       Dim retval As String = ""
-      Dim node As clsDataSet = Nothing
+      Dim dataset As clsDataSet = Nothing
       Try
          TraceIn(Nothing, Nothing)
          If IsDisposed() = False Then
             Try
                ' An unknown id or a failing lookup is treated as "no data", so the caller gets ""
                ' rather than an error.
-               node = CType(m_PersDataCol.Item(Descriptor.id, Nothing), clsDataSet)
+               dataset = CType(m_PersDataCol.Item(Descriptor.id, Nothing), clsDataSet)
             Catch ex As Exception
             End Try
-            If node IsNot Nothing Then
-               retval = node.Data
+            If dataset IsNot Nothing Then
+               retval = dataset.Data
             End If
          End If
          TraceOut(Nothing, Nothing, Nothing)

@@ -34,7 +34,7 @@ Public Class clsProjectNodeCollection
         ' 기능정의: 인덱스에 해당하는 개체 반환
         '----------------------------------------------------------------------------------------------------------
         Dim ProjectNode As PWID.IPACTwareDescriptor
-        Dim Mindex As Long
+        Dim i As Long
 
         Item = Nothing
         
@@ -42,15 +42,15 @@ Public Class clsProjectNodeCollection
         ' id wins, and no match returns Nothing.
         If TypeOf index Is String Then
             ' By Id Or IdentificationString
-            For Mindex = 1 To m_ProjectNodeCol.Count
-                ProjectNode = CType(m_ProjectNodeCol.Item(Mindex, Nothing), PWID.IPACTwareDescriptor)
+            For i = 1 To m_ProjectNodeCol.Count
+                ProjectNode = CType(m_ProjectNodeCol.Item(i, Nothing), PWID.IPACTwareDescriptor)
                 ' Nothing entries are skipped rather than read.
                 If ProjectNode Is Nothing Then Continue For
                 If ProjectNode.id = index Then
                     Item = CType(ProjectNode, PWID.IPACTwareProjectNode)
                     Exit For
                 End If
-            Next Mindex
+            Next i
         ElseIf (index > 0) And (index <= m_ProjectNodeCol.Count) Then
             Item = CType(m_ProjectNodeCol.Item(index, Nothing), PWID.IPACTwareProjectNode)
         End If

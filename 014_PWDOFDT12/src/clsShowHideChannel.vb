@@ -13,7 +13,7 @@ Public Class clsShowHideChannel
         Dim node As IPACTwareProjectNode = TryCast(srcobj, IPACTwareProjectNode)
         If node IsNot Nothing Then
             For i As Integer = 1 To node.Childs.Count
-                If TypeOf node.Childs.Item(i) Is clsProjectNodeChannel Then node.Childs.Item(i).Visible = (typinfo = "####SHOWCHANNEL####")
+                If TypeOf node.Childs.Item(i) Is clsProjectNodeChannel Then node.Childs.Item(i).Visible = (typinfo = CCHANNEL_SHOW)
             Next
         End If
         Return False

@@ -48,7 +48,7 @@ Public Class ctrlAbout
     End Function
 
     Private Sub SetLanguage()
-        m_Info.SetLanuguage()
+        m_Info.SetLanguage()
         m_PWWindow.Caption = MainLanguage.GetString(TypeName(Me), TypeName(Me), "Info")
     End Sub
 End Class

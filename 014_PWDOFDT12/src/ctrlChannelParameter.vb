@@ -195,7 +195,7 @@ Public Class ctrlChannelParameter
         Dim ctrl As Object
         Dim errtxt As String = ""
         Dim addon As String
-        Dim bDtmApplicationInfo As Boolean
+        Dim bControlInit As Boolean
         Dim dtm As IDtm
 
         LoadControl = False
@@ -206,7 +206,7 @@ Public Class ctrlChannelParameter
         dtm = dtmwrapper.FdtDtm
 
         addon = GetFDTFunctionCall(m_FuncId)
-        ' Only UITYPE_UI loads a control. For the other types bDtmApplicationInfo stays False, so
+        ' Only UITYPE_UI loads a control. For the other types bControlInit stays False, so
         ' LoadControl returns False.
         Select Case m_UiTyp
             Case UITYPE_FUNCTION
@@ -248,16 +248,16 @@ Public Class ctrlChannelParameter
                         ' Controls with IFdtChannelActiveXControl use Init. All others go through
                         ' Init2, which also receives the function-call add-on.
                         If TypeOf res Is IFdtChannelActiveXControl Then
-                            bDtmApplicationInfo = modFdtCall.IFdtChannelActiveXControl_Init(m_Source, res, RemoveBraces(appid), m_FdtCh, errtxt)
+                            bControlInit = modFdtCall.IFdtChannelActiveXControl_Init(m_Source, res, RemoveBraces(appid), m_FdtCh, errtxt)
                         Else
-                            bDtmApplicationInfo = modFdtCall.IFdtChannelActiveXControl2_Init2(m_Source, res, RemoveBraces(appid), addon, m_FdtCh, errtxt)
+                            bControlInit = modFdtCall.IFdtChannelActiveXControl2_Init2(m_Source, res, RemoveBraces(appid), addon, m_FdtCh, errtxt)
                         End If
 
                         ' The application is registered under the window id with braces.
                         ' OnUnloadControl removes it with the same unstripped id, while Init and
                         ' Init2 receive it without braces.
-                        If bDtmApplicationInfo Then dtmwrapper.AddApplication(appid, True, Me)
-                        If bDtmApplicationInfo Then
+                        If bControlInit Then dtmwrapper.AddApplication(appid, True, Me)
+                        If bControlInit Then
                             ' This decides the sizeable state only when the channel control
                             ' reports none. Catalogue entries of FDT 1.2 or later default to
                             ' sizeable.
@@ -277,17 +277,17 @@ Public Class ctrlChannelParameter
         ' Any error text forces failure, even when Init or Init2 already reported success.
         If errtxt <> "" Then
             PWBOError.Add(m_Source, "Error loading control <" & m_ClsName & ">!" + vbCrLf + "Error: " & errtxt)
-            bDtmApplicationInfo = False
+            bControlInit = False
         End If
 
         ' This clears the UiInitActive flag that IPACTwareControl_Initialise set, so a failed load
         ' does not leave it active.
-        If Not bDtmApplicationInfo Then
+        If Not bControlInit Then
             If dtmwrapper IsNot Nothing Then
                 dtmwrapper.UiInitActive = False
             End If
         End If
-        Return bDtmApplicationInfo
+        Return bControlInit
     End Function
     ''' <summary>
     ''' Reads the function description (m_TypInfo) for the channel m_Channel: a document opens at once,

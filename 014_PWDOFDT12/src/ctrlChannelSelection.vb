@@ -37,7 +37,7 @@ Public Class ctrlChannelSelection
     End Function
     Public Property Language() As Integer Implements PWID.IPACTwareControl.Language
         Get
-            Return CInt(MainLanguage.SelectedLCID)
+            Return MainLanguage.SelectedLCID
         End Get
         Set(ByVal Value As Integer)
             Try

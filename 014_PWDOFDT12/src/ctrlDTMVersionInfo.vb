@@ -111,7 +111,7 @@ Partial Public Class ctrlDTMVersionInfo
         Return s
     End Function
 
-    Friend Sub SetLanuguage()
+    Friend Sub SetLanguage()
         m_Language.Update()
     End Sub
 

@@ -6,7 +6,7 @@ Partial Class ctrlParameter
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
 
-        FormLoadDelegate = Nothing
+        m_CreateFDTControlDelegate = Nothing
         m_UpdateSizeableStateDelegate = Nothing
         mThread = Nothing
 

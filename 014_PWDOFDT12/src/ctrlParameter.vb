@@ -36,7 +36,7 @@ Public Class ctrlParameter
     ''' </summary>
     Private mThread As Threading.Thread
 
-    Dim FormLoadDelegate As CreateFDTControlDelegate
+    Dim m_CreateFDTControlDelegate As CreateFDTControlDelegate
     Delegate Sub CreateFDTControlDelegate()
 
     Dim m_UpdateSizeableStateDelegate As UpdateSizeableStateDelegate
@@ -56,8 +56,8 @@ Public Class ctrlParameter
     Friend Sub OnUnloadControl()
         Try
             TraceIn(Nothing, Nothing)
-            Dim fdtdtmWrapper1 = CType(m_Source, clsProjectNode).DTMWrapper
-            fdtdtmWrapper1.RemoveApplication(CType(m_PWWindow, PWID.IPACTwareDescriptor).id)
+            Dim dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
+            dtmWrapper.RemoveApplication(CType(m_PWWindow, PWID.IPACTwareDescriptor).id)
 
             If Not Me.IsDisposed Then
                 If Not m_VBDtmUiContainer Is Nothing Then
@@ -72,7 +72,7 @@ Public Class ctrlParameter
                 End If
             End If
 
-            fdtdtmWrapper1.TriggerParameterVariables(True, False, False)
+            dtmWrapper.TriggerParameterVariables(True, False, False)
             m_PWEvent.OnUnload()
             m_PWEvent = Nothing
             m_PWWindow = Nothing
@@ -278,7 +278,7 @@ Public Class ctrlParameter
         End Select
 
         If forceuiflag = False Then
-            m_UiTyp = 0
+            m_UiTyp = UITYPE_NOTHING
 
             Select Case oElem.Name
                 Case "Document"
@@ -331,8 +331,8 @@ Public Class ctrlParameter
                     ' form GetGuid returned.
                     bStartOK = StartApplication(m_Source, CType(oDtm, Jigfdt.Fdt100.IDtm), RemoveBraces(guid), strFunkCall, m_Source.Caption, strMsg)
                     If bStartOK Then
-                        Dim fdtdtmWrapper1 = CType(m_Source, clsProjectNode).DTMWrapper
-                        fdtdtmWrapper1.AddApplication(guid, False, Nothing)
+                        Dim dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
+                        dtmWrapper.AddApplication(guid, False, Nothing)
                     End If
                 End If
                 If Not strMsg = "" Then
@@ -366,9 +366,9 @@ Public Class ctrlParameter
         Dim strMsg As String = ""
         Dim objDTMGUI As Object = Nothing
 
-        Dim fdtdtmWrapper1 = CType(m_Source, clsProjectNode).DTMWrapper
+        Dim dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
 
-        oDtm = fdtdtmWrapper1.FdtDtm
+        oDtm = dtmWrapper.FdtDtm
 
         Dim strFunkCall As String = GetFDTFunctionCall(m_FuncId)
 
@@ -407,11 +407,11 @@ Public Class ctrlParameter
                     End If
                     If objDTMGUI Is Nothing = False Then
                         Dim appGuid As String = CType(m_PWWindow, PWID.IPACTwareDescriptor).id
-                        ocB = ActiveXControl_Init(m_Source, (fdtdtmWrapper1.FdtDtm), objDTMGUI, RemoveBraces(appGuid), strFunkCall, strMsg)
+                        ocB = ActiveXControl_Init(m_Source, (dtmWrapper.FdtDtm), objDTMGUI, RemoveBraces(appGuid), strFunkCall, strMsg)
                         If ocB Then
-                            fdtdtmWrapper1.AddApplication(appGuid, True, Me)
+                            dtmWrapper.AddApplication(appGuid, True, Me)
                             ' A catalogue FDTVersion of 1 or higher makes sizeable the default.
-                            Dim newsizeable As Boolean = (CInt(CType(m_Source.CatalogueObject, clsCatalogueNode).FDTVersion) >= 1)
+                            Dim newsizeable As Boolean = (CType(m_Source.CatalogueObject, clsCatalogueNode).FDTVersion >= FDT_VERSION.FDT_1_2_0_ADDENDUM)
                             If mThread IsNot Threading.Thread.CurrentThread Then
                                 Me.BeginInvoke(m_UpdateSizeableStateDelegate, newsizeable)
                             Else
@@ -427,8 +427,8 @@ Public Class ctrlParameter
             ocB = False
         End If
         If ocB = False Then
-            If Not fdtdtmWrapper1 Is Nothing Then
-                fdtdtmWrapper1.UiInitActive = False
+            If Not dtmWrapper Is Nothing Then
+                dtmWrapper.UiInitActive = False
             End If
         End If
         Return ocB
@@ -446,7 +446,7 @@ Public Class ctrlParameter
 
         'Add any initialization after the InitializeComponent() call.
         m_Language = New PWUtil4.clsControlLanguageHelper(MainLanguage, Me, Nothing)
-        FormLoadDelegate = AddressOf CreateFdtControl
+        m_CreateFDTControlDelegate = AddressOf CreateFdtControl
         m_UpdateSizeableStateDelegate = AddressOf UpdateSizeableState
         mThread = Threading.Thread.CurrentThread
     End Sub
@@ -462,7 +462,7 @@ Public Class ctrlParameter
     ''' </summary>
     Public Overrides Function IPACTwareControl_Initialise(ByVal eventsink As PWID.IPACTwareControlEvents, ByVal srcobj As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean
         Dim ocB As Boolean = False
-        Dim fdtdtmWrapper1 As clsFdtDtm
+        Dim dtmWrapper As clsFdtDtm
         Dim appData As clsApplicationDataSet
         Dim oElem As System.Xml.XmlElement
         Dim hasFunctionNode As Boolean
@@ -476,20 +476,20 @@ Public Class ctrlParameter
             m_Source = srcobj
 
             CType(m_Source, clsProjectNode).SetDeleteBlocked()
-            fdtdtmWrapper1 = CType(m_Source, clsProjectNode).DTMWrapper
+            dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
             m_PWWindow.Caption = ""
 
             ' For the FDT XML type, the function description comes from the DTM wrapper, not from
             ' the caller.
-            If (typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_EDIT) AndAlso Not fdtdtmWrapper1 Is Nothing Then
-                typinfo = fdtdtmWrapper1.GetEditUi()
+            If (typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_EDIT) AndAlso Not dtmWrapper Is Nothing Then
+                typinfo = dtmWrapper.GetEditUi()
             End If
 
             ' Strips the marker prefix. For example, "##PW_PARAMETER_ONLY##<x/>" leaves "<x/>":
             ' the marker is 21 characters, so Mid starts at 22.
-            If Strings.Left(typinfo, "##PW_PARAMETER_ONLY##".Length) = "##PW_PARAMETER_ONLY##" Then
+            If Strings.Left(typinfo, CPARAMETERONLY.Length) = CPARAMETERONLY Then
                 m_ParameterOnlyFlag = True
-                typinfo = Mid(typinfo, "##PW_PARAMETER_ONLY##".Length + 1)
+                typinfo = Mid(typinfo, CPARAMETERONLY.Length + 1)
             Else
                 m_ParameterOnlyFlag = False
             End If
@@ -497,10 +497,10 @@ Public Class ctrlParameter
             m_Typ = typ
             m_TypInfo = typinfo
 
-            If Not fdtdtmWrapper1 Is Nothing Then
+            If Not dtmWrapper Is Nothing Then
 
                 ocB = True
-                fdtdtmWrapper1.UiInitActive = True
+                dtmWrapper.UiInitActive = True
 
                 m_Xml = New PWUtil4.clsXml()
                 m_Xml.XmlStream = m_TypInfo
@@ -520,7 +520,7 @@ Public Class ctrlParameter
 
                 Dim acol As PWUtil4.clsCollection
 
-                acol = fdtdtmWrapper1.ApplicationCol
+                acol = dtmWrapper.ApplicationCol
 
                 ' The collection is 1-based. Applications registered without a control (launched
                 ' apps) fail the TypeOf test and are skipped.
@@ -549,7 +549,7 @@ Public Class ctrlParameter
                 If ocB = True Then
                     ocB = DetermineUi(hasFunctionNode)
                 Else
-                    fdtdtmWrapper1.UiInitActive = False
+                    dtmWrapper.UiInitActive = False
                 End If
             End If
 

@@ -36,7 +36,7 @@ Public Class ctrlProperties
 
         strClass = TypeName(Me)
         m_Language.Update()
-        Me.ctrlDTMVersionInfo.SetLanuguage()
+        Me.ctrlDTMVersionInfo.SetLanguage()
         m_PWWindow.Caption = MainLanguage.GetString(strClass, strClass, "Eigenschaften")
     End Sub
 
@@ -69,7 +69,7 @@ Public Class ctrlProperties
             With Me.txtDesc
                 .Text = m_Source.Comment
                 ' Roles 2 and below get a read-only comment box coloured like the panel.
-                If (PWBO.UserRole <= 2) Then
+                If (PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_OPERATOR) Then
                     .ReadOnly = True
                     .BackColor = Me.BackColor
                 End If

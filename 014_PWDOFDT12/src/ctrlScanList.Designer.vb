@@ -7,12 +7,8 @@ Partial Class ctrlScanList
             If Not (components Is Nothing) Then
                 components.Dispose()
             End If
-            '--- PW-3270 Function BlockCallBack OnCodeChange
             m_ChannelCol = Nothing
-            '--- PW-3270 <
-            '--- PW-4439 Language
             m_Language = Nothing
-            '--- PW-4439 >
         End If
         MyBase.Dispose(disposing)
     End Sub

@@ -46,17 +46,13 @@ Public Class ctrlScanList
         RefreshForm()
     End Sub
 
-    '--- PW-4439 Language
     Private m_Language As clsControlLanguageHelper
-    '--- PW-4439 <
     Private Sub SetLanguage()
         Dim CtrlName As String
-        '--- PW-4439 Language
         CtrlName = TypeName(Me)
         ' The localized channel label is cached here on every language change.
         m_ChannelStr = m_Language.GetString("Channel", "Kanal")
         m_Language.Update()
-        '--- PW-4439 >
         m_PWWindow.Caption = MainLanguage.GetString(CtrlName, CtrlName, "Busteilnehmerliste")
     End Sub
     Private Sub StopScan()
@@ -160,14 +156,12 @@ Public Class ctrlScanList
 
         ' Initialisierungen nach dem InitializeComponent()-Aufruf hinzufügen.
 
-        '--- PW-4439 Language
         m_Language = New clsControlLanguageHelper(MainLanguage, Me, Nothing)
-        '--- PW-4439 >
         m_ScanResponseDelegate = New ScanResponseDelegate(AddressOf ScanResponse)
     End Sub
 
     Public Overrides Function IPACTwareControl_Unload() As Boolean
-        Dim ptool As clsFdtDtm
+        Dim dtmWrapper As clsFdtDtm
 
         Try
             TraceIn(Nothing, Nothing)
@@ -177,11 +171,11 @@ Public Class ctrlScanList
                 StopScan()
                 m_Source.RemoveObjectCallbackObserver(Me)
             End If
-            ptool = CType(m_Source, clsProjectNode).DTMWrapper
-            If Not ptool Is Nothing Then
+            dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
+            If Not dtmWrapper Is Nothing Then
                 ' This needs m_PWWindow.id, so it must come before m_PWWindow is set to Nothing.
                 ' It pairs with AddApplication in OnLoad.
-                ptool.RemoveApplication(CType(m_PWWindow, IPACTwareDescriptor).id)
+                dtmWrapper.RemoveApplication(CType(m_PWWindow, IPACTwareDescriptor).id)
             End If
 
             m_PWEvent.OnUnload()
@@ -242,14 +236,14 @@ Public Class ctrlScanList
         End Try
     End Function
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
-        Dim ptool As clsFdtDtm
+        Dim dtmWrapper As clsFdtDtm
         Try
             TraceIn(Nothing, Nothing)
-            ptool = CType(m_Source, clsProjectNode).DTMWrapper
-            If Not ptool Is Nothing Then
+            dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
+            If Not dtmWrapper Is Nothing Then
                 ' The window is registered with the driver under its id before the first scan
                 ' starts.
-                ptool.AddApplication(CType(m_PWWindow, IPACTwareDescriptor).id, True, Nothing)
+                dtmWrapper.AddApplication(CType(m_PWWindow, IPACTwareDescriptor).id, True, Nothing)
             End If
             StartScan()
 
@@ -396,12 +390,12 @@ Public Class ctrlScanList
     ''' the answer.
     ''' </summary>
     Private Sub StartScan()
-        Dim ptool As clsFdtDtm = CType(m_Source, clsProjectNode).DTMWrapper
+        Dim dtmWrapper As clsFdtDtm = CType(m_Source, clsProjectNode).DTMWrapper
         Dim i As Integer
 
-        If ptool Is Nothing Then Exit Sub
+        If dtmWrapper Is Nothing Then Exit Sub
         If m_ChannelCol Is Nothing Then
-            m_ChannelCol = modFdtCall.GetChannels(m_Source, ptool.FdtDtm)
+            m_ChannelCol = modFdtCall.GetChannels(m_Source, dtmWrapper.FdtDtm)
             If m_ChannelCol Is Nothing Then Exit Sub
             m_ChangeBlocked = True
             For i = 1 To m_ChannelCol.Count

@@ -61,19 +61,19 @@ Module modAssemby
 
     Public Function LoadObjectByReg(ByVal registrypath As String, ByVal objecttype As String) As Object
         Dim localmachineregpath As String = modGlobalVariables.PACTware.LocalMachineRegistryPath
-        Dim paths, dllname, clsname, msgstr As String
+        Dim paths, dllname, msgtext, objname As String
         Dim Obj As Object
 
 
         paths = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localmachineregpath, registrypath, "PATH", "")
-        msgstr = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localmachineregpath, registrypath, "OBJECT", "")
-        dllname = clsStringUtil.NextString(msgstr, ".")
-        clsname = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localmachineregpath, registrypath, "", "")
+        objname = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localmachineregpath, registrypath, "OBJECT", "")
+        dllname = clsStringUtil.NextString(objname, ".")
+        msgtext = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localmachineregpath, registrypath, "", "")
         ' An empty default value falls back to the registry path. This value reaches LoadObject as
         ' its message text, so messages always name something.
-        If clsname = "" Then clsname = registrypath
+        If msgtext = "" Then msgtext = registrypath
 
-        Obj = LoadObject(paths, msgstr, dllname, objecttype, clsname)
+        Obj = LoadObject(paths, objname, dllname, objecttype, msgtext)
 
         Return Obj
     End Function
@@ -104,14 +104,14 @@ Module modAssemby
         Dim exp, exp2, exp3 As System.Exception
 
 
-        objpath = Replace(objpath, "$(PACTwarePath)", modGlobalVariables.PACTware.Path)
+        objpath = Replace(objpath, CPACTWARE_PATH_PLACEHOLDER, modGlobalVariables.PACTware.Path)
         ' Every Exit Function below therefore returns Nothing.
         LoadObject = Nothing
         ' With neither a path nor a source object there is no assembly to load. When the file
         ' check fails, message 1410 is shown and Nothing is returned.
         If objpath = "" And srcobj Is Nothing Then
             If clsFile.FileExist(objpath) = False Then
-                ShowMessage(1410, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath)
+                ShowMessage(ERR_OBJ_NOT_FOUND, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath)
                 Exit Function
             End If
         End If
@@ -120,7 +120,7 @@ Module modAssemby
             Try
                 Asm = Reflection.Assembly.LoadFrom(objpath)
             Catch exp
-                ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|" & exp.Message)
+                ShowMessage(ERR_OBJ_LOAD, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|" & exp.Message)
                 Exit Function
             End Try
         Else
@@ -144,7 +144,7 @@ Module modAssemby
             Next
 
             If Obj Is Nothing Then
-                ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|NO PWBO object available in DLL")
+                ShowMessage(ERR_OBJ_LOAD, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|NO PWBO object available in DLL")
             End If
 
         Else
@@ -154,9 +154,9 @@ Module modAssemby
                 If clsname = "" Then clsname = Asm.GetName.Name
                 Obj = Asm.CreateInstance(clsname & "." & objname)
                 ' CreateInstance returns Nothing rather than throwing for an unknown type name.
-                If Obj Is Nothing Then ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|Object <" & Asm.GetName.Name & "." & objname & "> not in DLL")
+                If Obj Is Nothing Then ShowMessage(ERR_OBJ_LOAD, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|Object <" & Asm.GetName.Name & "." & objname & "> not in DLL")
             Catch exp3
-                ShowMessage(1411, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|" & exp3.Message)
+                ShowMessage(ERR_OBJ_LOAD, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, msgstr & "|" & objpath & "|" & exp3.Message)
                 Exit Function
             End Try
         End If

@@ -56,7 +56,7 @@ Friend Module modFDT12Utils
 
         ' Str puts a leading space before non-negative numbers, so Trim is needed. For example, id
         ' 5 gives " 5" and then "5" in place of $(FUNCID).
-        s = clsStringUtil.ResolveString(FuncCall, "$(FUNCID)", Trim(Str(id)))
+        s = clsStringUtil.ResolveString(FuncCall, CFDT_FUNCID_PLACEHOLDER, Trim(Str(id)))
         Return s
     End Function
 
@@ -184,7 +184,7 @@ Friend Module modFDT12Utils
         Dim element As Xml.XmlElement
         Dim appelement As Xml.XmlElement = Nothing
         Dim found As Boolean
-        Dim funcname As FDT_FUNCTION
+        Dim fdtfunction As FDT_FUNCTION
         Dim col As New Collection
 
         Dim list As Xml.XmlNodeList
@@ -221,17 +221,17 @@ Friend Module modFDT12Utils
                     Select Case appelement.Name
                         Case "Function", "StandardFunction"
                             If appelement.Name = "Function" Then
-                                funcname.label = .GetInformation("label", appelement, "")
+                                fdtfunction.label = .GetInformation("label", appelement, "")
                             Else
-                                ' funcname is reused across matches. The label is cleared here so
+                                ' fdtfunction is reused across matches. The label is cleared here so
                                 ' a StandardFunction never inherits the previous Function's label.
-                                funcname.label = ""
+                                fdtfunction.label = ""
                             End If
                             ' Val returns 0 when functionId is missing or not numeric.
-                            funcname.funcid = Val(.GetInformation("functionId", appelement, ""))
+                            fdtfunction.funcid = Val(.GetInformation("functionId", appelement, ""))
                             ' FDT_FUNCTION is a structure, so each Add stores its own copy. Later
-                            ' changes to funcname do not affect entries already added.
-                            col.Add(funcname)
+                            ' changes to fdtfunction do not affect entries already added.
+                            col.Add(fdtfunction)
                         Case Else
                     End Select
                 End If

@@ -505,16 +505,16 @@ Module modFdtCall
     ''' <summary>
     ''' Returns "" on failure. errstr is set only on failure and holds the bare exception message.
     ''' </summary>
-    Function GetDeviceIdentificiationInformation(ByVal projnod As IPACTwareProjectNode, ByVal dtm As IDtm, ByVal request As String, ByVal protid As String, Optional ByRef errstr As String = "") As String
+    Function GetDeviceIdentificationInformation(ByVal projnod As IPACTwareProjectNode, ByVal dtm As IDtm, ByVal request As String, ByVal protid As String, Optional ByRef errstr As String = "") As String
 
-        GetDeviceIdentificiationInformation = ""
+        GetDeviceIdentificationInformation = ""
         TraceFDTIn("IDtmInformation2->GetDeviceIdentificiationInformation", projnod)
         Try
-            GetDeviceIdentificiationInformation = DirectCast(dtm, IDtmInformation2).GetDeviceIdentificationInformation(request, protid)
+            GetDeviceIdentificationInformation = DirectCast(dtm, IDtmInformation2).GetDeviceIdentificationInformation(request, protid)
         Catch ex As Exception
             errstr = ex.Message
             ShowData(1, "Exception in FDT call IDtmInformation2->GetDeviceIdentificiationInformation. (" & errstr & ")",, Nothing)
-            GetDeviceIdentificiationInformation = ""
+            GetDeviceIdentificationInformation = ""
         End Try
         TraceFDTOut("IDtmInformation2->GetDeviceIdentificiationInformation", projnod)
 

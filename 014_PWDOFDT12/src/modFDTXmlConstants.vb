@@ -14,7 +14,7 @@ Module modFDTXmlConstants
     "</FDT>"
 
     'Funktion des DTMs aufrufen
-    Public Const CFTD_FUNCID_PLACEHOLDER As String = "$(FUNCID)"
+    Public Const CFDT_FUNCID_PLACEHOLDER As String = "$(FUNCID)"
     ''' <summary>
     ''' The $(FUNCID) placeholder sits inside a double-quoted attribute, so the value put in its
     ''' place must not contain an unescaped quote, ampersand or "&lt;", or the XML becomes invalid.
@@ -22,7 +22,7 @@ Module modFDTXmlConstants
     Public Const CFDT_FUNCTIONCALL_INSTANCE As String = "<?xml version=""1.0""?>" & vbCrLf & _
        "<FDT xmlns=""x-schema:DTMFunctionCallSchema.xml"" xmlns:func=""x-schema:DTMFunctionsSchema.xml""" & vbCrLf & _
       "xmlns:appId=""x-schema:FDTApplicationIdSchema.xml"" xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"">" & vbCrLf & _
-      "<FDTFunctionCall func:functionId=""" & CFTD_FUNCID_PLACEHOLDER & """/>" & vbCrLf & _
+      "<FDTFunctionCall func:functionId=""" & CFDT_FUNCID_PLACEHOLDER & """/>" & vbCrLf & _
       "</FDT>"
 
     Public Const CFDT_SYSTEMGUILABEL_PLACEHOLDER As String = "$(SYSTEMGUILABEL)"
