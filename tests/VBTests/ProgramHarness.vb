@@ -4,7 +4,7 @@ Imports PWID
 Imports Xunit
 
 ''' <summary>
-''' Base of the tests that run the whole program: its real Main (016_PWPO) on a fresh registry with the stand-in DTMs
+''' Base of the tests that run the whole program: its real Main (PWPO) on a fresh registry with the stand-in DTMs
 ''' registered, the administrator logged in through the real login control, a script on the main window, then exit.
 ''' </summary>
 Public MustInherit Class ProgramHarness
