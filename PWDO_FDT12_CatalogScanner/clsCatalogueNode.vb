@@ -41,7 +41,7 @@ Public Class clsCatalogueNode
 	Private m_Group As String
 	Private m_Icon As System.Drawing.Icon = Nothing
 	''' <summary>
-	''' The icon that is saved and disposed; SetData replaces only this one, not m_Icon.
+	''' The icon that is saved and disposed; SetData also gives m_Icon this object.
 	''' </summary>
 	Private m_PersistentIcon As System.Drawing.Icon = Nothing
 	Private m_IconPath As String = ""
@@ -523,8 +523,8 @@ Public Class clsCatalogueNode
 
 	''' <summary>
 	''' Saves the node as a tagged text block that SetData can read back. Single values are written
-	''' under fixed keys, and lists under numbered keys. On any exception the method returns ""
-	''' without reporting it, and m_Changed stays as it was.
+	''' under fixed keys, and lists under numbered keys. On any exception the method reports it and
+	''' returns "", and m_Changed stays as it was.
 	''' </summary>
 	Public Function GetData() As String Implements PWID.IPACTwareControlInformation.GetData
 
@@ -609,7 +609,7 @@ Public Class clsCatalogueNode
 						writer.AddData(CCAT_CLASSIFICATION_CLASSIFICATION & Trim(Str(i)), classification.Classification)
 					Next
 					writer.AddData(CCAT_CLASSIFICATIONDOMAIN, Me.m_ClassificationDomain)
-					For i = 1 To Me.m_IdentInfoCol.Count
+					For i = 1 To If(Me.m_IdentInfoCol Is Nothing, 0, Me.m_IdentInfoCol.Count)
 						identificationinformationdata = Me.m_IdentInfoCol.Item(i)
 						writer.AddData(CCAT_IDENTIFICATIONINFORMATION_PROTID & Trim(Str(i)), identificationinformationdata.Protid)
 						writer.AddData(CCAT_IDENTIFICATIONINFORMATION & Trim(Str(i)), identificationinformationdata.Data)
@@ -640,6 +640,7 @@ Public Class clsCatalogueNode
 			modDebug.TraceOut()
 
 		Catch ex As Exception
+			modDebug.ShowExeption(ex)
 		End Try
 
 	End Function
@@ -716,6 +717,7 @@ Public Class clsCatalogueNode
 					reader.GetValue(CCAT_DEVICETYPEID, m_DeviceTypeid, "")
 					reader.GetValue(CCAT_GROUP, m_Group, "")
 					reader.GetValue(CCAT_ICON, m_PersistentIcon, Nothing)
+					Me.m_Icon = m_PersistentIcon
 					reader.GetValue(CCAT_ICONPATH, m_IconPath, "")
 					reader.GetValue(CCAT_BITMAP, m_Bitmap, Nothing)
 					reader.GetValue(CCAT_NAME, m_Name, "")
