@@ -49,9 +49,9 @@ Public Class clsPWBase : Inherits clsBase
 #Region "IPACTwareVersion"
     Public Overridable ReadOnly Property IPACTwareDescriptor_version() As String Implements IPACTwareDescriptor.version
         Get
-            ' GetCallingAssembly reports the assembly that calls this getter, which need not be
-            ' the one declaring the derived class.
-            Dim Assembly As System.Reflection.Assembly = System.Reflection.Assembly.GetCallingAssembly
+            ' The version is taken from the assembly that declares the runtime type of this
+            ' object, which may be a derived class.
+            Dim Assembly As System.Reflection.Assembly = Me.GetType().Assembly
             Return Assembly.GetName().Version.ToString()
         End Get
     End Property
