@@ -12,6 +12,7 @@ Public MustInherit Class clsPWBaseAction : Inherits clsPWBase
     Private m_ErrorStr As String = ""
     Private m_LockObject As New Object
     Private m_UIKernel As IPACTwareUIKernel = Nothing
+    Private m_StartQueued As Boolean = False
 
 #End Region
 
@@ -47,15 +48,18 @@ Public MustInherit Class clsPWBaseAction : Inherits clsPWBase
     ''' </summary>
     Public Function StartAction() As Boolean
         Dim Result As Boolean = False
-        If m_State = enumPWActionState.INITIALIZED Then
-            Dim Inv As IPACTwareGUIThreadInvoker = TryCast(m_UIKernel, IPACTwareGUIThreadInvoker)
-            If Inv IsNot Nothing Then
-                Result = True
-                Inv.BeginInvoke(New InvokeDelegate(AddressOf DoStartAction))
-            Else
-                SetErrorText("IPACTwareGUIThreadInvoker not available!")
+        SyncLock m_LockObject
+            If m_State = enumPWActionState.INITIALIZED AndAlso Not m_StartQueued Then
+                Dim Inv As IPACTwareGUIThreadInvoker = TryCast(m_UIKernel, IPACTwareGUIThreadInvoker)
+                If Inv IsNot Nothing Then
+                    Result = True
+                    m_StartQueued = True
+                    Inv.BeginInvoke(New InvokeDelegate(AddressOf DoStartAction))
+                Else
+                    SetErrorText("IPACTwareGUIThreadInvoker not available!")
+                End If
             End If
-        End If
+        End SyncLock
         Return Result
     End Function
 
@@ -98,6 +102,7 @@ Public MustInherit Class clsPWBaseAction : Inherits clsPWBase
     Protected Sub SetState(ByVal state As enumPWActionState)
         SyncLock m_LockObject
             m_State = state
+            m_StartQueued = False
         End SyncLock
         ' Raised outside the lock, so handlers can call back into SetState.
         RaiseEvent StateChanged(Me, m_State)
