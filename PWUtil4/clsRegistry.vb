@@ -36,6 +36,7 @@ Public Class clsRegistry
                 For i = 0 To UBound(Hits)
                     Res.Add(Hits(i))
                 Next
+                key.Close()
             End If
         Catch ex As Exception
             'nix dehinter
@@ -81,10 +82,11 @@ Public Class clsRegistry
             If subsection <> "" Then mainsection = mainsection & "\" & subsection
             mainsection = System.Text.RegularExpressions.Regex.Replace(mainsection, "\\+", "\") ' a doubled separator counts once (as on Windows)
             'Tell registry you wish to open a (read only) sub key
-            Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, False)
-            If Not (k Is Nothing) Then
-                result = k.GetValue(Key, defval)
-            End If
+            Using k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, False)
+                If Not (k Is Nothing) Then
+                    result = k.GetValue(Key, defval)
+                End If
+            End Using
         Catch ex As Exception
             'nix dehinter
         End Try
@@ -110,7 +112,11 @@ Public Class clsRegistry
             'Tell registry you wish to open a (read/write) sub key
             Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, True)
             If k Is Nothing Then k = hKey.CreateSubKey(mainsection)
-            k.SetValue(Key, value)
+            Try
+                k.SetValue(Key, value)
+            Finally
+                If k IsNot Nothing Then k.Close()
+            End Try
             Result = True
         Catch ex As Exception
             'nothing to handle
@@ -131,11 +137,12 @@ Public Class clsRegistry
             If subsection <> "" Then mainsection = mainsection & "\" & subsection
             mainsection = System.Text.RegularExpressions.Regex.Replace(mainsection, "\\+", "\") ' a doubled separator counts once (as on Windows)
             'Tell registry you wish to open a (read/write) sub key
-            Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, True)
-            If Not (k Is Nothing) Then
-                k.DeleteValue(Key)
-                Result = True
-            End If
+            Using k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(mainsection, True)
+                If Not (k Is Nothing) Then
+                    k.DeleteValue(Key)
+                    Result = True
+                End If
+            End Using
         Catch ex As Exception
             'nothing to handle
             Result = False
@@ -158,7 +165,9 @@ Public Class clsRegistry
 
         Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(key, False)
         If Not IsNothing(k) Then
-            Return k.GetSubKeyNames()
+            Dim names As String() = k.GetSubKeyNames()
+            k.Close()
+            Return names
         Else
             MsgBox("Registry-Eintrag nicht gefunden")
             Return Nothing
@@ -175,6 +184,7 @@ Public Class clsRegistry
         Dim Result As Boolean = False
         Try
             Dim k As Microsoft.Win32.RegistryKey = hKey.OpenSubKey(lpszSubKey, action = clsRegistry.REG_WRITE_ALLOWED)
+            If k IsNot Nothing Then k.Close()
             Result = True
         Catch ex As Exception
         End Try
