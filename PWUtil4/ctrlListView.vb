@@ -134,7 +134,7 @@ Public Class ctrlListView
             ' - Don't let the sorter toggle the direction of the sort.
             m_SortedColumn = -1
 
-            Call Sorter(xCol)
+            Call Sorter(xCol, Me.Sorting)
         End If
     End Sub
     ''' <summary>
