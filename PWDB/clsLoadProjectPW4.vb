@@ -240,9 +240,11 @@ Friend Class clsLoadProjectPW4
                 cnode = PWBO3.Plant.GetPlantNode(info1)
                 ok = Not (cnode Is Nothing)
               End If
-              info1 = xml.GetInformation(CPROJ_DATAELEMENT & "/" & _
-                                         CPROJ_DATAATTRIBUTE, element, "")
-              CType(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(info1)
+              If ok Then
+                info1 = xml.GetInformation(CPROJ_DATAELEMENT & "/" & _
+                                           CPROJ_DATAATTRIBUTE, element, "")
+                CType(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(info1)
+              End If
               loadcol.Add(CObj(True), nodeid, Nothing, Nothing)
 
             Case PACTwareEnumObjectTyp.ID_PWPROJECTNODE

@@ -51,6 +51,7 @@ Public Class PWDBTests
         ui.Calls("ShowMessageBox") = Function(a) Add(Messages, a(1))
         Dim plant As New PWDBFake(GetType(IPACTwarePlant3), GetType(IPACTwarePlantInt3))
         plant.Calls("CreatePlantNodeFromBlob") = Function(a) Add(Created, a(0))
+        plant.Calls("GetPlantNode") = Function(a) If(Created.Exists(Function(c) c.StartsWith(CStr(a(0)) & "/")), New PWDBFake(GetType(IPACTwarePlantNode3)).Obj(), Nothing)
         Dim project As New PWDBFake(GetType(IPACTwareProject))
         project.Calls("get_Name") = Function(a) ProjectName
         With Kernel.Calls
