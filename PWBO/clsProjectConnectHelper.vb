@@ -62,6 +62,9 @@ Friend Class clsProjectConnectHelper
                 If Not m_Progress Is Nothing Then
                     m_Progress.Dispose()
                 End If
+                If Not m_CurrentNode Is Nothing Then
+                    CType(m_CurrentNode, PWID.IPACTwareProjectNodeInt).RemoveEventSink(Me)
+                End If
                 
                 ende = True
             Catch ex As Exception
