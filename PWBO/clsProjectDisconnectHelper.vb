@@ -53,6 +53,10 @@ Friend Class clsProjectDisconnectHelper
         If disposing Then
             Try
 
+                If (Not m_CurrentNode Is Nothing) Then
+                    CType(m_CurrentNode, PWID.IPACTwareProjectNodeInt).RemoveEventSink(Me)
+                End If
+
                 If (Not m_Progress Is Nothing) Then
                     m_Progress.Dispose()
                 End If
