@@ -27,7 +27,7 @@ Friend Class clsProjectRemoveNodeHelper
 #Region " Progress Functions "
 	''' <summary>
 	''' Returns False when the progress action does not start; otherwise returns the result of the
-	''' run.
+	''' run, False when the user stopped it.
 	''' </summary>
 	Private Function RemoveNode() As Boolean
 		Dim ret As Boolean = False
@@ -39,7 +39,7 @@ Friend Class clsProjectRemoveNodeHelper
 																				True)
 
 		If m_Progress.Start Then
-			Return m_Success
+			Return m_Success And Not m_Cancel
 		End If
 	End Function
 

@@ -96,6 +96,29 @@ Public Class ProjectJobTests
             End Sub)
     End Sub
 
+    ''' <summary>The progress window closed while the second device goes, and "stop" (No) answered: the removal reports failure.</summary>
+    <Fact>
+    Public Sub RemovalStoppedMidwayReportsFailure()
+        Run(Sub()
+                Dim modem = Add(Nothing, "Modem")
+                Add(modem, "Pressure")
+                Add(modem, "Temperature")
+                Dim asked = 0
+                Dim sink As New PWFake
+                sink.Calls("get_id") = Function(a) "{STOPPER}"
+                sink.Calls("RemoveProjectNodeValid") = Function(a)
+                                                           asked += 1
+                                                           If asked = 2 Then Application.OpenForms.OfType(Of PWPO.frmWindow).Last.Close()
+                                                           Return True
+                                                       End Function
+                AddHandler F.ShowMessageBoxAllowed, Sub(s, e) If Msgs.Count = 1 Then e.MessageReturn = PACTwareEnumMessageReturn.ID_MSGRC_NO
+                P.AddEventSink(CType(sink.Proxy, IPACTwareProjectEvents))
+                Assert.False(P.RemoveProjectNode(Id(modem), "R"))
+                Assert.Contains("übrigen", Msgs(0))
+                Assert.NotEmpty(Nodes())
+            End Sub, reportsExpected:=True)
+    End Sub
+
     <Fact>
     Public Sub SavedProjectComesBackAfterARestartWithTagsAndTheDtmsData()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".PW4")
