@@ -56,6 +56,9 @@ Friend Class clsProjectUploadHelper
                 If Not m_Progress Is Nothing Then
                     m_Progress.Dispose()
                 End If
+                If Not m_CurrentNode Is Nothing Then
+                    DirectCast(m_CurrentNode, PWID.IPACTwareProjectNodeInt).RemoveEventSink(Me)
+                End If
                 Dispose = True
             Catch exc As Exception
                 Call ShowExeption(exc)
@@ -266,7 +269,7 @@ Friend Class clsProjectUploadHelper
                     If success Then
                         ' The sink is attached before Upload is called so the completion event
                         ' for this node reaches OnUpload; it is removed again at the top of
-                        ' the next call.
+                        ' the next call, or by Dispose when the run ends here.
                         node.AddEventSink(Me)
                         If success Then
                             success = node.Upload
