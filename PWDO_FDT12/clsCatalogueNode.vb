@@ -157,6 +157,7 @@ Public Class clsCatalogueNode
         m_DeviceVariants = New clsDeviceVariantCollection
         m_DatasetFormats = New clsDatasetFormatCollection
         m_Classifications = New clsClassificationCollection
+        m_IdentInfoCol = New PWUtil4.clsCollection
     End Sub
     '-------------------------------------------------------
     Friend Sub New(ByVal classname As String, _
