@@ -153,12 +153,13 @@ Public Class clsCatalogueNodeChannel
     ''' notifications.
     ''' </summary>
     Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-        MyBase.Dispose(disposing)
+        Dim retval As Boolean = MyBase.Dispose(disposing)
         m_SupportedProtocols = Nothing
         m_RequiredProtocols = Nothing
         m_ProjectNode = Nothing
         m_CallbackCol = Nothing
         m_PersDataCol = Nothing
+        Return retval
     End Function
 
     ReadOnly Property Description() As String Implements PWID.IPACTwareCatalogueNode.Description
@@ -601,7 +602,9 @@ Public Class clsComStream
             If Not found Then
                 Dim ex As New Runtime.InteropServices.EXCEPINFO
                 ex.bstrDescription = "Not found"
-                pErrorLog.AddError(pszPropName, ex)
+                If pErrorLog IsNot Nothing Then
+                    pErrorLog.AddError(pszPropName, ex)
+                End If
             End If
         End If
     End Sub
