@@ -36,8 +36,14 @@ Friend Class clsCreateCatalogueExtern
                 m_Frm.Dispose()
             End If
             If m_ScanProcess IsNot Nothing Then
-                m_ScanProcess.Kill()
-                m_ScanProcess.Dispose()
+                Dim tProcess As System.Diagnostics.Process = m_ScanProcess
+                m_ScanProcess = Nothing
+                RemoveHandler tProcess.Exited, AddressOf ScanProcess_Exited
+                Try
+                    tProcess.Kill()
+                Catch ex As InvalidOperationException
+                End Try
+                tProcess.Dispose()
             End If
         End If
 
@@ -100,7 +106,9 @@ Friend Class clsCreateCatalogueExtern
                 ' that stops the program every time would restart it forever, so the scan ends
                 ' with a warning naming that ProgId.
                 If m_LastProgId <> m_StartProgId Then
-                    CreateCatalogue(m_Helper)
+                    If Not CreateCatalogue(m_Helper) Then
+                        m_Helper.ScanDone()
+                    End If
                 Else
                     warning = GetMessage(MSG_EXTERNAL_SCANNER_UNRECOVERABLE_ERROR).Replace("%s", m_LastProgId)
                     PWBOError.Add(PWDO, warning)

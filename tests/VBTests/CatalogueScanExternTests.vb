@@ -133,4 +133,15 @@ Public Class CatalogueScanExternTests
         Assert.Single(Started()) ' not started again
         Assert.Contains("nicht behebarer Fehler", Assert.Single(Logged))
     End Sub
+
+    <Fact>
+    Public Sub ScannerThatCannotBeStartedAgainEndsTheScan()
+        Assert.Empty(Scan(1, Sub(frm)
+                                 Wait(Function() Started().Length = 1)
+                                 Send(frm, "PROGRESSMAX:3", "PROGRESSSTATE:0|" & ProgIds(0), "PROGIDDONE:" & ProgIds(0))
+                                 IO.File.Delete(Scanner)
+                                 IO.File.WriteAllText(Scanner & ".die", "")
+                             End Sub))
+        Assert.Contains("CreateCatalogue", Assert.Single(Logged))
+    End Sub
 End Class
