@@ -146,6 +146,10 @@ Friend Class clsCreateCatalogueHelper
         ' ScanDone need a running CreateCatalogue.
         m_CatalogCol = Nothing
         m_Progress = Nothing
+        If (m_CatalogScanner IsNot Nothing) Then
+            m_CatalogScanner.Dispose()
+            m_CatalogScanner = Nothing
+        End If
         ' A user cancel makes the result False even when the window ran.
         Return retval And Not m_Cancel
     End Function
