@@ -623,7 +623,7 @@ Public Class clsProjectNodeChannel
          Dim node As clsProjectNode = Nothing
 
          If IsDisposed() = False Then
-            If m_ParentsCol.Count > 0 Then node = CType(m_ParentsCol.Item(1), clsProjectNode)
+            If m_ParentsCol.Count > 0 Then node = TryCast(m_ParentsCol.Item(1), clsProjectNode)
 
             If node IsNot Nothing Then
                If CType(node, IPACTwareProjectNode).Loaded Then
