@@ -96,7 +96,7 @@ Public Class ctrlChannelSelection
                 item.SubItems.Add(chancol.Item(i, Nothing))
                 item.SubItems.Add(devnamecol.Item(i, Nothing))
             Next i
-            lsvChannel.Items(0).Selected = True
+            If lsvChannel.Items.Count > 0 Then lsvChannel.Items(0).Selected = True
             ' Starts at -1 so that closing by Cancel, or by OK with no row selected, leaves -1;
             ' only OK with a selection overwrites it.
             m_Source.SelectedChannel = -1
