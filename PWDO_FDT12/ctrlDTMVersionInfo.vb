@@ -81,7 +81,7 @@ Partial Public Class ctrlDTMVersionInfo
         ' with " ... ". Text of 8 characters or fewer is returned unchanged without measuring.
         Dim g As Drawing.Graphics = Me.CreateGraphics
         Dim s As String = text
-        While text.Length > 8
+        While s.Length > 8
             Dim len As SizeF
 
 
@@ -228,6 +228,7 @@ Partial Public Class ctrlDTMVersionInfo
                 End If
             Next
             txtVariants.Text = strDtmInfo
+            strDtmInfo = ""
 
             ' GetBoundText measures with Me.Font, so this must match txtFile's font before the
             ' path is shortened.
