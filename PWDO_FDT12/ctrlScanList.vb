@@ -347,6 +347,9 @@ Public Class ctrlScanList
     Private Sub btCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btCancel.Click
         Try
             TraceIn(Nothing, Nothing)
+            If m_InvokeId <> "" Then
+                m_Source.RemoveObjectCallbackObserver(Me)
+            End If
             StopScan()
             TraceOut(Nothing, Nothing, Nothing)
         Catch ex As Exception
