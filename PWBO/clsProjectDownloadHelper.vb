@@ -61,6 +61,10 @@ Friend Class clsProjectDownloadHelper
         If disposing Then
             Try
 
+                If (Not m_CurrentNode Is Nothing) Then
+                    CType(m_CurrentNode, PWID.IPACTwareProjectNodeInt).RemoveEventSink(Me)
+                End If
+
                 If (Not m_Progress Is Nothing) Then
                     m_Progress.Dispose()
                 End If
