@@ -774,6 +774,8 @@ Public Class clsProjectNode
                         End If
                     End If
                 Next
+                supportedRegKey.Close()
+                scanComponentRegKey.Close()
                 ' Once a component has loaded, the remaining subkeys are not opened.
                 If (Not returnValue Is Nothing) Then
                     Exit For

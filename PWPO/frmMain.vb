@@ -162,6 +162,7 @@ Public Class frmMain
                 ShowExeption(ex)
             End Try
         Next
+        If addinKey IsNot Nothing Then addinKey.Close()
         helpMenu = AddTopMenu("Help", "&Hilfe") ' each add-in's About window
         For Each addin As IPACTwareAddinKernel In m_Addins.Values
             Dim addinName As String = TryCast(addin, IPACTwareInfomation)?.Name

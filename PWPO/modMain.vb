@@ -114,6 +114,7 @@ Module modMain
             objectKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG & key)
             objectAssembly = Assembly.LoadFrom(Replace(CStr(objectKey.GetValue("PATH", "")), PWPATH, GetApplicationPath()))
             objectName = CStr(objectKey.GetValue("OBJECT", ""))
+            objectKey.Close()
             If objectName <> "" Then
                 If InStr(objectName, ".") = 0 Then objectName = objectAssembly.GetName.Name & "." & objectName
                 Return objectAssembly.CreateInstance(objectName)
@@ -152,7 +153,9 @@ Module modMain
 
     ''' <summary>The program's folder (HKLM PATH), which stands for $(PACTwarePath) in the parts' paths.</summary>
     Friend Function GetApplicationPath() As String
-        Return CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG).GetValue("PATH", ""))
+        Using programKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REG)
+            Return CStr(programKey.GetValue("PATH", ""))
+        End Using
     End Function
 
     ''' <summary>A new descriptor id: a GUID in braces, upper case.</summary>
