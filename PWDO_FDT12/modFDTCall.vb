@@ -67,7 +67,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm->Config (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             Config = False
         End Try
         ' The trace records the result, so a False answer from the component and a caught
@@ -92,7 +92,7 @@ Module modFdtCall
                 errstr = ""
             Catch ex As Exception
                 errstr = "Error in IBtm->Environment (" & ex.Message & ")"
-                ShowData(1, errstr, , node)
+                ShowData(PROT_ERROR, errstr, , node)
                 Environment = False
             End Try
             TraceFDTOut("IBtm->Environment RETURN: " & Environment.ToString(), node)
@@ -105,7 +105,7 @@ Module modFdtCall
                 errstr = ""
             Catch ex As Exception
                 errstr = "Error in IDtm->Environment (" & ex.Message & ")"
-                ShowData(1, errstr, , node)
+                ShowData(PROT_ERROR, errstr, , node)
                 Environment = False
             End Try
             TraceFDTOut("IDtm->Environment RETURN: " & Environment.ToString(), node)
@@ -125,7 +125,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm->GetFunctions (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             GetFunctions = ""
         End Try
         TraceFDTOut("IDtm->GetFunctions", node)
@@ -141,7 +141,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm->InitNew (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             InitNew = False
         End Try
         TraceFDTOut("IDtm->InitNew RETURN: " & InitNew.ToString(), node)
@@ -160,7 +160,7 @@ Module modFdtCall
 
         Catch ex As Exception
             errstr = "Error in IDtm->InvokeFunctionRequest (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             InvokeFunctionRequest = False
         End Try
         TraceFDTOut("IDtm->InvokeFunctionRequest RETURN: " & InvokeFunctionRequest.ToString(), node)
@@ -174,7 +174,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in Dtm.PrepareToDelete (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             PrepareToDelete = False
         End Try
         TraceFDTOut("IDtm->PrepareToDelete RETURN: " & PrepareToDelete.ToString(), node)
@@ -187,7 +187,7 @@ Module modFdtCall
             PrepareToRelease = DirectCast(dtm, IDtm).PrepareToRelease()
         Catch ex As Exception
             errstr = "Error in Dtm.PrepareToRelease (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             PrepareToRelease = False
         End Try
         TraceFDTOut("IDtm->PrepareToRelease RETURN: " & PrepareToRelease.ToString(), node)
@@ -200,7 +200,7 @@ Module modFdtCall
             PrepareToReleaseCommunication = DirectCast(dtm, IDtm).PrepareToReleaseCommunication
         Catch ex As Exception
             errstr = "Error in Dtm.PrepareToReleaseCommunication. (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             PrepareToReleaseCommunication = False
         End Try
         TraceFDTOut("IDtm->PrepareToReleaseCommunication RETURN: " & PrepareToReleaseCommunication.ToString(), node)
@@ -215,7 +215,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm->PrivateDialogEnabled (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             PrivateDialogEnabled = False
         End Try
         TraceFDTOut("IDtm->PrivateDialogEnabled RETURN: " & PrivateDialogEnabled.ToString(), node)
@@ -228,7 +228,7 @@ Module modFdtCall
             ReleaseCommunication = DirectCast(dtm, IDtm).ReleaseCommunication
         Catch ex As Exception
             errstr = "Error in Dtm.ReleaseCommunication. (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             ReleaseCommunication = False
         End Try
         TraceFDTOut("IDtm->ReleaseCommunication RETURN: " & ReleaseCommunication.ToString(), node)
@@ -242,7 +242,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm->SetCommunication (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             SetCommunication = False
         End Try
         TraceFDTOut("IDtm->SetCommunication RETURN: " & SetCommunication.ToString(), node)
@@ -257,7 +257,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Exception in FDT call IDtm->SetLanguage. (" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             SetLanguage = False
         End Try
         TraceFDTOut("IDtm->SetLanguage RETURN: " & SetLanguage.ToString(), node)
@@ -276,7 +276,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm2->Environment2 (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             Environment2 = False
         End Try
         TraceFDTOut("IDtm2->Environment2", node)
@@ -290,7 +290,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtm2->SetSystemGuiLabel (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             SetSystemGuiLabel = False
         End Try
         TraceFDTOut("IDtm2->SetSystemGuiLabel", node)
@@ -317,7 +317,7 @@ Module modFdtCall
                 errstr = ""
             Catch ex As Exception
                 errstr = "Error in IBtmActiveXControl->Init (" & ex.Message & ")"
-                ShowData(1, errstr, , Nothing)
+                ShowData(PROT_ERROR, errstr, , Nothing)
                 ActiveXControl_Init = False
             End Try
             TraceFDTOut("IBtmActiveXControl->Init", projnod)
@@ -330,7 +330,7 @@ Module modFdtCall
                 errstr = ""
             Catch ex As Exception
                 errstr = "Error in IDtmActiveXControl->Init (" & ex.Message & ")"
-                ShowData(1, errstr, , Nothing)
+                ShowData(PROT_ERROR, errstr, , Nothing)
                 ActiveXControl_Init = False
             End Try
             TraceFDTOut("IDtmActiveXControl->Init", projnod)
@@ -353,7 +353,7 @@ Module modFdtCall
                 errstr = ""
             Catch ex As Exception
                 errstr = "Error in IBtmActiveXControl->PrepareToRelease (" & ex.Message & ")"
-                ShowData(1, errstr, , Nothing)
+                ShowData(PROT_ERROR, errstr, , Nothing)
                 ActiveXControl_PrepareToRelease = False
             End Try
             TraceFDTOut("IBtmActiveXControl->PrepareToRelease", projnod)
@@ -366,7 +366,7 @@ Module modFdtCall
                 errstr = ""
             Catch ex As Exception
                 errstr = "Error in IDtmActiveXControl->PrepareToRelease (" & ex.Message & ")"
-                ShowData(1, errstr, , Nothing)
+                ShowData(PROT_ERROR, errstr, , Nothing)
                 ActiveXControl_PrepareToRelease = False
             End Try
             TraceFDTOut("IDtmActiveXControl->PrepareToRelease", projnod)
@@ -385,7 +385,7 @@ Module modFdtCall
             GetActiveXProgId = DirectCast(dtm, IDtmActiveXInformation).GetActiveXProgId(funccallstr)
         Catch ex As Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IDtmActiveXInformation->GetActiveXProgId. (" & errstr & ")",, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IDtmActiveXInformation->GetActiveXProgId. (" & errstr & ")",, Nothing)
             GetActiveXProgId = ""
         End Try
         TraceFDTOut("IDtmActiveXInformation->GetActiveXProgId", projnod)
@@ -411,7 +411,7 @@ Module modFdtCall
                 GetChannels = DirectCast(chobj, IDtmChannel).GetChannels
             Catch ex As Exception
                 errstr = ex.Message
-                ShowData(1, "Exception in FDT call IDtmChannel->GetChannels. (" & errstr & ")",, Nothing)
+                ShowData(PROT_ERROR, "Exception in FDT call IDtmChannel->GetChannels. (" & errstr & ")",, Nothing)
                 GetChannels = Nothing
             End Try
             TraceFDTOut("IDtmChannel->GetChannels", projnod)
@@ -432,7 +432,7 @@ Module modFdtCall
             Item = chcol.Item(index)
         Catch ex As Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtChannelCollection->Item. (" & errstr & ")",, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtChannelCollection->Item. (" & errstr & ")",, Nothing)
         End Try
         TraceFDTOut("IFdtChannelCollection->Item", projnod)
     End Function
@@ -455,7 +455,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtmApplication->StartApplication (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             StartApplication = False
         End Try
         TraceFDTOut("IDtmApplication->StartApplication", projnod)
@@ -480,7 +480,7 @@ Module modFdtCall
                 GetInformation = DirectCast(dtm, IBtmInformation).GetInformation
             Catch ex As Exception
                 errstr = ex.Message
-                ShowData(1, "Exception in FDT call IDtmInformation->GetInformation. (" & errstr & ")",, Nothing)
+                ShowData(PROT_ERROR, "Exception in FDT call IDtmInformation->GetInformation. (" & errstr & ")",, Nothing)
                 GetInformation = ""
             End Try
             TraceFDTOut("IBtmInformation->GetInformation", projnod)
@@ -490,7 +490,7 @@ Module modFdtCall
                 GetInformation = DirectCast(dtm, IDtmInformation).GetInformation
             Catch ex As Exception
                 errstr = ex.Message
-                ShowData(1, "Exception in FDT call IDtmInformation->GetInformation. (" & errstr & ")",, Nothing)
+                ShowData(PROT_ERROR, "Exception in FDT call IDtmInformation->GetInformation. (" & errstr & ")",, Nothing)
                 GetInformation = ""
             End Try
             TraceFDTOut("IDtmInformation->GetInformation", projnod)
@@ -513,7 +513,7 @@ Module modFdtCall
             GetDeviceIdentificationInformation = DirectCast(dtm, IDtmInformation2).GetDeviceIdentificationInformation(request, protid)
         Catch ex As Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IDtmInformation2->GetDeviceIdentificiationInformation. (" & errstr & ")",, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IDtmInformation2->GetDeviceIdentificiationInformation. (" & errstr & ")",, Nothing)
             GetDeviceIdentificationInformation = ""
         End Try
         TraceFDTOut("IDtmInformation2->GetDeviceIdentificiationInformation", projnod)
@@ -585,7 +585,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtmParameter->GetParameters (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             GetParameters = ""
         End Try
         TraceFDTOut("IDtmParameter->GetParameters", projnode)
@@ -599,7 +599,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IDtmParameter->SetParameters (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             SetParameters = False
         End Try
         TraceFDTOut("IDtmParameter->SetParameters", projnode)
@@ -621,7 +621,7 @@ Module modFdtCall
             GetSupportedProtocols = DirectCast(chobj, IFdtCommunication).GetSupportedProtocols
         Catch ex As Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtCommunication->GetSupportedProtocols. (" & errstr & ")",, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtCommunication->GetSupportedProtocols. (" & errstr & ")",, Nothing)
             ' Overrides the "" preset, so failure can be told apart from an empty protocol list.
             GetSupportedProtocols = Nothing
         End Try
@@ -644,7 +644,7 @@ Module modFdtCall
             GetChannelPath = DirectCast(chobj, IFdtChannel).GetChannelPath
         Catch ex As Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtChannel->GetChannelPath. (" & errstr & ")",, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtChannel->GetChannelPath. (" & errstr & ")",, Nothing)
             GetChannelPath = Nothing
         End Try
         TraceFDTOut("IFdtChannel->GetChannelPath", projnod)
@@ -661,7 +661,7 @@ Module modFdtCall
             GetChannelActiveXProgId = DirectCast(chobj, IFdtChannelActiveXInformation).GetChannelActiveXProgId(funccallstr)
         Catch ex As Exception
             errstr = ex.Message
-            ShowData(1, "Exception in FDT call IFdtChannelActiveXInformation->GetChannelActiveXProgId. (" & errstr & ")",, Nothing)
+            ShowData(PROT_ERROR, "Exception in FDT call IFdtChannelActiveXInformation->GetChannelActiveXProgId. (" & errstr & ")",, Nothing)
             GetChannelActiveXProgId = ""
         End Try
         TraceFDTOut("IFdtChannelActiveXInformation->GetChannelActiveXProgId", projnod)
@@ -679,7 +679,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelActiveXInformation->GetChannelFunctions (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
         End Try
         TraceFDTOut("IFdtChannelActiveXInformation->GetChannelFunctions", projnod)
     End Function
@@ -702,7 +702,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelActiveXControl->Init (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             IFdtChannelActiveXControl_Init = False
         End Try
         TraceFDTOut("IFdtChannelActiveXControl->Init", projnod)
@@ -716,7 +716,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelActiveXControl->PrepareToRelease (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             IFdtChannelActiveXControl_PrepareToRelease = False
         End Try
         TraceFDTOut("IFdtChannelActiveXControl->PrepareToRelease", projnod)
@@ -737,7 +737,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelActiveXControl2->Init2 (" & ex.Message & ")"
-            ShowData(1,errstr,, Nothing)
+            ShowData(PROT_ERROR,errstr,, Nothing)
             IFdtChannelActiveXControl2_Init2 = False
         End Try
         TraceFDTOut("IFdtChannelActiveXControl2->Init2", projnod)
@@ -760,7 +760,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelSubTopology->ValidateRemoveChild (" & ex.Message & ")"
-            ShowData(1, errstr,,Nothing)
+            ShowData(PROT_ERROR, errstr,,Nothing)
             ValidateRemoveChild = False
         End Try
 
@@ -779,7 +779,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelSubTopology->ValidateAddChild (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             ValidateAddChild = False
         End Try
         TraceFDTOut("IFdtChannelSubTopology->ValidateAddChild", projnod)
@@ -795,7 +795,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelSubTopology->OnAddChild (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
         End Try
         TraceFDTOut("IFdtChannelSubTopology->OnAddChild", projnod)
     End Sub
@@ -810,7 +810,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelSubTopology->OnRemoveChild (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
         End Try
         TraceFDTOut("IFdtChannelSubTopology->OnRemoveChild", projnod)
     End Sub
@@ -826,7 +826,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelSubTopology->ScanRequest (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
         End Try
         TraceFDTOut("IFdtChannelSubTopology->ScanRequest", projnod)
     End Function
@@ -849,7 +849,7 @@ Module modFdtCall
             If SetChildrenAddresses Is Nothing Then SetChildrenAddresses = ""
         Catch ex As Exception
             errstr = "Error in IFdtChannelSubTopology2->SetChildrenAddresses(" & ex.Message & ")"
-            ShowData(1, errstr, , node)
+            ShowData(PROT_ERROR, errstr, , node)
             SetChildrenAddresses = ""
         End Try
         modDebug.TraceFDTOut("IFdtChannelSubTopology2->SetChildrenAddresses RETURN: " & SetChildrenAddresses.ToString(), node)
@@ -871,7 +871,7 @@ Module modFdtCall
             errstr = ""
         Catch ex As Exception
             errstr = "Error in IFdtEvents->OnChildParameterChanged (" & ex.Message & ")"
-            ShowData(1, errstr,,Nothing)
+            ShowData(PROT_ERROR, errstr,,Nothing)
         End Try
         TraceFDTOut("IFdtEvents->OnChildParameterChanged", projnod)
     End Sub
@@ -897,7 +897,7 @@ Module modFdtCall
                 ExitApplication = DirectCast(dtm, IDtmApplication).ExitApplication(modFDT12Utils.RemoveBraces(invokeid))
             Catch ex As Exception
                 errstr = ex.Message
-                ShowData(1,"Exception in FDT call IDtmApplication->ExitApplication. (" & errstr & ")",, Nothing)
+                ShowData(PROT_ERROR,"Exception in FDT call IDtmApplication->ExitApplication. (" & errstr & ")",, Nothing)
                 ExitApplication = False
             End Try
             TraceFDTOut("IDtmApplication->ExitApplication", projnod)
@@ -905,7 +905,7 @@ Module modFdtCall
         Else 
             ' Nothing is traced on this path because no FDT call is made, so the depth counter is
             ' not touched.
-            ShowData(1, "Dtm does not support IDTMApplication",,Nothing)
+            ShowData(PROT_ERROR, "Dtm does not support IDTMApplication",,Nothing)
         End If
     End Function
 
@@ -924,7 +924,7 @@ Module modFdtCall
             DirectCast(dtm, IDtmSingleDeviceDataAccess).ItemListRequest(invokeid)
         Catch ex As Exception
             errstr = "Error in IDtmSingleDeviceDataAccess->ItemListRequest (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             ItemListRequest = False
         End Try
         TraceFDTOut("IDtmSingleDeviceDataAccess->ItemListRequest", projnod)
@@ -941,7 +941,7 @@ Module modFdtCall
             DirectCast(dtm, IDtmSingleDeviceDataAccess).ReadRequest(invokeid, itemSelectionListXml)
         Catch ex As Exception
             errstr = "Error in IDtmSingleDeviceDataAccess->ReadRequest (" & ex.Message & ")"
-            ShowData(1, errstr, , Nothing)
+            ShowData(PROT_ERROR, errstr, , Nothing)
             ReadRequest=False
         End Try
         TraceFDTOut("IDtmSingleDeviceDataAccess->ReadRequest", projnod)
@@ -958,7 +958,7 @@ Module modFdtCall
             CancelDiagnosisRequest=DirectCast(dtm, IDtmSingleDeviceDataAccess).CancelRequest(invokeid)
         Catch ex As Exception
             errstr="Error in IDtmSingleDeviceDataAccess->CancelRequest (" & ex.Message & ")"
-            ShowData(1,errstr ,,Nothing)
+            ShowData(PROT_ERROR,errstr ,,Nothing)
             CancelDiagnosisRequest=False
         End Try
         TraceFDTOut("IDtmSingleDeviceDataAccess->CancelRequest", projnod)
