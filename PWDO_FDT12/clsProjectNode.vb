@@ -501,7 +501,7 @@ Public Class clsProjectNode
             ' A failed load is logged once. From then on Caption shows the "[LOAD ERROR] " prefix.
             If Not m_Loaded Then
                 'Nothing found
-                ShowData(1, "Load Error: " + m_SystemTag, Me)
+                ShowData(PROT_ERROR, "Load Error: " + m_SystemTag, Me)
                 m_LoadErrorFlag = True
             Else
                 ' When the DTM is loaded only so it can be deleted permanently, its parameter
@@ -2995,7 +2995,7 @@ Public Class clsProjectNode
                     End If
                 Else
                     ' The request is logged and the result stays False.
-                    ShowData(1, "Invoke function active!", Me)
+                    ShowData(PROT_ERROR, "Invoke function active!", Me)
                 End If
 
             Catch ex As Exception
@@ -3033,7 +3033,7 @@ Public Class clsProjectNode
                         Upload = m_DtmWrapper.StartUpload
                     End If
                 Else
-                    ShowData(1, "Invoke function active!", Me)
+                    ShowData(PROT_ERROR, "Invoke function active!", Me)
                 End If
 
             Catch ex As Exception
@@ -3436,7 +3436,7 @@ Public Class clsProjectNode
         If cleanShutDown Then
             Try
                 If Not PWBOLog Is Nothing Then
-                    ShowData(0, "clsProjectNode.Dispose " & m_SystemTag, Me)
+                    ShowData(PROT_INFO, "clsProjectNode.Dispose " & m_SystemTag, Me)
                 End If
 
             Catch ex As Exception
