@@ -2890,12 +2890,12 @@ Public Class clsProjectNode
         Connect = False
         Try
             TraceIn()
-            Dim prCallback As Boolean = True
+            Dim loadAndConnect As Boolean = True
 
             ' When loading on connect is turned off, an unloaded node only records Connected and
             ' tells sinks. The DTM connects when it is loaded later.
             If Not m_Loaded And Not PWDOInt.LoadDTMOnConnect Then
-                prCallback = False
+                loadAndConnect = False
                 ' Only a stored state of Disconnected or below in enum order is changed. Otherwise
                 ' the result stays False.
                 If m_LastConnectState <= PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION Then
@@ -2908,7 +2908,7 @@ Public Class clsProjectNode
 
             'calls ForceLoad 
             'forces to load the datas
-            If prCallback Then
+            If loadAndConnect Then
                 ' Otherwise the DTM is loaded and connected.
                 If CType(Me, PWID.IPACTwareProjectNode).ForceLoad Then
                     Connect = PerformConnect()
