@@ -816,7 +816,7 @@ Public Class clsProjectNode
     End Function
 
     ''' <summary>
-    ''' Applies only to a DTM under a channel whose owning device DTM supports the Diagnosis use
+    ''' Applies only to a DTM under a channel whose owning device DTM supports the Connect use
     ''' case. This DTM's bus categories are matched against the protocols supported by the channel.
     ''' </summary>
     Private Function GetProtocolScanComponent() As PWID.IPACTwareDiagnosisKernel
@@ -831,7 +831,7 @@ Public Class clsProjectNode
             End If
             ' check if device can be accessed online
             If (Not deviceDtm Is Nothing) AndAlso Not deviceDtm.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
-                ' A device DTM without the Diagnosis use case rules out the protocol lookup.
+                ' A device DTM without the Connect use case rules out the protocol lookup.
                 deviceDtm = Nothing
             End If
             If (Not deviceDtm Is Nothing) Then
@@ -2406,7 +2406,7 @@ Public Class clsProjectNode
 
     Public ReadOnly Property ProjectNodeState() As PWID.PACTwareEnumProjectNodeState Implements PWID.IPACTwareProjectNode3.ProjectNodeState
         Get
-            ' Unknown while no DTM is loaded.
+            ' NotLoaded while no DTM is loaded.
             ProjectNodeState = PWID.PACTwareEnumProjectNodeState.STATE_NOTLOADED
             Dim dtm As clsFdtDtm = m_DtmWrapper
             If m_Loaded And Not dtm Is Nothing Then
