@@ -919,8 +919,7 @@ Public Class clsProjectNode
                 Dim parameters As String = dtmParameter.GetParameters("FDT")
                 ' An empty document counts as an error, and the Catch returns Nothing.
                 If (String.IsNullOrEmpty(parameters)) Then
-                    Dim errorMessage As String = String.Format("Error: IDtmParameter.GetParameters() has returned an empty document!")
-                    Throw New Exception(errorMessage)
+                    Throw New Exception("Error: IDtmParameter.GetParameters() has returned an empty document!")
                 End If
                 returnValue = GetProtocolIdsFromParametersXml(parameters)
             Else
