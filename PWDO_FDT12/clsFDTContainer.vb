@@ -658,9 +658,7 @@ Public Class clsFDTContainer
     End Sub
 
     Friend Function RemoveDiagnosisRequest(ByVal invokeId As String) As Boolean
-        Dim result As Boolean = False
-        result = Me.m_DiagnosisRequestCollection.Remove(invokeId)
-        Return result
+        Return Me.m_DiagnosisRequestCollection.Remove(invokeId)
     End Function
 
 #End Region
