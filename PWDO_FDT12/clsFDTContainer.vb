@@ -2446,9 +2446,9 @@ Public Class clsFDTContainer
         Static s_SystemTagTemplate As String
         Dim result As String = ""
         Try
-            Dim _desc As clsProjectNode = Nothing
+            Dim desc As clsProjectNode = Nothing
 
-            TraceCallbackFDTIn("IFdtTopology->GetChildNodes", _desc)
+            TraceCallbackFDTIn("IFdtTopology->GetChildNodes", desc)
 
             Dim strTmp As String = ""
 
@@ -2581,7 +2581,7 @@ Public Class clsFDTContainer
             ' fills $(SYSTEMTAGS).
             result = clsStringUtil.ResolveString(s_ChildNodesTemplate, "$(SYSTEMTAGS)", strTmp)
 
-            TraceCallbackFDTOut("IFdtTopology->GetChildNodes", _desc)
+            TraceCallbackFDTOut("IFdtTopology->GetChildNodes", desc)
 
         Catch exc As Exception
             ShowExeption(exc, "")
@@ -2603,9 +2603,9 @@ Public Class clsFDTContainer
 
 
             If Not IsDummyTag(systemtag) Then
-                Dim _desc2 As clsProjectNode = Me.GetProjectNodeBySystemtag(systemtag)
-                If Not _desc2 Is Nothing Then
-                    result = _desc2.CallbackIFdtTopology_GetDtmForSystemTag()
+                Dim projectNode As clsProjectNode = Me.GetProjectNodeBySystemtag(systemtag)
+                If Not projectNode Is Nothing Then
+                    result = projectNode.CallbackIFdtTopology_GetDtmForSystemTag()
                 End If
             End If
 
