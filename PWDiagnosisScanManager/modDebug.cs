@@ -38,8 +38,8 @@ namespace PWDiagnosisScanManager
 
         public static void Initialize(PWID.IPACTwareKernel pwbo)
         {
-            Assembly myass = null;
-            string tmpstr = "";
+            Assembly callingAssembly = null;
+            string separatorFound = "";
 
             // Only the first call takes effect; later calls keep the first kernel and caller name.
             if (m_Initialized == true)
@@ -60,9 +60,9 @@ namespace PWDiagnosisScanManager
 
             // The name comes from the assembly that called Initialize, and NextString keeps the
             // text before the first comma, i.e. the simple name without version.
-            myass = Assembly.GetCallingAssembly();
-            m_Name = myass.FullName;
-            m_Name = PWUtil4.clsStringUtil.NextString(ref m_Name, ",", ref tmpstr, true);
+            callingAssembly = Assembly.GetCallingAssembly();
+            m_Name = callingAssembly.FullName;
+            m_Name = PWUtil4.clsStringUtil.NextString(ref m_Name, ",", ref separatorFound, true);
             m_DebugClass = new PWUtil4.clsDebug();
             m_Initialized = true;
             // The external tracer is created only when its window is open; without it tracing
@@ -82,18 +82,18 @@ namespace PWDiagnosisScanManager
 
         public static void ShowData(PROT typ, string datastr)
         {
-            object[] myparam;
-            PWID.PACTwareEnumLogTyp logressource;
+            object[] args;
+            PWID.PACTwareEnumLogTyp logType;
 
             try
             {
                 if (m_TracObj != null)
                 {
                     // Depth is padded to two digits, so depth 3 shows as " [03] ".
-                    myparam = new Object[] { m_Name, (int)typ, " [" + m_StackDepth.ToString().PadLeft(2, '0') + "] " + datastr };
+                    args = new Object[] { m_Name, (int)typ, " [" + m_StackDepth.ToString().PadLeft(2, '0') + "] " + datastr };
                     m_TracObj.GetType().InvokeMember("ShowData",
                         BindingFlags.DeclaredOnly |
-                        BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.InvokeMethod, null, m_TracObj, myparam);
+                        BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.InvokeMethod, null, m_TracObj, args);
                 }
             }
             catch
@@ -107,17 +107,17 @@ namespace PWDiagnosisScanManager
                 switch (typ)
                 {
                     case PROT.ERROR:
-                        logressource = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR;
+                        logType = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR;
                         break;
                     case PROT.TRACE:
-                        logressource = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE;
+                        logType = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE;
                         break;
-                    // Every type other than ERROR and TRACE is logged as internal.
+                    // Every type other than ERROR and TRACE is logged as debug.
                     default:
-                        logressource = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG;
+                        logType = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG;
                         break;
                 }
-                m_PWBOLog.Add(m_DebugClass, logressource, datastr);
+                m_PWBOLog.Add(m_DebugClass, logType, datastr);
             }
         }
 
@@ -127,44 +127,44 @@ namespace PWDiagnosisScanManager
             {
                 // Frame 1 is the method that called ShowExeption, which is reported as the failing
                 // method.
-                StackFrame mysf = new StackFrame(1);
-                MethodBase mymeth;
-                bool boolok = true;
-                string spostr = "";
+                StackFrame frame = new StackFrame(1);
+                MethodBase method;
+                bool reportedToErrorHandler = true;
+                string indent = "";
 
-                mymeth = mysf.GetMethod();
+                method = frame.GetMethod();
 
                 // Indents the log line one space per open trace level.
                 for (int i = 0; i < m_StackDepth; i++)
                 {
-                    spostr += " ";
+                    indent += " ";
                 }
 
-                ShowData(PROT.ERROR, spostr + "ERROR: " + exp.Message);
+                ShowData(PROT.ERROR, indent + "ERROR: " + exp.Message);
                 if (m_PWBOError != null)
                 {
                     try
                     {
 						m_PWBOError.Add(m_DebugClass, "!!!!! Unhandled PACTware Exception !!!!\r\n\r\n" +
-							"METHOD: " + mymeth.ReflectedType.Name + "->" + mymeth.Name + "\r\n" +
+							"METHOD: " + method.ReflectedType.Name + "->" + method.Name + "\r\n" +
 							"ERROR : " + exp.ToString());
 					}
 					catch
 					{
-						boolok = false;
+						reportedToErrorHandler = false;
 					}
 				}				
 				else
 				{
-					boolok = false;
+					reportedToErrorHandler = false;
 				}
 
 				// A message box is shown only when the error handler is missing or its Add call
 				// failed.
-				if (boolok == false)
+				if (reportedToErrorHandler == false)
 				{
 					MessageBox.Show("!!!!! Unhandled PACTware Exception !!!!\r\n\r\n" +
-						"METHOD: " + mymeth.ReflectedType.Name + "->" + mymeth.Name + "\r\n" +
+						"METHOD: " + method.ReflectedType.Name + "->" + method.Name + "\r\n" +
 						"ERROR : " + exp.ToString(), m_Name, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
 				}
             }
@@ -180,9 +180,9 @@ namespace PWDiagnosisScanManager
         {
             try
             {
-				StackFrame mystackframe = new StackFrame(1);
-				MethodBase mymethbase = mystackframe.GetMethod();
-				ShowData(PROT.TRACE, "+" + mymethbase.ReflectedType.Name + "->" + mymethbase.Name + 
+				StackFrame frame = new StackFrame(1);
+				MethodBase method = frame.GetMethod();
+				ShowData(PROT.TRACE, "+" + method.ReflectedType.Name + "->" + method.Name + 
 					"(" + Thread.CurrentThread.ManagedThreadId+ ")"); 
 				// Depth is raised after logging, so the entry line shows the outer level.
 				m_StackDepth++;
@@ -196,14 +196,14 @@ namespace PWDiagnosisScanManager
         {
             try
             {
-                StackFrame mystackframe = new StackFrame(1);
+                StackFrame frame = new StackFrame(1);
                 m_StackDepth--;
                 // Stops the depth going negative when TraceOut runs without a matching TraceIn.
                 if (m_StackDepth < 0)
                     m_StackDepth = 0;
-                MethodBase mymethbase = mystackframe.GetMethod();
+                MethodBase method = frame.GetMethod();
                 string sTraceName;
-                sTraceName = mymethbase.ReflectedType.Name + "->" + mymethbase.Name+
+                sTraceName = method.ReflectedType.Name + "->" + method.Name+
 					"(" + Thread.CurrentThread.ManagedThreadId+ ")";
                 ShowData(PROT.TRACE, "-" + sTraceName);
             }
