@@ -10,25 +10,25 @@ namespace PWDiagnosisScanManager
         internal const int MSG_UNKNOWN_ERROR = 1000;
         public static string GetMessage(clsLanguage language, int id)
         {
-            string mTmp = "";
+            string message = "";
             // An empty result means no translation was found, so the built-in English text is
             // used.
-            mTmp = language.GetString("PWDiagnosisScanManager", id.ToString(), "");
+            message = language.GetString("PWDiagnosisScanManager", id.ToString(), "");
 
-            if (mTmp == "")
+            if (message == "")
             {
                 switch (id)
                 {
                     case MSG_UNKNOWN_ERROR:
-                        mTmp = "An unknown error occurred while trying to read device state! Please try again.";
+                        message = "An unknown error occurred while trying to read device state! Please try again.";
                         break;
                 }
 
                 // Ids with neither a translation nor a fallback still give readable text.
-                if (mTmp == "")
-                    mTmp = "Unknown message id " + id.ToString();
+                if (message == "")
+                    message = "Unknown message id " + id.ToString();
             }
-            return mTmp;
+            return message;
         }
 
         /// <summary>
@@ -37,14 +37,14 @@ namespace PWDiagnosisScanManager
         /// </summary>
         public static PACTwareEnumMessageReturn ShowMessage(clsLanguage mlanguage, IPACTwareUIKernel kernel, Int32 id, PACTwareEnumMessageTypes buttons, string fstr)
         {
-            string mTitle;
-            string mMsg;
+            string title;
+            string message;
 
-            mTitle = mlanguage.GetString("frmMessage", "frmMessage", "PACTware");
-            mMsg = GetMessage(mlanguage, id);
-            mMsg = clsStringUtil.FillString(mMsg, fstr);
-            mMsg = clsStringUtil.FormatString(mMsg);
-            return kernel.ShowMessageBox(null, mMsg, mTitle, buttons);
+            title = mlanguage.GetString("frmMessage", "frmMessage", "PACTware");
+            message = GetMessage(mlanguage, id);
+            message = clsStringUtil.FillString(message, fstr);
+            message = clsStringUtil.FormatString(message);
+            return kernel.ShowMessageBox(null, message, title, buttons);
         }
     }
 
