@@ -458,8 +458,8 @@ namespace PWDiagnosisScanManager
                         ResetResponseWaitTimer();
 
                         mCurrentActiveScanComponent = null;
-                        // BackupInProgress is the state this class reports when a component
-                        // refuses or times out. UserInformationQuestion is used when no component
+                        // DIAGNOSIS_PASSIVE is the state this class reports when a component
+                        // refuses or times out. NOT_SUPPORTED is used when no component
                         // could be set up.
                         DiagnosisUpdateOfCurrentNodeFailed(deviceNode, PACTwareEnumProjectNodeDiagnosisState.DIAGNOSIS_PASSIVE);
                     }
@@ -834,7 +834,7 @@ namespace PWDiagnosisScanManager
 
             try
             {
-                // Only nodes of type GERAETTYP are read. When none is left, the method returns
+                // Only nodes of type ID_DEVICE are read. When none is left, the method returns
                 // null and nextNodeToUpdate is left unchanged.
                 for (int i = nextNodeToUpdate; i < nodesToUpdate.Count; i++)
                 {
