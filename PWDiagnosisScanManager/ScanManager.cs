@@ -1173,7 +1173,7 @@ namespace PWDiagnosisScanManager
         string IPACTwareDescriptor.version
         {
             //PACTware 4.0
-            get { return "4.0"; }
+            get { return GlobalConstants.CVERSION; }
         }
 
         #endregion
