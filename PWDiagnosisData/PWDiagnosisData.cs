@@ -65,12 +65,7 @@ namespace PWDiagnosisData
 
         bool IPACTwareDiagnosisData.SetRowFilter(string tableName, string conditionText, bool showOnlyLastState)
         {
-            bool RetValue = false;
-
-            RetValue = mDiagnosisDataManager.SetRowFilter(tableName, conditionText, showOnlyLastState);
-
-            return RetValue;
-          
+            return mDiagnosisDataManager.SetRowFilter(tableName, conditionText, showOnlyLastState);
         }
 
         void IPACTwareDiagnosisData.ExportToCsv(string fullFileName, bool includeHeaderRow)
