@@ -130,7 +130,6 @@ namespace PWDiagnosisScanComponent
             modDebug.TraceIn();
             bool result = false;
             IDtmParameter paramInterface = null;
-            IPACTwareProjectNode hostCommPN = mAssociatedProjectNode;
             try
             {
                 Logging.Log.Info(mAssociatedProjectNode, null, "Trying to start update device diagnosis", null, this, new System.Diagnostics.StackTrace(false));
@@ -230,8 +229,8 @@ namespace PWDiagnosisScanComponent
                 string nodeName = "N/A";
                 if (mAssociatedProjectNode != null)
                     nodeName = mAssociatedProjectNode.Caption;
-                string my_message = String.Format("Error on trying to start diagnosis update for '{0}'.", nodeName);
-                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, my_message + Environment.NewLine + ex.ToString());
+                string errorMessage = String.Format("Error on trying to start diagnosis update for '{0}'.", nodeName);
+                GlobalVariables.PWLog3.Add(this, null, PACTwareEnumLogTyp.ID_LOG_ERROR, errorMessage + Environment.NewLine + ex.ToString());
                 // Any failure before or during ConnectRequest makes the method return false.
                 result = false;
             }
@@ -263,8 +262,7 @@ namespace PWDiagnosisScanComponent
                     {
                         // A parent collection that has entries but no comm/gateway DTM anywhere
                         // above it is reported as a failure.
-                        NullReferenceException null_ex = new NullReferenceException("No parent comm/gateway DTM found!");
-                        throw null_ex;
+                        throw new NullReferenceException("No parent comm/gateway DTM found!");
                     }
                 }
             }
