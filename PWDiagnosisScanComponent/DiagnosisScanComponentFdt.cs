@@ -103,7 +103,7 @@ namespace PWDiagnosisScanComponent
 
                             // A read is started only when one item carries semanticId
                             // "DeviceState" in the application domain "PACTware"; any other item
-                            // list ends in the passive state via the catch below.
+                            // list ends in the NOT_SUPPORTED state via the catch below.
                             if (semanticIdEqualsDeviceState == true && applicationDomainEqualsPactware == true && diagnosisDtmItemInfoNode != null)
                             {
                                 requestXml = null;
@@ -158,7 +158,7 @@ namespace PWDiagnosisScanComponent
                 catch (Exception ex)
                 {
                     // Every failure in this handler, including the exceptions thrown above, ends
-                    // in the log and the passive state rather than reaching the DTM caller.
+                    // in the log and the NOT_SUPPORTED state rather than reaching the DTM caller.
                     this.LogExceptionErrorAndSetDiagnosisStateToPassive(ex, response, FDTCALL_OnItemListResponse);
                 }
             }
@@ -245,7 +245,7 @@ namespace PWDiagnosisScanComponent
                             }
                         }
 
-                        // A communication error yields the Undefined state plus this passive
+                        // A communication error yields the NOT_SUPPORTED state plus this passive
                         // handling instead of an exception, after the update event has already
                         // been raised.
                         if (!string.IsNullOrEmpty(communicationErrorText))

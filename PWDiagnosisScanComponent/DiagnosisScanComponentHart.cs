@@ -247,7 +247,7 @@ namespace PWDiagnosisScanComponent
 
         private PACTwareEnumProjectNodeDiagnosisState GetDiagnosisState(int statusValue)
         {
-            // Undefined cannot be returned, since one of the checks below always matches.
+            // NOT_SUPPORTED cannot be returned, since one of the checks below always matches.
             PACTwareEnumProjectNodeDiagnosisState diagnosisState = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
 
             // Only bits 0x01, 0x10 and 0x80 are evaluated; for example status 0x14 gives

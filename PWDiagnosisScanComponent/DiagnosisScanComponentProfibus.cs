@@ -934,7 +934,7 @@ namespace PWDiagnosisScanComponent
 				throw new Exception(errorMsg);
 			}	
 			// Reached when only bits outside every checked mask are set (for example bit 0x40 of
-			// byteOne with byteZero zero). The state then stays DEVICE_STATE_NOT_UPDATED.
+			// byteOne with byteZero zero). The state then stays NOT_SUPPORTED.
 			return retValue;
 		}
 

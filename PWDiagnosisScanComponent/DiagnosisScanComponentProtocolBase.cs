@@ -41,7 +41,7 @@ namespace PWDiagnosisScanComponent
         protected string mFdtTag;
         protected string mCommunicationReference;
         /// <summary>
-        /// The state stays _Unknown until the protocol handler sets it. It is stored only when a
+        /// The state stays NOT_SUPPORTED until the protocol handler sets it. It is stored only when a
         /// disconnect response arrives.
         /// </summary>
         protected PACTwareEnumProjectNodeDiagnosisState mDiagnosisState = PACTwareEnumProjectNodeDiagnosisState.NOT_SUPPORTED;
@@ -532,8 +532,8 @@ namespace PWDiagnosisScanComponent
                         if (!string.IsNullOrEmpty(mCommunicationReference))
                         {
                             // The connect response is passed on only when it yields a non-empty
-                            // communication reference. Otherwise the state becomes passive through
-                            // the catch.
+                            // communication reference. Otherwise the state becomes NOT_SUPPORTED
+                            // through the catch.
                             OnConnectResponse(response, mCommunicationReference);
                         }
                         else
@@ -555,8 +555,8 @@ namespace PWDiagnosisScanComponent
             }
             catch (Exception ex)
             {
-                // Exceptions in a callback are logged and the state is set to passive through the
-                // helper. Nothing is thrown back into the calling channel.
+                // Exceptions in a callback are logged and the state is set to NOT_SUPPORTED
+                // through the helper. Nothing is thrown back into the calling channel.
                 LogExceptionErrorAndSetDiagnosisStateToPassive(ex,response,FDTCALL_OnConnectResponse);
             }
 
@@ -675,7 +675,7 @@ namespace PWDiagnosisScanComponent
         protected abstract void OnConnectResponse(string response, string communicationReference);
         /// <summary>
         /// A ProfibusProfileNotSupportedException thrown here sets the state to Unsupported. Any
-        /// other exception sets it to passive.
+        /// other exception sets it to NOT_SUPPORTED as well.
         /// </summary>
         protected abstract void OnTransactionResponse(string response);
 
