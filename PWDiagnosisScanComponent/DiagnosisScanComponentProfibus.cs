@@ -543,8 +543,7 @@ namespace PWDiagnosisScanComponent
 
                 // ushort.Parse reads the hex characters most significant first, which makes the
                 // value big-endian on the wire.
-                byte[] b = BitConverter.GetBytes(ushort.Parse(needed, System.Globalization.NumberStyles.HexNumber));
-                return b;
+                return BitConverter.GetBytes(ushort.Parse(needed, System.Globalization.NumberStyles.HexNumber));
             }
             else
             {
@@ -945,17 +944,17 @@ namespace PWDiagnosisScanComponent
 
             try
             {
-                byte[] allBytesRetval = new byte[blockObjectData.Length / 2];
+                byte[] blockObjectBytes = new byte[blockObjectData.Length / 2];
 
                 for (int i = 0; i < blockObjectData.Length; i = i + 2)
                 {
-                    allBytesRetval[i / 2] = byte.Parse(blockObjectData.Substring(i, 2), System.Globalization.NumberStyles.HexNumber);
+                    blockObjectBytes[i / 2] = byte.Parse(blockObjectData.Substring(i, 2), System.Globalization.NumberStyles.HexNumber);
                 }
 
                 // Byte 12 of the physical block's block object holds the main profile revision;
                 // values below 3 stop the scan.
-                if (allBytesRetval.Length > mPROFILE_REV_NUMBER_MAIN_INDEX) //rev
-                    profileNumber = allBytesRetval[mPROFILE_REV_NUMBER_MAIN_INDEX];
+                if (blockObjectBytes.Length > mPROFILE_REV_NUMBER_MAIN_INDEX) //rev
+                    profileNumber = blockObjectBytes[mPROFILE_REV_NUMBER_MAIN_INDEX];
                 else
                 {
                     string errorMsg = string.Format("Error occured while trying to read \"Profile Rev.\" parameter from Device '{0}'. PA Profile revision parameter is not included in \"Block object of the Physical Block\".\nReceived Block object data = {1}",
