@@ -57,8 +57,8 @@ namespace PWDiagnosisScanManager
 
         private bool mIsPactwareShutDownActive = false;
 
-        //list of project nodes used in diagnosis scanning with their private dialog status before diagnosis scan began
-        private List<IPACTwareProjectNode> mPrivateDialogValuesBeforeDiagnosisStarted =
+        //list of project nodes used in diagnosis scanning whose private dialogs were enabled before diagnosis scan began
+        private List<IPACTwareProjectNode> mNodesWithPrivateDialogsEnabledBeforeScan =
             new List<IPACTwareProjectNode>();
         #endregion
 
@@ -205,7 +205,7 @@ namespace PWDiagnosisScanManager
 
         private void DisablePrivateDialogs(ArrayList nodesToUpdate)
         {
-            mPrivateDialogValuesBeforeDiagnosisStarted = new List<IPACTwareProjectNode>();
+            mNodesWithPrivateDialogsEnabledBeforeScan = new List<IPACTwareProjectNode>();
             foreach (IPACTwareProjectNode node in nodesToUpdate)
             {
                 DisablePrivateDialogs(node);
@@ -229,7 +229,7 @@ namespace PWDiagnosisScanManager
             // once and listed once.
             if (projectNode != null && projectNode.PrivateDialogsEnabled)
             {
-                mPrivateDialogValuesBeforeDiagnosisStarted.Add(projectNode);
+                mNodesWithPrivateDialogsEnabledBeforeScan.Add(projectNode);
                 projectNode.PrivateDialogsEnabled = false;
             }
         }   
@@ -565,7 +565,7 @@ namespace PWDiagnosisScanManager
                 mIsLastCyclicUpdateAlreadyFinished = false;
 
                 EnablePrivateDialogs();
-                mPrivateDialogValuesBeforeDiagnosisStarted.Clear();
+                mNodesWithPrivateDialogsEnabledBeforeScan.Clear();
 
                 // A cancelled run raises the cancelled event first and then the finished event.
                 if (isCancelled && OnDiagnosisUpdateCancelled != null)
@@ -594,13 +594,13 @@ namespace PWDiagnosisScanManager
         {
             mIsFinishedCompletely = true;
             EnablePrivateDialogs();
-            mPrivateDialogValuesBeforeDiagnosisStarted.Clear();
+            mNodesWithPrivateDialogsEnabledBeforeScan.Clear();
             Disconnect();
         }
 
         private void EnablePrivateDialogs()
         {
-            foreach (IPACTwareProjectNode projectNode in mPrivateDialogValuesBeforeDiagnosisStarted)
+            foreach (IPACTwareProjectNode projectNode in mNodesWithPrivateDialogsEnabledBeforeScan)
             {
                 projectNode.PrivateDialogsEnabled = true;
             }
