@@ -193,18 +193,18 @@ Public Class ctrlUserLogin
 
     Private Sub cmbUser_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbUser.SelectedIndexChanged
         Dim lUserRole As Integer
-        Dim b As Boolean
+        Dim extraFlagsAllowed As Boolean
 
         lUserRole = GetComboItemData(cmbUser)
 
         ' Only Maintenance and higher may set the extra flags. Lower roles get both cleared, so OK
         ' stores them as 0.
-        b = lUserRole >= 2
+        extraFlagsAllowed = lUserRole >= 2
 
-        chkAdministrator.Enabled = b
-        chkOEMService.Enabled = b
+        chkAdministrator.Enabled = extraFlagsAllowed
+        chkOEMService.Enabled = extraFlagsAllowed
 
-        If Not b Then
+        If Not extraFlagsAllowed Then
             chkAdministrator.Checked = False
             chkOEMService.Checked = False
         End If
