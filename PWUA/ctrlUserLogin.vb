@@ -102,7 +102,7 @@ Public Class ctrlUserLogin
         If clsHash.ValidatePassword(lUserRole, txtPassword.Text) Then
             ' Str puts a leading space before positive numbers, as in Str(3) = " 3", and Trim
             ' removes it before the value is stored.
-            clsRegistry.SetRegValue(Registry.CurrentUser, PACTware.LocalMachineRegistryPath, "Settings", "UserRole", Trim(Str(lUserRole)))
+            clsRegistry.SetRegValue(Registry.CurrentUser, PACTware.LocalMachineRegistryPath, clsPACTware.CSETTINGSUSER, "UserRole", Trim(Str(lUserRole)))
 
 
             ' This builds text such as "OemService = 1; Administrator = 0". OnLoad parses the same
@@ -112,7 +112,7 @@ Public Class ctrlUserLogin
             m_Source.ExtendedSettings = regstr
             ' OnLoad reads ExtendedSettings from this same path, so the two paths must stay
             ' identical.
-            clsRegistry.SetRegValue(Registry.CurrentUser, "Software\PACTware\PACTware 4.0\", "Settings", "ExtendedSettings", regstr)
+            clsRegistry.SetRegValue(Registry.CurrentUser, clsRegistry.CREGPATHUSER, clsPACTware.CSETTINGSUSER, "ExtendedSettings", regstr)
 
             ' Combo item data runs from 0 (Observer) to 4 (Administrator), while the host enum is
             ' shifted by one. For example, Maintenance with index 2 is passed as role 3.
@@ -151,7 +151,7 @@ Public Class ctrlUserLogin
             Dim entryText As String
             Dim settingName As String
 
-            regstr = CStr(clsRegistry.GetRegValue(Registry.CurrentUser, "Software\PACTware\PACTware 4.0\", "Settings", "ExtendedSettings", ""))
+            regstr = CStr(clsRegistry.GetRegValue(Registry.CurrentUser, clsRegistry.CREGPATHUSER, clsPACTware.CSETTINGSUSER, "ExtendedSettings", ""))
             ' The loop ends only once NextString has consumed regstr, so each pass must shorten
             ' it.
             Do While regstr <> ""
@@ -170,7 +170,7 @@ Public Class ctrlUserLogin
             Loop
 
             'Ab PACTware 3.0 und höher wird gejuserverwaltet 
-            lUserRole = Val(clsRegistry.GetRegValue(Registry.CurrentUser, PACTware.LocalMachineRegistryPath, "Settings", "UserRole", "4"))
+            lUserRole = Val(clsRegistry.GetRegValue(Registry.CurrentUser, PACTware.LocalMachineRegistryPath, clsPACTware.CSETTINGSUSER, "UserRole", "4"))
 
             ' Only roles 0 to 4 that have a password defined are offered.
             For i As Short = 0 To 4
