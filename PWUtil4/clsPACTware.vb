@@ -54,19 +54,19 @@ Public Class clsPACTware
 
     Public ReadOnly Property LocalMachineRegistryPath() As String
         Get
-            Return "Software\PACTware\PACTware 4.0\"
+            Return REG_PACTWARE
         End Get
     End Property
 
     Public ReadOnly Property LocalMachineRegistryCorePath() As String
         Get
-            Return "Software\PACTware\"
+            Return REG_PACTWARE_CORE
         End Get
     End Property
 
     Public ReadOnly Property CurrentUserRegistryPath() As String
         Get
-            Return "Software\PACTware\PACTware 4.0\"
+            Return clsRegistry.CREGPATHUSER
         End Get
     End Property
 
@@ -76,7 +76,7 @@ Public Class clsPACTware
     ''' </summary>
     Public Sub New()
 
-        m_Path = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, "Software\PACTware\PACTware 4.0\", "", "PATH", "")
+        m_Path = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, REG_PACTWARE, "", "PATH", "")
         m_Path = clsFile.AddDirSep(m_Path)
         m_XMLTemplatePath = m_Path & "XmlData\"
         m_XSLTemplatePath = m_Path & "XslData\"
@@ -100,8 +100,8 @@ Public Class clsPACTware
         Else
             ' den Pfad selektieren
             CommonAppData = clsStringUtil.NextString(CommonAppData, vbNullChar, "", False)
-            m_PactwareTemplatePath = clsFile.AddDirSep(CommonAppData) & "PACTware Consortium e.V\"
-            CommonAppData = clsFile.AddDirSep(CommonAppData) & "PACTware Consortium e.V\PACTware 4.0\"
+            m_PactwareTemplatePath = clsFile.AddDirSep(CommonAppData) & PACTWARE_ROOTPATH
+            CommonAppData = clsFile.AddDirSep(CommonAppData) & PACTWARE_DATAPATH
 
         End If
         ' Example: C:\ProgramData gives TemplatePath C:\ProgramData\PACTware Consortium
