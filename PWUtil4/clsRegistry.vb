@@ -13,8 +13,7 @@ Public Class clsRegistry
     ''' Works under HKEY_CURRENT_USER. Section is appended to regpath as a subkey.
     ''' </summary>
     Public Shared Function DeleteSettingExt(ByVal regpath As String, ByVal Section As String, ByVal Key As String) As Boolean
-        Dim Result As Boolean = DeleteRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key)
-        Return Result
+        Return DeleteRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key)
     End Function
 
     ''' <summary>
@@ -48,19 +47,15 @@ Public Class clsRegistry
 
         'retrieves sub key from HKEY_CURRENT_USER
         'registry equivalent of GetSetting
-        Dim Result As String = CStr(GetRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key, defval))
-        Return Result
+        Return CStr(GetRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key, defval))
     End Function
 
     Public Shared Function SaveSettingExt(ByVal regpath As String, ByVal Section As String, ByVal Key As String, ByVal setting As String) As Boolean
 
-        Dim Result As Boolean
         'saves a key string value to
         'HKEY_CURRENT_USER
         'registry equivalent of SaveSetting
-        Result = SetRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key, setting)
-
-        Return Result
+        Return SetRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key, setting)
     End Function
 
 #End Region
