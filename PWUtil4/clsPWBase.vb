@@ -51,8 +51,7 @@ Public Class clsPWBase : Inherits clsBase
         Get
             ' The version is taken from the assembly that declares the runtime type of this
             ' object, which may be a derived class.
-            Dim Assembly As System.Reflection.Assembly = Me.GetType().Assembly
-            Return Assembly.GetName().Version.ToString()
+            Return Me.GetType().Assembly.GetName().Version.ToString()
         End Get
     End Property
 

@@ -39,8 +39,7 @@ Public Class clsPWBaseNoDispose : Implements IPACTwareDescriptor, IPACTwareInfom
     Public Overridable ReadOnly Property IPACTwareDescriptor_version() As String Implements PWID.IPACTwareDescriptor.version
         Get
             ' Reports the version of the assembly that declares the concrete type of this object.
-            Dim Assembly As System.Reflection.Assembly = Me.GetType().Assembly
-            Return Assembly.GetName().Version.ToString()
+            Return Me.GetType().Assembly.GetName().Version.ToString()
         End Get
     End Property
 
