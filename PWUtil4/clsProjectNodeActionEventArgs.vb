@@ -11,8 +11,8 @@ Public Class clsProjectNodeActionEventArgs
 
     Private m_Source As PWID.IPACTwareDescriptor = Nothing
     ''' <summary>
-    ''' Kept as a Boolean but exposed as PACTwareEnumSuccess. With Option Strict Off it converts on
-    ''' return, so True gives -1 and False gives 0.
+    ''' Kept as a Boolean but exposed as PACTwareEnumSuccess: Success gives ID_OK for True and
+    ''' ID_FAILED for False.
     ''' </summary>
     Private m_Success As Boolean = False
 
