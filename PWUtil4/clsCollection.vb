@@ -192,7 +192,6 @@ Public Class clsCollection
 
         Dim newcol As Collection
         Dim newkeycol As Collection
-        Dim tobj As Object
         SyncLock m_IntLockObject
             newcol = New Collection
             newkeycol = New Collection
