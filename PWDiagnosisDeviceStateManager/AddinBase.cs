@@ -344,9 +344,8 @@ namespace PWDiagnosisDeviceStateManager
                         {
                             // The node child collection is indexed from 1, hence i + 1.
                             IPACTwareProjectNode child = node.Childs.Item(i + 1);
-                            // The entry is enabled only if a child is a project, or a project node
-                            // that has children of its own, so that there are device states to
-                            // read.
+                            // The entry is enabled only if a child is a device, or a channel that
+                            // has children of its own, so that there are device states to read.
                             if (child.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE)
                             {
                                 HasDeviceState = true;

@@ -275,7 +275,6 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
                 {
                     ArrayList usedProts = pn.GetUsedProtocols();
                     // Clearing first means a device with no matching protocol ends deselected.
-                    // Field devices ignore this setter, so they never change here.
                     pn.Selected = false;
 
                     foreach (IPACTwareProtocol nextProt in usedProts)

@@ -66,7 +66,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
             get { return mSelected; }
             set 
             {
-                // Field device nodes can never be selected; setting them is ignored without error.
+                // Channel nodes can never be selected; setting them is ignored without error.
                 if (Type != PACTwareEnumProjectNodeTyp.ID_CHANNEL)
                 {
                     if (mSelected != value)

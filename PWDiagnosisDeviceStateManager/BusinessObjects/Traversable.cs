@@ -80,7 +80,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
         #region Helper functions
         /// <summary>
         /// Throws on a null pn even though the constructor allows it for the name. Only children
-        /// with diagnosis support or of field device type are kept; indexing is 1-based.
+        /// with diagnosis support or of channel type are kept; indexing is 1-based.
         /// </summary>
         private void InitChilds(IPACTwareProjectNode pn)
         {

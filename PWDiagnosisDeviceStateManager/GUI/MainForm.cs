@@ -717,7 +717,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         }
 
         /// <summary>
-        /// The method checks the given protocols against all nodes (except RootNodes) and selectes them accordingly.
+        /// Selects every device DTM node of the tree.
         /// </summary>
         private void SelectAllNodes() {
             this.mManager.SelectAllNodes();
@@ -1274,7 +1274,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 dummyRowNode.Row.Height = 0;
             }
 
-            // Only TYP_NODE entries get a row of their own. Children of other entries are added at
+            // Only device (ID_DEVICE) entries get a row of their own. Children of other entries are added at
             // the same level, so non-node layers flatten into their parent's level.
             if(n != null && 
                n.Type == PACTwareEnumProjectNodeTyp.ID_DEVICE) {
@@ -2159,8 +2159,8 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             // numeric companion columns instead.
             colName = GetSortColumnName(colName);
             int sortCol = flexGrid.Cols[colName].Index;
-            // A node's children are sorted only when the row right below it is a TYP_NODE project
-            // node. Top-level nodes sit under the dummy root row at index 1, so the loop starts
+            // A node's children are sorted only when the row right below it is a device (ID_DEVICE)
+            // project node. Top-level nodes sit under the dummy root row at index 1, so the loop starts
             // there.
             for(int i = 1; i < (flexGrid.Rows.Count); i++) {
                 if(flexGrid.Rows[i].Node.Children > 0) {
