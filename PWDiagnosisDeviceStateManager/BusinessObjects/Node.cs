@@ -118,9 +118,7 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
         #region Persistent data
         public string GetPersistentData()
         {
-            string xmldata = "";
-            xmldata = mProjectNode.GetPersistentData(this);
-            return xmldata;
+            return mProjectNode.GetPersistentData(this);
         }
 
         public bool SetPersistentData(string xmldata)

@@ -215,10 +215,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         private decimal ReadCycleTimeFromRegistry() {
             // The default is a scale-1 decimal, that is 1.0 second. It is returned when no
             // registry value exists.
-            decimal cycleTimeValue = new decimal(10, 0, 0, false, 1);
-
-            cycleTimeValue = Convert.ToDecimal(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, @"Software\PACTware\PACTware 4.0\", @"PWADDIN\{90466FF6-06FC-4594-A9F2-7031560E49A3}", "CycleTime", new decimal(10, 0, 0, false, 1)));
-            return cycleTimeValue;
+            return Convert.ToDecimal(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, @"Software\PACTware\PACTware 4.0\", @"PWADDIN\{90466FF6-06FC-4594-A9F2-7031560E49A3}", "CycleTime", new decimal(10, 0, 0, false, 1)));
         }
 
         private void OnDiagnosisUpdateCycleFinished(object sender, IOnDiagnosisUpdateCycleFinishedEventArgs e) {
@@ -1534,8 +1531,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                         this.mIsOneShotScanActive = true;
                         this.EnableDisableControlsForOneShotScan(false);
                         this.SetOneShotButtonText(true);
-                        bool diagnosisUpdateStarted = false;
-                        diagnosisUpdateStarted = (this.mAddinBase.PWBO as IPACTwareDiagnosis).StartDiagnosisUpdate(nodes, false, 0);
+                        bool diagnosisUpdateStarted = (this.mAddinBase.PWBO as IPACTwareDiagnosis).StartDiagnosisUpdate(nodes, false, 0);
                         // If the start is refused, the UI is rolled back here, because no finish
                         // event will come to do it.
                         if(!diagnosisUpdateStarted) {
@@ -1590,8 +1586,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
             foreach(PWDiagnosisDeviceStateManager.BusinessObjects.Node n in currentlySelectedDeviceNodesSorted) {
                 alNodes.Add(n.ProjectNode);
             }
-            IPACTwareProjectNode[] nodes = (IPACTwareProjectNode[])alNodes.ToArray(typeof(IPACTwareProjectNode));
-            return nodes;
+            return (IPACTwareProjectNode[])alNodes.ToArray(typeof(IPACTwareProjectNode));
         }
 
         private void bReadDeviceStateCyclical_Click(object sender, System.EventArgs e) {
@@ -1621,8 +1616,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                         // The up-down value is in seconds, in the range 1 to 99999. The call takes
                         // milliseconds. Example: 5 becomes 5000.
                         int pauseInMs = Convert.ToInt32(this.numericUpDown.Value) * 1000;
-                        bool diagnosisUpdateStarted = false;
-                        diagnosisUpdateStarted = (this.mAddinBase.PWBO as IPACTwareDiagnosis).StartDiagnosisUpdate(nodes, true, pauseInMs);
+                        bool diagnosisUpdateStarted = (this.mAddinBase.PWBO as IPACTwareDiagnosis).StartDiagnosisUpdate(nodes, true, pauseInMs);
                         if(!diagnosisUpdateStarted) {
                             this.EnableDisableControlsForCyclicScan(true);
                             this.mIsCyclicalScanActive = false;
