@@ -163,10 +163,10 @@ namespace PWDiagnosisDeviceStateManager.BusinessObjects   // Do not change
 
             try
             {
-                Node updatedManagerNode = currentNodeToCheck as Node;
-                if (updatedManagerNode != null && updatedManagerNode.ProjectNode == updatedProjectNode)
+                Node currentManagerNode = currentNodeToCheck as Node;
+                if (currentManagerNode != null && currentManagerNode.ProjectNode == updatedProjectNode)
                 {
-                    nodeToUpdate = updatedManagerNode;
+                    nodeToUpdate = currentManagerNode;
                 }
                 else
                 {

@@ -857,16 +857,16 @@ namespace PWDiagnosisDeviceStateManager.GUI {
         /// </summary>
         private void LoadSortSettings(C1FlexGrid flexGrid, string flexGridUUID) {
             try {
-                string cs = "";
-                string value = "";
-                cs = (string)clsRegistry.GetRegValue(Microsoft.Win32.Registry.CurrentUser, @"Software\PACTware\PACTware 4.0\Settings", @"{90466FF6-06FC-4594-A9F2-7031560E49A3}\Controls\" + flexGridUUID, "ColSort", "");
+                string sortSetting = "";
+                string separator = "";
+                sortSetting = (string)clsRegistry.GetRegValue(Microsoft.Win32.Registry.CurrentUser, @"Software\PACTware\PACTware 4.0\Settings", @"{90466FF6-06FC-4594-A9F2-7031560E49A3}\Controls\" + flexGridUUID, "ColSort", "");
                 // The user's own setting comes first. If it is empty, the machine-wide default is
                 // read from LocalMachine.
-                if(cs == "") {
-                    cs = (string)clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, @"Software\PACTware\PACTware 4.0\PWADDIN", @"{90466FF6-06FC-4594-A9F2-7031560E49A3}\Controls\" + flexGridUUID, "ColSort", "");
+                if(sortSetting == "") {
+                    sortSetting = (string)clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, @"Software\PACTware\PACTware 4.0\PWADDIN", @"{90466FF6-06FC-4594-A9F2-7031560E49A3}\Controls\" + flexGridUUID, "ColSort", "");
                 }
-                if(cs != "") {
-                    string sortColumnName = clsStringUtil.NextString(ref cs, ";", ref value, true);
+                if(sortSetting != "") {
+                    string sortColumnName = clsStringUtil.NextString(ref sortSetting, ";", ref separator, true);
                     Column sortColumn = null;
                     // An empty column name falls back to "Serial No". If the grid has no such
                     // column, the name stays empty and no sort is applied.
@@ -885,7 +885,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     try {
                         // An order that does not parse falls back to ascending, and the column
                         // part is kept.
-                        this.mSortOrder = (SortFlags)Convert.ToInt32(clsStringUtil.NextString(ref cs, ";", ref value, true), 10);
+                        this.mSortOrder = (SortFlags)Convert.ToInt32(clsStringUtil.NextString(ref sortSetting, ";", ref separator, true), 10);
                     } catch(Exception) {
                         this.mSortOrder = SortFlags.Ascending;
                     }
@@ -935,9 +935,9 @@ namespace PWDiagnosisDeviceStateManager.GUI {
 
         private void LoadGridLayout(C1FlexGrid gridData, string flexGridUUID) {
             try {
-                string cs = "";
+                string separator = "";
                 int colWidth = 0;
-                string value = "", colVisibleValueAsString = "";
+                string widthText = "", colVisibleValueAsString = "";
                 bool colVisible = false;
                 Column col = null;
                 string gridCols = (string)clsRegistry.GetRegValue(Microsoft.Win32.Registry.CurrentUser, @"Software\PACTware\PACTware 4.0\Settings", @"{90466FF6-06FC-4594-A9F2-7031560E49A3}\Controls\" + flexGridUUID, "ColWidth", "");
@@ -951,26 +951,26 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                 while(gridCols != "") {
                     col = null;
 
-                    string colname = clsStringUtil.NextString(ref gridCols, "|", ref cs, true);
-                    value = clsStringUtil.NextString(ref gridCols, "|", ref cs, true);
-                    colVisibleValueAsString = clsStringUtil.NextString(ref gridCols, "|", ref cs, true);
-                    if(value != "") {
+                    string colname = clsStringUtil.NextString(ref gridCols, "|", ref separator, true);
+                    widthText = clsStringUtil.NextString(ref gridCols, "|", ref separator, true);
+                    colVisibleValueAsString = clsStringUtil.NextString(ref gridCols, "|", ref separator, true);
+                    if(widthText != "") {
                         try {
-                            colWidth = Convert.ToInt32(value, 10);
+                            colWidth = Convert.ToInt32(widthText, 10);
                         } catch {
-                            value = "";
+                            widthText = "";
                         }
                         // Widths are applied by position. The ONLINESTATE column keeps its own
                         // width because its header shows only an icon.
-                        if(value != "" && gridData.Cols[i].Name != Columns.ONLINESTATE.ToString()) {
+                        if(widthText != "" && gridData.Cols[i].Name != Columns.ONLINESTATE.ToString()) {
                             gridData.Cols[i].Width = colWidth;
                         }
                     }
-                    if(value != "") {
+                    if(widthText != "") {
                         if(gridData.Cols.IndexOf(colname) >= 0) {
                             col = gridData.Cols[colname];
                         } else {
-                            value = "";
+                            widthText = "";
                         }
                     }
                     if(colVisibleValueAsString == "1") {
@@ -982,7 +982,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                     }
                     // Each valid column is moved to slot i, so the saved order is rebuilt one
                     // column at a time.
-                    if(value != "" && col != null && colVisibleValueAsString != "") {
+                    if(widthText != "" && col != null && colVisibleValueAsString != "") {
                         //Move col
                         col.Move(i);
                         //Columnwidth for onlinestate grid is not to be restored
