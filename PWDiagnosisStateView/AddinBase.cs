@@ -251,7 +251,7 @@ namespace PWDiagnosisStateView
                         }
                     }
                 }
-                clsRegistry.SaveSettingExt("Software\\PACTware\\PACTware 4.0\\", "Settings", "frmDiagnosisStateview", viewisvisible);
+                clsRegistry.SaveSettingExt(clsRegistry.CREGPATHUSER, clsPACTware.CSETTINGSUSER, clsPACTware.CSETTINGSITEMVIEW2, viewisvisible);
 
                 // A failure to detach is ignored so that Unload still clears its references and
                 // returns true.
