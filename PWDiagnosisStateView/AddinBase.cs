@@ -374,8 +374,7 @@ namespace PWDiagnosisStateView
             set
             {
                 modDebug.TraceIn();
-                string classname = "";
-                classname = "AddinBase";
+                string classname = "AddinBase";
 
                 // The texts below are read after this call, so they come out in the new language.
                 this.mMainLanguage.SetLanguageLcid(value, true);

@@ -886,7 +886,7 @@ namespace PWDiagnosisStateView.GUI
             }
             catch (Exception exc)
             {
-                String errMsg = string.Format("Error in device name search expression!");
+                String errMsg = "Error in device name search expression!";
                 GlobalVariables.PWErrorHandler.Add(this, errMsg + Environment.NewLine + exc.ToString());
                 escapedText = null;
             }
@@ -1051,8 +1051,7 @@ namespace PWDiagnosisStateView.GUI
                     CheckBox cb = mStateCheckBoxes[stateId];
                     if (cb == checkBox)
                     {
-                        int stateValue      = stateId;
-                        string stateText    = GetStateText(stateValue);
+                        string stateText    = GetStateText(stateId);
                         mToolTip.SetToolTip(checkBox, stateText);
                         break;
                     }
@@ -1073,8 +1072,7 @@ namespace PWDiagnosisStateView.GUI
                     PictureBox pb = mStatePictureBoxes[stateId];
                     if (pb == pictureBox)
                     {
-                        int stateValue      = stateId;
-                        string stateText    = GetStateText(stateValue);
+                        string stateText    = GetStateText(stateId);
                         mToolTip.SetToolTip(pictureBox, stateText);
                         break;
                     }
