@@ -49,15 +49,12 @@ Friend Module modFDT12Utils
         Static FuncCall As String
 
         If FuncCall = "" Then
-            FuncCall = Modfdt12utils.LoadXmlFile("PWFunctionCall.xml", False, True)
+            FuncCall = modFDT12Utils.LoadXmlFile("PWFunctionCall.xml", False, True)
         End If
-
-        Dim s As String
 
         ' Str puts a leading space before non-negative numbers, so Trim is needed. For example, id
         ' 5 gives " 5" and then "5" in place of $(FUNCID).
-        s = clsStringUtil.ResolveString(FuncCall, CFDT_FUNCID_PLACEHOLDER, Trim(Str(id)))
-        Return s
+        Return clsStringUtil.ResolveString(FuncCall, CFDT_FUNCID_PLACEHOLDER, Trim(Str(id)))
     End Function
 
     Public Sub Init()
@@ -254,18 +251,13 @@ Friend Module modFDT12Utils
     End Function
 
     Public Function GetTag(ByVal id As Long) As String
-        Dim tag As String
-        tag = Trim(Str(id))
-        Return tag
+        Return Trim(Str(id))
     End Function
 
     Public Function GetId(ByVal Tag As String) As Long
-        Dim id As Long
         ' Val reads leading digits and stops at the first other character, so "12a" gives 12 and
         ' text with no digits gives 0.
-        id = Val(Tag)
-
-        Return id
+        Return Val(Tag)
     End Function
 
     Public Function HasFDTCatID(ByVal guids() As Guid, ByVal catid As Guid) As Boolean
@@ -499,7 +491,7 @@ Friend Module modFDT12Utils
 
         s = channelpath
         found = ""
-        Clsstringutil.NextString(s, "/", found, False)
+        clsStringUtil.NextString(s, "/", found, False)
 
         GetChannelName = s
 
