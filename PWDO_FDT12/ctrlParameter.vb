@@ -180,18 +180,18 @@ Public Class ctrlParameter
 
         m_Language.Update()
 
-        Dim mXml As New PWUtil4.clsXml
+        Dim xml As New PWUtil4.clsXml
 
-        mXml.XmlStream = m_TypInfo
-        oElem = mXml.DocumentElement
+        xml.XmlStream = m_TypInfo
+        oElem = xml.DocumentElement
 
         If oElem.Name = "FDT" Then
             oElem = Nothing
             If (CType(m_Source, clsProjectNode)).DTMWrapper.FdtFunctionsXml <> "" Then
-                mXml.XmlStream = (CType(m_Source, clsProjectNode)).DTMWrapper.FdtFunctionsXml
+                xml.XmlStream = (CType(m_Source, clsProjectNode)).DTMWrapper.FdtFunctionsXml
                 ' Matches any element whose functionId attribute equals m_FuncId. Because m_FuncId
                 ' is numeric, the quotes cannot be broken.
-                oElem = mXml.GetFirstElement("//*[@functionId = """ + m_FuncId.ToString() + """]", Nothing)
+                oElem = xml.GetFirstElement("//*[@functionId = """ + m_FuncId.ToString() + """]", Nothing)
             End If
         End If
 
@@ -225,7 +225,7 @@ Public Class ctrlParameter
                         strLabel = GetStdAppLabel("pwParameter")
                     End If
                 Case Else
-                    strLabel = mXml.GetInformation("label", oElem, "")
+                    strLabel = xml.GetInformation("label", oElem, "")
             End Select
 
             ' Removes every "&" from the label before it becomes the caption.
@@ -241,7 +241,7 @@ Public Class ctrlParameter
     ''' True only when a UI is to be hosted.
     ''' </summary>
     Private Function DetermineUi(ByVal forceuiflag As Boolean) As Boolean
-        Dim ocB As Boolean = False
+        Dim retval As Boolean = False
         Dim oElem As System.Xml.XmlElement
         Dim oDtm As Jigfdt.Fdt100.IDtm
         Dim strMsg As String
@@ -286,7 +286,7 @@ Public Class ctrlParameter
                 Case "StandardFunction", "FDTFunctionCall"
                     m_UiTyp = UITYPE_APP
                     If TypeOf oDtm Is Jigfdt.Fdt100.IDtmActiveXInformation Then
-                        m_ClsName = GetActiveXProgId(m_Source, CType(oDtm, Jigfdt.Fdt100.IDtm), strFunkCall, "")
+                        m_ClsName = GetActiveXProgId(m_Source, oDtm, strFunkCall, "")
                     End If
                     ' With no ProgId the function stays UITYPE_APP, so the DTM application is
                     ' launched instead of embedded.
@@ -298,7 +298,7 @@ Public Class ctrlParameter
                         Case "1"
                             m_UiTyp = UITYPE_APP
                             If TypeOf oDtm Is Jigfdt.Fdt100.IDtmActiveXInformation Then
-                                m_ClsName = GetActiveXProgId(m_Source, CType(oDtm, Jigfdt.Fdt100.IDtm), strFunkCall, "")
+                                m_ClsName = GetActiveXProgId(m_Source, oDtm, strFunkCall, "")
                                 If Not m_ClsName = "" Then
                                     m_UiTyp = UITYPE_UI
                                 End If
@@ -321,7 +321,7 @@ Public Class ctrlParameter
                     strMimeType = m_Xml.GetInformation("MimeType/mime-type", Nothing, "")
                 End If
                 ShellUtil.Execute(strProgram, strMimeType, strPath)
-                ocB = False
+                retval = False
             Case UITYPE_APP
                 ' If the DTM does not support IDtmApplication, nothing is started and no error is
                 ' reported.
@@ -329,7 +329,7 @@ Public Class ctrlParameter
                     Dim guid As String = PWUtil4.clsGuid.GetGuid
                     ' The DTM receives the id without braces, while the registration keeps the
                     ' form GetGuid returned.
-                    bStartOK = StartApplication(m_Source, CType(oDtm, Jigfdt.Fdt100.IDtm), RemoveBraces(guid), strFunkCall, m_Source.Caption, strMsg)
+                    bStartOK = StartApplication(m_Source, oDtm, RemoveBraces(guid), strFunkCall, m_Source.Caption, strMsg)
                     If bStartOK Then
                         Dim dtmWrapper = CType(m_Source, clsProjectNode).DTMWrapper
                         dtmWrapper.AddApplication(guid, False, Nothing)
@@ -338,7 +338,7 @@ Public Class ctrlParameter
                 If Not strMsg = "" Then
                     PWBOError.Add(m_Source, "Error in StartApplication!" & vbCrLf & "Error: " & strMsg)
                 End If
-                ocB = False
+                retval = False
             Case UITYPE_FUNCTION
                 bStartOK = CType(m_Source, clsProjectNode).DoInvokeFunction(strFunkCall, strMsg)
                 ' A failure without a message still gets one. For example, FuncId 12 gives "Error
@@ -349,11 +349,11 @@ Public Class ctrlParameter
                 If Not strMsg = "" Then
                     PWBOError.Add(m_Source, "Error in InvokeFunctionRequest!" & vbCrLf & "Error: " & strMsg)
                 End If
-                ocB = False
+                retval = False
             Case Else
-                ocB = True
+                retval = True
         End Select
-        Return ocB
+        Return retval
     End Function
 
     ''' <summary>
@@ -362,7 +362,7 @@ Public Class ctrlParameter
     ''' </summary>
     Private Function LoadControl(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean
         Dim oDtm As Jigfdt.Fdt100.IDtm
-        Dim ocB As Boolean = False
+        Dim retval As Boolean = False
         Dim strMsg As String = ""
         Dim objDTMGUI As Object = Nothing
 
@@ -407,8 +407,8 @@ Public Class ctrlParameter
                     End If
                     If objDTMGUI Is Nothing = False Then
                         Dim appGuid As String = CType(m_PWWindow, PWID.IPACTwareDescriptor).id
-                        ocB = ActiveXControl_Init(m_Source, (dtmWrapper.FdtDtm), objDTMGUI, RemoveBraces(appGuid), strFunkCall, strMsg)
-                        If ocB Then
+                        retval = ActiveXControl_Init(m_Source, (dtmWrapper.FdtDtm), objDTMGUI, RemoveBraces(appGuid), strFunkCall, strMsg)
+                        If retval Then
                             dtmWrapper.AddApplication(appGuid, True, Me)
                             ' A catalogue FDTVersion of 1 or higher makes sizeable the default.
                             Dim newsizeable As Boolean = (CType(m_Source.CatalogueObject, clsCatalogueNode).FDTVersion >= FDT_VERSION.FDT_1_2_0_ADDENDUM)
@@ -424,14 +424,14 @@ Public Class ctrlParameter
         ' Any error text fails the load, even after ActiveXControl_Init succeeded.
         If strMsg <> "" Then
             PWBOError.Add(m_Source, "Error loading control <" + m_ClsName + ">!" & vbCrLf & "Error: " & strMsg)
-            ocB = False
+            retval = False
         End If
-        If ocB = False Then
+        If retval = False Then
             If Not dtmWrapper Is Nothing Then
                 dtmWrapper.UiInitActive = False
             End If
         End If
-        Return ocB
+        Return retval
     End Function
 
 #End Region
@@ -461,7 +461,7 @@ Public Class ctrlParameter
     ''' error.
     ''' </summary>
     Public Overrides Function IPACTwareControl_Initialise(ByVal eventsink As PWID.IPACTwareControlEvents, ByVal srcobj As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean
-        Dim ocB As Boolean = False
+        Dim retval As Boolean = False
         Dim dtmWrapper As clsFdtDtm
         Dim appData As clsApplicationDataSet
         Dim oElem As System.Xml.XmlElement
@@ -499,7 +499,7 @@ Public Class ctrlParameter
 
             If Not dtmWrapper Is Nothing Then
 
-                ocB = True
+                retval = True
                 dtmWrapper.UiInitActive = True
 
                 m_Xml = New PWUtil4.clsXml()
@@ -534,34 +534,34 @@ Public Class ctrlParameter
                         ' The existing window is shown instead, and this one is rejected.
                         If m_ParameterOnlyFlag AndAlso CType(appData.Ctrl, ctrlParameter).ParameterOnly Then
                             CType(appData.Ctrl, ctrlParameter).PactwareWindow.Show()
-                            ocB = False
+                            retval = False
                             Exit For
                         End If
                         If CType(appData.Ctrl, ctrlParameter).FuncId = m_FuncId Then
                             CType(appData.Ctrl, ctrlParameter).PactwareWindow.Show()
-                            ocB = False
+                            retval = False
                             Exit For
                         End If
 
                     End If
                 Next
 
-                If ocB = True Then
-                    ocB = DetermineUi(hasFunctionNode)
+                If retval = True Then
+                    retval = DetermineUi(hasFunctionNode)
                 Else
                     dtmWrapper.UiInitActive = False
                 End If
             End If
 
-            If ocB = False Then
+            If retval = False Then
                 CType(m_Source, clsProjectNode).ResetDeleteBlocked()
             End If
             TraceOut(Nothing, Nothing, Nothing)
         Catch ex As System.Exception
             ShowExeption(ex, "")
-            ocB = False
+            retval = False
         End Try
-        Return ocB
+        Return retval
     End Function
 
     ''' <summary>
@@ -569,7 +569,7 @@ Public Class ctrlParameter
     ''' once it agreed. A .NET UI, no UI, or a window marked for release unloads immediately.
     ''' </summary>
     Public Overrides Function IPACTwareControl_Unload() As Boolean
-        Dim ocB As Boolean = False
+        Dim retval As Boolean = False
         Try
             TraceIn(Nothing, Nothing)
             If m_bReleaseWindow = False Then
@@ -586,25 +586,25 @@ Public Class ctrlParameter
                 If Not objDTMGUI Is Nothing Then
                     If TypeOf objDTMGUI Is Jigfdt.Fdt100.IDtmActiveXControl Then
                         bIsActiveX = True
-                        ocB = ActiveXControl_PrepareToRelease(m_Source, objDTMGUI, "")
+                        retval = ActiveXControl_PrepareToRelease(m_Source, objDTMGUI, "")
                     End If
                 End If
 
-                If bIsActiveX = False OrElse ocB Then
+                If bIsActiveX = False OrElse retval Then
                     OnUnloadControl()
-                    ocB = True
+                    retval = True
                 End If
             Else
                 OnUnloadControl()
-                ocB = True
+                retval = True
             End If
             TraceOut(Nothing, Nothing, Nothing)
         Catch ex As System.Exception
             ShowExeption(ex, "")
             ' True even on an exception, so a failing unload never keeps the window open.
-            ocB = True
+            retval = True
         End Try
-        Return ocB
+        Return retval
     End Function
 
     Public Overrides Property IPACTwareControl_Language() As Integer
@@ -648,16 +648,16 @@ Public Class ctrlParameter
     End Sub
 
     Public Function UnloadValid(ByVal wnd As PWID.IPACTwareWindow) As Boolean Implements PWID.IPACTwareWindowEvents.UnloadValid
-        Dim ocB As Boolean = False
+        Dim retval As Boolean = False
         Try
             TraceIn(Nothing, Nothing)
             ' Only windows marked for release allow unloading through this event.
-            ocB = m_bReleaseWindow
+            retval = m_bReleaseWindow
             TraceOut(Nothing, Nothing, Nothing)
         Catch ex As System.Exception
             ShowExeption(ex, "")
         End Try
-        Return ocB
+        Return retval
     End Function
 
 #End Region
