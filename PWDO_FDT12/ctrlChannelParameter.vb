@@ -348,7 +348,7 @@ Public Class ctrlChannelParameter
         Dim bUiInit As Boolean
         Dim appds As clsApplicationDataSet
         Dim aidx As Integer
-        Dim dtm As clsFdtDtm
+        Dim dtmwrapper As clsFdtDtm
         Dim appcol As clsCollection
 
         Try
@@ -381,15 +381,15 @@ Public Class ctrlChannelParameter
             End If
 
             CType(m_Source, clsProjectNode).SetDeleteBlocked()
-            dtm = CType(m_Source, clsProjectNode).DTMWrapper
-            If dtm IsNot Nothing Then
+            dtmwrapper = CType(m_Source, clsProjectNode).DTMWrapper
+            If dtmwrapper IsNot Nothing Then
                 bUiInit = True
-                dtm.UiInitActive = True
+                dtmwrapper.UiInitActive = True
 
                 If bUiInit Then
                     bUiInit = DetermineUi()
                 End If
-                appcol = dtm.ApplicationCol
+                appcol = dtmwrapper.ApplicationCol
                 ' If a channel parameter window with the same FuncId is already open, it is
                 ' brought forward and this initialisation reports False, so no second window
                 ' opens.
@@ -404,7 +404,7 @@ Public Class ctrlChannelParameter
                     End If
                 Next
                 If Not bUiInit Then
-                    dtm.UiInitActive = False
+                    dtmwrapper.UiInitActive = False
                 End If
             End If
 
