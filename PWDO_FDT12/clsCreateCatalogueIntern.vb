@@ -93,7 +93,7 @@ Friend Class clsCreateCatalogueIntern
             suppcol = New PWUtil4.clsProtocolCollection
             reqcol = New PWUtil4.clsProtocolCollection
             For Each bus As System.Xml.XmlElement In devtype.SelectNodes("fdt:BusCategories/fdt:BusCategory", xml.NamespaceManager)
-                prot = New PWUtil4.clsProtocol("{" & UCase(Replace(Replace(xml.GetInformationByElement(bus, "busCategory"), "{", ""), "}", "")) & "}", _
+                prot = New PWUtil4.clsProtocol("{" & UCase(Replace(Replace(xml.GetInformationByElement(bus, BUS_CATEGORY_ATTRIBUTE_NAME), "{", ""), "}", "")) & "}", _
                                                xml.GetInformationByElement(bus, "busCategoryName"))
                 If xml.GetInformation("fdt:CommunicationTypeEntry/communicationType", bus) = "required" Then reqcol.Add(prot) Else suppcol.Add(prot)
             Next

@@ -174,7 +174,7 @@ Public Class clsDtmBehavior
                 .XmlStream = dtminfo
 
                 ' A BtmInfo element selects the BTM path. Otherwise the DtmInfo path is read.
-                If .GetFirstElement("x:FDT/x:BtmInfo") IsNot Nothing Then fdt12_path = "x:FDT/x:BtmInfo/" Else fdt12_path = "x:FDT/x:DtmInfo/"
+                If .GetFirstElement(CFDT_BTM_MAIN_INFO) IsNot Nothing Then fdt12_path = "x:FDT/x:BtmInfo/" Else fdt12_path = "x:FDT/x:DtmInfo/"
 
                 version = .GetInformation(fdt12_path & "fdt:VersionInformation/version")
               End With

@@ -169,7 +169,7 @@ Public Class ctrlChannelParameter
             Do Until node Is Nothing
                 If TypeOf node Is System.Xml.XmlElement Then
                     rootnode = CType(node, System.Xml.XmlElement)
-                    If rootnode.Name = "appId:ApplicationId" Then
+                    If rootnode.Name = CFDT_APPID Then
                         For x = 0 To rootnode.Attributes.Count - 1
                             attr = rootnode.Attributes(x)
                             If attr.Name = "applicationId" Then
@@ -525,7 +525,7 @@ Public Class ctrlChannelParameter
             ' When the DotNetUi value is missing it defaults to "YES", so the .NET container is
             ' used. Any other value, including lowercase "yes", selects the ActiveX container.
             If CStr(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, PACTware.LocalMachineRegistryPath & "\PWDO\", _
-                                               "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", _
+                                               CCLASSID_PWDO_FDT, _
                                                "DotNetUi", _
                                                "YES")) = "YES" Then
                 m_DtmUiContainer = New ctrlDtmUiContainer

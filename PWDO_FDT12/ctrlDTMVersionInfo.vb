@@ -181,7 +181,7 @@ Partial Public Class ctrlDTMVersionInfo
 
                 Dim strX As String
                 ' BtmInfo takes precedence over DtmInfo when both exist.
-                If Not .GetFirstElement("x:FDT/x:BtmInfo", Nothing) Is Nothing Then
+                If Not .GetFirstElement(CFDT_BTM_MAIN_INFO, Nothing) Is Nothing Then
                     strX = "x:FDT/x:BtmInfo/"
                 Else
                     strX = "x:FDT/x:DtmInfo/"

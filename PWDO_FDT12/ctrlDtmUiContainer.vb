@@ -79,10 +79,10 @@ Partial Class ctrlDtmUiContainer
         typ = If(TypeOf obj Is Control, obj.GetType(), Type.GetTypeFromProgID(classname))
         If typ.IsSubclassOf(GetType(System.Windows.Forms.Control)) Then
             'control derived from Control
-            ShowData(0, "Class <" + classname + "> instantiated as .Net control!", Nothing, Nothing)
+            ShowData(PROT_INFO, "Class <" + classname + "> instantiated as .Net control!", Nothing, Nothing)
             m_Control = DirectCast(obj, Control)
         Else
-            ShowData(0, "Class <" + classname + "> instantiated as COM control!", Nothing, Nothing)
+            ShowData(PROT_INFO, "Class <" + classname + "> instantiated as COM control!", Nothing, Nothing)
             ocx = New ctrlPWAxHost(typ)
             m_Control = ocx
             ' The AxHost is bracketed with BeginInit/EndInit around being added to Controls.
@@ -180,7 +180,7 @@ Partial Class ctrlDtmUiContainer
             ' passed on.
             MyBase.OnVisibleChanged(e)
         Catch ex As Exception
-            ShowData(0, "OnVisibleChanged Exception: " + ex.Message, Nothing, Nothing)
+            ShowData(PROT_INFO, "OnVisibleChanged Exception: " + ex.Message, Nothing, Nothing)
         End Try
     End Sub
 

@@ -207,7 +207,7 @@ Public Class ctrlParameter
                         Do While Not objElem Is Nothing
                             If TypeOf (objElem) Is System.Xml.XmlElement Then
                                 oElem = CType(objElem, System.Xml.XmlElement)
-                                If oElem.Name = "appId:ApplicationId" Then
+                                If oElem.Name = CFDT_APPID Then
                                     For i = 0 To oElem.Attributes.Count - 1
                                         oAttr = oElem.Attributes.Item(i)
                                         If oAttr.Name = "applicationId" Then
@@ -222,7 +222,7 @@ Public Class ctrlParameter
 
                         strLabel = GetStdAppLabel(strFunctionId)
                     Else
-                        strLabel = GetStdAppLabel("pwParameter")
+                        strLabel = GetStdAppLabel(CFDT_PWPARAMETER)
                     End If
                 Case Else
                     strLabel = xml.GetInformation("label", oElem, "")
@@ -672,7 +672,7 @@ Public Class ctrlParameter
 
             ' The .NET container is used unless the value is exactly "NO"; a missing value reads
             ' as "YES". The comparison is case-sensitive, so "no" still selects .NET.
-            If CStr(PWUtil4.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, PACTware.LocalMachineRegistryPath & "\PWDO\", "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", "DotNetUi", "YES")) <> "NO" Then
+            If CStr(PWUtil4.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, PACTware.LocalMachineRegistryPath & "\PWDO\", CCLASSID_PWDO_FDT, "DotNetUi", "YES")) <> "NO" Then
                 m_DtmUiContainer = New ctrlDtmUiContainer
                 oCtrl = m_DtmUiContainer
             Else

@@ -191,7 +191,7 @@ Friend Module modFDT12Utils
             For Each element In list
 
                 found = False
-                If section = "appId:ApplicationId" Then
+                If section = CFDT_APPID Then
                     If .GetInformation("applicationId", element, "") = data Then
                         ' An applicationId may sit inside an FDTApplicationIds wrapper or directly
                         ' under its owner. Stepping to the wrapper first means the next line
@@ -206,7 +206,7 @@ Friend Module modFDT12Utils
                         found = True
                     End If
                 Else
-                    If .GetInformation("fdt:name", element, "") = data Then
+                    If .GetInformation(CFDT_FUNCTIONNAME, element, "") = data Then
                         found = True
                         appelement = element
                     End If
@@ -420,7 +420,7 @@ Friend Module modFDT12Utils
             Do While Not element Is Nothing
                 ' The bus id is upper-cased and put in braces so it has the same form as the keys
                 ' in the PROTOCOLLNAMES section.
-                busId = "{" & UCase(xml.GetInformation("busCategory", element, "")) & "}"
+                busId = "{" & UCase(xml.GetInformation(BUS_CATEGORY_ATTRIBUTE_NAME, element, "")) & "}"
                 busname = xml.GetInformation("busCategoryName", element, "")
                 ' Name fallback order: the name in the XML, then PWFDT.INI, then the bus id
                 ' itself.

@@ -78,7 +78,7 @@ Module modMessage
     ''' Unknown ids fall back to the default text plus the id; Str adds the leading space, e.g.
     ''' "Programmfehler! Fehlernummer 9999". The box is shown with no owner window.
     ''' </summary>
-    Public Function ShowMessage(ByRef id As Short, Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = CType(64, PWID.PACTwareEnumMessageTypes), Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.PACTwareEnumMessageReturn
+    Public Function ShowMessage(ByRef id As Short, Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.PACTwareEnumMessageReturn
         Dim tit As String
         Dim msg As String
         tit = MainLanguage.GetString("frmMessage", "frmMessage", "PACTware")
