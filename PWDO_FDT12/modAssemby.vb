@@ -41,14 +41,14 @@ Module modAssemby
                 ' Stream initialisation takes precedence. The property bag is initialised only
                 ' when the stream interface is absent.
                 If TypeOf Obj Is COMInterop.UCOMIPersistStreamInit Then
-                    Dim obj3 As COMInterop.UCOMIPersistStreamInit
-                    obj3 = DirectCast(Obj, COMInterop.UCOMIPersistStreamInit)
-                    obj3.InitNew()
+                    Dim streaminit As COMInterop.UCOMIPersistStreamInit
+                    streaminit = DirectCast(Obj, COMInterop.UCOMIPersistStreamInit)
+                    streaminit.InitNew()
                 Else
                     If TypeOf Obj Is COMInterop.UCOMIPersistPropertyBag Then
-                        Dim obj3 As COMInterop.UCOMIPersistPropertyBag
-                        obj3 = DirectCast(Obj, COMInterop.UCOMIPersistPropertyBag)
-                        obj3.InitNew()
+                        Dim propertybag As COMInterop.UCOMIPersistPropertyBag
+                        propertybag = DirectCast(Obj, COMInterop.UCOMIPersistPropertyBag)
+                        propertybag.InitNew()
                     End If
                 End If
             Catch exp As System.Exception
@@ -62,7 +62,6 @@ Module modAssemby
     Public Function LoadObjectByReg(ByVal registrypath As String, ByVal objecttype As String) As Object
         Dim localmachineregpath As String = modGlobalVariables.PACTware.LocalMachineRegistryPath
         Dim paths, dllname, msgtext, objname As String
-        Dim Obj As Object
 
 
         paths = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localmachineregpath, registrypath, "PATH", "")
@@ -73,9 +72,7 @@ Module modAssemby
         ' its message text, so messages always name something.
         If msgtext = "" Then msgtext = registrypath
 
-        Obj = LoadObject(paths, objname, dllname, objecttype, msgtext)
-
-        Return Obj
+        Return LoadObject(paths, objname, dllname, objecttype, msgtext)
     End Function
 
     Public Function LoadObjectControl(ByVal src As Object, ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Object
