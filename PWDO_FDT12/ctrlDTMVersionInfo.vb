@@ -82,19 +82,19 @@ Partial Public Class ctrlDTMVersionInfo
         Dim g As Drawing.Graphics = Me.CreateGraphics
         Dim s As String = text
         While s.Length > 8
-            Dim len As SizeF
+            Dim textSize As SizeF
 
 
             ' The first pass measures the full text, so text that already fits is returned with no
             ' ellipsis.
             If s.Length = text.Length Then
-                len = g.MeasureString(s, Me.Font)
+                textSize = g.MeasureString(s, Me.Font)
             Else
                 ' Later passes measure with the ellipsis included, so the final string is what
                 ' fits.
-                len = g.MeasureString(s.Substring(0, CInt(s.Length / 2)) & " ... " & s.Substring(CInt(s.Length / 2)), Me.Font)
+                textSize = g.MeasureString(s.Substring(0, CInt(s.Length / 2)) & " ... " & s.Substring(CInt(s.Length / 2)), Me.Font)
             End If
-            If len.Width <= maxsize - 6 Then
+            If textSize.Width <= maxsize - 6 Then
                 If s.Length > 8 And s.Length < text.Length Then
                     s = s.Substring(0, CInt(s.Length / 2)) & " ... " & s.Substring(CInt(s.Length / 2))
                 End If
@@ -196,25 +196,25 @@ Partial Public Class ctrlDTMVersionInfo
         If TypeOf catnode Is PWID.IPACTwareCatalogueNodeInfo Then
             Dim infonode As PWID.IPACTwareCatalogueNodeInfo = DirectCast(catnode, PWID.IPACTwareCatalogueNodeInfo)
             If Not infonode.DeviceBitmap Is Nothing Then
-                Dim dblHeightMultiplier As Single
-                Dim dblHeight As Single
-                Dim dblWidth As Single
-                Dim dblWidthMultiplier As Single
+                Dim picHeight As Single
+                Dim bitmapHeight As Single
+                Dim bitmapWidth As Single
+                Dim picWidth As Single
 
-                dblHeight = infonode.DeviceBitmap.Height
-                dblWidth = infonode.DeviceBitmap.Width
+                bitmapHeight = infonode.DeviceBitmap.Height
+                bitmapWidth = infonode.DeviceBitmap.Width
 
                 ' Fits the longer side to the picture box and keeps the aspect ratio. A 200x100
                 ' bitmap in a 115 box becomes 115x58.
-                If dblWidth > dblHeight Then
-                    dblWidthMultiplier = picDevice.Width
-                    dblHeightMultiplier = (dblHeight * dblWidthMultiplier) / dblWidth
+                If bitmapWidth > bitmapHeight Then
+                    picWidth = picDevice.Width
+                    picHeight = (bitmapHeight * picWidth) / bitmapWidth
                 Else
-                    dblHeightMultiplier = picDevice.Height
-                    dblWidthMultiplier = (dblHeightMultiplier * dblWidth) / dblHeight
+                    picHeight = picDevice.Height
+                    picWidth = (picHeight * bitmapWidth) / bitmapHeight
                 End If
-                picDevice.Width = CInt(dblWidthMultiplier)
-                picDevice.Height = CInt(dblHeightMultiplier)
+                picDevice.Width = CInt(picWidth)
+                picDevice.Height = CInt(picHeight)
                 picDevice.Image = infonode.DeviceBitmap
             End If
 
