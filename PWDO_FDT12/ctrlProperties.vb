@@ -77,11 +77,11 @@ Public Class ctrlProperties
 
             If (TypeOf m_Source Is clsProjectNode) Then
                 DtmNode = m_Source.CatalogueObject
-                DeviceNode = CType(m_Source, IPACTwareProjectNode)
+                DeviceNode = m_Source
             Else
                 ' A channel shows the driver data of Parents.Item(1), which serves as its device.
                 DeviceNode = m_Source.Parents.Item(1)
-                DtmNode = CType(DeviceNode.CatalogueObject, IPACTwareCatalogueNode)
+                DtmNode = DeviceNode.CatalogueObject
             End If
             ' Without a catalogue object the version info, window id and language are left unset
             ' and False is returned.
