@@ -183,7 +183,7 @@ Public Class clsDtmBehavior
             If version <> "" Then
               'DTM seam to be registered in catalog
               '------------------------------------
-              'convert version to long string with 4 digits per number e.g.
+              'convert version to long number with 3 digits per number e.g.
               '1.2.3.4 --> 1002003004
               dtmversionnumber = 0
               For i = 0 To 3

@@ -59,7 +59,7 @@ Public Class clsProgressAction
         ' busy.
         System.Windows.Forms.Application.DoEvents()
         m_CurrentVal = Value
-        ' Max must be set to a nonzero value first; for example, 50 of 200 reports 12.5 percent.
+        ' Max must be set to a nonzero value first; for example, 50 of 200 reports 25 percent.
         ' With no window loaded yet, the job is cancelled.
         If Not (m_PWWindow Is Nothing) Then
             'only set, if window is already loaded

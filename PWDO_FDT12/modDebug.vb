@@ -5,7 +5,8 @@ Imports PWUtil4
 
 Module modDebug
     ''' <summary>
-    ''' ShowData maps these to ERR, TRACEIN and CUST. Any other value is logged as CUST.
+    ''' ShowData logs PROT_ERROR as ID_LOG_ERROR and PROT_TRACE as ID_LOG_TRACE. Any other value,
+    ''' PROT_INFO included, is logged as ID_LOG_DEBUG.
     ''' </summary>
     Public Const PROT_INFO As Integer = 0
     Public Const PROT_ERROR As Integer = 1
