@@ -35,10 +35,8 @@ Public Class clsProgressAction
 
     'own functions
     Public Function Start() As Boolean
-        Dim sRet As String
         Start = False
-        sRet = modGlobalVariables.PWPOUiKernel.ShowProgressWindow(Me, m_Title)
-        If sRet <> "" Then
+        If modGlobalVariables.PWPOUiKernel.ShowProgressWindow(Me, m_Title) <> "" Then
             Start = True
         End If
     End Function
