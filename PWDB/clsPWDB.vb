@@ -300,18 +300,18 @@ Public Class clsPWDB
 
             ' An empty name and the older PW and PW3 formats (but no "~$" safe copy) go through the dialog. This
             ' way an old-format file is saved as a new PW4 file and not overwritten.
-            If name = "" Or ((fileextend = "PW" Or fileextend = "PW3") And Not clsFile.StripPath(name).StartsWith("~$")) Then
+            If name = "" Or ((fileextend = CEXT_PW24 Or fileextend = CEXT_PW30) And Not clsFile.StripPath(name).StartsWith("~$")) Then
                 Dim fDlg = New System.Windows.Forms.SaveFileDialog
                 With fDlg
                     .Filter = "PACTware 4.x (*.PW4)|*.PW4|PACTware Template (*.TPW)|*.TPW"
                     .FilterIndex = 0
                     .InitialDirectory = m_LastDirectory
                     Select Case fileextend
-                        Case "PW", "PW3"
+                        Case CEXT_PW24, CEXT_PW30
                             ' The old extension is swapped while its dot is kept. Example:
                             ' "plant.PW3" (9 chars) minus 3 gives "plant.", and the proposal
                             ' becomes "plant.PW4".
-                            .FileName = name.Substring(0, name.Length - fileextend.Length) & "PW4"
+                            .FileName = name.Substring(0, name.Length - fileextend.Length) & CEXT_CURRENT
                     End Select
                     If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                         SaveData = True
@@ -322,7 +322,7 @@ Public Class clsPWDB
                         fileextend = clsFile.GetExtension(filename)
                         ' Any other extension gets ".PW4" appended. For example, "plant.txt" is
                         ' saved as "plant.txt.PW4".
-                        If Not (String.Compare(fileextend, "PW4", True) = 0) And Not (String.Compare(fileextend, "TPW", True) = 0) Then
+                        If Not (String.Compare(fileextend, CEXT_CURRENT, True) = 0) And Not (String.Compare(fileextend, "TPW", True) = 0) Then
                             filename &= ".PW4"
                         End If
 
@@ -624,9 +624,9 @@ Public Class clsPWDB
     Public Function StartAction(ByVal refid As String, ByVal events As PWID.IPACTwareAsyncActionEvents) As Boolean Implements PWID.IPACTwareAsyncActionProvider.StartAction
         Dim result As Boolean = False
         Dim extend As String = UCase(clsFile.GetExtension(m_Filename))
-        If extend = "PW" Then
+        If extend = CEXT_PW24 Then
             m_LoadProject = New clsLoadProjectPW2(Me)
-        ElseIf extend = "PW3" Then
+        ElseIf extend = CEXT_PW30 Then
             m_LoadProject = New clsLoadProjectPW3(Me)
         Else
             m_LoadProject = New clsLoadProjectPW4(Me)
