@@ -1083,7 +1083,7 @@ Public Class clsProject : Inherits clsPWBase
             Catch ex As Exception
                 ExchangeProjectNode = False
             End Try
-            ' Only nodes whose catalogue object supports the CONFIGURATOR use case can be
+            ' Only nodes whose catalogue object supports the EXCHANGENODE use case can be
             ' exchanged.
             If ExchangeProjectNode Then ExchangeProjectNode = exchangenode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_EXCHANGENODE)
             If ExchangeProjectNode Then ' Benötigten Catnode holen

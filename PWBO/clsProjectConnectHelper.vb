@@ -106,7 +106,7 @@ Friend Class clsProjectConnectHelper
 		m_Col = New Collection
 		
 		' An empty id means the whole project. The first pass keeps erg True only if every
-		' website-capable node is already online or sensed by its parent, and then nothing is
+		' Connect-capable node is already connected (online or offline), and then nothing is
 		' connected.
 		If m_NodeId = "" Then
 			
@@ -116,8 +116,8 @@ Friend Class clsProjectConnectHelper
 			' Therefore build a list of items to connect, and then connect them. As long as some
 			' of them work (and connect) it is considered as a success.
 			
-			' build list only for devices, which support websites (hard test) !!!
-			' HACK: distinguish between devices and other node types with use case website
+			' build list only for devices, which support Connect (hard test) !!!
+			' HACK: distinguish between devices and other node types with use case Connect
 			For count = 1 To nodcol.Count
 				
 				tnode = nodcol.Item(count)
@@ -133,9 +133,9 @@ Friend Class clsProjectConnectHelper
 				For count = 1 To nodcol.Count
 					
 					tnode = nodcol.Item(count)
-					' Because of the AndAlso with website support, the "Or Not website" part can
-					' never decide the result. This reduces to: website-capable and neither online
-					' nor sensed by parent.
+					' Because of the AndAlso with Connect support, the "Or Not Connect" part can
+					' never decide the result. This reduces to: Connect-capable and neither online
+					' nor offline connected.
 					If (((tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And (tnode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)) Or Not tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT)) AndAlso tnode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
 					
 					m_Col.Add(tnode, vbNullString, Nothing, Nothing)
@@ -156,9 +156,9 @@ Friend Class clsProjectConnectHelper
 				erg = False
 				m_Col.Add(tnode, vbNullString, Nothing, Nothing)
 				
-				' Walks up the first-parent chain. Parents without website support are passed
-				' over, and the walk stops at a parent that is online (or sensed by parent) and
-				' website-capable. Each parent collected is inserted at position 1, so the list
+				' Walks up the first-parent chain. Parents without Connect support are passed
+				' over, and the walk stops at a parent that is connected (online or offline) and
+				' Connect-capable. Each parent collected is inserted at position 1, so the list
 				' runs root first. For an offline device D under G under C, the list is C, G, D.
 				Do 
 					
@@ -311,7 +311,7 @@ Friend Class clsProjectConnectHelper
 
                 success = False
                 If Not m_Cancel And m_Col.Count > 0 Then
-                    ' Only OFFLINE or NOTDEFINED nodes are connected. Others are dropped from the
+                    ' Only NOCONNECTION or UNKNOWN nodes are connected. Others are dropped from the
                     ' list without a step. Exactly one connect is started per call.
                     Do While m_Col.Count > 0
                         m_CurrentNode = CType(m_Col.Item(1), PWID.IPACTwareProjectNode)

@@ -108,7 +108,7 @@ Friend Class clsProjectUploadHelper
                 If m_ChildFlag Then
                     Call AddToUploadCol(node)
                 Else
-                    ' A single node is queued without checking the Parameter use case.
+                    ' A single node is queued without checking the Upload use case.
                     m_Col.Add(node, , , )
                 End If
                 success = True
@@ -176,7 +176,7 @@ Friend Class clsProjectUploadHelper
 
     ''' <summary>
     ''' Depth first, parent before its children, so the queue follows tree order. Children are
-    ''' visited even when the parent lacks the Parameter use case and is itself not queued.
+    ''' visited even when the parent lacks the Upload use case and is itself not queued.
     ''' </summary>
     Private Sub AddToUploadCol(ByVal node As PWID.IPACTwareProjectNode)
         With node

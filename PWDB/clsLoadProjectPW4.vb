@@ -275,7 +275,7 @@ Friend Class clsLoadProjectPW4
                     If nodestr = "" Then
                       nodestr = "<UNKNOWN>"
                     End If
-                    ' Uses the caption, or "<UNKNOWN>" when it is empty. The failfail entry
+                    ' Uses the caption, or "<UNKNOWN>" when it is empty. The failcol entry
                     ' makes this node's children fail as well.
                     ShowMessage(ERR_FILE_LOAD_DTM, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, _
                                 0, nodestr)

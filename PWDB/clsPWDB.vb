@@ -326,7 +326,7 @@ Public Class clsPWDB
                             filename &= ".PW4"
                         End If
 
-                        ' Roles at or below Forwarder may not overwrite an existing file, and the
+                        ' Roles at or below Operator may not overwrite an existing file, and the
                         ' save is aborted. This rests on the enum order, where lower values mean
                         ' lower roles. It applies only to names chosen in the dialog.
                         If PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_OPERATOR Then
