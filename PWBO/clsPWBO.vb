@@ -1403,7 +1403,7 @@ Public Class clsPWBO
 
                 nodes = PWBO.Catalogue
                 For lngCounter = 1 To nodes.Count
-                    CType(nodes.Item(lngCounter), IPACTwareCatalogueNode).Language = Value
+                    nodes.Item(lngCounter).Language = Value
                 Next
             End If
         End Set
@@ -1638,11 +1638,7 @@ Public Class clsPWBO
 
 #End Region
     Public Function CancelDiagnosisUpdate() As Boolean Implements IPACTwareDiagnosis.CancelDiagnosisUpdate
-        Dim bReturn As Boolean = False
-
-        bReturn = m_DiagnosisScanManager.CancelDiagnosisUpdate()
-
-        Return bReturn
+        Return m_DiagnosisScanManager.CancelDiagnosisUpdate()
     End Function
 
     ReadOnly Property IsActive() As Boolean Implements IPACTwareDiagnosis.IsActive
@@ -1663,15 +1659,10 @@ Public Class clsPWBO
     Public Event OnDiagnosisUpdateCycleFinished(sender As Object, e As IOnDiagnosisUpdateCycleFinishedEventArgs) Implements IPACTwareDiagnosis.OnDiagnosisUpdateCycleFinished
 
     Public Function StartDiagnosisUpdate(ByVal nodes As IPACTwareProjectNodeCollection, ByVal cyclicUpdate As Boolean, ByVal minCycleTime As Integer) As Boolean Implements IPACTwareDiagnosis.StartDiagnosisUpdate
-        Dim bReturn As Boolean = False
-
-        bReturn = m_DiagnosisScanManager.StartDiagnosisUpdate(nodes, cyclicUpdate, minCycleTime)
-
-        Return bReturn
+        Return m_DiagnosisScanManager.StartDiagnosisUpdate(nodes, cyclicUpdate, minCycleTime)
     End Function
 
     Public Function IPACTwareDiagnosis_StartDiagnosisUpdate(ByVal nodes() As IPACTwareProjectNode, ByVal cyclicUpdate As Boolean, ByVal minCycleTime As Integer) As Boolean Implements IPACTwareDiagnosis.StartDiagnosisUpdate
-        Dim bReturn As Boolean = False
         Dim nodeCollection As clsProjectNodeCollection
         Dim node As IPACTwareProjectNode
         Dim iCount As Integer
@@ -1683,9 +1674,7 @@ Public Class clsPWBO
             nodeCollection.Add(node)
         Next
 
-        bReturn = m_DiagnosisScanManager.StartDiagnosisUpdate(CType(nodeCollection, IPACTwareProjectNodeCollection), cyclicUpdate, minCycleTime)
-
-        Return bReturn
+        Return m_DiagnosisScanManager.StartDiagnosisUpdate(CType(nodeCollection, IPACTwareProjectNodeCollection), cyclicUpdate, minCycleTime)
     End Function
 
 #Region "IPACTwareDiagnosis2"
