@@ -458,7 +458,6 @@ Public Class clsProjectClipboard
     ''' Always returns True and drops the sink lists and the public collection reference.
     ''' </summary>
     Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-        Dim erg As Boolean
         Dim ende As Boolean
 
         ' MaxPenalty
@@ -471,7 +470,6 @@ Public Class clsProjectClipboard
             m_ProjectCollection = Nothing
         End If
 
-        erg = ende
-        Return erg
+        Return ende
     End Function
 End Class

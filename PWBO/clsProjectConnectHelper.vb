@@ -30,15 +30,11 @@ Friend Class clsProjectConnectHelper
 	''' </summary>
 	Friend Shared Function Start(ByVal nodeid As String, ByVal childflag As Boolean, ByVal verbose As Boolean) As Boolean
         Dim helper As clsProjectConnectHelper
-        Dim erg As Boolean
 
-		erg = False
         helper = Nothing
 
         helper = New clsProjectConnectHelper(nodeid, childflag, verbose)
-        erg = helper.Connect()
-		
-		Return erg
+		Return helper.Connect()
     End Function
 	
     Private Sub New(ByVal nodeid As String, ByVal childflag As Boolean, ByVal verbose As Boolean)
@@ -53,7 +49,6 @@ Friend Class clsProjectConnectHelper
     ''' every case.
     ''' </summary>
     Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-        Dim erg As Boolean
         Dim ende As Boolean
 		
 		ende = False
@@ -85,8 +80,7 @@ Friend Class clsProjectConnectHelper
 			m_ConnectNextNodeDlgt = Nothing
 		End If
 		
-		erg = ende
-		Return erg
+		Return ende
 	End Function
 	
 	Private Function Connect() As Boolean

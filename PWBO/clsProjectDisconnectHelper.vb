@@ -26,13 +26,10 @@ Friend Class clsProjectDisconnectHelper
     ''' </summary>
     Friend Shared Function Start(ByVal nodeid As String, _
                                 ByVal verbose As Boolean) As Boolean
-        Dim success As Boolean = False
         Dim helper As clsProjectDisconnectHelper = Nothing
 
         helper = New clsProjectDisconnectHelper(nodeid, verbose)
-        success = helper.Disconnect()
-
-        Return success
+        Return helper.Disconnect()
 
     End Function
 

@@ -31,13 +31,10 @@ Friend Class clsProjectDownloadHelper
     Friend Shared Function Start(ByVal nodeid As String, _
                                 ByVal childflag As Boolean, _
                                 ByVal verbose As Boolean) As Boolean
-        Dim success As Boolean = False
         Dim helper As clsProjectDownloadHelper = Nothing
 
         helper = New clsProjectDownloadHelper(nodeid, childflag, verbose)
-        success = helper.Download()
-
-        Return success
+        Return helper.Download()
 
     End Function
 

@@ -554,7 +554,6 @@ Public Class clsProjectNodeClipboard
 	''' Only drops references; children and callbacks are not disposed. Always returns True.
 	''' </summary>
 	Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-		Dim ret As Boolean
 		Dim blnReturn As Boolean = False
 
 		blnReturn = True
@@ -566,8 +565,7 @@ Public Class clsProjectNodeClipboard
 			m_CatalogueNode = Nothing
 		End If
 
-		ret = blnReturn
-		Return ret
+		Return blnReturn
 	End Function
 
 #End Region

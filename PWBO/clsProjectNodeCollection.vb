@@ -11,7 +11,6 @@ Public Class clsProjectNodeCollection : Inherits clsPWBase : Implements PWID.IPA
 	End Sub
 
 	Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-		Dim ret As Boolean
 		Dim blnReturn As Boolean = False
 
 		blnReturn = True
@@ -19,8 +18,7 @@ Public Class clsProjectNodeCollection : Inherits clsPWBase : Implements PWID.IPA
 			m_ProjectNodeCol = Nothing
 		End If
 
-		ret = blnReturn
-		Return ret
+		Return blnReturn
 	End Function
 
 	Friend Function GetClonedCol() As PWUtil4.clsCollection

@@ -301,7 +301,6 @@ Friend Class clsProjectRemoveNodeHelper
 	''' m_Progress is disposed only when disposing is True; the function always returns True.
 	''' </summary>
 	Protected Overrides Function Dispose(ByVal disposing As Boolean) As Boolean
-		Dim ret As Boolean
 		Dim blnReturn As Boolean = False
 
 		If disposing Then
@@ -332,8 +331,7 @@ Friend Class clsProjectRemoveNodeHelper
 			m_NodeDestroyedDlgt = Nothing
 		End If
 
-		ret = blnReturn
-		Return ret
+		Return blnReturn
 	End Function
 
 #End Region
