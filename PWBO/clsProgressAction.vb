@@ -143,8 +143,7 @@ Public Class clsProgressAction
                     ' Percent of Max, for example Max 200 and Value 50 give 25. Max must be
                     ' set before the first call. A False answer from OnProgress is read as a
                     ' cancel.
-                    Dim ret = Not m_PWWindow.OnProgress(CSng((Value / m_MaxVal) * 100), statestr)
-                    If ret Then m_Cancel = True
+                    If Not m_PWWindow.OnProgress(CSng((Value / m_MaxVal) * 100), statestr) Then m_Cancel = True
                 Else
                     ' Without a window yet, the call counts as cancelled, so SetState before
                     ' OnLoad returns False.
@@ -152,8 +151,7 @@ Public Class clsProgressAction
                 End If
             Else
                 If Not m_ProgressCtrl Is Nothing Then
-                    Dim ret = Not m_ProgressCtrl.OnProgress(CSng((Value / m_MaxVal) * 100), statestr)
-                    If ret Then m_Cancel = True
+                    If Not m_ProgressCtrl.OnProgress(CSng((Value / m_MaxVal) * 100), statestr) Then m_Cancel = True
                 Else
                     m_Cancel = True
                 End If

@@ -579,10 +579,6 @@ Public Class clsProject : Inherits clsPWBase
             Dim projectparentnode As IPACTwareProjectNode
             Dim clipnodes As clsCollection
             Dim copiedids As clsCollection
-            Dim errid As Short
-            Dim errtyp As PACTwareEnumMessageTypes
-            Dim errcode As Long
-            Dim errmsg As String
 
             TraceIn()
             projecttreenode = Nothing
@@ -762,11 +758,7 @@ Public Class clsProject : Inherits clsPWBase
                         If projectnodeid <> "" Then
                             copiedids.Add(projectnodeid, CType(projecttreenode, IPACTwareDescriptor).id)
                         Else
-                            errid = 201
-                            errtyp = PACTwareEnumMessageTypes.ID_MSG_CRITICAL
-                            errcode = 0
-                            errmsg = projecttreenode.CatalogueObject.Name
-                            ShowMessage(errid, errtyp, errcode, errmsg)
+                            ShowMessage(201, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, projecttreenode.CatalogueObject.Name)
                             Exit For
                         End If
                     Next
@@ -798,11 +790,7 @@ Public Class clsProject : Inherits clsPWBase
                 Else
                     catalogname = cataloguenode.Name
                 End If
-                errid = 201
-                errtyp = PACTwareEnumMessageTypes.ID_MSG_CRITICAL
-                errcode = 0
-                errmsg = catalogname
-                ShowMessage(errid, errtyp, errcode, errmsg)
+                ShowMessage(201, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, catalogname)
             End If
             ' The change flags are set only when the whole add succeeded, including ForceLoad
             ' for clipboard copies.
