@@ -524,16 +524,16 @@ Public Class clsProject : Inherits clsPWBase
         AddEventSink = True
         Try
             TraceIn()
-            Dim sourceid As IPACTwareDescriptor
-            sourceid = CType(sink, IPACTwareDescriptor)
+            Dim sinkdesc As IPACTwareDescriptor
+            sinkdesc = CType(sink, IPACTwareDescriptor)
             Try
-                AddEventSink = m_CallbackCol.Add(sink, sourceid.id)
+                AddEventSink = m_CallbackCol.Add(sink, sinkdesc.id)
             Catch ex As Exception
                 AddEventSink = False
 
             End Try
             If Not AddEventSink Then
-                ShowData(PROT_ERROR, "Eventsink already defined! (" & sourceid.id & ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" & sinkdesc.id & ")")
             End If
             TraceOut()
         Catch e As Exception
@@ -545,11 +545,11 @@ Public Class clsProject : Inherits clsPWBase
         RemoveEventSink = True
         Try
             TraceIn()
-            Dim sourceid As IPACTwareDescriptor
-            sourceid = CType(sink, IPACTwareDescriptor)
+            Dim sinkdesc As IPACTwareDescriptor
+            sinkdesc = CType(sink, IPACTwareDescriptor)
             Try
                 ' Returns True even when no sink with that id was registered.
-                m_CallbackCol.Remove(sourceid.id)
+                m_CallbackCol.Remove(sinkdesc.id)
                 RemoveEventSink = True
             Catch ex As Exception
 
@@ -1133,11 +1133,11 @@ Public Class clsProject : Inherits clsPWBase
             ' After Dispose the version-3 list is Nothing, and adding or removing version-3
             ' sinks returns False.
             If m_CallbackCol3 IsNot Nothing Then
-                Dim sourceid As IPACTwareDescriptor
-                sourceid = CType(sink, IPACTwareDescriptor)
-                AddEventSink3 = m_CallbackCol3.Add(sink, sourceid.id)
+                Dim sinkdesc As IPACTwareDescriptor
+                sinkdesc = CType(sink, IPACTwareDescriptor)
+                AddEventSink3 = m_CallbackCol3.Add(sink, sinkdesc.id)
                 If Not AddEventSink3 Then
-                    ShowData(PROT_ERROR, "Eventsink already defined! (" & sourceid.id & ")")
+                    ShowData(PROT_ERROR, "Eventsink already defined! (" & sinkdesc.id & ")")
                 End If
             End If
             TraceOut()
@@ -1151,9 +1151,9 @@ Public Class clsProject : Inherits clsPWBase
         Try
             TraceIn()
             If m_CallbackCol3 IsNot Nothing Then
-                Dim sourceid As IPACTwareDescriptor
-                sourceid = CType(sink, IPACTwareDescriptor)
-                RemoveEventSink3 = m_CallbackCol3.Remove(sourceid.id)
+                Dim sinkdesc As IPACTwareDescriptor
+                sinkdesc = CType(sink, IPACTwareDescriptor)
+                RemoveEventSink3 = m_CallbackCol3.Remove(sinkdesc.id)
             End If
             TraceOut()
         Catch e As Exception

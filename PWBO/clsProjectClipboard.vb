@@ -96,7 +96,7 @@ Public Class clsProjectClipboard
     End Sub
 
 	Public Function AddEventSink(ByVal sink As PWID.IPACTwareProjectEvents) As Boolean Implements PWID.IPACTwareProject.AddEventSink
-        Dim id As PWID.IPACTwareDescriptor
+        Dim sinkdesc As PWID.IPACTwareDescriptor
 
 		AddEventSink = True
 
@@ -106,18 +106,18 @@ Public Class clsProjectClipboard
             ' The sink must also implement IPACTwareDescriptor, and its id is the registration
             ' key. If this conversion throws, the outer handler reports it and the function still
             ' returns True.
-            id = sink
+            sinkdesc = sink
 
             Try
                 ' A duplicate id gives False and an error message. The existing registration stays
                 ' as it is.
-                AddEventSink = m_CallbackCol.Add(sink, id.id)
+                AddEventSink = m_CallbackCol.Add(sink, sinkdesc.id)
             Catch ex As Exception
                 AddEventSink = False
             End Try
             If Not AddEventSink Then
                 ' Already connected, do not generate error
-                Call ShowData(PROT_ERROR, "Eventsink already defined! (" & id.id & ")")
+                Call ShowData(PROT_ERROR, "Eventsink already defined! (" & sinkdesc.id & ")")
             End If
 
             Call modDebug.TraceOut()
@@ -127,18 +127,18 @@ Public Class clsProjectClipboard
 	End Function
 	
 	Public Function RemoveEventSink(ByVal sink As PWID.IPACTwareProjectEvents) As Boolean Implements PWID.IPACTwareProject.RemoveEventSink
-        Dim id As PWID.IPACTwareDescriptor
+        Dim sinkdesc As PWID.IPACTwareDescriptor
 		
 		RemoveEventSink = True
 
         Try
             modDebug.TraceIn()
 
-            id = sink
+            sinkdesc = sink
 
             Try
                 ' An unknown id is ignored, and the result is True either way.
-                m_CallbackCol.Remove(id.id)
+                m_CallbackCol.Remove(sinkdesc.id)
                 RemoveEventSink = True
             Catch ex As Exception
             End Try
@@ -350,7 +350,7 @@ Public Class clsProjectClipboard
     End Function
     
     Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.AddEventSink3
-        Dim id As PWID.IPACTwareDescriptor
+        Dim sinkdesc As PWID.IPACTwareDescriptor
 
         AddEventSink3 = False
 
@@ -360,11 +360,11 @@ Public Class clsProjectClipboard
             ' After Dispose the sink lists are Nothing, so registering and removing version 3
             ' sinks then returns False.
             If Not m_CallbackCol3 Is Nothing Then
-                id = sink
-                AddEventSink3 = m_CallbackCol3.Add(sink, id.id)
+                sinkdesc = sink
+                AddEventSink3 = m_CallbackCol3.Add(sink, sinkdesc.id)
                 If Not AddEventSink3 Then
                     ' Already connected, do not generate error
-                    Call ShowData(PROT_ERROR, "Eventsink already defined! (" & id.id & ")")
+                    Call ShowData(PROT_ERROR, "Eventsink already defined! (" & sinkdesc.id & ")")
                 End If
             End If
 
@@ -375,7 +375,7 @@ Public Class clsProjectClipboard
     End Function
     
     Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.RemoveEventSink3
-        Dim id As PWID.IPACTwareDescriptor
+        Dim sinkdesc As PWID.IPACTwareDescriptor
 
         RemoveEventSink3 = False
 
@@ -383,8 +383,8 @@ Public Class clsProjectClipboard
             modDebug.TraceIn()
 
             If Not m_CallbackCol3 Is Nothing Then
-                id = sink
-                RemoveEventSink3 = m_CallbackCol3.Remove(id.id)
+                sinkdesc = sink
+                RemoveEventSink3 = m_CallbackCol3.Remove(sinkdesc.id)
             End If
 
             modDebug.TraceOut()
