@@ -857,17 +857,17 @@ Public Class clsPWBO
 
     Public Overloads Sub Add(ByVal src As PWID.IPACTwareDescriptor, ByVal dest As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumLogTyp, ByVal desc As String) Implements PWID.IPACTwareLog3.Add
         Dim lngCounter As Integer
-        Dim objEventArgs As clsLogDescriptor
+        Dim objLogDescriptor As clsLogDescriptor
         Dim strKey As String
         Dim tmpEvent As PWID.IPACTwareLogEvents
         Dim processingcallbacks As clsCollection
 
         If (m_LogCallbackCol.Count = 0) Then Exit Sub
 
-        objEventArgs = New clsLogDescriptor
-        objEventArgs.Init(src, dest, desc, typ)
-        strKey = CType(objEventArgs, PWID.IPACTwareDescriptor).id
-        m_LogCol.Add(objEventArgs, strKey)
+        objLogDescriptor = New clsLogDescriptor
+        objLogDescriptor.Init(src, dest, desc, typ)
+        strKey = CType(objLogDescriptor, PWID.IPACTwareDescriptor).id
+        m_LogCol.Add(objLogDescriptor, strKey)
 
         processingcallbacks = CType(m_LogCallbackCol.Clone, clsCollection)
         For lngCounter = 1 To processingcallbacks.Count
@@ -1457,18 +1457,18 @@ Public Class clsPWBO
     End Sub
 
     Public Overloads Sub Add(ByVal src As PWID.IPACTwareDescriptor, ByVal desc As String) Implements PWID.IPACTwareErrorHandler.Add
-        Dim objEventArgs As clsErrorDescriptor
+        Dim objErrorDescriptor As clsErrorDescriptor
         Dim lngCounter As Integer
         Dim tmpEvent As PWID.IPACTwareErrorhandlerEvents
         Dim processingcallbacks As clsCollection
 
-        objEventArgs = New clsErrorDescriptor(src, desc)
-        m_ErrorCol.Add(objEventArgs, objEventArgs.IPACTwareDescriptor_id)
+        objErrorDescriptor = New clsErrorDescriptor(src, desc)
+        m_ErrorCol.Add(objErrorDescriptor, objErrorDescriptor.IPACTwareDescriptor_id)
         processingcallbacks = CType(m_ErrorCallbackCol.Clone, clsCollection)
         For lngCounter = 1 To processingcallbacks.Count
             tmpEvent = CType(processingcallbacks.Item(lngCounter), PWID.IPACTwareErrorhandlerEvents)
             If (tmpEvent Is Nothing) Then Exit For
-            tmpEvent.OnAdd(objEventArgs.IPACTwareDescriptor_id)
+            tmpEvent.OnAdd(objErrorDescriptor.IPACTwareDescriptor_id)
         Next
     End Sub
 
