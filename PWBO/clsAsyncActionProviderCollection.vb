@@ -25,13 +25,13 @@ Public Class clsAsyncActionProviderCollection : Inherits PWUtil4.clsPWBase : Imp
 
 #Region "internal Methoden"
 
-    Friend Function Add(ByVal node As IPACTwareAsyncActionProvider) As Boolean
-        Dim d As IPACTwareDescriptor = node
-        Return m_Col.Add(node, d.id)
+    Friend Function Add(ByVal provider As IPACTwareAsyncActionProvider) As Boolean
+        Dim d As IPACTwareDescriptor = provider
+        Return m_Col.Add(provider, d.id)
     End Function
 
-    Friend Function Remove(ByVal node As IPACTwareAsyncActionProvider) As Boolean
-        Dim d As IPACTwareDescriptor = node
+    Friend Function Remove(ByVal provider As IPACTwareAsyncActionProvider) As Boolean
+        Dim d As IPACTwareDescriptor = provider
         Return m_Col.Remove(d.id)
     End Function
 

@@ -257,13 +257,13 @@ Friend Class clsProjectRemoveNodeHelper
 	''' </summary>
 	Friend Shared Function Start(ByVal nodecol As PWUtil4.clsCollection, ByVal refid As String, ByVal deletepermanent As Boolean) As Boolean
 		Dim ret As Boolean = False
-		Dim pnrh As PWBO.clsProjectRemoveNodeHelper = Nothing
+		Dim helper As PWBO.clsProjectRemoveNodeHelper = Nothing
 
-		pnrh = New PWBO.clsProjectRemoveNodeHelper(nodecol, refid, deletepermanent)
+		helper = New PWBO.clsProjectRemoveNodeHelper(nodecol, refid, deletepermanent)
 
-		ret = pnrh.RemoveNode
+		ret = helper.RemoveNode
 
-		pnrh.Dispose()
+		helper.Dispose()
 
 		Return ret
 	End Function
