@@ -442,7 +442,7 @@ Public Class clsPlantNode
     ''' <summary>
     ''' Exposes the same flag through IPACTwarePersistentData.
     ''' </summary>
-    Private ReadOnly Property Changed1() As Boolean Implements IPACTwarePersistentData.Changed
+    Private ReadOnly Property IPACTwarePersistentData_Changed() As Boolean Implements IPACTwarePersistentData.Changed
         Get
             Return m_Changed
         End Get
