@@ -72,9 +72,9 @@ Partial Friend Class clsLoadProjectPW2
         Dim channelnr As Integer
         Dim idx As Integer
         Dim err As String
-        Dim prepost As Single
+        Dim progstep As Single
         Dim ha As Integer
-        Dim headc As Long
+        Dim stepcount As Long
         Dim devicename As String
         Dim pnode As IPACTwareProjectNode
         Dim descriptor As IPACTwareDescriptor
@@ -143,11 +143,11 @@ Partial Friend Class clsLoadProjectPW2
         dhdata = ds.Tables("DATA")
         dhead = ds.Tables("PARAMETER")
         ' There is one progress step per parameter row, one for the step below and one per
-        ' callback. prepost spreads the remaining percent over them. With progval 2, 48 rows and 1
-        ' callback, headc is 50 and prepost is 1.96, so the last callback ends at 100.
-        headc = dhead.Rows.Count + 1 + PWDB.CallbackCol.Count
-        prepost = (100 - progval) / headc
-        progval = progval + prepost
+        ' callback. progstep spreads the remaining percent over them. With progval 2, 48 rows and 1
+        ' callback, stepcount is 50 and progstep is 1.96, so the last callback ends at 100.
+        stepcount = dhead.Rows.Count + 1 + PWDB.CallbackCol.Count
+        progstep = (100 - progval) / stepcount
+        progval = progval + progstep
         OnProgress(progval, prgmsg)
 
         ' rt starts as the NewProject result and is set True for every row turned into a node.
@@ -168,7 +168,7 @@ Partial Friend Class clsLoadProjectPW2
                     Exit For
                 End Try
             End If
-            progval = progval + prepost
+            progval = progval + progstep
             OnProgress(progval, prgmsg)
             ' Rows at TREELEVEL 1 or below create no node and get no cid entry.
             If row.Item("TREELEVEL") > 1 Then
@@ -436,7 +436,7 @@ Partial Friend Class clsLoadProjectPW2
 
         'Load Data from Callbacks 
         For i = 1 To PWDB.CallbackCol.Count
-            progval = progval + prepost
+            progval = progval + progstep
             OnProgress(progval, prgmsg)
             data = PWDB.CallbackCol.Item(i, Nothing)
             data.OnLoadData("")

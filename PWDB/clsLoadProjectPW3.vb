@@ -52,8 +52,8 @@ Friend Class clsLoadProjectPW3
     Dim index As Integer
     Dim newproj As Boolean = False
     Dim element As XmlElement
-    Dim failedcol As clsCollection, hcnt As Integer, hsum As Single
-    Dim loadedcol As clsCollection, scnt As Long
+    Dim failedcol As clsCollection, nodecount As Integer, progstep As Single
+    Dim loadedcol As clsCollection, stepcount As Long
     Dim info As String, caption As String
     Dim nodeelement As XmlElement
     Dim curstat As Single
@@ -124,13 +124,13 @@ Friend Class clsLoadProjectPW3
       nodeelement = xml.GetFirstElement(CPROJ_HEAD & "/" & _
                                         CPROJ_NODES, _
                                         Nothing)
-      hcnt = nodeelement.ChildNodes.Count
+      nodecount = nodeelement.ChildNodes.Count
       ' There is one progress step per child node, one for starting the node load and one per
       ' listener, shared over what remains up to 100. Example: curstat 3 with 10 nodes and 2
       ' listeners gives 13 steps of 97/13, about 7.46 each.
-      scnt = CLng(nodeelement.ChildNodes.Count + 1 + PWDB.CallbackCol.Count)
-      hsum = (100 - curstat) / scnt
-      curstat = curstat + hsum
+      stepcount = CLng(nodeelement.ChildNodes.Count + 1 + PWDB.CallbackCol.Count)
+      progstep = (100 - curstat) / stepcount
+      curstat = curstat + progstep
       result = OnProgress(curstat, caption)
       If result Then
         ' Felületek lekérdezése
@@ -146,14 +146,14 @@ Friend Class clsLoadProjectPW3
       element = xml.GetFirstChildElement(nodeelement)
       index = 0
       While Not element Is Nothing
-        curstat = curstat + hsum
+        curstat = curstat + progstep
         index = index + 1
         ' When OnProgress returns False, the remaining nodes are cancelled. A node that fails
         ' only marks the result as failed, and the loop goes on.
         If Not OnProgress(curstat, _
                           caption & " " & _
                           index.ToString & "/" & _
-                          hcnt.ToString) Then
+                          nodecount.ToString) Then
           result = False
           Exit While
         End If
@@ -174,7 +174,7 @@ Friend Class clsLoadProjectPW3
       ' Listeners are notified whatever the node loading returned, in collection order from
       ' index 1.
       For index = 1 To PWDB.CallbackCol.Count
-        curstat = curstat + hsum
+        curstat = curstat + progstep
         OnProgress(curstat, "")
         callback = CType(PWDB.CallbackCol.Item(index, Nothing), IPACTwareDatabaseEvents)
         callback.OnLoadData(filename)
