@@ -247,7 +247,7 @@ Partial Friend Class clsFdtDtm
     Dim newstream As String
     Dim deviceelement As System.Xml.XmlElement
     Dim tagelement As System.Xml.XmlAttribute
-    Dim gototyp As String
+    Dim errstr As String
     Dim brc As Boolean = False
 
     newstream = ""
@@ -262,8 +262,8 @@ Partial Friend Class clsFdtDtm
         Case PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET, PACTwareEnumProjectNodeState.STATE_CONFIGURED, _
         PACTwareEnumProjectNodeState.STATE_ONLINE, PACTwareEnumProjectNodeState.STATE_ONLINE, _
         PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
-          gototyp = ""
-          newstream = GetParameters(m_oProjectNode, m_FdtDtm, "FDT", gototyp)
+          errstr = ""
+          newstream = GetParameters(m_oProjectNode, m_FdtDtm, "FDT", errstr)
         Case Else
           newstream = ""
       End Select
@@ -291,8 +291,8 @@ Partial Friend Class clsFdtDtm
     End If
 
     If newstream <> "" Then
-      gototyp = ""
-      brc = SetParameters(m_oProjectNode, m_FdtDtm, "FDT", newstream, gototyp)
+      errstr = ""
+      brc = SetParameters(m_oProjectNode, m_FdtDtm, "FDT", newstream, errstr)
     End If
     ' The caption and tag callbacks are refreshed only after the DTM accepted the new parameters.
     If brc Then Call TriggerParameterVariables(True)
@@ -526,7 +526,7 @@ Partial Friend Class clsFdtDtm
     Dim oElement As System.Xml.XmlElement
     Dim xml As PWUtil4.clsXml
     Dim xmlmenu As PWUtil4.clsMenu
-    Dim xmlenu As clsMenuItem
+    Dim menuitem As clsMenuItem
     Dim index As Integer
 
 
@@ -552,10 +552,10 @@ Partial Friend Class clsFdtDtm
     Call InterpretFunction(xml, xmlmenu, oElement, Nothing, False, True)
 
     For index = 1 To xmlmenu.Count
-      xmlenu = xmlmenu.Item(index)
+      menuitem = xmlmenu.Item(index)
       ' Only entries that InterpretFunction enabled for printing are kept. Their ancestors were
       ' enabled too, so the hierarchy stays intact.
-      If xmlenu.Enabled Then menu.Add(xmlenu)
+      If menuitem.Enabled Then menu.Add(menuitem)
     Next
 
     xml = Nothing
@@ -1063,7 +1063,7 @@ Partial Friend Class clsFdtDtm
       Dim statestr As String
       Dim statusstr As String
       Dim oCatNode As PWID.IPACTwareCatalogueNode
-      Dim pofxml As String
+      Dim guilabelxml As String
       Dim xml As PWUtil4.clsXml
       Dim textnode As System.Xml.XmlNode
       Dim eElement As System.Xml.XmlElement
@@ -1271,12 +1271,12 @@ Partial Friend Class clsFdtDtm
                 PACTwareEnumProjectNodeState.STATE_ONLINE, _
                 PACTwareEnumProjectNodeState.STATE_COMMUNICATIONSET
 
-                  pofxml = CFDT_SYSTEMGUILABEL_INSTANCE
+                  guilabelxml = CFDT_SYSTEMGUILABEL_INSTANCE
 
                   ' The caption is encoded before it goes into the XML attribute, because tags and
                   ' captions may contain characters that are not valid there.
-                  pofxml = pofxml.Replace(CFDT_SYSTEMGUILABEL_PLACEHOLDER, PWUtil4.clsStringUtil.AnsiToHtml(newcaption))
-                  If Not SetSystemGuiLabel(oProjectNode, CType(m_FdtDtm, fdt.IDtm2), pofxml) Then
+                  guilabelxml = guilabelxml.Replace(CFDT_SYSTEMGUILABEL_PLACEHOLDER, PWUtil4.clsStringUtil.AnsiToHtml(newcaption))
+                  If Not SetSystemGuiLabel(oProjectNode, CType(m_FdtDtm, fdt.IDtm2), guilabelxml) Then
                     Call ShowData(PROT_ERROR, "IDtm2.SetSystemGuiLabel returned false!", oProjectNode)
                   End If
 
@@ -1701,13 +1701,13 @@ Partial Friend Class clsFdtDtm
   End Function
 
   Private Function TryInterface(ByRef xml As PWUtil4.clsXml, ByRef fdtappid As String) As String
-    Dim state As Boolean
-    Dim stateis As Boolean
-    Dim gototyp As String
+    Dim enabled As Boolean
+    Dim haschild As Boolean
+    Dim info As String
     Dim oElement As System.Xml.XmlElement
     Dim xmlmenu As PWUtil4.clsMenu
     Dim vmenu As IPACTwareMenu
-    Dim xmlenu As IPACTwareMenuItem
+    Dim menuitem As IPACTwareMenuItem
     Dim index1 As Integer
     Dim index2 As Integer
 
@@ -1718,13 +1718,13 @@ Partial Friend Class clsFdtDtm
         oElement = .GetFirstChildElement(oElement)
         Do Until oElement Is Nothing
           If oElement.Name = "StandardFunction" Or oElement.Name = "StandardFunctions" Then
-            gototyp = Trim(.GetInformation("appId:ApplicationId/applicationId", oElement))
-            If gototyp = fdtappid Then
+            info = Trim(.GetInformation("appId:ApplicationId/applicationId", oElement))
+            If info = fdtappid Then
               'Not enabled => mark
-              gototyp = xml.GetInformation("x:Status/enabled", oElement)
+              info = xml.GetInformation("x:Status/enabled", oElement)
               ' A missing enabled value counts as enabled. Only "0" disables the function.
-              state = gototyp <> "0"
-              If state = False Then
+              enabled = info <> "0"
+              If enabled = False Then
                 Exit Do
               End If
 
@@ -1738,18 +1738,18 @@ Partial Friend Class clsFdtDtm
                 TryInterface = oElement.OuterXml
               Else
                 For index1 = 1 To vmenu.Count
-                  xmlenu = vmenu.Item(index1)
-                  If xmlenu.Enabled Then
+                  menuitem = vmenu.Item(index1)
+                  If menuitem.Enabled Then
                     For index2 = 1 To vmenu.Count
-                      stateis = vmenu.Item(index2).Parent Is xmlenu
-                      If stateis Then
-                        xmlenu = Nothing
+                      haschild = vmenu.Item(index2).Parent Is menuitem
+                      If haschild Then
+                        menuitem = Nothing
                         Exit For
                       End If
                     Next
 
-                    If Not xmlenu Is Nothing Then
-                      TryInterface = xmlenu.UiTypInfo
+                    If Not menuitem Is Nothing Then
+                      TryInterface = menuitem.UiTypInfo
                       Exit For
                     End If
                   End If
@@ -1767,7 +1767,7 @@ Partial Friend Class clsFdtDtm
 
   Private Function InterfaceVisible(ByRef xml As PWUtil4.clsXml, ByRef fdtappid As String) As Boolean
     Dim oElement As System.Xml.XmlElement
-    Dim gototyp As String
+    Dim appid As String
 
     InterfaceVisible = False
     With xml
@@ -1776,9 +1776,9 @@ Partial Friend Class clsFdtDtm
         oElement = .GetFirstChildElement(oElement)
         Do Until oElement Is Nothing
           If oElement.Name = "StandardFunction" Or oElement.Name = "StandardFunctions" Then
-            gototyp = Trim(.GetInformation("appId:ApplicationId/applicationId", oElement))
+            appid = Trim(.GetInformation("appId:ApplicationId/applicationId", oElement))
             ' This reports only that the function is listed. Disabled functions count as visible.
-            If gototyp = fdtappid Then
+            If appid = fdtappid Then
               InterfaceVisible = True
               Exit Do
             End If
@@ -1979,12 +1979,12 @@ Partial Friend Class clsFdtDtm
 
         ' A printable item enables every ancestor, so the print menu can reach it.
         If printableflag And Not menuitem.Parent Is Nothing Then
-          Dim xmlenu As clsMenuItem
-          xmlenu = pmenus.Item(CType(menuitem.Parent, IPACTwareDescriptor).id)
+          Dim ancestor As clsMenuItem
+          ancestor = pmenus.Item(CType(menuitem.Parent, IPACTwareDescriptor).id)
           Do
-            xmlenu.SetEnabled(True)
-            If xmlenu.Parent Is Nothing Then Exit Do
-            xmlenu = pmenus.Item(CType(xmlenu.Parent, IPACTwareDescriptor).id)
+            ancestor.SetEnabled(True)
+            If ancestor.Parent Is Nothing Then Exit Do
+            ancestor = pmenus.Item(CType(ancestor.Parent, IPACTwareDescriptor).id)
           Loop
         End If
       End If
