@@ -286,7 +286,7 @@ Partial Friend Class clsFdtDtm
         oldtagname = tagelement.Value
         tagelement.Value = tagname
 
-        newstream = CType(xml, System.Xml.XmlNode).OuterXml
+        newstream = xml.OuterXml
       End With
     End If
 
@@ -2220,7 +2220,7 @@ Partial Friend Class clsFdtDtm
     xml = New PWUtil4.clsXml
     xml.XmlStream = typinfo
 
-    oElement = CType(xml, System.Xml.XmlDocument).DocumentElement
+    oElement = xml.DocumentElement
     ' The function id comes either from an FDT wrapper document or from a bare function element.
     If oElement.Name = "FDT" Then
       oElement = xml.GetFirstChildElement(oElement)
