@@ -1683,7 +1683,7 @@ Partial Friend Class clsFdtDtm
     Dim phasevalue As String = ""
 
     ' The template is loaded once and cached. An unlisted phase inserts an empty value.
-    If _xml = "" Then _xml = LoadXmlFile("PWOperationPhase.xml", False, True)
+    If _xml = "" Then _xml = LoadXmlFile(COPERATIONPHASETEMPLATE, False, True)
 
     Select Case m_OperationPhase
       Case FDTEnumOperationPhaseType.notSupported
@@ -1907,7 +1907,7 @@ Partial Friend Class clsFdtDtm
 
           If hiddenflag = False Then
 
-            functionid = xml.GetInformation("fdt:name", element)
+            functionid = xml.GetInformation(CFDT_FUNCTIONNAME, element)
 
             If oParent Is Nothing Then
               uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
@@ -1943,7 +1943,7 @@ Partial Friend Class clsFdtDtm
 
             If hiddenflag = False Then
 
-              functionid = xml.GetInformation("fdt:name", element)
+              functionid = xml.GetInformation(CFDT_FUNCTIONNAME, element)
 
               If oParent Is Nothing Then
                 uicontext = PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
@@ -2236,7 +2236,7 @@ Partial Friend Class clsFdtDtm
 
     xmlstreameditable = s_FunctionCallTemplate
 
-    xmlstreameditable = PWUtil4.clsStringUtil.ResolveString(xmlstreameditable, "$(FUNCID)", functionid)
+    xmlstreameditable = PWUtil4.clsStringUtil.ResolveString(xmlstreameditable, CFDT_FUNCID_PLACEHOLDER, functionid)
 
     dtmdocumentation = CType(m_FdtDtm, fdt.IDtmDocumentation)
     docstr = dtmdocumentation.GetDocumentation(xmlstreameditable)
