@@ -422,8 +422,8 @@ Partial Friend Class clsFdtDtm
                     'unavoidable cast of option to boolean
                     brc = False
                     GetStatusFlags(xml, oElement, brc, oElement.Name, sFunctionId, enflag, checkedflag, printableflag, hiddenflag)
-                    ' A function flagged by GetStatusFlags is left out completely, with no
-                    ' placeholder.
+                    ' A function flagged hidden by GetStatusFlags gets no item of its own. For
+                    ' indices 1..3 the disabled placeholder below is added instead.
                     If hiddenflag Then
                       '*** added function not enabled (for what reason ever)
                       Exit Do
@@ -812,7 +812,7 @@ Partial Friend Class clsFdtDtm
 
         Call ShowData(, "CommunicationState = " & m_CommunicationState.ToString)
 
-        ' Only a disconnect prepared by Disconnect (or a fresh state) gets this far. Any other
+        ' Only a disconnect prepared by Disconnect gets this far. Any other
         ' state leaves the DTM alone and only runs the shutdown or garbage-collection step further
         ' down.
         If m_CommunicationState = CCOM_PREPARETORELEASE Then
@@ -1041,8 +1041,8 @@ Partial Friend Class clsFdtDtm
                                             ) As PACTwareEnumNodeChangeState
 
     ' Re-entry guard. A nested call, for example from a callback raised further down, skips all
-    ' work and returns DeviceHasBeenEdited. The flag is a Static local in an instance method, so
-    ' each wrapper object has its own copy.
+    ' work and returns ID_PSTATE_PERSISTENTMODIFIED. The flag is a Static local in an instance
+    ' method, so each wrapper object has its own copy.
     Static s_selfcall As Boolean = False
     Dim statechange As PACTwareEnumNodeChangeState
 
@@ -1113,7 +1113,8 @@ Partial Friend Class clsFdtDtm
                 params = ""
             End Select
 
-            ' With IDtmParameter the default becomes IsUnchanged/Online. This is overridden only
+            ' With IDtmParameter the defaults become ID_PSTATE_PERSISTENTLOADED and
+            ' ID_DSTATE_UNCHANGED. These are overridden only
             ' by state fields actually present in the parameter XML.
             statechange = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED
             vDeviceState = PACTwareEnumDeviceChangeState.ID_DSTATE_UNCHANGED
@@ -1183,8 +1184,8 @@ Partial Friend Class clsFdtDtm
                 statestr = .GetInformation("x:FDT/fdt:modifiedInDevice")
                 If statestr <> "" Then
                   modifiedflag = True
-                  ' Any numeric non-zero value means modified in the device; zero or non-numeric
-                  ' text means modified on the CoE side.
+                  ' Any value present marks the device as changed: the numeric non-zero branch
+                  ' and the zero or non-numeric branch both set ID_DSTATE_CHANGED.
                   If Val(statestr) <> 0 Then
                     vDeviceState = PACTwareEnumDeviceChangeState.ID_DSTATE_CHANGED
                   Else
