@@ -491,7 +491,7 @@ Partial Public Class clsPWDO
         minnodes = -1
         maxnodes = -1
         Try
-            minnodes = CInt(Val(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, basepath & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", _
+            minnodes = CInt(Val(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, basepath & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, _
                                           "MinNodes" & name, "-1")))
         Catch
         End Try
@@ -501,7 +501,7 @@ Partial Public Class clsPWDO
             minnodes = -1
         End If
         Try
-            maxnodes = CInt(Val(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, basepath & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", _
+            maxnodes = CInt(Val(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, basepath & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, _
                                           "MaxNodes" & name, "-1")))
         Catch
         End Try
@@ -513,7 +513,7 @@ Partial Public Class clsPWDO
         If (minnodes > maxnodes) And (maxnodes >= 0) Then
             maxnodes = minnodes
         End If
-        ShowData(0, "Dynamicloadparameter: " & name & " MinNodes=" & minnodes.ToString() & _
+        ShowData(PROT_INFO, "Dynamicloadparameter: " & name & " MinNodes=" & minnodes.ToString() & _
                     " MaxNodes=" & maxnodes.ToString())
     End Sub
 
@@ -731,7 +731,7 @@ Partial Public Class clsPWDO
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
-            Return "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}"
+            Return CCLASSID_PWDO_FDT
         End Get
     End Property
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
@@ -993,7 +993,7 @@ Partial Public Class clsPWDO
                 SetLanguage()
             End If
 
-            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", "Threading", ""))
+            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, "Threading", ""))
 
             ' The value is compared upper-cased. A missing value or any unknown value gives
             ' mode 0, in which the container is created on the calling thread. Modes 1 and 2
@@ -1031,16 +1031,16 @@ Partial Public Class clsPWDO
 
             ' Any stored value other than YES, in any case, counts as no. LoadDTMOnConnect
             ' defaults to YES and the other three default to NO.
-            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", "DisplayLoadState", "NO"))
+            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, "DisplayLoadState", "NO"))
             m_DisplayLoadState = (objstring = "YES")
 
-            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", "LoadDTMOnConnect", "YES"))
+            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, "LoadDTMOnConnect", "YES"))
             m_LoadDTMOnConnect = (objstring = "YES")
 
-            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", "DisplaySingleChannel", "NO"))
+            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, "DisplaySingleChannel", "NO"))
             m_DisplaySingleChannel = (objstring = "YES")
 
-            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, "{CB6A241B-5376-4394-A6E3-EA0CEB7A5223}", "ChannelVisibleOnCreation", "NO"))
+            objstring = UCase(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, localregistrybase & PATH_PWDO_FDT, CCLASSID_PWDO_FDT, "ChannelVisibleOnCreation", "NO"))
             m_ChannelVisibleOnCreation = (objstring = "YES")
 
             CType(PWBO, PWID.IPACTwareLoadAction).AddActionProvider(Me)
@@ -1207,11 +1207,11 @@ Partial Public Class clsPWDO
                     PWReader.GetValue("Name", sname)
                     PWReader.GetValue("Classname", sclass)
                     PWReader.GetValue("Id", ssystemtag)
-                    PWReader.GetValue("NodeType", snodetype, "NODE")
+                    PWReader.GetValue("NodeType", snodetype, CNODETYPE_NODE)
 
                     ' Any NodeType other than "NODE" makes a channel node that uses the stored
                     ' Id as its system tag.
-                    If snodetype = "NODE" Then
+                    If snodetype = CNODETYPE_NODE Then
                         catnodecoll = PWBO.Catalogue
                         For ix = 1 To catnodecoll.Count
                             If TypeOf catnodecoll.Item(ix) Is clsCatalogueNode Then
@@ -1293,14 +1293,14 @@ Partial Public Class clsPWDO
                     PWReader.GetValue("Name", sname)
                     PWReader.GetValue("Classname", sclass)
                     PWReader.GetValue("Channel", schannel)
-                    PWReader.GetValue("NodeType", snodetype, "NODE")
+                    PWReader.GetValue("NodeType", snodetype, CNODETYPE_NODE)
 
                     ' Every paste gets a fresh GUID as its id, so a pasted node never shares
                     ' an id with the node it was copied from. On a failed creation the
                     ' returned id is emptied.
                     sid = clsGuid.GetGuid()
 
-                    If snodetype = "NODE" Then
+                    If snodetype = CNODETYPE_NODE Then
                         catnodecoll = PWBO.Catalogue
                         For ix = 1 To catnodecoll.Count
                             If TypeOf catnodecoll.Item(ix) Is clsCatalogueNode Then
@@ -1481,7 +1481,7 @@ Partial Public Class clsPWDO
             objstring = xml.GetInformation("x:PACTware/x:Parameters/x:UseExternalCatalogScanner/useExternalCatalogScanner", Nothing, "")
             m_UseExternalCatalogScanner = (Val(objstring) <> 0)
 
-            ShowData(0, "Dynamicload Setting: MinNodes=" & m_MinNodes.ToString() & _
+            ShowData(PROT_INFO, "Dynamicload Setting: MinNodes=" & m_MinNodes.ToString() & _
                       " MaxNodes=" & m_MaxNodes.ToString())
             TraceOut()
         Catch ex As Exception
