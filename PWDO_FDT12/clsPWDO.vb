@@ -1055,11 +1055,11 @@ Partial Public Class clsPWDO
     End Function
 
     ''' <summary>
-    ''' Copies recursively and overwrites existing files. dirrole is added to each copied
-    ''' subdirectory after its contents are copied, and role to each copied file. The
+    ''' Copies recursively and overwrites existing files. dirrule is added to each copied
+    ''' subdirectory after its contents are copied, and filerule to each copied file. The
     ''' destination root itself gets no rule from this call.
     ''' </summary>
-    Private Sub CopyDirectory(src As String, dst As String, Optional dirrole As FileSystemAccessRule = Nothing, Optional role As FileSystemAccessRule = Nothing)
+    Private Sub CopyDirectory(src As String, dst As String, Optional dirrule As FileSystemAccessRule = Nothing, Optional filerule As FileSystemAccessRule = Nothing)
         Dim dirsecurity As DirectorySecurity
         Dim dstfname As String
         Dim copyitem As String
@@ -1072,19 +1072,19 @@ Partial Public Class clsPWDO
         For Each copyitem In Directory.GetFileSystemEntries(src)
             dstfname = dst & Path.GetFileName(copyitem)
             If Directory.Exists(copyitem) Then
-                CopyDirectory(copyitem, dstfname, dirrole, role)
+                CopyDirectory(copyitem, dstfname, dirrule, filerule)
                 ' Copy Directory with ACL 
-                If Not dirrole Is Nothing Then
+                If Not dirrule Is Nothing Then
                     dirsecurity = Directory.GetAccessControl(dstfname)
-                    dirsecurity.AddAccessRule(dirrole)
+                    dirsecurity.AddAccessRule(dirrule)
                     Directory.SetAccessControl(dstfname, dirsecurity)
                 End If
             Else
                 File.Copy(copyitem, dstfname, True)
                 ' file copy with Acl
-                If Not role Is Nothing Then
+                If Not filerule Is Nothing Then
                     filesecurity = File.GetAccessControl(dstfname)
-                    filesecurity.AddAccessRule(role)
+                    filesecurity.AddAccessRule(filerule)
                     File.SetAccessControl(dstfname, filesecurity)
                 End If
             End If
