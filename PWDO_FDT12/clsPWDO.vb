@@ -187,22 +187,14 @@ Partial Public Class clsPWDO
     End Sub
 
     Friend Function GuiThreadBeginInvoke(ByVal dlgt As System.Delegate, ByVal ParamArray args() As Object) As System.IAsyncResult
-        Dim result As System.IAsyncResult
-
-        result = Nothing
         ' Returns Nothing once the object is disposed, and callers must accept that result.
         If IsDisposed Then Return Nothing
-        result = m_FrmGuiThreadAction.GuiThreadBeginInvoke(dlgt, args)
-
-        Return result
+        Return m_FrmGuiThreadAction.GuiThreadBeginInvoke(dlgt, args)
     End Function
 
     Friend Function GuiThreadInvoke(ByVal dlgt As System.Delegate, ByVal ParamArray args() As Object) As Object
-        Dim retVal As Object = Nothing
-
         If IsDisposed Then Return Nothing
-        retVal = m_FrmGuiThreadAction.GuiThreadInvoke(dlgt, args)
-        Return retVal
+        Return m_FrmGuiThreadAction.GuiThreadInvoke(dlgt, args)
     End Function
 
     ''' <summary>
