@@ -487,8 +487,8 @@ Partial Public Class clsPWDO
                                           "MinNodes" & name, "-1")))
         Catch
         End Try
-        ' A missing value, a failed read or a non-numeric entry all give 0 through Val. Each
-        ' of these is stored as -1.
+        ' A missing value or a failed read leaves -1. A zero or non-numeric entry gives 0
+        ' through Val, and 0 is stored as -1 as well.
         If minnodes = 0 Then
             minnodes = -1
         End If
@@ -1341,8 +1341,8 @@ Partial Public Class clsPWDO
     End Function
 
     ''' <summary>
-    ''' Only uitOther with "##SELECTCHANNEL##" yields a control name. Every other request yields
-    ''' "".
+    ''' Only PW_FRM_USERDEFINED with "##SELECTCHANNEL##" yields a control name. Every other
+    ''' request yields "".
     ''' </summary>
     Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, _
                                            ByVal typinfo As String) As String Implements IPACTwareControlInformation.GetUserInterfaceProgId
@@ -1582,7 +1582,7 @@ Partial Public Class clsPWDO
 
         Select Case newstate
             ' Only terminal states end the exchange. Success is reported only for
-            ' stateFinished, and both error and abort are reported as failed.
+            ' DONESUCCESS, and both error and abort are reported as failed.
             Case PWUtil4.enumPWActionState.DONEERROR, PWUtil4.enumPWActionState.DONECANCEL, PWUtil4.enumPWActionState.DONESUCCESS
                 action = CType(sender, clsActionExchangeDevice)
                 RemoveHandler action.StateChanged, AddressOf ExchangeDevice_StateChanged
