@@ -79,9 +79,9 @@ Public Class clsProjectNodeChannel
       Using instream As New IO.MemoryStream(Text.Encoding.UTF8.GetBytes(data))
          Using reader As Resources.PWDataReader = New Resources.PWDataReader(instream, True)
             'Use the reader.....
-            Dim Protocol As String = ""
-            Dim s As String = ""
-            Dim t As String = ""
+            Dim protocolname As String = ""
+            Dim datastr As String = ""
+            Dim id As String = ""
             Dim suppprots As clsProtocolCollection
             Dim p As Integer
             Dim nodchan As clsProjectNodeCollection
@@ -137,26 +137,26 @@ Public Class clsProjectNodeChannel
             ' load.
             p = 1
             Do
-               reader.GetValue("ProtocollId" & Trim(Str(p)), t, "")
-               If t <> "" Then
-                  reader.GetValue("Protocoll" & Trim(Str(p)), Protocol, "")
-                  suppprots.Add(New clsProtocol(t, Protocol))
+               reader.GetValue("ProtocollId" & Trim(Str(p)), id, "")
+               If id <> "" Then
+                  reader.GetValue("Protocoll" & Trim(Str(p)), protocolname, "")
+                  suppprots.Add(New clsProtocol(id, protocolname))
                   p += 1
                End If
-            Loop Until t = ""
+            Loop Until id = ""
 
             SyncLock m_PersDataCol.SyncRoot
                ' Same numbering rule as the protocols: "DataIdN" from 1, stopping at the first
                ' gap, and the data id is also the collection key.
                p = 1
                Do
-                  reader.GetValue("DataId" & Trim(Str(p)), t, "")
-                  If t <> "" Then
-                     reader.GetValue("Data" & Trim(Str(p)), s, "")
-                     m_PersDataCol.Add(New clsDataSet(t, s), t, Nothing, Nothing)
+                  reader.GetValue("DataId" & Trim(Str(p)), id, "")
+                  If id <> "" Then
+                     reader.GetValue("Data" & Trim(Str(p)), datastr, "")
+                     m_PersDataCol.Add(New clsDataSet(id, datastr), id, Nothing, Nothing)
                      p += 1
                   End If
-               Loop Until t = ""
+               Loop Until id = ""
             End SyncLock
 
             reader.Close()
