@@ -1018,7 +1018,7 @@ Public Class clsProjectNodeChannel
          Using instream As New IO.MemoryStream
             Using writer As New Resources.PWDataWriter(instream, "NODE", CAKTVERSION)
 
-               writer.AddData("NodeType", "CHANNEL")
+               writer.AddData("NodeType", CNODETYPE_CHANNEL)
                writer.AddData("Version", CAKTVERSION)
 
                writer.AddData("Name", m_ChannelName)
