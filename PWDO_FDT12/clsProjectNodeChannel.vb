@@ -789,8 +789,8 @@ Public Class clsProjectNodeChannel
          Select Case type
             Case PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN
                ' The parent is force-loaded first, because the menu comes from its DTM wrapper and
-               ' is looked up by this channel's name. Menu types other than FUNCTIONMENU return
-               ' Nothing.
+               ' is looked up by this channel's name. Menu types other than ID_MENU_DEVICE_MAIN
+               ' return Nothing.
                If (Not m_ParentNode Is Nothing) AndAlso CType(m_ParentNode, IPACTwareProjectNode).ForceLoad Then
                   retval = m_ParentNode.DTMWrapper.GetStandardMenu(m_ChannelName)
                End If
@@ -980,7 +980,7 @@ Public Class clsProjectNodeChannel
          TraceIn(Nothing, Nothing)
 
          Select Case typ
-            ' Both property variants map to the properties control; every other type maps to the
+            ' PW_FRM_PROPERTIES maps to the properties control; every other type maps to the
             ' parameter control.
             Case PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, _
                  PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES
