@@ -492,9 +492,9 @@ Public Class clsComStream
     ''' </summary>
     Public Sub Read(ByVal pv As Byte(), ByVal cb As Integer, ByVal pcbRead As IntPtr) Implements System.Runtime.InteropServices.UCOMIStream.Read
         If Not IsDisposed Then
-            Dim anzread As Integer = m_Stream.Read(pv, 0, cb)
+            Dim bytesread As Integer = m_Stream.Read(pv, 0, cb)
             If pcbRead <> IntPtr.Zero Then
-                Runtime.InteropServices.Marshal.WriteInt32(pcbRead, anzread)
+                Runtime.InteropServices.Marshal.WriteInt32(pcbRead, bytesread)
             End If
         Else
             If pcbRead <> IntPtr.Zero Then
@@ -600,10 +600,10 @@ Public Class clsComStream
             ' A missing property leaves pVar as Nothing and is reported to the caller's error
             ' log rather than thrown.
             If Not found Then
-                Dim ex As New Runtime.InteropServices.EXCEPINFO
-                ex.bstrDescription = "Not found"
+                Dim errinfo As New Runtime.InteropServices.EXCEPINFO
+                errinfo.bstrDescription = "Not found"
                 If pErrorLog IsNot Nothing Then
-                    pErrorLog.AddError(pszPropName, ex)
+                    pErrorLog.AddError(pszPropName, errinfo)
                 End If
             End If
         End If
