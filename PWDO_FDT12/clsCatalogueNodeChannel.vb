@@ -315,9 +315,7 @@ Public Class clsCatalogueNodeCollection
     ''' Like any VB Collection, index may be a 1-based position or the string id used as key.
     ''' </summary>
     Function Item(ByVal index As Object) As PWID.IPACTwareCatalogueNode Implements PWID.IPACTwareCatalogueNodeCollection.Item
-        Dim temp As PWID.IPACTwareCatalogueNode
-        temp = CType(m_CatalogueNodeCol.Item(index), PWID.IPACTwareCatalogueNode)
-        Return temp
+        Return CType(m_CatalogueNodeCol.Item(index), PWID.IPACTwareCatalogueNode)
     End Function
 
     Sub New()
