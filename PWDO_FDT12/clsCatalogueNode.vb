@@ -864,9 +864,9 @@ Public Class clsCatalogueNode
                         m_RequiredProtocols = col
 
                         i = 1
-                        Dim mc As clsDocumentCollection = New clsDocumentCollection
+                        Dim doccol As clsDocumentCollection = New clsDocumentCollection
                         Do
-                            Dim md As clsDocument
+                            Dim doc As clsDocument
 
                             .GetValue(CCAT_DOCUMENT_LABEL & Trim(Str(i)), label, Nothing)
                             If label Is Nothing Then Exit Do
@@ -880,12 +880,12 @@ Public Class clsCatalogueNode
                             .GetValue(CCAT_DOCUMENT_LANGUAGEID & Trim(Str(i)), langid, 0L)
                             .GetValue(CCAT_DOCUMENT_URL & Trim(Str(i)), url, "")
 
-                            md = New clsDocument(docclass, exe, exeparam, file, help, label, langid, url)
-                            mc.Add(md)
+                            doc = New clsDocument(docclass, exe, exeparam, file, help, label, langid, url)
+                            doccol.Add(doc)
 
                             i = i + 1
                         Loop
-                        m_Documents = mc
+                        m_Documents = doccol
 
                         i = 1
                         Dim dvc As clsDeviceVariantCollection = New clsDeviceVariantCollection
