@@ -338,12 +338,12 @@ Public Class clsClassificationCollection
     Private m_Col As New clsCollection
 
     ''' <summary>
-    ''' Keyed by the classification's descriptor id, so the var must also implement
+    ''' Keyed by the classification's descriptor id, so the classification must also implement
     ''' IPACTwareDescriptor.
     ''' </summary>
-    Friend Sub Add(ByVal var As IPACTwareClassification)
-        With CType(var, PWID.IPACTwareDescriptor)
-            m_Col.Add(var, .id)
+    Friend Sub Add(ByVal classification As IPACTwareClassification)
+        With CType(classification, PWID.IPACTwareDescriptor)
+            m_Col.Add(classification, .id)
         End With
     End Sub
 
