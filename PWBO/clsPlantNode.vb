@@ -542,6 +542,8 @@ Public Class clsPlantNode
                     reader.GetValue(CNODE_VERSION, m_DataVersion, "")
 
                     reader.GetValue(CNODE_CAPTION, m_Caption, "")
+                    reader.GetValue(CNODE_CREATIONDATE, m_CreationDate, Now)
+                    reader.GetValue(CNODE_CHANGEDATE, m_ChangeDate, Now)
                     reader.GetValue(CNODE_PARENT, m_ParentId, "")
                     reader.GetValue(CNODE_PREVIOUS, m_PreviousId, "")
                     reader.GetValue(CNODE_PROJECTNODE, m_ProjectNodeId, "")

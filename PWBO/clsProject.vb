@@ -1220,8 +1220,9 @@ Public Class clsProject : Inherits clsPWBase
             ' If no pending entry matches, listeners are notified with an empty refid.
             refid = ""
             ' This finds the pending add that produced the created node. An entry matches when
-            ' its first part equals the reported parent's id, or, when that fails, the first
-            ' parent of the reported parent. Its catalogue part must also equal the node's
+            ' its first part equals the reported parent's id, or, when that fails, when the
+            ' reported parent is where AddProjectNode climbs from the entry's parent: its first
+            ' visible ancestor, or the top level. Its catalogue part must also equal the node's
             ' catalogue id. A failed or missing node has an empty nodecatalogueid and accepts any
             ' catalogue part. A matched entry is removed, so each pending add is consumed
             ' once.
@@ -1229,13 +1230,20 @@ Public Class clsProject : Inherits clsPWBase
                 item = m_AddRefIdCol.Item(i)
                 entryparentid = clsStringUtil.NextString(item)
                 found = (parentitem = entryparentid)
-                If Not (parentitem = "") And Not found Then
-                    parentnode = CType(Me, IPACTwareProject).GetProjectNode(parentitem)
+                If Not (entryparentid = "") And Not found Then
+                    parentnode = CType(Me, IPACTwareProject).GetProjectNode(entryparentid)
                     If parentnode IsNot Nothing Then
-                        If parentnode.Parents IsNot Nothing Then
-                            If parentnode.Parents.Count > 0 Then
-                                found = (entryparentid = CType(parentnode.Parents.Item(1), IPACTwareDescriptor).id)
+                        Do
+                            If parentnode.Parents IsNot Nothing AndAlso parentnode.Parents.Count > 0 Then
+                                parentnode = parentnode.Parents.Item(1)
+                            Else
+                                parentnode = Nothing
                             End If
+                        Loop Until parentnode Is Nothing OrElse parentnode.Visible
+                        If parentnode Is Nothing Then
+                            found = (parentitem = "")
+                        Else
+                            found = (parentitem = CType(parentnode, IPACTwareDescriptor).id)
                         End If
                     End If
                 End If

@@ -375,9 +375,10 @@ Public Class PWBOTests
         Dim idb = CType(b, IPACTwareDescriptor).id
         Assert.False(Project.MoveProjectNode(idb, ida)) ' a offers no protocol b needs
         Assert.True(Project.MoveProjectNode(idb, ""))
+        AddDevice("R4", ida) ' nor one a new device needs: it goes to the top level
         Assert.False(Project.RemoveProjectNode("{UNKNOWN}", "R0"))
         Assert.True(Project.RemoveProjectNode(ida, "R3"))
-        Assert.Equal({"add R1 True", "add R2 True", "move " & idb & " True", "remove R3"}, events)
+        Assert.Equal({"add R1 True", "add R2 True", "move " & idb & " True", "add R4 True", "remove R3"}, events)
         Assert.Same(b, Project.Collection.Item(1))
         Assert.True(Project.Changed)
     End Sub
@@ -415,6 +416,7 @@ Public Class PWBOTests
         Dim b = AddPlant(a, Nothing, "B", device)
         Dim c = AddPlant(b, Nothing, "C")
         AddPlant(a, b, "B2")
+        Dim created = a.CreationDate
         For round = 1 To 2 ' the second save writes nodes whose links were loaded but never looked up
             Assert.True(CType(Kernel, IPACTwareAction).SaveProject(file))
             Assert.False(Plant.Changed Or Project.Changed)
@@ -424,6 +426,7 @@ Public Class PWBOTests
         Assert.Equal({"A", "B"}, {PlantNode("B").Parent.Caption, PlantNode("C").Parent.Caption})
         Assert.Equal({"B", Nothing}, {PlantNode("B2").Previous?.Caption, PlantNode("B").Previous?.Caption})
         Assert.Equal(id, CType(PlantNode("B").ProjectNode, IPACTwareDescriptor).id)
+        Assert.InRange(PlantNode("A").CreationDate, created.AddSeconds(-1), created) ' stored to the second, not the time of the open
         Assert.True(Project.RemoveProjectNode(id, "R2"))
         Assert.Null(PlantNode("B").ProjectNode)
     End Sub
