@@ -548,7 +548,8 @@ Public Class ctrlParameter
 
                 If retval = True Then
                     retval = DetermineUi(hasFunctionNode)
-                Else
+                End If
+                If retval = False Then
                     dtmWrapper.UiInitActive = False
                 End If
             End If
@@ -560,6 +561,7 @@ Public Class ctrlParameter
         Catch ex As System.Exception
             ShowExeption(ex, "")
             retval = False
+            If dtmWrapper IsNot Nothing Then dtmWrapper.UiInitActive = False
         End Try
         Return retval
     End Function

@@ -72,6 +72,8 @@ Public Class DeviceWindowJobTests
                     Assert.Equal("", Open(Pt, "Values overview")) ' the DTM's own window, not one of the frame
                     Dim app = Application.OpenForms.Cast(Of Form).Single(Function(w) w.Text.EndsWith(" - StandIn Pressure Transmitter DTM"))
                     Assert.Equal("", Open(Pt, "Manual"))
+                    Dim wrapper = Pt.GetType.GetProperty("DTMWrapper", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Pt)
+                    Assert.False(CBool(wrapper.GetType.GetField("m_UiInitActive", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(wrapper))) ' no window is being set up
                     WaitFor(Function() IO.File.Exists(opened))
                     Assert.EndsWith("StandInDtms.htm", IO.File.ReadAllText(opened).Trim())
                     CType(F.PACTwareKernel, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO)
