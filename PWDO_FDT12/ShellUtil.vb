@@ -34,7 +34,7 @@ ErrorHandler:
         Call modMessage.ShowMessage(MSG_FDT_DOCOPEN_ERR, , , file & "|" & Trim(Str(Err.Number)) & " - " & Err.Description)
     End Sub
 
-    Public Sub RunShellExecute(ByRef sFile As Object, Optional ByRef sTopic As String = "Open", Optional ByRef sParams As Object = 0, Optional ByRef sDirectory As Object = 0, Optional ByRef nShowCmd As Integer = SW_SHOWMAXIMIZED)
+    Public Sub RunShellExecute(ByRef sFile As Object, Optional ByRef sTopic As String = "Open", Optional ByRef sParams As Object = Nothing, Optional ByRef sDirectory As Object = Nothing, Optional ByRef nShowCmd As Integer = SW_SHOWMAXIMIZED)
 
         Dim hwnd As Integer
 

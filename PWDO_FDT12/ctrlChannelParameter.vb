@@ -245,12 +245,12 @@ Public Class ctrlChannelParameter
                     If res IsNot Nothing Then
                         'FDT12
                         Dim appid As String = CType(m_PWWindow, IPACTwareDescriptor).id
-                        ' Controls with IFdtChannelActiveXControl use Init. All others go through
-                        ' Init2, which also receives the function-call add-on.
-                        If TypeOf res Is IFdtChannelActiveXControl Then
-                            bControlInit = modFdtCall.IFdtChannelActiveXControl_Init(m_Source, res, RemoveBraces(appid), m_FdtCh, errtxt)
-                        Else
+                        ' Controls with IFdtChannelActiveXControl2 use Init2, which also receives
+                        ' the function-call add-on. All others go through Init.
+                        If TypeOf res Is IFdtChannelActiveXControl2 Then
                             bControlInit = modFdtCall.IFdtChannelActiveXControl2_Init2(m_Source, res, RemoveBraces(appid), addon, m_FdtCh, errtxt)
+                        Else
+                            bControlInit = modFdtCall.IFdtChannelActiveXControl_Init(m_Source, res, RemoveBraces(appid), m_FdtCh, errtxt)
                         End If
 
                         ' The application is registered under the window id with braces.

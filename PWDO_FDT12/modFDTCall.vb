@@ -969,37 +969,39 @@ Module modFdtCall
 #Region "PropertyBag"
 
     ''' <summary>
-    ''' Serialises the wrapped DTM into a byte array. There is no Try here, so an exception from
+    ''' Serialises the wrapped DTM into a byte array. There is no Catch here, so an exception from
     ''' Save reaches the caller. Returns Nothing if the DTM supports neither persistence interface.
     ''' </summary>
     Function SaveRequest(ByVal projnod As PWID.IPACTwareProjectNode, ByVal dtmwrapper As clsFdtDtm, Optional ByRef errstr As String = "") As Byte()
 
         SaveRequest = Nothing
         TraceFDTIn("PropertyBag->SaveRequest", projnod)
-        ' The COM stream writes into this memory stream, and the bytes are read back from it once
-        ' Save has returned.
-        Using ms As IO.MemoryStream = New IO.MemoryStream
-            Using cst As clsComStream = New clsComStream(ms)
-                Dim dtmcom As Object = dtmwrapper.FdtDtm
-                ' IPersistStreamInit is checked first, so a DTM that implements both interfaces is
-                ' saved through it.
-                If TypeOf (dtmcom) Is Jigfdt.COMInterop.UCOMIPersistStreamInit Then
-                    Dim ips As Jigfdt.COMInterop.UCOMIPersistStreamInit = CType(dtmcom, Jigfdt.COMInterop.UCOMIPersistStreamInit)
-                    ips.Save(cst, True)
-                    ' Read after Save returns, so the buffer holds whatever the DTM wrote to the
-                    ' stream.
-                    SaveRequest = ms.ToArray()
-                ElseIf TypeOf (dtmcom) Is Jigfdt.COMInterop.UCOMIPersistPropertyBag Then
-                    Dim ppb As Jigfdt.COMInterop.UCOMIPersistPropertyBag = CType(dtmcom, Jigfdt.COMInterop.UCOMIPersistPropertyBag)
-                    ppb.Save(cst, True, True)
-                    cst.Dispose()
-                    SaveRequest = ms.ToArray()
-                End If
+        Try
+            ' The COM stream writes into this memory stream, and the bytes are read back from it once
+            ' Save has returned.
+            Using ms As IO.MemoryStream = New IO.MemoryStream
+                Using cst As clsComStream = New clsComStream(ms)
+                    Dim dtmcom As Object = dtmwrapper.FdtDtm
+                    ' IPersistStreamInit is checked first, so a DTM that implements both interfaces is
+                    ' saved through it.
+                    If TypeOf (dtmcom) Is Jigfdt.COMInterop.UCOMIPersistStreamInit Then
+                        Dim ips As Jigfdt.COMInterop.UCOMIPersistStreamInit = CType(dtmcom, Jigfdt.COMInterop.UCOMIPersistStreamInit)
+                        ips.Save(cst, True)
+                        ' Read after Save returns, so the buffer holds whatever the DTM wrote to the
+                        ' stream.
+                        SaveRequest = ms.ToArray()
+                    ElseIf TypeOf (dtmcom) Is Jigfdt.COMInterop.UCOMIPersistPropertyBag Then
+                        Dim ppb As Jigfdt.COMInterop.UCOMIPersistPropertyBag = CType(dtmcom, Jigfdt.COMInterop.UCOMIPersistPropertyBag)
+                        ppb.Save(cst, True, True)
+                        cst.Dispose()
+                        SaveRequest = ms.ToArray()
+                    End If
 
+                End Using
             End Using
-        End Using
-
-        TraceFDTOut("PropertyBag->SaveRequest", projnod)
+        Finally
+            TraceFDTOut("PropertyBag->SaveRequest", projnod)
+        End Try
     End Function
 
 #End Region
