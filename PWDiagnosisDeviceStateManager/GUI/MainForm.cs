@@ -1606,6 +1606,7 @@ namespace PWDiagnosisDeviceStateManager.GUI {
                         this.mCycleTimeRequired = 0;
                         this.mCycleTimeRequiredMin = 0;
                         this.mCycleTimeRequiredMax = 0;
+                        this.mIsFirstCycle = true;
                         this.toolStripStatusLabelLastCycleTime.Text = string.Format(this.mCycleTimeReallyRequiredText, this.mCycleTimeRequired.ToString("F1", new CultureInfo(mAddinBase.MainLanguage.SelectedLCID).NumberFormat));
                         this.toolStripStatusLabelCylceCount.Text = mCycleCountText + " " + mCycleCount;
                         this.toolStripStatusLabelMinCycleTime.Text = string.Format(this.mCycleTimeMinText, this.mCycleTimeRequiredMin.ToString("F1", new CultureInfo(mAddinBase.MainLanguage.SelectedLCID).NumberFormat));
